@@ -1,0 +1,45 @@
+using System;
+using System.Security.Cryptography;
+using System.Text;
+using Autodesk.SMX.Core;
+
+namespace Autodesk.SMX.Tools.Compare
+{
+    //-----------------------------------------------------------------------------
+    public class Comparator
+    {
+        public Comparator()
+        {
+            // Empty constructor so that we can create object of type Comparator to call non-static functions.
+        }
+    }
+
+    //-----------------------------------------------------------------------------
+    public class ModelHash
+    {
+        public enum Scope
+        {
+            wholeSmx
+        }
+
+        public static string ComputeHash(Model model)
+        {
+            var m = model.Clone();
+            RoundModelDoubles(m, 6);
+            string s1 = m.ExportToXmlString(true);
+            System.Security.Cryptography.MD5CryptoServiceProvider csp = new System.Security.Cryptography.MD5CryptoServiceProvider();
+            var hash = csp.ComputeHash(System.Text.Encoding.UTF8.GetBytes(s1));
+            string s2 = "";
+            foreach (var b in hash)
+            {
+                s2 += b.ToString("x2").ToLower();
+            }
+            return s2;
+        }
+
+        //-------------------------------------------------------------------------------------------
+        private static void RoundModelDoubles(Model modelRounded, int digits)
+        {
+        }
+    }
+}

@@ -1,0 +1,5 @@
+namespace Autodesk.SMX.RSA {
+	internal class EmbeddedSMXAccessStrategy : SMXStrategy {
+		public EmbeddedSMXAccessStrategy(RobotAccess robotAccess, SMX.Core.IObserver observer) : base(robotAccess, observer) {}
+	}
+}

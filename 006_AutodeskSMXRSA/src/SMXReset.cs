@@ -1,0 +1,21 @@
+using RobotOM;
+
+namespace Autodesk.SMX.RSA
+{
+    public class SMXReset : RobotAccess
+    {
+        public SMXReset (RobotApplication robotApp, Core.IObserver observer) : base(robotApp)
+        {
+        }
+
+        public bool IsEmbededSMXData ()
+        {
+            return IsSMXSchema ();
+        }
+
+        public void RemoveEmbededSMXData ()
+        {
+            RemoveSMXSchema ();
+        }
+    }
+}
