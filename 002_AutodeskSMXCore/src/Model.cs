@@ -791,7 +791,7 @@ namespace Autodesk.SMX.Core
         {
             var selectedIds = new List<string>();
 
-            foreach (ETable table in Enum.GetValues(typeof(ETable)))
+            foreach (ETable table in Enum.GetValues(typeof(ETable)).Cast<ETable>().Distinct())
             {
                 if (IsSelectableEntity(table)) { 
                     foreach (Element element in GetTable(table))

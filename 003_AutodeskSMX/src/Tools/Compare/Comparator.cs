@@ -40,6 +40,22 @@ namespace Autodesk.SMX.Tools.Compare
         //-------------------------------------------------------------------------------------------
         private static void RoundModelDoubles(Model modelRounded, int digits)
         {
+            RoundDoubles(modelRounded.Data, digits);
+        }
+
+        private static void RoundDoubles(object obj, int digits)
+        {
+            foreach (var field in Model.GetFields(obj.GetType()))
+            {
+                object value = field.GetValue(obj);
+                if (value is double)
+                    field.SetValue(obj, Math.Round((double)value, digits));
+                else if (value is System.Collections.IEnumerable && !(value is string))
+                    foreach (var item in (System.Collections.IEnumerable)value)
+                        if (item != null && item.GetType().Assembly == typeof(Model).Assembly) RoundDoubles(item, digits);
+                else if (value != null && value.GetType().IsClass && value.GetType().Assembly == typeof(Model).Assembly)
+                    RoundDoubles(value, digits);
+            }
         }
     }
 }

@@ -12,11 +12,12 @@ namespace Autodesk.SMX.Tools.Validation
 	{
 		private IObserver _observer;
 		private Model _model;
-		private ValidatorSettings _settings = new ValidatorSettings();
+		private ValidatorSettings _settings;
 		private Dictionary<long, PanelGeometry> _Panels;
 		
-		public Validator(Model model, IObserver observer)
+		public Validator(Model model, IObserver observer, ValidatorSettings settings = null)
 		{
+			_settings = settings ?? new ValidatorSettings();
 			_observer = observer;
 			_model = model;
 		}
@@ -758,7 +759,7 @@ namespace Autodesk.SMX.Tools.Validation
 										for (w = 0; w < LL.Count() - 1; w++)
 										{
 											long n1 = ri[LL.ElementAt(w)];
-											if (Colors[n1] > 0)
+											if (Colors[n1] >= 0)
 											{
 												// Conflict resolve
 
@@ -915,7 +916,7 @@ namespace Autodesk.SMX.Tools.Validation
 
                             foreach (var Bar in IntersectedBars)
                             {
-                                if (LooseBars.BinarySearch(Bar.Id) >= 0)
+                                if (LooseBars.Contains(Bar.Id))
                                 {
                                     var CL2 = Bar.GetAllNodesWithTessallation();
                                     var found = Geometry.GetIntersectionsWithContour3D(CL1, CL2, false, false, model.Data);
@@ -947,7 +948,7 @@ namespace Autodesk.SMX.Tools.Validation
                             foreach (var Panel in IntersectedPanels)
                             {
                                 var FaceInfoToCheck = new FaceInfo(Panel.Id);
-                                if (LooseFaces.BinarySearch(FaceInfoToCheck) >= 0)
+                                if (LooseFaces.Any(f => f.panel == FaceInfoToCheck.panel))
                                 {
                                     var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[FaceInfoToCheck.panel], model.Data);
                                     var found = CurrentPanelGeometry.GetIntersectionWithPanel(CancidatePanelGeometry);
@@ -979,7 +980,7 @@ namespace Autodesk.SMX.Tools.Validation
                             foreach (var Panel in IntersectedPanels)
                             {
                                 var FaceInfoToCheck = new FaceInfo(Panel.Id);
-                                if (LooseFaces.BinarySearch(FaceInfoToCheck) >= 0)
+                                if (LooseFaces.Any(f => f.panel == FaceInfoToCheck.panel))
                                 {
                                     var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[FaceInfoToCheck.panel], model.Data);
                                     var found = CancidatePanelGeometry.GetIntersectionWithExternalEdge(ContourToCheck);
@@ -1008,7 +1009,7 @@ namespace Autodesk.SMX.Tools.Validation
                             // Parse all supported bars
                             foreach (var Bar in IntersectedBars)
                             {
-                                if (LooseBars.BinarySearch(Bar.Id) >= 0)
+                                if (LooseBars.Contains(Bar.Id))
                                 {
                                     var ContourToCheck_T = Bar.GetAllNodesWithTessallation();
                                     var ContourToCheck = Geometry.GetDoubleArray(ContourToCheck_T.ToList(), model.Data);
@@ -1209,7 +1210,7 @@ namespace Autodesk.SMX.Tools.Validation
 
 		    public static bool operator > (FaceInfo fi1, FaceInfo fi2)
 		    {
-			    return fi1 < fi2;
+			    return fi2 < fi1;
 		    }
 
 		    public int CompareTo(FaceInfo other)

@@ -18,6 +18,11 @@ namespace Autodesk.SMX.Tools.Validation
             SmxElements = new List<Element>(smxElements);
         }
 
+        public ValidatorMessage(Messages message, MessageType messageType)
+            : this(message, messageType, new Element[0])
+        {
+        }
+
         public override string ToString()
         {
             return $"{Type}: {Message}: SMX:{GetElemsDesc()}";
@@ -55,7 +60,11 @@ namespace Autodesk.SMX.Tools.Validation
             IncorrectAreaLoadBoundary,
             IncorrectPanelArea,
             TaperedSectionTransferedAsNonTapered,
-            NonSupportedSectionAssignedForBar
+            NonSupportedSectionAssignedForBar,
+            SectionWithIncompletedInformationIsAssignedForBar,
+            SectionWithNoPropertiesIsAssignedForBar,
+            IncorrectPanelSectionAssignedForPanel,
+            IncorrectThicknessInPanelSection
         }
     }
 }
