@@ -59,7 +59,7 @@ namespace Autodesk.SMX.RSA {
 
 				// merge foreign stuff
 				SmxOutput.Data.ForeignIdName = ExternalSmxParams.AttrNameRobotId;
-				SmxOutput.MergeForeignAttribsAndElemsFrom(EmbededSmx, SmxOutput.Data.ForeignIdName, mergeSelection: true);
+				SmxOutput.MergeForeignAttribsAndElemsFrom(EmbededSmx, SmxOutput.Data.ForeignIdName, mergeUnknownElements: true);
 
 				return SmxOutput;
 			} catch (SMX.Core.ExceptionProcessAbort) {
@@ -89,7 +89,8 @@ namespace Autodesk.SMX.RSA {
 				SessionData.SectionsMap = new SectionsMap();
 				SessionData.ThicknessMap = new ThicknessMap();
 				SessionData.MaterialsMap = new MaterialsMap();
-				SessionData.NodesIdMap = new IdMap1To1();
+				SessionData.NodesIdMap = new IdMapNTo1();
+				SessionData.LoadCasesIdMap = new IdMap1To1();
 			}
 
 			EmbededSmx = GetEmbededSmxFromParams();

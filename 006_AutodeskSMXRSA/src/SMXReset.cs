@@ -6,6 +6,7 @@ namespace Autodesk.SMX.RSA
     {
         public SMXReset (RobotApplication robotApp, Core.IObserver observer) : base(robotApp)
         {
+            _strategy = new EmbeddedSMXAccessStrategy(this, observer);
         }
 
         public bool IsEmbededSMXData ()

@@ -273,7 +273,7 @@ namespace Autodesk.SMX.RSA {
 
 	[Serializable]
 	public class SessionData {
-		public IdMap1To1 NodesIdMap { get; set; }
+		public IdMapNTo1 NodesIdMap { get; set; }
 		public IdMap1ToN BarsIdMap { get; set; }
 		public IdMap1ToN ObjectsIdMap { get; set; }
 		public SmxNodes2RsaEdges SmxNodesOnRsaEdgesIdMap { get; set; }
@@ -286,7 +286,7 @@ namespace Autodesk.SMX.RSA {
 		public IdMap1ToN LoadsIdMap { get; set; }
 
 		public SessionData() {
-			NodesIdMap = new IdMap1To1();
+			NodesIdMap = new IdMapNTo1();
 			BarsIdMap = new IdMap1ToN();
 			ObjectsIdMap = new IdMap1ToN();
 			SmxNodesOnRsaEdgesIdMap = new SmxNodes2RsaEdges();

@@ -18,7 +18,6 @@ namespace Autodesk.SMX.Core
             Unknown,
             Info,
             Warning,
-            WARNING = Warning,
             Error,
             Progress
         }

@@ -50,11 +50,6 @@ namespace Autodesk.SMX.Core.Schema
             return ExternalParameters.GetSmxAttribute(this, name);
         }
 
-        public void SetSmxAttribute(string name, int value)
-        {
-            ExternalParameters.SetSmxAttribute(this, name, value);
-        }
-
         /// <summary>
         /// Copies the external attributes and elements of source into this element; existing ones are kept unless overwrite is set.
         /// </summary>

@@ -803,7 +803,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                     || smxBarIncoming.StructuralType != smxBarBase.StructuralType
                     || smxBarIncoming.StructuralInstanceUsage != smxBarBase.StructuralInstanceUsage)
                 {
-                    if (-1 == barRsa.HasLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE))
+                    if (0 == barRsa.HasLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE))
                         return;
                     switch (sectIncoming.MaterialType)
                     {
@@ -1763,7 +1763,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
             IEnumerable<IGrouping<int, RobotBar>> groupedBars =
                 RobotCollection2Enumerable<RobotBar>(barRsaIds).Where(barRsa =>
-                    Element.ObjectsSelectionMode.AllElements == Export.Settings.SelectionMode
+                    ExportSettings.ExportSelectionMode.ExportAll == Export.Settings.SelectionMode
                     || Export.Settings.ObjectsSelection.Contains(barRsa.Number)).GroupBy(barRsa => -1);
 
             foreach (IGrouping<int, RobotBar> barSets in groupedBars)
@@ -1820,7 +1820,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                                 bar.Tessellation.Add( smxBarEndTessellationNode.Id );
                             }
 
-                            bar.SetSmxAttribute( "RobotSuperBar", 1);
+                            ExternalParameters.SetSmxAttribute(bar, "RobotSuperBar", 1);
                         }
                     }
                     else

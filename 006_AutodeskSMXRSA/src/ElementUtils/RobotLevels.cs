@@ -68,9 +68,9 @@ namespace Autodesk.SMX.RSA.ElementUtils
             {
                 for (i = 0; i <= storeyCount; i++)
                 {
-                    RobotStorey storey = Export.Structure.Storeys.Get(i);
+                    RobotStorey storey = i == 0 ? null : Export.Structure.Storeys.Get(i);
                     Level level = new();
-                    level.Name = storey.Name;
+                    level.Name = storey?.Name;
                     MessageProcessElement(typeof(Level), level.Name);
                     if (i == 0)
                     {
@@ -82,7 +82,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                         level.Elevation = storey.Level + storey.Height;
                     }
                     level.BuildingStory = true;
-                    ExternalSmxParams.SetSmxRobotId(level, GenerateRobotId(storey.Name, i));
+                    ExternalSmxParams.SetSmxRobotId(level, GenerateRobotId(storey?.Name, i));
                     smxModel.Data.Levels.Add(level);
                 }
             }
@@ -157,7 +157,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
         {
             MessageProcessElement(typeof(Level), ((Level)(plan.getBaseEntity(action))).Name);
             string idInRobot = plan.getBaseEntityNativeId(action);
-            int storeyIndex = Import.Structure.Storeys.Find(idInRobot);
+            int storeyIndex = Import.Structure.Storeys.Find(((Level)(plan.getBaseEntity(action))).Name);
             if (storeyIndex > 0)
             {
                 Import.Structure.Storeys.Delete(storeyIndex);
@@ -180,11 +180,11 @@ namespace Autodesk.SMX.RSA.ElementUtils
                 RobotStorey storey = Import.Structure.Storeys.Get(storeyIndex);
                 if (storeyIndex == 1)
                 {
-                    height = baseLevel.Elevation - Import.Structure.Storeys.BaseLevel;
+                    height = incomingLevel.Elevation - Import.Structure.Storeys.BaseLevel;
                 }
                 else
                 {
-                    height = baseLevel.Elevation - Import.Structure.Storeys.Get(storeyIndex - 1).TopLevel;
+                    height = incomingLevel.Elevation - Import.Structure.Storeys.Get(storeyIndex - 1).TopLevel;
                 }
                 storey.Height = height;
             }
@@ -320,7 +320,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             } else // Import directly when Structure is empty
             {
                 bool first = true;
-                foreach (Level l in incomingSMX.Data.Levels)
+                foreach (Level l in incomingSMX.Data.Levels.Where(l => l.BuildingStory).OrderBy(l => l.Elevation))
                 {
                     string name = l.Name;
                     long lB = l.Id; long lI = lB;

@@ -755,7 +755,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 							sessionData.LoadsIdMap.AddMap(smxLineLoad.Id, rsaLineLoad.UniqueId);
 							if (!isUpdate)
 							{
-								ExternalSmxParams.SetSmxRobotId(smxLineLoad, GenerateRobotIdForLoad(ExternalSmxParams.GetSmxRobotId(hostBar), rsaLineLoad));
+								ExternalSmxParams.SetSmxRobotId(smxLineLoad, GenerateRobotIdForLoad(ExternalSmxParams.GetSmxRobotId(hostBar), rsaLineLoad, 1));
 							}
 						}
                     }
@@ -1992,7 +1992,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
         }
         private static string GenerateRobotIdForLoad(int robotHostId, RobotOM.IRobotLoadRecord rec, int part)
 		{
-			return GenerateRobotIdForLoad(robotHostId.ToString(), rec, 0);
+			return GenerateRobotIdForLoad(robotHostId.ToString(), rec, part);
 		}
 		private static string GenerateRobotIdForLoad(string robotHostId, RobotOM.IRobotLoadRecord rec, int part)
 		{
@@ -2063,7 +2063,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 							{
 								dontShowUnknownLoadtype = true;
 								var unKnownLoad = new ExportMessage();
-								unKnownLoad.Type = Message.MessageType.WARNING;
+								unKnownLoad.Type = Message.MessageType.Warning;
 								unKnownLoad.ExportMessageContent = ExportMessage.ExportMessageType.INCOMPATIBLE_ELEMENT_TYPE;
 								unKnownLoad.Table = ETable.ETABLE_LOAD;
 								_strategy.Observer.Message(unKnownLoad);

@@ -124,7 +124,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 			if (rsaMaterialType == RobotOM.IRobotMaterialType.I_MT_CONCRETE) {
 				return Autodesk.SMX.Core.Schema.MaterialType.Concrete;
 			} else if (rsaMaterialType == RobotOM.IRobotMaterialType.I_MT_OTHER) {
-				return Autodesk.SMX.Core.Schema.MaterialType.None;
+				return Autodesk.SMX.Core.Schema.MaterialType.Others;
 			} else if (rsaMaterialType == RobotOM.IRobotMaterialType.I_MT_TIMBER) {
 				return Autodesk.SMX.Core.Schema.MaterialType.Timber;
 			} else if (rsaMaterialType == RobotOM.IRobotMaterialType.I_MT_STEEL) {

@@ -113,9 +113,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 				id = cache.EnsureNodeExist(pos[0], pos[1], pos[2]);
 				this.CacheNumbers.Add(id);
 			}
-			if (!Import.SessionData.NodesIdMap.ByNativeId.ContainsKey(id)) {
-				Import.SessionData.NodesIdMap.AddMap(smxNodeId, id);
-			}
+			Import.SessionData.NodesIdMap.AddMap(smxNodeId, id);
 			ExternalSmxParams.SetSmxRobotId(n, GenerateNodeRobotId(id));
 
 			return id;
@@ -143,7 +141,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 		internal void ExportNodesToSmx() {
 			SessionData session = Export.SessionData;
 			Autodesk.SMX.Core.Model mdl = Export.SmxOutput;
-			IEnumerable<RobotNode> nodes = RobotBaseUtil.RobotCollection2Enumerable<RobotNode>(Export.Structure.Nodes.GetAll()).Where(nodeRsa => ((Export.Settings.SelectionMode == SMXExtensionSettings.SelectionModes.FullStructure) || (Export.Settings.NodesSelection.Contains(nodeRsa.Number))));
+			IEnumerable<RobotNode> nodes = RobotBaseUtil.RobotCollection2Enumerable<RobotNode>(Export.Structure.Nodes.GetAll()).Where(nodeRsa => ((Export.Settings.SelectionMode == ExportSettings.ExportSelectionMode.ExportAll) || (Export.Settings.NodesSelection.Contains(nodeRsa.Number))));
 			List<RobotNode> nodesL = nodes.ToList();
 			MessageStartElementsProcess(typeof(Autodesk.SMX.Core.Schema.Node), nodesL.Count);
 			foreach (RobotNode nodeRsa in nodesL) {

@@ -263,7 +263,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                     if (Import.Structure.Labels.Get(
                         IRobotLabelType.I_LT_CLADDING, name) != null)
                     {
-                        IRobotCladdingData cladding = Import.Structure.Labels.Create(
+                        IRobotCladdingData cladding = Import.Structure.Labels.Get(
                             IRobotLabelType.I_LT_CLADDING, name).Data as IRobotCladdingData;
                         if (cladding != null
                             && !calcModelLabelNames.ContainsKey(cladding.Type))
@@ -307,7 +307,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             {
                 return;
             }
-            Import.SessionData.ObjectsIdMap.AddMap(basePanel.Id, rsaId);
+            Import.SessionData.ObjectsIdMap.AddMap(incomingPanel.Id, rsaId);
 
             //kdyz je updateovana a jiz existuje. 
             if (basePanel.Faces.Count != incomingPanel.Faces.Count)
@@ -1214,7 +1214,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             MessageStartElementsProcess(typeof(Panel), rsaPanels.Count);
 
             IEnumerable<IGrouping<Int32, RobotObjObject>> rsaObjByAllPlateIdGroups = rsaPanels.Values
-                    .Where(panelRsa => Export.Settings.SelectionMode == RSA.Settings.SelectionMode.All
+                    .Where(panelRsa => Export.Settings.SelectionMode == ExportSettings.ExportSelectionMode.ExportAll
                         || Export.Settings.ObjectsSelection.Contains(panelRsa.Number))
                     .GroupBy(panelRsa => -panelRsa.Number);
 

@@ -8,6 +8,7 @@ using REX.ContentGenerator.Converters;
 using Autodesk.SMX.Core;
 using Autodesk.SMX.RSA.Utils.LogConsole;
 using Autodesk.SMX.Core.Utils;
+using Schema = Autodesk.SMX.Core.Schema;
 
 namespace Autodesk.SMX.RSA.ElementUtils
 {
@@ -104,7 +105,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
         private IRobotBarSectionShapeType GetRMSectionShape(string sectionLabel)
         {
             IRobotLabel label = ((RobotOM.IRobotLabelServer)_strategy.Structure.Labels)
-                .Create(IRobotLabelType.I_LT_BAR_SECTION, sectionLabel);
+                .Get(IRobotLabelType.I_LT_BAR_SECTION, sectionLabel);
 
             if (label == null) return IRobotBarSectionShapeType.I_BSST_UNKNOWN;
             IRobotBarSectionData data = label.Data as IRobotBarSectionData;

@@ -376,7 +376,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
 		private PointSupportType GetNodeSupportTypeFromLabel(string name)
 		{
-			var label = _strategy.Structure.Labels.Create(IRobotLabelType.I_LT_SUPPORT, name);
+			var label = _strategy.Structure.Labels.Get(IRobotLabelType.I_LT_SUPPORT, name);
 			if (label == null)
 				return null;
 
@@ -411,7 +411,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
 		private LineSupportType GetLineSupportTypeFromLabel(string name)
 		{
-			var label = _strategy.Structure.Labels.Create(IRobotLabelType.I_LT_SUPPORT, name);
+			var label = _strategy.Structure.Labels.Get(IRobotLabelType.I_LT_SUPPORT, name);
 
 			if (label == null)
 				return null;
@@ -447,7 +447,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
 		private AreaSupportType GetAreaSupportTypeFromLabel(string name)
 		{
-			var label = _strategy.Structure.Labels.Create(IRobotLabelType.I_LT_SUPPORT, name);
+			var label = _strategy.Structure.Labels.Get(IRobotLabelType.I_LT_SUPPORT, name);
 
 			if (label == null)
 				return null;

@@ -1,0 +1,180 @@
+// Stand-in for the analysis host's bar section label data (user, concrete and database sections) and its section database.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace RobotOM
+{
+    public interface IRobotBarSectionData
+    {
+        IRobotBarSectionType Type { get; set; }
+        IRobotBarSectionShapeType ShapeType { get; set; }
+        string MaterialName { get; set; }
+        bool IsConcrete { get; }
+        bool IsJoist { get; }
+        double GetValue(IRobotBarSectionDataValue value);
+        bool LoadFromDBase(string name);
+    }
+
+    /// <summary>
+    /// A bar section: its shape, dimensions of a user section per relative position along the bar (non-standard
+    /// data, 1-based by position), concrete dimensions, computed values and, for a database section, its aliases.
+    /// </summary>
+    public partial class RobotBarSectionData : IRobotBarSectionData
+    {
+        private List<RobotBarSectionNonstdData> _nonstd = new List<RobotBarSectionNonstdData>();
+        private Dictionary<IRobotBarSectionDataValue, double> _values = new Dictionary<IRobotBarSectionDataValue, double>();
+        private Dictionary<string, string> _aliases = new Dictionary<string, string>();
+        private string _database = "";
+
+        public IRobotBarSectionType Type { get; set; }
+        public IRobotBarSectionShapeType ShapeType { get; set; }
+        public string MaterialName { get; set; } = "";
+        public bool IsJoist { get; private set; }
+        public bool IsConcrete => ShapeType.ToString().StartsWith("I_BSST_CONCR_", StringComparison.Ordinal);
+        public RobotBarSectionConcreteData Concrete { get; private set; } = new RobotBarSectionConcreteData();
+        public int NonstdCount => _nonstd.Count;
+
+        /// <summary>The dimensions at a relative position (0 start, 1 end), new when none are there yet.</summary>
+        public IRobotBarSectionNonstdData CreateNonstd(double relativePosition)
+        {
+            int index = FindNonstd(relativePosition);
+            if (index > 0)
+                return _nonstd[index - 1];
+            var data = new RobotBarSectionNonstdData { Position = relativePosition };
+            _nonstd.Add(data);
+            _nonstd.Sort((a, b) => a.Position.CompareTo(b.Position));
+            return data;
+        }
+
+        /// <returns>The 1-based index of the dimensions at the position, 0 when there are none.</returns>
+        public int FindNonstd(double relativePosition) => _nonstd.FindIndex(d => Math.Abs(d.Position - relativePosition) < 1e-9) + 1;
+
+        public RobotBarSectionNonstdData GetNonstd(int index) => index >= 1 && index <= _nonstd.Count ? _nonstd[index - 1] : null;
+
+        /// <summary>Computes the area (I_BSDV_AX) of a user section from its dimensions at the start.</summary>
+        public void CalcNonstdGeometry()
+        {
+            RobotBarSectionNonstdData d = GetNonstd(1);
+            if (d != null)
+                _values[IRobotBarSectionDataValue.I_BSDV_AX] = d.Area(ShapeType);
+        }
+
+        public double GetValue(IRobotBarSectionDataValue value) => _values.TryGetValue(value, out double v) ? v : 0;
+
+        /// <summary>Fills the data from the section database.</summary>
+        /// <returns>False when the active databases have no section of that name.</returns>
+        public bool LoadFromDBase(string name)
+        {
+            SectionDatabase.Entry entry = SectionDatabase.Find(name);
+            if (entry == null)
+                return false;
+            Type = IRobotBarSectionType.I_BST_STANDARD;
+            ShapeType = entry.Shape;
+            IsJoist = false;
+            _database = entry.Database;
+            _values[IRobotBarSectionDataValue.I_BSDV_AX] = entry.Area;
+            _values[IRobotBarSectionDataValue.I_BSDV_ALUX_Y] = entry.ShearAreaY;
+            _aliases["NAME_REVIT"] = entry.Name.Replace(" ", "");
+            return true;
+        }
+
+        /// <summary>Alias 0 is the database a database section comes from.</summary>
+        public string GetAlias(int index) => index == 0 ? _database : "";
+
+        public bool FindAlias(string name, out string value) => _aliases.TryGetValue(name, out value);
+    }
+
+    public interface IRobotBarSectionNonstdData
+    {
+        void SetValue(IRobotBarSectionNonstdDataValue value, double v);
+        double GetValue(IRobotBarSectionNonstdDataValue value);
+    }
+
+    public partial class RobotBarSectionNonstdData : IRobotBarSectionNonstdData
+    {
+        private Dictionary<IRobotBarSectionNonstdDataValue, double> _values = new Dictionary<IRobotBarSectionNonstdDataValue, double>();
+
+        internal double Position { get; set; }
+
+        public void SetValue(IRobotBarSectionNonstdDataValue value, double v) => _values[value] = v;
+
+        public double GetValue(IRobotBarSectionNonstdDataValue value) => _values.TryGetValue(value, out double v) ? v : 0;
+
+        internal double Area(IRobotBarSectionShapeType shape)
+        {
+            Func<IRobotBarSectionNonstdDataValue, double> v = GetValue;
+            switch (shape)
+            {
+                case IRobotBarSectionShapeType.I_BSST_USER_I_BISYM:
+                    return 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TF)
+                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_H) - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TW);
+                case IRobotBarSectionShapeType.I_BSST_USER_RECT:
+                    double b = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_B), h = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_H), t = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_T);
+                    return t > 0 ? b * h - (b - 2 * t) * (h - 2 * t) : b * h;
+                case IRobotBarSectionShapeType.I_BSST_USER_BOX:
+                    double bb = v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_B), hb = v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_H);
+                    return bb * hb - (bb - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_TW)) * (hb - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_TF));
+                case IRobotBarSectionShapeType.I_BSST_USER_TUBE:
+                    double r = v(IRobotBarSectionNonstdDataValue.I_BSNDV_TUBE_D) / 2, rt = v(IRobotBarSectionNonstdDataValue.I_BSNDV_TUBE_T);
+                    return Math.PI * (r * r - (rt > 0 ? (r - rt) * (r - rt) : 0));
+                case IRobotBarSectionShapeType.I_BSST_USER_T_SHAPE:
+                    return v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TF)
+                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_H) - v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TW);
+                case IRobotBarSectionShapeType.I_BSST_USER_C_SHAPE:
+                    return 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TF)
+                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_H) - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TW);
+                default:
+                    return 0;
+            }
+        }
+    }
+
+    /// <summary>Dimensions of a concrete section, and the end height of a tapered one.</summary>
+    public partial class RobotBarSectionConcreteData
+    {
+        private Dictionary<IRobotBarSectionConcreteDataValue, double> _values = new Dictionary<IRobotBarSectionConcreteDataValue, double>();
+        private double _taperedEndHeight;
+
+        public void SetValue(IRobotBarSectionConcreteDataValue value, double v) => _values[value] = v;
+
+        public double GetValue(IRobotBarSectionConcreteDataValue value) => _values.TryGetValue(value, out double v) ? v : 0;
+
+        public void SetTapered(double endHeight) => _taperedEndHeight = endHeight;
+
+        public bool GetTapered(out double endHeight)
+        {
+            endHeight = _taperedEndHeight;
+            return _taperedEndHeight > 0;
+        }
+    }
+
+    /// <summary>A small database of rolled steel I sections (dimensions in m).</summary>
+    internal static class SectionDatabase
+    {
+        internal class Entry
+        {
+            internal string Name, Database;
+            internal double H, B, Tw, Tf;
+            internal IRobotBarSectionShapeType Shape => IRobotBarSectionShapeType.I_BSST_ROLLED_I;
+            internal double Area => 2 * B * Tf + (H - 2 * Tf) * Tw;
+            /// <summary>Shear area along the local y axis (the flanges).</summary>
+            internal double ShearAreaY => 2 * B * Tf;
+        }
+
+        internal static readonly string[] DatabaseNames = { "EURO" };
+
+        private static readonly List<Entry> Entries = new List<Entry>
+        {
+            new Entry { Name = "IPE 100", Database = "EURO", H = 0.100, B = 0.055, Tw = 0.0041, Tf = 0.0057 },
+            new Entry { Name = "IPE 200", Database = "EURO", H = 0.200, B = 0.100, Tw = 0.0056, Tf = 0.0085 },
+            new Entry { Name = "IPE 300", Database = "EURO", H = 0.300, B = 0.150, Tw = 0.0071, Tf = 0.0107 },
+            new Entry { Name = "HEA 200", Database = "EURO", H = 0.190, B = 0.200, Tw = 0.0065, Tf = 0.0100 },
+            new Entry { Name = "HEB 200", Database = "EURO", H = 0.200, B = 0.200, Tw = 0.0090, Tf = 0.0150 },
+        };
+
+        internal static bool IsDatabase(string name) => DatabaseNames.Contains(name, StringComparer.OrdinalIgnoreCase);
+
+        internal static Entry Find(string name) => Entries.FirstOrDefault(e => e.Name == name);
+    }
+}
