@@ -24,11 +24,6 @@ Imports REX.SteelConnection
 
 Partial Module Revit2Robot
 
-	''' <summary>
-	''' Tolerance for deciding whether a normalized grid direction lies on the X or Y axis.
-	''' </summary>
-	Public Const ABS_EPS As Double = 1.0E-06
-
 	Private Sub RegisterRevitElement4Process(Element As Element, ByRef nObj2Process As Integer, ByRef vObj2Process() As ElementId,
 											  ByRef nElem2Process As Integer, ByRef vElem2Process() As ElementId, ByRef vElem2ProcessRobotUNum() As Integer,
 											  ByRef nLoad2Process As Integer, ByRef vLoad2Process() As Element,

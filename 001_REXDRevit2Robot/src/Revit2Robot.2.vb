@@ -15,23 +15,6 @@ Imports Autodesk.Revit.DB.Structure
 Partial Module Revit2Robot
 
 
-    Public m_RMProjectCreatedFromSelection As Boolean
-    'Input parameters
-    Public TheRevitParameters As clRevitParameters
-    Public TheRobotParameters As clRobotParameters
-    Public TheMapping As clMapping
-    Public Const REVIT_FOOTING As String = "Revit footing"
-    Public m_ObjServ As RobotOM.RobotObjObjectServer
-    Public m_BarServ As RobotOM.RobotBarServer
-    Public m_PointsArray As RobotOM.RobotPointsArray
-    ''' <summary>
-    ''' Last used analysis object number. It is incremented before each new object is created.
-    ''' </summary>
-    Public m_ObjNumber As Integer
-    ''' <summary>
-    ''' Subtracted from every Revit Z coordinate before conversion to analysis coordinates.
-    ''' </summary>
-    Public m_zOffset As Double
 
     Private Sub UpdateRobotParametersWithRevitProjectName()
         On Error Resume Next

@@ -32,16 +32,7 @@ Imports REX.Geometry.Revit
 #End Region
 
 Partial Module Revit2Robot
-    'used for counting number of elements to be processed
-    Public StructuralTypeBeam As Autodesk.Revit.DB.Structure.StructuralType,
-            StructuralTypeBrace As Autodesk.Revit.DB.Structure.StructuralType,
-            StructuralTypeColumn As Autodesk.Revit.DB.Structure.StructuralType,
-            StructuralTypeFooting As Autodesk.Revit.DB.Structure.StructuralType
-
-    Public TheSendOptions As clSendOptions,
-                TheRevitParameters As clRevitParameters,
-                TheRobotSuperBars As clRobotSuperBars,
-                TheRevitSuperElements As clRevitOneToManyElements
+    Public TheSendOptions As clSendOptions
 
 #Region "Register footings for Robot processing"
     Public Sub RegisterSupport4Process(FamilyInstance As FamilyInstance,

@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Autodesk.REX.Framework
 
-Namespace REX.Common
+Namespace Global.REX.Common
 
 ''' <summary> REX controller helper methods </summary>
 Friend NotInheritable Class REXController
@@ -606,7 +606,7 @@ End Class
 End Namespace
 
 
-Namespace REX.Common.Revit.Support
+Namespace Global.REX.Common.Revit.Support
 
 Class Identification
 
@@ -640,7 +640,7 @@ End Class
 End Namespace
 
 
-Namespace REX.Common
+Namespace Global.REX.Common
 
 ''' <summary>
 ''' Builds a REX context for running against Robot. Like the Revit variant, each instance builds its

@@ -3,7 +3,7 @@ Imports System.Diagnostics
 Imports System.IO
 
 
-Namespace REX.Common
+Namespace Global.REX.Common
 
 
 ''' <summary>

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 
 
-Namespace REX.Common.Engine.Proxy
+Namespace Global.REX.Common.Engine.Proxy
 ''' <summary>
 ''' Late-bound COM wrapper. Member names and argument counts are checked only at run time by
 ''' InvokeMember.

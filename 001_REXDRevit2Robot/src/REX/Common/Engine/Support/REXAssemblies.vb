@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Reflection
 
 
-Namespace REX.Common.Engine.Support
+Namespace Global.REX.Common.Engine.Support
 Public Class REXAssemblies
 
     ''' <summary>

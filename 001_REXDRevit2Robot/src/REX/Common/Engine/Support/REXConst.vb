@@ -1,4 +1,4 @@
-Namespace REX.Common.Engine.Support
+Namespace Global.REX.Common.Engine.Support
 ''' <summary>
 ''' Contains constants that must be referenced by all the REX projects dealing with a specific version of REX.
 ''' </summary>
