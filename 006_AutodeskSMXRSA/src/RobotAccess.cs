@@ -3,7 +3,7 @@ using Autodesk.SMX.Core;
 using Autodesk.SMX.Core.Schema;
 
 namespace Autodesk.SMX.RSA {
-	using REX.ContentGeneratorLT;
+	using global::REX.ContentGeneratorLT;
 	using RobotOM;
 
 	public class RobotAccess : IDisposable {

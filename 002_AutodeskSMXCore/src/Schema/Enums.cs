@@ -32,14 +32,14 @@ namespace Autodesk.SMX.Core.Schema
     {
         UNKNOWN,
         Undefined, None = Undefined,
-        Steel, S235 = Steel,
-        Concrete, C = Concrete,
-        Aluminium, A = Aluminium,
+        Steel, S235 = Steel, STEEL = Steel,
+        Concrete, C = Concrete, CONCRETE = Concrete,
+        Aluminium, A = Aluminium, ALUMINIUM = Aluminium,
         Wood, Timber = Wood,
         R,
         Fabric,
         MetalWire,
-        Other, Others = Other,
+        Other, Others = Other, OTHER = Other,
     }
 
     [System.SerializableAttribute()]

@@ -137,7 +137,6 @@ namespace Autodesk.SMX.RvtNewAM
 
       public void Dispose()
       {
-         AppDomain.CurrentDomain.AssemblyResolve -= currentDomain_AssemblyResolve;
       }
 
       #region Levels

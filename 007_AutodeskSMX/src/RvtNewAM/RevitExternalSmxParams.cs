@@ -6,7 +6,7 @@ namespace Autodesk.SMX.RvtNewAM
     using System.Collections.Generic;
     using Element = Autodesk.SMX.Core.Schema.Element;
 
-    public class RevitExternalSmxParams
+    public static class RevitExternalSmxParams
     {
         private const string _attrNameRevitId = "RevitId";
         /// <summary>
@@ -40,9 +40,9 @@ namespace Autodesk.SMX.RvtNewAM
             return ExternalParameters.GetSmxAttribute(smxElement, _attrJsonData);
         }
 
-        public static void SetSmxRevitId(Element smxElement, ElementId elementId)
+        public static void SetSmxRevitId(this Element smxElement, ElementId elementId)
         {
-            ExternalParameters.SetSmxAttribute(smxElement, _attrNameRevitId, (double)elementId.Value);
+            ExternalParameters.SetSmxAttribute(smxElement, _attrNameRevitId, elementId.ToString());
         }
 
         public static void SetSmxRevitId(Element smxElement, string elementId)
@@ -55,10 +55,10 @@ namespace Autodesk.SMX.RvtNewAM
             ExternalParameters.SetSmxAttribute(smxElement, _attrNameRevitName, name);
         }
 
-        public static long? GetSmxRevitId(Element smxElement)
+        public static long? GetSmxRevitId(this Element smxElement)
         {
-            int? id = ExternalParameters.GetSmxAttributeInt(smxElement, _attrNameRevitId);
-            return id == null ? null : new long?(id.Value);
+            long id;
+            return long.TryParse(ExternalParameters.GetSmxAttribute(smxElement, _attrNameRevitId), out id) ? id : (long?)null;
         }
 
         public static string GetSmxRevitName(Element smxElement)
@@ -78,7 +78,7 @@ namespace Autodesk.SMX.RvtNewAM
 
         internal static void SetSmxSupportedRevitId(Element smxElement, ElementId elementId)
         {
-            ExternalParameters.SetSmxAttribute(smxElement, _attrNameSupportedElementRevitId, (double)elementId.Value);
+            ExternalParameters.SetSmxAttribute(smxElement, _attrNameSupportedElementRevitId, elementId.ToString());
         }
 
         internal static int? GetSmxSupportedRevitId(Element smxElement)

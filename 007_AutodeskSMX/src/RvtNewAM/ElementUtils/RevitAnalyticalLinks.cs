@@ -8,6 +8,7 @@ using System.Windows.Media.Media3D;
 using Autodesk.SMX.Core.Schema;
 using System.ComponentModel.Design;
 using Element = Autodesk.Revit.DB.Element;
+using Autodesk.SMX.RvtNewAM.Geometry;
 
 namespace Autodesk.SMX.RvtNewAM.ElementUtils
 {
@@ -150,14 +151,14 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     continue;
 
                 XYZ p0 = h.GetOrigin();
-                Point3D point0 = RevitExporter.CSTransform.GetPointInCoordSystemSMX(p0);
-                SMX.Core.Schema.Node n0 = RevitExporter.CurrentModelSMX.Data.EnsureNode(point0);
+                Point3D point0 = RevitAccess.CSTransform.GetPointInCoordSystemSMX(p0);
+                SMX.Core.Schema.Node n0 = RevitImporter.ImportedModelSMX.Data.GetExistingNode(point0);
 
-                if (rigid_link.StartNode == n0.Id)
+                if (n0 != null && rigid_link.StartNode == n0.Id)
                 {
                     idStart = h.Id;
                 }
-                if (rigid_link.EndNode == n0.Id)
+                if (n0 != null && rigid_link.EndNode == n0.Id)
                 {
                     idEnd = h.Id;
                 }

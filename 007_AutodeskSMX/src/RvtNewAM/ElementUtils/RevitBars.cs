@@ -9,6 +9,8 @@ using Autodesk.SMX.Core;
 using Autodesk.SMX.Core.Schema;
 using REX.Common.Geometry;
 using REX.Common.Revit.Geometry;
+using Curve = Autodesk.Revit.DB.Curve;
+using Autodesk.SMX.RvtNewAM.Geometry;
 
 namespace Autodesk.SMX.RvtNewAM.ElementUtils
 {
@@ -691,8 +693,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 			Node nodeStart = smxInput.Data.NodesById[bar.StartNode];
 			Node nodeEnd = smxInput.Data.NodesById[bar.EndNode];
 
-			pointStart = CSTransform.GetPointInCoordSystemRevit(nodeStart.Node2Point3D());
-			pointEnd = CSTransform.GetPointInCoordSystemRevit(nodeEnd.Node2Point3D());
+			pointStart = CSTransform.GetPointInCoordSystemRevit(nodeStart.GetPoint3D());
+			pointEnd = CSTransform.GetPointInCoordSystemRevit(nodeEnd.GetPoint3D());
 		}
 
 		/// <summary>
@@ -728,8 +730,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 			{
 				return null;
 			}
-			XYZ startPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.StartNode].Node2Point3D());
-			XYZ endPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.EndNode].Node2Point3D());
+			XYZ startPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.StartNode].GetPoint3D());
+			XYZ endPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.EndNode].GetPoint3D());
 			BarStructuralType refinedStructuralType = GetRefinedStructuralType(bar.StructuralType, startPoint, endPoint);
 
 			Autodesk.SMX.Core.Schema.Section section = smxInput.Data.SectionsById[bar.SectionId];
@@ -754,8 +756,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 			{
 				return null;
 			}
-			XYZ startPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.StartNode].Node2Point3D());
-			XYZ endPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.EndNode].Node2Point3D());
+			XYZ startPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.StartNode].GetPoint3D());
+			XYZ endPoint = CSTransform.GetPointInCoordSystemRevit(smxInput.Data.NodesById[bar.EndNode].GetPoint3D());
 			BarStructuralType refinedStructuralType = GetRefinedStructuralType(bar.StructuralType, startPoint, endPoint);
 
 			Autodesk.SMX.Core.Schema.Section section = smxInput.Data.SectionsById[bar.SectionId];
@@ -844,8 +846,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 
 		public BarStructuralType GetRefinedStructuralType( SMXModel smxInput, Bar smxBar)
 		{
-			Point3D pointStart = smxInput.NodesById[smxBar.StartNode].Node2Point3D();
-			Point3D pointEnd = smxInput.NodesById[smxBar.EndNode].Node2Point3D();
+			Point3D pointStart = smxInput.NodesById[smxBar.StartNode].GetPoint3D();
+			Point3D pointEnd = smxInput.NodesById[smxBar.EndNode].GetPoint3D();
 
 			return GetRefinedStructuralType(smxBar.StructuralType, new XYZ(pointStart.X, pointStart.Y, pointStart.Z), new XYZ(pointEnd.X, pointEnd.Y, pointEnd.Z));
 		}

@@ -3,7 +3,6 @@ using Autodesk.Revit.DB.Structure;
 using Autodesk.REX.Framework;
 using Autodesk.SMX.Core;
 using Autodesk.SMX.Core.Schema;
-using Autodesk.SMX.RvtNewAM.ElementUtils.Plans;
 using Autodesk.SMX.RvtNewAM.Geometry;
 using System;
 using System.Collections.Generic;
@@ -655,7 +654,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
             this.curTickValue = Environment.TickCount - PROGRESS_STEP_INTERVAL;
             this.skippedSteps = 0;
             
-            if (!RevitAccess.Observer.ShouldContinue())
+            if (RevitAccess.Observer != null && !RevitAccess.Observer.ShouldContinue())
             {
                 throw new ExceptionProcessAbort();
             }

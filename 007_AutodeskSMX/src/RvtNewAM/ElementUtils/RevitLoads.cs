@@ -860,7 +860,6 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 SMX.Core.Schema.SMXModel.Node2Point3D(RevitImporter.ImportedModelSMX.Data.NodesById[smxPointLoad.Node]));
 
              Plane plane = Plane.CreateByNormalAndOrigin(new XYZ(0, 0, 1), new XYZ(0, 0, 0));
-             SketchPlane.Create(RevitAccess.RevitDocument, plane);
 
              List<PointLoadType> plts = GetAllElementsOfType<PointLoadType>();
              PointLoadType plt = null;
@@ -896,7 +895,6 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
          private Element CreateNewRevitLineLoad(SMX.Core.Schema.LineLoad smxLineLoad)
          {
              Plane plane = Plane.CreateByNormalAndOrigin(new XYZ(0, 0, 1), new XYZ(0, 0, 0));
-             SketchPlane.Create(RevitAccess.RevitDocument, plane);
 
              List<LineLoadType> llts = GetAllElementsOfType<LineLoadType>();
              LineLoadType llt = null;
@@ -978,7 +976,6 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
          private Element CreateNewRevitAreaLoad(SMX.Core.Schema.AreaLoad smxAreaLoad)
          {
              Plane plane = Plane.CreateByNormalAndOrigin(new XYZ(0, 0, 1), new XYZ(0, 0, 0));
-             SketchPlane.Create(RevitAccess.RevitDocument, plane);
 
              List<AreaLoadType> alts = GetAllElementsOfType<AreaLoadType>();
              AreaLoadType alt = null;

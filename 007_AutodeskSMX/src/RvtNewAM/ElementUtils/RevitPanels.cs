@@ -10,6 +10,8 @@ using Autodesk.SMX.RvtNewAM.Geometry;
 using Element = Autodesk.Revit.DB.Element;
 using Panel = Autodesk.SMX.Core.Schema.Panel;
 using Material = Autodesk.SMX.Core.Schema.Material;
+using Curve = Autodesk.Revit.DB.Curve;
+using Level = Autodesk.Revit.DB.Level;
 
 
 namespace Autodesk.SMX.RvtNewAM.ElementUtils
@@ -220,7 +222,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         return rvtElement is AnalyticalPanel;
       }
 
-      protected override Element CreateNewRevitElement<T>(REX.Element importedElement, out bool createInSMXIffailed)
+      protected override Element CreateNewRevitElement<T>(REX::Element importedElement, out bool createInSMXIffailed)
       {
         createInSMXIffailed = true;
         Element e = CreateRevitPanel(importedElement as Panel, RevitImporter.ImportedModelSMX);
@@ -228,7 +230,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         return e;
       }
 
-      protected override void UpdateRevitElement<T>(REX.Element importedElement, Element revitElement)
+      protected override void UpdateRevitElement<T>(REX::Element importedElement, Element revitElement)
       {
         _MappedImportedElements.Add(importedElement.Id, revitElement);
 
@@ -277,7 +279,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         }
       }
 
-      private void SetLocalCoordinateSystemForPanel(Autodesk.Revit.DB.Structure.AnalyticalPanel analyticalPanel, REX.Panel panel)
+      private void SetLocalCoordinateSystemForPanel(Autodesk.Revit.DB.Structure.AnalyticalPanel analyticalPanel, REX::Panel panel)
       {
         Autodesk.Revit.DB.Transform transform = new Autodesk.Revit.DB.Transform(analyticalPanel.GetTransform());
 
@@ -452,6 +454,9 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
           {
             newPanel.MaterialId = element.Id;
           }
+          analyticalPanel = newPanel; // the old panel is deleted: go on with the new one
+          RevitExternalSmxParams.SetSmxRevitId(panel, newPanel.Id);
+          _MappedImportedElements[panel.Id] = newPanel;
         }
 
         // restore the panel pinned state - if this was pinned originally
@@ -626,6 +631,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         {
           panelNew.MaterialId = element.Id;
         }
+        panelNew.AnalyzeAs = GetAnalyzeAsRSA2Rvt(panel.AnalyzeAs);
 
         // Openings (holes) in panel
         for (int i = 0; i < panel.Holes.Count; i++)

@@ -13,6 +13,7 @@ using Element = Autodesk.Revit.DB.Element;
 using Curve = Autodesk.SMX.Core.Schema.Curve;
 using Panel = Autodesk.SMX.Core.Schema.Panel;
 using Schema = Autodesk.SMX.Core.Schema;
+using Level = Autodesk.Revit.DB.Level;
 
 namespace Autodesk.SMX.RvtNewAM.ElementUtils
 {
@@ -139,6 +140,11 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
             {
                 MessageProcessElement(typeof(PointSupport), pointBC.Name);
                 AddSupportPointBC(pointBC);
+            }
+            foreach (var footing in footingsSpread)
+            {
+                MessageProcessElement(typeof(PointSupport), footing.Name);
+                AddSpreadFootingSupportGeometryBased(footing);
             }
 
             MessageEndElementsProcess(typeof(PointSupport));
@@ -473,7 +479,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 foreach (var item in nei)
                 {
                     Element rvtEl = item.GetElement(RevitAccess.RevitDocument);
-                    if (rvtEl != null && rvtEl is FamilyInstance)
+                    if (rvtEl != null && rvtEl is AnalyticalMember)
                     {
                         Bar bar = RevitAccess.SessionData.GetBarOfRevitId(rvtEl.Id.Value, RevitExporter.CurrentModelSMX);
                         if (bar != null)
@@ -979,7 +985,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     structuralFooting = RevitAccess.RevitDocument.Create.NewFamilyInstance(pos, symb, baseLevel, Autodesk.Revit.DB.Structure.StructuralType.Footing);
                 }
             }
-            finally
+            catch
             {
                 structuralFooting = null;
             }

@@ -1,0 +1,361 @@
+// Stand-in for the CAD host's Element: id, name, category, parameters, pin state, extensible-storage entities, model-file state.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+using System.Xml.Linq;
+using Autodesk.Revit.DB.ExtensibleStorage;
+
+namespace Autodesk.Revit.DB
+{
+    public class Element
+    {
+        private readonly Dictionary<BuiltInParameter, Parameter> _builtIn = new Dictionary<BuiltInParameter, Parameter>();
+        private readonly List<Parameter> _named = new List<Parameter>();
+        private readonly Dictionary<Guid, Entity> _entities = new Dictionary<Guid, Entity>();
+        private string _name = "";
+        private bool _pinned;
+
+        internal Element()
+        {
+        }
+
+        public Document Document { get; internal set; }
+
+        public ElementId Id { get; internal set; } = ElementId.InvalidElementId;
+
+        public bool IsValidObject { get; internal set; } = true;
+
+        /// <summary>Category the element belongs to by its class; types and instances of families take their family's.</summary>
+        internal virtual BuiltInCategory DefaultCategory => BuiltInCategory.INVALID;
+
+        public virtual Category Category => Document?.Settings.Categories.Find(DefaultCategory);
+
+        public virtual string Name
+        {
+            get => _name;
+            set
+            {
+                CheckModifiable();
+                _name = value ?? "";
+            }
+        }
+
+        internal void SetNameRaw(string name) => _name = name ?? "";
+
+        public bool Pinned
+        {
+            get => _pinned;
+            set
+            {
+                CheckModifiable();
+                _pinned = value;
+            }
+        }
+
+        public ParameterSet Parameters => new ParameterSet(_builtIn.Values.Concat(_named));
+
+        public Parameter get_Parameter(BuiltInParameter parameterId)
+        {
+            _builtIn.TryGetValue(parameterId, out Parameter p);
+            return p;
+        }
+
+        public Parameter LookupParameter(string name) => Parameters.FirstOrDefault(p => p.Definition.Name == name);
+
+        public virtual ElementId GetTypeId() => ElementId.InvalidElementId;
+
+        public virtual Location Location => null;
+
+        internal ElementId DesignOptionId { get; set; } = ElementId.InvalidElementId;
+
+        public DesignOption DesignOption => Document?.GetElement(DesignOptionId) as DesignOption;
+
+        public virtual GeometryElement get_Geometry(Options options) => new GeometryElement();
+
+        #region extensible storage
+        public Entity GetEntity(Schema schema)
+        {
+            if (schema != null && _entities.TryGetValue(schema.GUID, out Entity e))
+                return new Entity(e);
+            return new Entity();
+        }
+
+        public void SetEntity(Entity entity)
+        {
+            if (entity == null || !entity.IsValid())
+                throw new Exceptions.ArgumentException("The entity is not valid.");
+            CheckModifiable();
+            _entities[entity.SchemaGUID] = new Entity(entity);
+        }
+
+        public bool DeleteEntity(Schema schema)
+        {
+            CheckModifiable();
+            return _entities.Remove(schema.GUID);
+        }
+
+        public IList<Guid> GetEntitySchemaGuids() => _entities.Keys.ToList();
+        #endregion
+
+        #region parameters of the stand-in's classes
+        internal Parameter AddParameter(BuiltInParameter bip, StorageType type, object initial, bool readOnly = false, ForgeTypeId dataType = null)
+        {
+            var p = new Parameter(this, new InternalDefinition(ParameterNames.Get(bip), dataType ?? DefaultDataType(type), bip), type, initial, readOnly);
+            _builtIn[bip] = p;
+            return p;
+        }
+
+        internal Parameter AddNamedParameter(string name, StorageType type, object initial, ForgeTypeId dataType = null)
+        {
+            Parameter p = LookupParameter(name);
+            if (p != null)
+                return p;
+            p = new Parameter(this, new ExternalDefinition(name, dataType ?? DefaultDataType(type)), type, initial, false);
+            _named.Add(p);
+            return p;
+        }
+
+        private static ForgeTypeId DefaultDataType(StorageType type)
+        {
+            switch (type)
+            {
+                case StorageType.Double: return SpecTypeId.Number;
+                case StorageType.Integer: return SpecTypeId.Int.Integer;
+                case StorageType.String: return SpecTypeId.String.Text;
+                default: return SpecTypeId.Reference.Element;
+            }
+        }
+
+        internal double GetDouble(BuiltInParameter bip) => get_Parameter(bip)?.AsDouble() ?? 0.0;
+        internal int GetInt(BuiltInParameter bip) => get_Parameter(bip)?.AsInteger() ?? 0;
+        internal ElementId GetId(BuiltInParameter bip) => get_Parameter(bip)?.AsElementId() ?? ElementId.InvalidElementId;
+        internal void SetRaw(BuiltInParameter bip, object value) => get_Parameter(bip).SetRaw(value);
+
+        /// <summary>Called after a parameter was set through the API; false undoes the change.</summary>
+        internal virtual bool OnParameterChanged(Parameter parameter) => true;
+        #endregion
+
+        #region document bookkeeping
+        /// <summary>Throws unless the element may be changed now (valid, and a transaction open on its document).</summary>
+        internal void CheckModifiable()
+        {
+            if (!IsValidObject)
+                throw new Exceptions.InvalidObjectException();
+            Document?.CheckModifiable();
+        }
+
+        /// <summary>True when the element must go when an element of the given ids is deleted.</summary>
+        internal virtual bool DependsOn(ISet<long> deletedIds) => false;
+
+        /// <summary>Writes the element's whole state to the model file.</summary>
+        internal XElement ToXml()
+        {
+            var x = new XElement("Element",
+                new XAttribute("class", GetType().Name),
+                new XAttribute("id", Id.Value),
+                new XAttribute("name", _name));
+            if (_pinned)
+                x.Add(new XAttribute("pinned", "true"));
+            if (DesignOptionId != ElementId.InvalidElementId)
+                x.Add(new XAttribute("designOption", DesignOptionId.Value));
+            WriteXml(x);
+            foreach (Parameter p in _builtIn.Values)
+                x.Add(new XElement("P", new XAttribute("n", p.BuiltIn.ToString()), p.HasValue ? new XAttribute("v", p.ValueToText()) : null));
+            foreach (Parameter p in _named)
+                x.Add(new XElement("P", new XAttribute("name", p.Definition.Name), new XAttribute("type", p.StorageType.ToString()),
+                    p.HasValue ? new XAttribute("v", p.ValueToText()) : null));
+            foreach (Entity e in _entities.Values)
+                x.Add(e.ToXml());
+            return x;
+        }
+
+        /// <summary>Restores the element's whole state from the model file (also used by a rollback).</summary>
+        internal void FromXml(XElement x)
+        {
+            _name = (string)x.Attribute("name") ?? "";
+            _pinned = (bool?)x.Attribute("pinned") ?? false;
+            DesignOptionId = new ElementId((long?)x.Attribute("designOption") ?? -1L);
+            _entities.Clear();
+            foreach (XElement p in x.Elements("P"))
+            {
+                string bipName = (string)p.Attribute("n");
+                if (bipName != null)
+                {
+                    if (Enum.TryParse(bipName, out BuiltInParameter bip) && _builtIn.TryGetValue(bip, out Parameter param))
+                        param.ValueFromText((string)p.Attribute("v"));
+                }
+                else
+                {
+                    var type = (StorageType)Enum.Parse(typeof(StorageType), (string)p.Attribute("type") ?? "Double");
+                    AddNamedParameter((string)p.Attribute("name"), type, null).ValueFromText((string)p.Attribute("v"));
+                }
+            }
+            foreach (XElement e in x.Elements("Entity"))
+            {
+                Entity entity = Entity.FromXml(e);
+                _entities[entity.SchemaGUID] = entity;
+            }
+            ReadXml(x);
+        }
+
+        internal virtual void WriteXml(XElement x)
+        {
+        }
+
+        internal virtual void ReadXml(XElement x)
+        {
+        }
+
+        internal static ElementId IdAttr(XElement x, string name) => new ElementId((long?)x.Attribute(name) ?? -1L);
+
+        internal static double DblAttr(XElement x, string name, double defaultValue = 0.0)
+        {
+            string s = (string)x.Attribute(name);
+            return s == null ? defaultValue : double.Parse(s, CultureInfo.InvariantCulture);
+        }
+
+        internal static string Num(double value) => value.ToString("R", CultureInfo.InvariantCulture);
+        #endregion
+
+        public override string ToString() => GetType().Name + " " + Id + " '" + Name + "'";
+    }
+
+    /// <summary>Display names of the built-in parameters (what Definition.Name shows).</summary>
+    internal static class ParameterNames
+    {
+        public static string Get(BuiltInParameter bip)
+        {
+            switch (bip)
+            {
+                case BuiltInParameter.STRUCTURAL_MATERIAL_PARAM: return "Structural Material";
+                case BuiltInParameter.LEVEL_IS_STRUCTURAL: return "Structural";
+                case BuiltInParameter.LEVEL_IS_BUILDING_STORY: return "Building Story";
+                case BuiltInParameter.HUB_ANALYTICAL_NODE: return "Analytical Node";
+                case BuiltInParameter.LOAD_CASE_ID: return "Load Case";
+                case BuiltInParameter.LOAD_CASE_NAME: return "Name";
+                case BuiltInParameter.LOAD_CASE_NATURE: return "Nature";
+                default:
+                    string name = bip.ToString().ToLowerInvariant().Replace('_', ' ');
+                    return CultureInfo.InvariantCulture.TextInfo.ToTitleCase(name);
+            }
+        }
+    }
+
+    public class Category
+    {
+        private readonly Document _document;
+
+        internal Category(Document document, BuiltInCategory builtIn, string name)
+        {
+            _document = document;
+            BuiltInCategory = builtIn;
+            Name = name;
+            Id = new ElementId((long)builtIn);
+        }
+
+        internal BuiltInCategory BuiltInCategory { get; }
+
+        public ElementId Id { get; }
+
+        public string Name { get; }
+
+        internal ElementId MaterialId { get; set; } = ElementId.InvalidElementId;
+
+        public Material Material
+        {
+            get => _document.GetElement(MaterialId) as Material;
+            set
+            {
+                _document.CheckModifiable();
+                MaterialId = value?.Id ?? ElementId.InvalidElementId;
+            }
+        }
+    }
+
+    public class Categories : IEnumerable<Category>
+    {
+        private readonly Document _document;
+        private readonly Dictionary<BuiltInCategory, Category> _items = new Dictionary<BuiltInCategory, Category>();
+
+        internal Categories(Document document)
+        {
+            _document = document;
+        }
+
+        public Category this[BuiltInCategory category] => Find(category) ?? throw new Exceptions.ArgumentException("No category " + category);
+
+        public int Size => Enum.GetValues(typeof(BuiltInCategory)).Length - 1;
+
+        internal Category Find(BuiltInCategory category)
+        {
+            if (category == BuiltInCategory.INVALID || !Enum.IsDefined(typeof(BuiltInCategory), category))
+                return null;
+            if (!_items.TryGetValue(category, out Category c))
+            {
+                c = new Category(_document, category, CategoryName(category));
+                _items.Add(category, c);
+            }
+            return c;
+        }
+
+        internal Category Find(ElementId id) => id == null ? null : Find((BuiltInCategory)id.Value);
+
+        private static string CategoryName(BuiltInCategory category)
+        {
+            switch (category)
+            {
+                case BuiltInCategory.OST_ProjectInformation: return "Project Information";
+                case BuiltInCategory.OST_StructuralFraming: return "Structural Framing";
+                case BuiltInCategory.OST_StructuralColumns: return "Structural Columns";
+                case BuiltInCategory.OST_StructuralFoundation: return "Structural Foundations";
+                case BuiltInCategory.OST_AreaReferenceLabels: return "Area Reference Labels";
+                case BuiltInCategory.OST_AnalyticalMember: return "Analytical Members";
+                case BuiltInCategory.OST_AnalyticalPanel: return "Analytical Panels";
+                case BuiltInCategory.OST_AnalyticalOpening: return "Analytical Openings";
+                case BuiltInCategory.OST_LinksAnalytical: return "Analytical Links";
+                case BuiltInCategory.OST_AnalyticalNodes: return "Analytical Nodes";
+                case BuiltInCategory.OST_BoundaryConditions: return "Boundary Conditions";
+                case BuiltInCategory.OST_PointLoads: return "Point Loads";
+                case BuiltInCategory.OST_LineLoads: return "Line Loads";
+                case BuiltInCategory.OST_AreaLoads: return "Area Loads";
+                case BuiltInCategory.OST_LoadCases: return "Load Cases";
+                case BuiltInCategory.OST_LoadCasesDead: return "Dead Loads";
+                case BuiltInCategory.OST_LoadCasesLive: return "Live Loads";
+                case BuiltInCategory.OST_LoadCasesRoofLive: return "Roof Live Loads";
+                case BuiltInCategory.OST_LoadCasesSeismic: return "Seismic Loads";
+                case BuiltInCategory.OST_LoadCasesSnow: return "Snow Loads";
+                case BuiltInCategory.OST_LoadCasesTemperature: return "Temperature Loads";
+                case BuiltInCategory.OST_LoadCasesWind: return "Wind Loads";
+                case BuiltInCategory.OST_LoadCasesAccidental: return "Accidental Loads";
+                default: return category.ToString().Substring(4);
+            }
+        }
+
+        public IEnumerator<Category> GetEnumerator() => _items.Values.ToList().GetEnumerator();
+
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class CategorySet
+    {
+        internal List<Category> Items { get; } = new List<Category>();
+
+        public bool Insert(Category category)
+        {
+            if (Items.Contains(category)) return false;
+            Items.Add(category);
+            return true;
+        }
+    }
+
+    public class Settings
+    {
+        internal Settings(Document document)
+        {
+            Categories = new Categories(document);
+        }
+
+        public Categories Categories { get; }
+    }
+}

@@ -1,0 +1,129 @@
+// Stand-in for the CAD host's element collectors and filters.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Autodesk.Revit.DB
+{
+    public abstract class ElementFilter
+    {
+        public abstract bool PassesFilter(Element element);
+
+        public bool PassesFilter(Document document, ElementId id) => PassesFilter(document.GetElement(id));
+    }
+
+    /// <summary>Elements of the class or of a class derived from it.</summary>
+    public class ElementClassFilter : ElementFilter
+    {
+        private readonly Type _type;
+        private readonly bool _inverted;
+
+        public ElementClassFilter(Type type) : this(type, false) { }
+
+        public ElementClassFilter(Type type, bool inverted)
+        {
+            _type = type;
+            _inverted = inverted;
+        }
+
+        public override bool PassesFilter(Element element) => element != null && _type.IsInstanceOfType(element) != _inverted;
+    }
+
+    public class ElementCategoryFilter : ElementFilter
+    {
+        private readonly ElementId _categoryId;
+
+        public ElementCategoryFilter(BuiltInCategory category) : this(new ElementId((long)category)) { }
+
+        public ElementCategoryFilter(ElementId categoryId)
+        {
+            _categoryId = categoryId;
+        }
+
+        public override bool PassesFilter(Element element) => element?.Category != null && element.Category.Id == _categoryId;
+    }
+
+    public class ElementDesignOptionFilter : ElementFilter
+    {
+        private readonly ElementId _designOptionId;
+
+        public ElementDesignOptionFilter(ElementId designOptionId)
+        {
+            _designOptionId = designOptionId;
+        }
+
+        public override bool PassesFilter(Element element) => element != null && element.DesignOptionId == _designOptionId;
+    }
+
+    public abstract class ElementLogicalFilter : ElementFilter
+    {
+        protected IList<ElementFilter> Filters { get; }
+
+        protected ElementLogicalFilter(IList<ElementFilter> filters)
+        {
+            Filters = new List<ElementFilter>(filters);
+        }
+
+        public IList<ElementFilter> GetFilters() => new List<ElementFilter>(Filters);
+    }
+
+    public class LogicalOrFilter : ElementLogicalFilter
+    {
+        public LogicalOrFilter(IList<ElementFilter> filters) : base(filters) { }
+
+        public LogicalOrFilter(ElementFilter a, ElementFilter b) : base(new[] { a, b }) { }
+
+        public override bool PassesFilter(Element element) => Filters.Any(f => f.PassesFilter(element));
+    }
+
+    public class LogicalAndFilter : ElementLogicalFilter
+    {
+        public LogicalAndFilter(IList<ElementFilter> filters) : base(filters) { }
+
+        public LogicalAndFilter(ElementFilter a, ElementFilter b) : base(new[] { a, b }) { }
+
+        public override bool PassesFilter(Element element) => Filters.All(f => f.PassesFilter(element));
+    }
+
+    /// <summary>The elements of a document passing all the filters applied to the collector, in id order.</summary>
+    public class FilteredElementCollector : IEnumerable<Element>
+    {
+        private readonly Document _document;
+        private readonly List<ElementFilter> _filters = new List<ElementFilter>();
+
+        public FilteredElementCollector(Document document)
+        {
+            _document = document ?? throw new Exceptions.ArgumentException("The document is null.");
+        }
+
+        public FilteredElementCollector OfClass(Type type) => WherePasses(new ElementClassFilter(type));
+
+        public FilteredElementCollector OfCategory(BuiltInCategory category) => WherePasses(new ElementCategoryFilter(category));
+
+        public FilteredElementCollector OfCategoryId(ElementId categoryId) => WherePasses(new ElementCategoryFilter(categoryId));
+
+        public FilteredElementCollector WherePasses(ElementFilter filter)
+        {
+            _filters.Add(filter);
+            return this;
+        }
+
+        public FilteredElementCollector WhereElementIsElementType() => WherePasses(new ElementClassFilter(typeof(ElementType)));
+
+        public FilteredElementCollector WhereElementIsNotElementType() => WherePasses(new ElementClassFilter(typeof(ElementType), true));
+
+        public IList<Element> ToElements() => this.ToList();
+
+        public ICollection<ElementId> ToElementIds() => this.Select(e => e.Id).ToList();
+
+        public Element FirstElement() => this.FirstOrDefault();
+
+        public int GetElementCount() => this.Count();
+
+        public IEnumerator<Element> GetEnumerator() =>
+            _document.Elements.Where(e => _filters.All(f => f.PassesFilter(e))).ToList().GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+}

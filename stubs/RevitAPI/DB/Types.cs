@@ -1,0 +1,435 @@
+// Stand-in for the CAD host's element types and families: ElementType, Family, FamilySymbol, HostObjAttributes (wall/floor types with layers), Material and its structural asset, view types.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Xml.Linq;
+using Autodesk.Revit.DB.Structure;
+
+namespace Autodesk.Revit.DB
+{
+    public class ElementType : Element
+    {
+        internal ElementType() { }
+
+        /// <summary>A copy of this type under a new name (the name must be free among the types of its kind).</summary>
+        public virtual ElementType Duplicate(string name)
+        {
+            CheckModifiable();
+            if (string.IsNullOrEmpty(name))
+                throw new Exceptions.ArgumentException("The name is empty.");
+            if (Document.Elements.OfType<ElementType>().Any(t => t.GetType() == GetType() && t.Category?.Id == Category?.Id && t.Name == name))
+                throw new Exceptions.ArgumentException("The name " + name + " is already in use.");
+            var copy = (ElementType)Activator.CreateInstance(GetType(), true);
+            XElement state = ToXml();
+            Document.AddElement(copy);
+            copy.FromXml(state);
+            copy.SetNameRaw(name);
+            return copy;
+        }
+    }
+
+    public class Family : Element
+    {
+        internal Family()
+        {
+            AddParameter(BuiltInParameter.FAMILY_STRUCT_MATERIAL_TYPE, StorageType.Integer, (int)StructuralMaterialType.Undefined);
+            AddParameter(BuiltInParameter.STRUCTURAL_MATERIAL_TYPE, StorageType.Integer, (int)StructuralMaterialType.Undefined);
+        }
+
+        internal BuiltInCategory FamilyBuiltInCategory { get; set; } = BuiltInCategory.INVALID;
+
+        public Category FamilyCategory => Document.Settings.Categories.Find(FamilyBuiltInCategory);
+
+        public StructuralMaterialType StructuralMaterialType => (StructuralMaterialType)GetInt(BuiltInParameter.FAMILY_STRUCT_MATERIAL_TYPE);
+
+        public ISet<ElementId> GetFamilySymbolIds() =>
+            new HashSet<ElementId>(Document.Elements.OfType<FamilySymbol>().Where(s => s.FamilyId == Id).Select(s => s.Id));
+
+        internal override bool OnParameterChanged(Parameter parameter)
+        {
+            // the two material-type parameters are one value
+            if (parameter.BuiltIn == BuiltInParameter.FAMILY_STRUCT_MATERIAL_TYPE)
+                SetRaw(BuiltInParameter.STRUCTURAL_MATERIAL_TYPE, parameter.AsInteger());
+            else if (parameter.BuiltIn == BuiltInParameter.STRUCTURAL_MATERIAL_TYPE)
+                SetRaw(BuiltInParameter.FAMILY_STRUCT_MATERIAL_TYPE, parameter.AsInteger());
+            return true;
+        }
+
+        internal override void WriteXml(XElement x) => x.Add(new XAttribute("category", FamilyBuiltInCategory.ToString()));
+
+        internal override void ReadXml(XElement x)
+        {
+            FamilyBuiltInCategory = (BuiltInCategory)Enum.Parse(typeof(BuiltInCategory), (string)x.Attribute("category") ?? "INVALID");
+            SetRaw(BuiltInParameter.STRUCTURAL_MATERIAL_TYPE, GetInt(BuiltInParameter.FAMILY_STRUCT_MATERIAL_TYPE));
+        }
+    }
+
+    public class FamilySymbol : ElementType
+    {
+        internal FamilySymbol() { }
+
+        internal ElementId FamilyId { get; set; } = ElementId.InvalidElementId;
+
+        public Family Family => Document.GetElement(FamilyId) as Family;
+
+        public override Category Category => Family?.FamilyCategory;
+
+        public bool IsActive { get; private set; }
+
+        public void Activate()
+        {
+            if (!IsActive)
+            {
+                CheckModifiable();
+                IsActive = true;
+            }
+        }
+
+        internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(FamilyId.Value);
+
+        internal override void WriteXml(XElement x)
+        {
+            x.Add(new XAttribute("family", FamilyId.Value));
+            if (IsActive)
+                x.Add(new XAttribute("active", "true"));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            FamilyId = IdAttr(x, "family");
+            IsActive = (bool?)x.Attribute("active") ?? false;
+        }
+    }
+
+    public enum MaterialFunctionAssignment
+    {
+        None,
+        Structure,
+        Substrate,
+        Insulation,
+        Finish1,
+        Finish2,
+        Membrane,
+        StructuralDeck
+    }
+
+    public class CompoundStructureLayer
+    {
+        public CompoundStructureLayer(double width, MaterialFunctionAssignment function, ElementId materialId)
+        {
+            Width = width;
+            Function = function;
+            MaterialId = materialId ?? ElementId.InvalidElementId;
+        }
+
+        public double Width { get; set; }
+        public MaterialFunctionAssignment Function { get; set; }
+        public ElementId MaterialId { get; set; }
+
+        internal CompoundStructureLayer Copy() => new CompoundStructureLayer(Width, Function, MaterialId);
+    }
+
+    /// <summary>The layers of a wall or floor type; a copy until given back with SetCompoundStructure.</summary>
+    public class CompoundStructure
+    {
+        private readonly List<CompoundStructureLayer> _layers;
+
+        private CompoundStructure(IEnumerable<CompoundStructureLayer> layers)
+        {
+            _layers = layers.Select(l => l.Copy()).ToList();
+        }
+
+        public static CompoundStructure CreateSimpleCompoundStructure(IList<CompoundStructureLayer> layers) => new CompoundStructure(layers);
+
+        public IList<CompoundStructureLayer> GetLayers() => _layers.Select(l => l.Copy()).ToList();
+
+        public int LayerCount => _layers.Count;
+
+        public double GetWidth() => _layers.Sum(l => l.Width);
+
+        public void SetLayerWidth(int layerIdx, double width)
+        {
+            if (width < 0)
+                throw new Exceptions.ArgumentException("Negative layer width.");
+            _layers[layerIdx].Width = width;
+        }
+
+        public void SetMaterialId(int layerIdx, ElementId materialId) => _layers[layerIdx].MaterialId = materialId;
+
+        internal CompoundStructure Copy() => new CompoundStructure(_layers);
+
+        internal XElement ToXml() => new XElement("Layers", _layers.Select(l => new XElement("Layer",
+            new XAttribute("width", Num(l.Width)), new XAttribute("function", l.Function.ToString()), new XAttribute("material", l.MaterialId.Value))));
+
+        internal static CompoundStructure FromXml(XElement x) => x == null ? null : new CompoundStructure(x.Elements("Layer").Select(l =>
+            new CompoundStructureLayer(Element.DblAttr(l, "width"),
+                (MaterialFunctionAssignment)Enum.Parse(typeof(MaterialFunctionAssignment), (string)l.Attribute("function") ?? "Structure"),
+                Element.IdAttr(l, "material"))));
+
+        private static string Num(double v) => Element.Num(v);
+    }
+
+    public class HostObjAttributes : ElementType
+    {
+        private CompoundStructure _structure;
+
+        internal HostObjAttributes() { }
+
+        public CompoundStructure GetCompoundStructure() => _structure?.Copy();
+
+        public void SetCompoundStructure(CompoundStructure structure)
+        {
+            CheckModifiable();
+            _structure = structure?.Copy();
+        }
+
+        internal override void WriteXml(XElement x)
+        {
+            if (_structure != null)
+                x.Add(_structure.ToXml());
+        }
+
+        internal override void ReadXml(XElement x) => _structure = CompoundStructure.FromXml(x.Element("Layers"));
+    }
+
+    public enum WallKind
+    {
+        Unknown = -1,
+        Basic,
+        Curtain,
+        Stacked
+    }
+
+    public class WallType : HostObjAttributes
+    {
+        internal WallType() { }
+
+        internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Walls;
+
+        public WallKind Kind { get; private set; } = WallKind.Basic;
+
+        internal override void WriteXml(XElement x)
+        {
+            base.WriteXml(x);
+            x.Add(new XAttribute("kind", Kind.ToString()));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            base.ReadXml(x);
+            Kind = (WallKind)Enum.Parse(typeof(WallKind), (string)x.Attribute("kind") ?? "Basic");
+        }
+    }
+
+    public class FloorType : HostObjAttributes
+    {
+        internal FloorType() { }
+
+        internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Floors;
+
+        public bool IsFoundationSlab { get; private set; }
+
+        internal override void WriteXml(XElement x)
+        {
+            base.WriteXml(x);
+            x.Add(new XAttribute("foundationSlab", IsFoundationSlab));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            base.ReadXml(x);
+            IsFoundationSlab = (bool?)x.Attribute("foundationSlab") ?? false;
+        }
+    }
+
+    public class Material : Element
+    {
+        internal Material() { }
+
+        internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Materials;
+
+        public ElementId StructuralAssetId { get; set; } = ElementId.InvalidElementId;
+
+        /// <summary>A new material of a free name, with an empty structural asset of its own.</summary>
+        public static ElementId Create(Document document, string name)
+        {
+            if (document.Elements.OfType<Material>().Any(m => m.Name == name))
+                throw new Exceptions.ArgumentException("The material name " + name + " is already in use.");
+            var material = document.AddElement(new Material());
+            material.SetNameRaw(name);
+            var asset = document.AddElement(new PropertySetElement());
+            asset.SetNameRaw(name);
+            material.StructuralAssetId = asset.Id;
+            return material.Id;
+        }
+
+        internal override void WriteXml(XElement x) => x.Add(new XAttribute("asset", StructuralAssetId.Value));
+
+        internal override void ReadXml(XElement x) => StructuralAssetId = IdAttr(x, "asset");
+    }
+
+    public enum StructuralAssetClass
+    {
+        Undefined,
+        Basic,
+        Generic,
+        Metal,
+        Concrete,
+        Wood,
+        Liquid,
+        Gas,
+        Plastic
+    }
+
+    /// <summary>Structural properties of a material (values in internal units).</summary>
+    public class StructuralAsset
+    {
+        public StructuralAsset(string name, StructuralAssetClass assetClass)
+        {
+            Name = name;
+            StructuralAssetClass = assetClass;
+        }
+
+        public string Name { get; set; }
+        public StructuralAssetClass StructuralAssetClass { get; set; }
+        public double YoungModulus { get; set; }
+        public double PoissonRatio { get; set; }
+        public double ShearModulus { get; set; }
+        public double Density { get; set; }
+        public double ThermalExpansionCoefficient { get; set; }
+        public double MinimumYieldStress { get; set; }
+        public double MinimumTensileStrength { get; set; }
+        public double ConcreteCompression { get; set; }
+        public double DampingRatio { get; set; }
+
+        internal static readonly string[] PropertyNames =
+        {
+            nameof(YoungModulus), nameof(PoissonRatio), nameof(ShearModulus), nameof(Density), nameof(ThermalExpansionCoefficient),
+            nameof(MinimumYieldStress), nameof(MinimumTensileStrength), nameof(ConcreteCompression), nameof(DampingRatio)
+        };
+    }
+
+    /// <summary>The element holding a material's structural asset; its values are parameters of the element.</summary>
+    public class PropertySetElement : Element
+    {
+        internal PropertySetElement()
+        {
+            AddNamedParameter("StructuralAssetClass", StorageType.Integer, (int)StructuralAssetClass.Undefined);
+            foreach (string name in StructuralAsset.PropertyNames)
+                AddNamedParameter(name, StorageType.Double, 0.0);
+        }
+
+        public static PropertySetElement Create(Document document, StructuralAsset asset)
+        {
+            var element = document.AddElement(new PropertySetElement());
+            element.SetStructuralAsset(asset);
+            return element;
+        }
+
+        public StructuralAsset GetStructuralAsset()
+        {
+            var asset = new StructuralAsset(Name, (StructuralAssetClass)LookupParameter("StructuralAssetClass").AsInteger());
+            foreach (string name in StructuralAsset.PropertyNames)
+                typeof(StructuralAsset).GetProperty(name).SetValue(asset, LookupParameter(name).AsDouble());
+            return asset;
+        }
+
+        public void SetStructuralAsset(StructuralAsset asset)
+        {
+            CheckModifiable();
+            SetNameRaw(asset.Name);
+            LookupParameter("StructuralAssetClass").SetRaw((int)asset.StructuralAssetClass);
+            foreach (string name in StructuralAsset.PropertyNames)
+                LookupParameter(name).SetRaw((double)typeof(StructuralAsset).GetProperty(name).GetValue(asset));
+        }
+    }
+
+    public enum ViewFamily
+    {
+        Invalid,
+        FloorPlan,
+        CeilingPlan,
+        Elevation,
+        ThreeDimensional,
+        StructuralPlan,
+        Section
+    }
+
+    public class ViewFamilyType : ElementType
+    {
+        internal ViewFamilyType() { }
+
+        public ViewFamily ViewFamily { get; private set; } = ViewFamily.FloorPlan;
+
+        internal override void WriteXml(XElement x) => x.Add(new XAttribute("viewFamily", ViewFamily.ToString()));
+
+        internal override void ReadXml(XElement x) =>
+            ViewFamily = (ViewFamily)Enum.Parse(typeof(ViewFamily), (string)x.Attribute("viewFamily") ?? "FloorPlan");
+    }
+
+    public class View : Element
+    {
+        internal View() { }
+
+        internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Views;
+
+        internal ElementId TypeId { get; set; } = ElementId.InvalidElementId;
+
+        public override ElementId GetTypeId() => TypeId;
+
+        /// <summary>View names are unique in a document.</summary>
+        public override string Name
+        {
+            get => base.Name;
+            set
+            {
+                if (Document.Elements.OfType<View>().Any(v => v != this && v.Name == value))
+                    throw new Exceptions.ArgumentException("The view name " + value + " is already in use.");
+                base.Name = value;
+            }
+        }
+
+        internal override void WriteXml(XElement x) => x.Add(new XAttribute("type", TypeId.Value));
+
+        internal override void ReadXml(XElement x) => TypeId = IdAttr(x, "type");
+    }
+
+    public class ViewPlan : View
+    {
+        internal ViewPlan() { }
+
+        internal ElementId LevelId { get; set; } = ElementId.InvalidElementId;
+
+        public Level GenLevel => Document.GetElement(LevelId) as Level;
+
+        public static ViewPlan Create(Document document, ElementId viewFamilyTypeId, ElementId levelId)
+        {
+            var type = document.GetElement(viewFamilyTypeId) as ViewFamilyType;
+            var level = document.GetElement(levelId) as Level;
+            if (type == null || (type.ViewFamily != ViewFamily.FloorPlan && type.ViewFamily != ViewFamily.StructuralPlan && type.ViewFamily != ViewFamily.CeilingPlan))
+                throw new Exceptions.ArgumentException("The view family type is not a plan type.");
+            if (level == null)
+                throw new Exceptions.ArgumentException("The level does not exist.");
+            var plan = document.AddElement(new ViewPlan { TypeId = viewFamilyTypeId, LevelId = levelId });
+            string name = level.Name;
+            for (int i = 1; document.Elements.OfType<View>().Any(v => v != plan && v.Name == name); i++)
+                name = level.Name + " (" + i + ")";
+            plan.SetNameRaw(name);
+            return plan;
+        }
+
+        internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(LevelId.Value);
+
+        internal override void WriteXml(XElement x)
+        {
+            base.WriteXml(x);
+            x.Add(new XAttribute("level", LevelId.Value));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            base.ReadXml(x);
+            LevelId = IdAttr(x, "level");
+        }
+    }
+}
