@@ -43,7 +43,7 @@ Module BeamSystems
         Next bsBeam
     End Sub
     Private Sub DoBeamSystems_RS2RM()
-        Dim clStringUtl As New REX.RevitApp.clStringUtl
+        Dim clStringUtl As New clStringUtl
         Dim bsBS As Autodesk.Revit.DB.BeamSystem
         Dim strGroupContent As String = ""
         Dim nGroupID As Integer = 0

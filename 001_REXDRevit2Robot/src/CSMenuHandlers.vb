@@ -74,7 +74,7 @@ Public Module CSMenuHandlers
     ''' A row qualifies when the whole row or only its action cell is selected. The cell gets the
     ''' display string from ActionString, not the enum value.
     ''' </summary>
-    Public Sub CSMenuSetChangeAction(ByVal action As REX.API_R_RST.clChangeItem.CMPActions)
+    Public Sub CSMenuSetChangeAction(ByVal action As clChangeItem.CMPActions)
         Dim NumberOfRows As Integer = DataGridView.RowCount
         Dim RowsCounter As Integer
         For RowsCounter = 0 To NumberOfRows - 1

@@ -38,7 +38,7 @@ Module CommonSectionsDB
 			Exit Sub
 		End If
 
-		TheSysNClass = ((New REX.Common.Syspaths.Sysn).Interface)
+		TheSysNClass = CreateObject("syspathsLib.SysN")
 		If TheSysNClass Is Nothing Then
 			Exit Sub
 		End If

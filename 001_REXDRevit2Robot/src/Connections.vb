@@ -44,10 +44,10 @@ Module Connections
     Public Sub FindRevitConnections()
 
         Dim classTypes = New List(Of Type)() From {GetType(RevitAPI.FamilyInstance)}
-        Dim elements = REX.Common.RevitUtl.GetAllElements(REX.Common.RevitUtl.TheRevitDocument, classTypes)
+        Dim elements = RevitUtl.GetAllElements(RevitUtl.TheRevitDocument, classTypes)
 
         For Each Element As RevitAPI.Element In elements
-            If REX.Common.RevitCategories.IsRevitCategory(Element.Category, -2009030L) Then
+            If RevitCategories.IsRevitCategory(Element.Category, -2009030L) Then
                 TheRevitConnections.Add(Element)
             End If
         Next
@@ -88,7 +88,7 @@ Module Connections
 
 
         'Init REX Engine
-        If TheREXEngineLoader.EngineLoaded = False Then TheREXEngineLoader.LoadEngine(REX.Common.RevitUtl.TheRevitDocument.Application)
+        If TheREXEngineLoader.EngineLoaded = False Then TheREXEngineLoader.LoadEngine(RevitUtl.TheRevitDocument.Application)
 
         'Create the Element mapper
         Dim RSConnectionElementMapper = New REX.DRevit2Robot.ConnectionsElementMapper()
@@ -100,7 +100,7 @@ Module Connections
         Dim RSConnectionManager = New REX.Common.Steel.Connections.REXSteelConnectionManager(TheREXEngineLoader.RevitContext, RSConnectionContentConverter, RSConnectionElementMapper)
 
         'Set the context
-        RSConnectionManager.SetDestContext(REX.API.Steel.ESteelConnectionContext.REX_Revit_Source, REX.Common.RevitUtl.TheRevitDocument)
+        RSConnectionManager.SetDestContext(REX.API.Steel.ESteelConnectionContext.REX_Revit_Source, RevitUtl.TheRevitDocument)
         ' ConnectionsElementMapper.MapElements branches on this same pair of context values. Keep
         ' this pairing consistent with its branches.
         RSConnectionManager.SetSourceContext(REX.API.Steel.ESteelConnectionContext.REX_Robot_Dest, Revit2RobotRSAOnly.TheRobotApplication)
@@ -225,7 +225,7 @@ Module Connections
 
             If RevitElementNumber > 0 Then
                 RevitElementIdx = New RevitAPI.ElementId(RevitElementNumber)
-                RevitElement = REX.Common.RevitUtl.TheRevitDocument.GetElement(RevitElementIdx)
+                RevitElement = RevitUtl.TheRevitDocument.GetElement(RevitElementIdx)
                 If Not TheFilter.Selection.Contains(RevitElement.Id) Then Exit Function
             End If
         Next ElementIdx
@@ -307,7 +307,7 @@ Module Connections
 
 
             'Init REX Engine
-            If TheREXEngineLoader.EngineLoaded = False Then TheREXEngineLoader.LoadEngine(REX.Common.RevitUtl.TheRevitDocument.Application)
+            If TheREXEngineLoader.EngineLoaded = False Then TheREXEngineLoader.LoadEngine(RevitUtl.TheRevitDocument.Application)
 
             'Create the Element mapper
             Dim RSConnectionElementMapper = New REX.DRevit2Robot.ConnectionsElementMapper()
@@ -320,7 +320,7 @@ Module Connections
 
             'Set the context
             RSConnectionManager.SetDestContext(REX.API.Steel.ESteelConnectionContext.REX_Robot_Dest, Revit2RobotRSAOnly.TheRobotApplication)
-            RSConnectionManager.SetSourceContext(REX.API.Steel.ESteelConnectionContext.REX_Revit_Source, REX.Common.RevitUtl.TheRevitDocument)
+            RSConnectionManager.SetSourceContext(REX.API.Steel.ESteelConnectionContext.REX_Revit_Source, RevitUtl.TheRevitDocument)
 
             'Set progress bar
             Progress.ProgressSteps = TheRevitConnections.Count

@@ -6,6 +6,10 @@ Module DlgUtils
     Public Const HELP_CONTEXT_SEND As Integer = 1
     Public Const HELP_CONTEXT_UPDATE As Integer = 2
 
+    Public Enum eHelp
+        UpdateOptions = HELP_CONTEXT_UPDATE
+    End Enum
+
     ''' <summary>
     ''' Errors are swallowed, so a failed help call leaves the dialog running. The context is
     ''' widened to Long for the engine call.

@@ -8,6 +8,12 @@ Imports REX.Common.Revit.Geometry
 Imports REX.Common.Structure
 
 Module Offsets
+    Private Enum ElementLevel
+        Top
+        Structural
+        Bottom
+    End Enum
+
     Const R2R_OffsetLabelPrefix As String = "RSTOffset"
     Const R2R_PhysicalOffsetLabelPrefix As String = "RSTPhOffset"
     Const R2R_PanelPhysicalOffsetLabelPrefix As String = "RSTPhOffset"
@@ -225,7 +231,7 @@ Module Offsets
             ' function returns position 0 with a zero shift.
             Dim bounds As New BoundingBoxUV(1E+20, 1E+20, -1E+20, -1E+20)
             For Each pt In sectionProfiles(profileIndex).Profiles(0).Shape.Points
-                Dim pt_Global As REXxyz = REXGeometry.TransformSinglePt2Global(pt, sectionProfiles(profileIndex).Transform)
+                Dim pt_Global As Autodesk.SMX.Core.REXxyz = Autodesk.SMX.Core.REXGeometry.TransformSinglePt2Global(pt, sectionProfiles(profileIndex).Transform)
                 Dim ptBarCS As XYZ = transWCS2RobotBarCS.OfPoint(New XYZ(pt_Global.x, pt_Global.y, pt_Global.z))
                 ' Only bar Y and Z are kept, since they span the section plane and X runs
                 ' along the bar.

@@ -3,6 +3,7 @@ Option Compare Text
 Imports SMX.RvtNewAM
 Imports RobotOM
 Imports Scripting
+Imports CompareMethod = Microsoft.VisualBasic.CompareMethod
 Imports SMX.RSA.EFRSA
 Imports Autodesk.Revit.DB.Structure
 

@@ -101,12 +101,12 @@ Public Class RSAIntegrationCmdsSmx : Inherits OptionsBase
 
     Private Sub LinkLabelHelp_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabelHelp.LinkClicked
 
-        REXUI.DlgUtils.InvokeHelp(0)
+        DlgUtils.InvokeHelp(0)
     End Sub
 
     Private Sub LinkLabelAbout_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
 
-        REXUI.DlgUtils.InvokeAbout(InvokeAboutMode.About)
+        DlgUtils.InvokeAbout(0)
     End Sub
 
     Private Sub ButtonOptions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonOptions.Click
@@ -223,7 +223,7 @@ Public Class RSAIntegrationCmdsSmx : Inherits OptionsBase
             ' delegate binding.
             Dim ev = DirectCast(e, KeyEventArgs)
             If ev.Shift AndAlso ev.KeyCode = Keys.Delete Then
-                SMXRemoved = TryRemoveEmbededSMXData(Me.Text)
+                SMXRemoved = RevitTransfer.TryRemoveEmbededSMXData(Me.Text)
                 ' The dialog hides only when removal reports success. SMXRemoved keeps the outcome
                 ' after the form is hidden.
                 If SMXRemoved Then

@@ -396,14 +396,14 @@ Friend Module Releases
         Dim bProperLabelName As Boolean = True
         If LabelName = "" Then
             bProperLabelName = False
-        ElseIf TheRobotLabelServer.IsAvailable(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE, LabelName) Then
+        ElseIf m_LabServ.IsAvailable(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE, LabelName) Then
             bProperLabelName = False
         End If
 
         If bProperLabelName = False Then
         Else
 
-            Dim RobotLab As RobotOM.RobotLabel = TheRobotLabelServer.Create(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE, LabelName)
+            Dim RobotLab As RobotOM.RobotLabel = m_LabServ.Create(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE, LabelName)
 
             If (Not RobotLab Is Nothing) Then
                 Dim RobotLabDataRelease As RobotOM.RobotBarReleaseData = RobotLab.Data
@@ -443,7 +443,7 @@ Friend Module Releases
                     SetRelDataCond(RobotLabDataRelease.EndNode.RZ, Mz2)
 
                     ' The label data takes effect in Robot only after Store.
-                    TheRobotLabelServer.Store(RobotLab)
+                    m_LabServ.Store(RobotLab)
                 Else
                     ' An empty name tells AddBarRelease not to assign any label.
                     LabelName = ""
@@ -463,7 +463,7 @@ Friend Module Releases
     ''' Robot release label is never replaced here.
     ''' </summary>
     Public Sub AddBarRelease(ByVal RobotBar As RobotOM.RobotBar, ByVal FamilyInstance As RevitPersistent.FamilyInstance)
-        If TheSendOptions.Releases = ESendOptionsReleases.eCreateNew Then
+        If TheSendOptions.Releases = clSendOptions.ReleasesEnum.ReleasesUseRevit Then
             If Not RobotBar.HasLabel(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE) Then
                 Dim sReleaseLabelName As String = GetReleaseLabelName(FamilyInstance)
                 If sReleaseLabelName <> "" Then RobotBar.SetLabel(RobotOM.IRobotLabelType.I_LT_BAR_RELEASE, sReleaseLabelName)

@@ -348,7 +348,7 @@ Partial Module Revit2Robot
                 End If
                 TheRobotStructure.Storeys.FilterStorey = Nothing
                 View.Redraw(1)
-                Sleep(500)
+                Threading.Thread.Sleep(500)
                 ' Interactive is an Integer, so Not -1 is 0 and Not 0 is -1. Only the saved 0 is
                 ' written back, so Robot returns to non-interactive only if it started that way.
                 If Not Interactive Then TheRobotApplication.Interactive = Interactive
@@ -412,6 +412,14 @@ Partial Module Revit2Robot
 
     Private Sub PrepareRobotSelection(ByRef vElem() As ElementId, ByRef nElements As Integer)
 
+    End Sub
+
+    ''' <summary>
+    ''' Handler of the dialogs the host shows while a transfer runs: they are answered as in
+    ''' RevitDialogBoxEventHandlerObsolete.
+    ''' </summary>
+    Public Sub RevitDialogBoxEventHandler(ByVal sender As Object, ByVal e As Autodesk.Revit.UI.Events.DialogBoxShowingEventArgs)
+        RevitDialogBoxEventHandlerObsolete(e)
     End Sub
 
     Public Sub RevitDialogBoxEventHandlerObsolete(ByVal dialogBoxData As Autodesk.Revit.UI.Events.DialogBoxData)

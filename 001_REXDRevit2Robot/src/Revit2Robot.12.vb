@@ -103,7 +103,7 @@ Partial Module Revit2Robot
 					End If
 				End If
 
-			ElseIf (TypeOf Element Is BoundaryConditions) Then
+			ElseIf (TypeOf Element Is Autodesk.Revit.DB.Structure.BoundaryConditions) Then
 
 				' AUI Boundary conditions
 				Dim BoundaryCondition As Autodesk.Revit.DB.Structure.BoundaryConditions = CType(Element, Autodesk.Revit.DB.Structure.BoundaryConditions)

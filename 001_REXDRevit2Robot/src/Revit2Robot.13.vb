@@ -341,7 +341,7 @@ Partial Module Revit2Robot
 
             ' if no project info element is found try with the next element
             If TheRevitProjectInfoElement Is Nothing Then
-                If TheRevitElement.Category IsNot Nothing AndAlso IsRevitCategory(TheRevitElement.Category, XBuiltInCategory.OST_ProjectInformation) Then
+                If TheRevitElement.Category IsNot Nothing AndAlso IsRevitCategory(TheRevitElement.Category, BuiltInCategory.OST_ProjectInformation) Then
                     TheRevitProjectInfoElement = TheRevitElement
                 End If
             End If

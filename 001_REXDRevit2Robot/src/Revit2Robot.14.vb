@@ -778,7 +778,7 @@ Partial Module Revit2Robot
                         nRevitFooting = nRevitFootingAll
 
                         Progress.SetProgressStage(My.Resources.R2R_ProgUpdateFootings, 0, True) 'Update footings
-                        Dim TheNodeCollector As RobotOM.RobotSelection = TheRobotStructure.Selections.CreatePredefined(RevitToRobotVersionMajor)
+                        Dim TheNodeCollector As RobotOM.RobotSelection = TheRobotStructure.Selections.CreatePredefined(RobotOM.IRobotPredefinedSelection.I_PS_NODE_SUPPORTED)
                         Rows = TheNodeCollector.Count
 
                         Progress.ProgressSteps = Rows
@@ -804,7 +804,7 @@ Partial Module Revit2Robot
                         ' Footings are deleted only on a full-model update that is not a partial
                         ' send. Footings not flagged as existing are removed, except elements that
                         ' are new in Revit.
-                        If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.AllModel) Then
+                        If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.EntireProject) Then
                             For I = 0 To nRevitFooting - 1
                                 If Not vRevitFootingExists(I) Then
                                     TheRevitElement = TheRevitDocument.GetElement(vRevitFootingId(I))
@@ -877,7 +877,7 @@ Partial Module Revit2Robot
                     ' that is not a partial send, which overwrites them.
                     If ProjectInfo.MeshOptionsStored(TheRevitProjectInfoElement) Then
                         StoreMeshOptions = False
-                        If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.AllModel) Then
+                        If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.EntireProject) Then
                             StoreMeshOptions = True
                         End If
                     End If
@@ -906,7 +906,7 @@ Partial Module Revit2Robot
         If Not TheRobotApplication Is Nothing Then
             If m_ToFile Then
                 ProjectInfo.StoreRobotSuperBars()
-                If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.AllModel) Then
+                If Not m_UpdateFromPartialSend AndAlso (TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.EntireProject) Then
                     UpdateLinkedRtdFile()
                 End If
                 If TheUpdateOptions.ShowModified Then

@@ -10,7 +10,7 @@ Imports System.Windows.Media.Media3D
 Imports REX.Geometry.Revit.Extensions
 Imports REX.Geometry.Structure
 Imports REX.Geometry.Structure.Extensions
-Imports RevitUtl = REX.DRevit2Robot.RevitTools
+Imports RevitUtl = REX.DRevit2Robot.RevitUtl
 
 Partial Module Revit2Robot 'Robot related
 

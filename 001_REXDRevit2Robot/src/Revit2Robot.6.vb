@@ -113,7 +113,7 @@ Partial Module Revit2Robot
     ''' </summary>
     Private Function GetRobotMaterFromCompoundStructure(hostObjAttributes As Autodesk.Revit.DB.HostObjAttributes, defaultMaterial As String) As String
         Dim RobotMaterSteel = defaultMaterial
-        If TheSendOptions.Materials = clSendOptions.MaterialsEnum.MaterialsNone Then
+        If TheSendOptions.Materials = clSendOptions.MaterialsEnum.MaterialsDefault Then
             Return RobotMaterSteel
         End If
 
@@ -327,7 +327,7 @@ Partial Module Revit2Robot
         SetMaterName = True
 
         '-- material
-        If TheSendOptions.Materials <> clSendOptions.MaterialsEnum.MaterialsNone Then
+        If TheSendOptions.Materials <> clSendOptions.MaterialsEnum.MaterialsDefault Then
             SetMaterName = False
             Dim RevitMat As Material = Materials.GetMaterialElem(FamilyInstance)
             If RevitMat IsNot Nothing Then
@@ -352,7 +352,7 @@ Partial Module Revit2Robot
         Dim EnsureDefaultMaterial As Boolean = True
 
         '-- material
-        If TheSendOptions.Materials <> clSendOptions.MaterialsEnum.MaterialsNone Then
+        If TheSendOptions.Materials <> clSendOptions.MaterialsEnum.MaterialsDefault Then
             EnsureDefaultMaterial = False
             Dim RevitMat As Material = Materials.GetMaterialElem(MaterName, MaterType)
             If RevitMat IsNot Nothing Then

@@ -35,6 +35,32 @@ Partial Module Revit2Robot
 
     End Function
 
+    ''' <summary>
+    ''' The constant thickness (metres) of the panel thickness label of that name; 0 for an empty
+    ''' name, a missing label or one that is not homogeneous.
+    ''' </summary>
+    Public Function RM_GetPanelThickness(ThicknessName As String) As Double
+
+        Dim HlpLabel As RobotOM.RobotLabel
+        Dim LabData As RobotOM.RobotThicknessData
+        Dim HomoData As RobotOM.RobotThicknessHomoData
+        RM_GetPanelThickness = 0
+
+        On Error Resume Next
+
+        If ThicknessName <> "" Then
+            HlpLabel = m_LabServ.Get(RobotOM.IRobotLabelType.I_LT_PANEL_THICKNESS, ThicknessName)
+            If Not HlpLabel Is Nothing Then
+                LabData = HlpLabel.Data
+                If LabData.ThicknessType = RobotOM.IRobotThicknessType.I_TT_HOMOGENEOUS Then
+                    HomoData = LabData.Data
+                    RM_GetPanelThickness = HomoData.ThickConst
+                End If
+            End If
+        End If
+
+    End Function
+
     Public Function RM_GetThicknessMater(ThicknessName As String) As String
 
         Dim HlpLabel As RobotOM.RobotLabel

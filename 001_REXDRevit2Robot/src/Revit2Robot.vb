@@ -5,7 +5,7 @@ Imports REX.DRevit2Robot.REX.Geometry
 Imports REX.DRevit2Robot.REX.Geometry.Revit
 Imports REX.DRevit2Robot.REX.Geometry.Structure
 Imports REX.Reinforcement
-Imports REX.DRevit2Robot.REX.Common
+Imports REX.Common
 Imports REX.DRevit2Robot.REX.Framework
 Imports REX.SteelConnection
 Imports REX.Foundation
@@ -449,7 +449,7 @@ L0:
         ' m_LabServ was cleared just above, so this hands Nothing to the dimensioning code and
         ' drops its label server reference too.
         RM_RDimSetLabelServer(m_LabServ)
-        If Not Revit2RobotRSAOnly.TheRobotApplication Is Nothing Then
+        If Not Revit2RobotRSAOnly.TheRobotApplication Is Nothing AndAlso Marshal.IsComObject(Revit2RobotRSAOnly.TheRobotApplication) Then
             ' The sub-server and structure references are cleared first, then the application's
             ' COM wrapper is released and the global set to Nothing. RM_Initialize4Export relies
             ' on that Nothing to know it must reconnect.

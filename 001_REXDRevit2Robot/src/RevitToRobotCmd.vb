@@ -1,8 +1,8 @@
 Option Compare Text
 
 Imports System.ComponentModel
-Imports REX.DRevit2Robot.REX.Common.Engine.Support
-Imports REX.DRevit2Robot.REX.Common
+Imports REX.Common.Engine.Support
+Imports REX.Common
 
 ''' <summary>
 ''' Transfers the Revit model to the analysis application through a live connection, either via the
@@ -199,7 +199,7 @@ Public Class SendToRobot
             ' No timeout: this waits until the worker reports completion. Pumping messages keeps
             ' this thread servicing UI work while it blocks.
             While Not bw.runWorkerIsCompleted
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 Threading.Thread.Sleep(1)
             End While
             If bw.runWorkerError IsNot Nothing Then
@@ -511,7 +511,7 @@ Public Class RevitToRobotCmd
             ByVal Elements As Autodesk.Revit.DB.ElementSet) As Autodesk.Revit.UI.Result
 
         Dim result As Autodesk.Revit.UI.Result
-        If Revit2Robot.TheCommonOptions.TransferSubject = clCommonOptions.TransferSubjectEnum.StructuralModel Then
+        If Revit2Robot.TheCommonOptions.TransferSubject = clCommonOptions.TransferSubjectEnum.Model Then
             If Revit2Robot.TheCommonOptions.IsTransferDirSend Then
                 If Revit2Robot.TheCommonOptions.IsFileMode Then
                     Dim sendFile = New SendToRobotFile(Me.bUseSMX)

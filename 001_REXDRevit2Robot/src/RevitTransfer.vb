@@ -8,7 +8,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 
 Imports REX.DRevit2Robot.My.Resources
-Imports REX.DRevit2Robot.REX.Common
+Imports REX.Common
 Imports REX.Foundation
 Imports Autodesk.REX.Framework
 Imports Autodesk.Revit
@@ -381,7 +381,7 @@ Public Class UpdateFromRobot
          ' and events marshalled to this thread, such as RunWorkerCompleted, can run. Sleep(1)
          ' keeps the loop from spinning a full core.
          While Not worker.runWorkerIsCompleted
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(1)
          End While
 
@@ -501,7 +501,7 @@ Public Class UpdateFromRobotFile
                   If bDecryptedSMX Then
                      smxModel = Model.Load(filepath)
                   Else
-                     smxModel = Model.LoadEncrypted(filepath, "<smx-file-password>")
+                     smxModel = Model.LoadEncrypted(filepath, "SMX_PASSWORD_PLACEHOLDER")
                   End If
 
                   Using importer As New SMXImporter(smxModel, RevitUtl.TheRevitDocument, Me)

@@ -8,6 +8,13 @@ Friend Module RobotEvents
     Private IsTracingStarted As Boolean = False
     Private WasStrModifiedInRM As Integer = 0
 
+    Public Sub RobotEvents_SetRobotApplication(ByVal RobotApplication As RobotOM.RobotApplication)
+
+        TheRobotApplication = RobotApplication
+        m_RobotProject = Nothing
+        If Not TheRobotApplication Is Nothing Then m_RobotProject = TheRobotApplication.Project
+    End Sub
+
     Public Sub RobotEvents_UnSetRobotApplication()
 
         TheRobotApplication = Nothing

@@ -92,6 +92,38 @@ TraceError:
     End Sub
 
     ''' <summary>
+    ''' The project's path with the extension Ext, for example "C:\P\House.rvt" gives
+    ''' "C:\P\House.rtd"; "" for a project never saved.
+    ''' </summary>
+    Public Function GetLinkedFilePathName(ByVal Ext As String) As String
+        GetLinkedFilePathName = ""
+        Dim ProjectPath As String = TheRevitDocument.PathName
+        If Trim(ProjectPath) <> "" Then GetLinkedFilePathName = IO.Path.ChangeExtension(ProjectPath, Ext)
+    End Function
+
+    ''' <summary>
+    ''' The file the analysis project is saved to when it has none: the update file, else the linked
+    ''' file name of the project.
+    ''' </summary>
+    Public Function GetMainRTDFilePathName() As String
+        If Trim(TheFilePath) <> "" Then Return TheFilePath
+        Return GetLinkedFilePathName("rtd")
+    End Function
+
+    ''' <summary>
+    ''' Appends 1, 2, ... to the name until no file has it; a free name is kept as given.
+    ''' </summary>
+    Public Sub FindNonExistingLinkedFilePathName(ByRef PathName As String)
+        Dim Candidate As String = PathName
+        Dim i As Integer = 0
+        While TheFileSystemObject.FileExists(Candidate)
+            i += 1
+            Candidate = PathName & Trim(Str(i))
+        End While
+        PathName = Candidate
+    End Sub
+
+    ''' <summary>
     ''' Bars, objects, load cases and combinations map through the synchronizer. Loads, openings and
     ''' curtain walls map to 0.
     ''' </summary>

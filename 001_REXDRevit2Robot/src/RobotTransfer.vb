@@ -34,7 +34,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
     Public Sub New(context As REXContext, transferSettingsPar As RobotTransferSettings, bDecryptedSMX_ As Boolean)
         RexContext = context
         transferSettings = transferSettingsPar
-        Progress = New RobotProgress(Global.REX.DRevit2Robot.Progress.m_REXAppContext.Engine.System.Tools.Prograss, CType(Log, clLog))
+        Progress = New RobotProgress(Global.REX.DRevit2Robot.Progress.m_REXAppContext.Engine.System.Tools.Progress, CType(Log, clLog))
         If Not bDecryptedSMX Then bDecryptedSMX = bDecryptedSMX_
     End Sub
 
@@ -68,7 +68,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         mainWindow = New RobotI32Window()
         Progress.Show(mainWindow)
         Try
-            If transferSettings.Direction = RobotTransferSettings.EDirection.UpdateFromRevit Then
+            If transferSettings.Direction = RobotTransferSettings.EDirection.Update Then
                 If transferSettings.SmxxFileName Is Nothing Then
                     Global.REX.DRevit2Robot.Progress.SetProgressHeader(My.Resources.Resources.R2R_UPDATE_REVIT)
                     RunUpdateFromRevitProcess(mainWindow)
@@ -490,7 +490,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         Using dsmw As New DisableMainWnd
             While Not callBack.Finished
                 System.Threading.Thread.Sleep(1)
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 getOut += 1
                 ' The clock is checked on every 21st pass, so a pass of about 1 ms sleep plus
                 ' DoEvents keeps the UI responsive without reading the tick count each time.

@@ -8,6 +8,7 @@ Imports REX.Geometry
 Imports REX.ContentGenerator.Converters
 Imports REX.ContentGenerator.Families
 Imports System.Windows.Forms
+Imports Message = Autodesk.SMX.Core.Message
 
 
 ''' <summary>

@@ -127,6 +127,30 @@ Partial Friend Module Storeys
     ' BEGIN_Method: StoreysAdd
     '
     Sub StoreysAdd(ByVal name As String, ByVal level As ElementId, ByVal elevationFeet As Double, Optional ByVal add2statistics As Boolean = True)
+        ' A level is registered once. Entries stay sorted by elevation, so an index range covers
+        ' the storeys between two elevations.
+        For i As Integer = 0 To nStorey - 1
+            If vStoreyId(i).Value = level.Value Then Exit Sub
+        Next
+        Dim elevation As Double = elevationFeet * FEET2METERS
+        Dim pos As Integer = nStorey
+        While pos > 0 AndAlso vStoreyLevel(pos - 1) > elevation
+            pos -= 1
+        End While
+        nStorey += 1
+        ReDim Preserve vStoreyLevel(nStorey - 1), vStoreyName(nStorey - 1), vStoreyId(nStorey - 1), vStoreyRMIndex(nStorey - 1), vStoreyBuilding(nStorey - 1), vStoreyStructural(nStorey - 1)
+        For i As Integer = nStorey - 1 To pos + 1 Step -1
+            vStoreyLevel(i) = vStoreyLevel(i - 1) : vStoreyName(i) = vStoreyName(i - 1) : vStoreyId(i) = vStoreyId(i - 1)
+            vStoreyRMIndex(i) = vStoreyRMIndex(i - 1) : vStoreyBuilding(i) = vStoreyBuilding(i - 1) : vStoreyStructural(i) = vStoreyStructural(i - 1)
+        Next
+        vStoreyLevel(pos) = elevation
+        vStoreyName(pos) = name
+        vStoreyId(pos) = level
+        vStoreyRMIndex(pos) = -1
+        ' A level without the flags counts as a structural building storey.
+        vStoreyBuilding(pos) = LevelFlag(level, BuiltInParameter.LEVEL_IS_BUILDING_STORY)
+        vStoreyStructural(pos) = LevelFlag(level, BuiltInParameter.LEVEL_IS_STRUCTURAL)
+        If add2statistics AndAlso TheRevitStatistics IsNot Nothing Then TheRevitStatistics.nLevels += 1
     End Sub
 
 End Module

@@ -62,8 +62,8 @@ Public Class clBoundaryCondition
 	''' </summary>
 	Public Sub New(ByVal Elem As Element, ByVal RM_UserNumber As Long, ByVal RM_UniqueId As Long)
 		Me.Clear()
-		If (TypeOf Elem Is BoundaryConditions) Then
-			Me.Init(CType(Elem, BoundaryConditions), RM_UserNumber, RM_UniqueId)
+		If (TypeOf Elem Is Autodesk.Revit.DB.Structure.BoundaryConditions) Then
+			Me.Init(CType(Elem, Autodesk.Revit.DB.Structure.BoundaryConditions), RM_UserNumber, RM_UniqueId)
 		End If
 	End Sub
 
@@ -94,7 +94,7 @@ Public Class clBoundaryCondition
 		RZ = 0
 	End Sub
 
-	Public Sub Init(ByVal Elem As BoundaryConditions, ByVal RM_UserNumber As Long, ByVal RM_UniqueId As Long)
+	Public Sub Init(ByVal Elem As Autodesk.Revit.DB.Structure.BoundaryConditions, ByVal RM_UserNumber As Long, ByVal RM_UniqueId As Long)
 		RevitElemId = New ElementId((CType(Elem, Element).Id.Value))
 		RobotUserNumber = RM_UserNumber
 		RobotUniqueId = RM_UniqueId

@@ -184,7 +184,7 @@ Public Class clRegressionTest
         If (IsTestModel) Then
 
             'store current document path name
-            OriginalPathName = REX.Common.RevitUtl.TheRevitDocument.PathName
+            OriginalPathName = RevitUtl.TheRevitDocument.PathName
 
             'the first saveas is tasiable because of a bug in Revit 2012 where first saveas 
             'would assert in ModelPath operator=
@@ -195,7 +195,7 @@ Public Class clRegressionTest
             End If
             ' After this call the document's PathName is the snapshot path, which is why
             ' OriginalPathName is captured above.
-            REX.Common.RevitUtl.TheRevitDocument.SaveAs(ResultsBeforeFilePath)
+            RevitUtl.TheRevitDocument.SaveAs(ResultsBeforeFilePath)
 
 
             'get the date and time
@@ -232,7 +232,7 @@ Public Class clRegressionTest
             If (System.IO.File.Exists(ResultsAfterFilePath)) Then
                 System.IO.File.Delete(ResultsAfterFilePath)
             End If
-            REX.Common.RevitUtl.TheRevitDocument.SaveAs(ResultsAfterFilePath)
+            RevitUtl.TheRevitDocument.SaveAs(ResultsAfterFilePath)
         End If
 
         'create the summary report
@@ -246,7 +246,7 @@ Public Class clRegressionTest
     ''' </summary>
     Private Sub ResultsPackageCreationSummary()
         If (IsTestModel) Then
-            Dim pathName As String = REX.Common.RevitUtl.TheRevitDocument.PathName
+            Dim pathName As String = RevitUtl.TheRevitDocument.PathName
 
             pathName = ResultsLogFilePath
 

@@ -20,6 +20,7 @@ Public Class clRevitOneToManyElements
         Dim SuperBar As New clSuperBarItem
         ' Add appends at the end, so Retrieve can drop the newest item by removing index Count.
         OneToManyElements.Add(SuperBar)
+        Ruid2SuperElement = Nothing
         SuperBar.Number = Number
         SuperBar.UniqueId = UniqueId
         Return SuperBar
@@ -40,6 +41,33 @@ Public Class clRevitOneToManyElements
         Item4RevitId = Result
 
     End Function
+    '---------------------------------------
+    ''' <summary>
+    ''' The first group holding the analysis unique id, or Nothing.
+    ''' </summary>
+    Public Function Item4RobotObject(ByVal Ruid As Integer) As clSuperBarItem
+        If Ruid2SuperElement Is Nothing Then InitRuid2SuperElement()
+        If Ruid2SuperElement Is Nothing OrElse Not Ruid2SuperElement.Exists(Ruid) Then Return Nothing
+        Return Item(Ruid2SuperElement.Item(Ruid))
+    End Function
+    '---------------------------------------
+    ''' <summary>
+    ''' After the bars are created in the analysis model, replaces the bar user numbers held by
+    ''' every group with the bars' unique ids. A number with no bar is dropped.
+    ''' </summary>
+    Public Sub ChangeUserNumbersToRuids()
+        For Each TheSuperBar As clSuperBarItem In OneToManyElements
+            Dim Ruids As New Collection
+            For Each Number In TheSuperBar.ElementIds
+                If m_BarServ.Exist(Number) Then
+                    Dim Bar As RobotOM.RobotBar = m_BarServ.Get(Number)
+                    Ruids.Add(Bar.UniqueId)
+                End If
+            Next
+            TheSuperBar.ElementIds = Ruids
+        Next
+        Ruid2SuperElement = Nothing
+    End Sub
     '---------------------------------------
     Public Function Item(ByVal Index As Integer) As clSuperBarItem
         Dim Result As clSuperBarItem

@@ -50,6 +50,32 @@ Public Class clRobotRUIDSynchronizer
         Call SetNewRUID(Elem.Id, RUID)
     End Sub
     '-------------------------------------------------------------------------------------------------------
+    ''' <summary>
+    ''' Records the new unique id given to the element in the analysis model, under the same rules
+    ''' as SetOldRUID: above COM version 20 only, first value kept, zero not stored.
+    ''' </summary>
+    Public Sub SetNewRUID(ByVal ElemId As ElementId, ByVal RobotUniqueId As Integer)
+        If RobotCOMVersion.RM_COMVersion > 20 Then
+            If Not NewRUIDsDict.Exists(ElemId.Value) AndAlso RobotUniqueId > 0 Then
+                Call NewRUIDsDict.Add(ElemId.Value, RobotUniqueId)
+            End If
+        End If
+    End Sub
+    '-------------------------------------------------------------------------------------------------------
+    ''' <summary>
+    ''' The new unique id of the element whose old id is OldRUID, or 0 when no element had it or
+    ''' the element got no new id.
+    ''' </summary>
+    Public Function Old2New(ByVal OldRUID As Integer) As Integer
+        For Each Key In OldRUIDsDict.Keys()
+            If OldRUIDsDict.Item(Key) = OldRUID Then
+                If NewRUIDsDict.Exists(Key) Then Return NewRUIDsDict.Item(Key)
+                Exit For
+            End If
+        Next
+        Return 0
+    End Function
+    '-------------------------------------------------------------------------------------------------------
     Public Function OldExists(ByVal OldRUID As Integer) As Integer
         ' The Boolean result converts to Integer, so a found id returns -1 and a missing one
         ' returns 0.

@@ -37,10 +37,19 @@ namespace RobotOM
 
     public partial class RobotComponentFactory : IRobotComponentFactory
     {
+        private readonly RobotApplication _application;
+
+        public RobotComponentFactory() { }
+
+        internal RobotComponentFactory(RobotApplication application) { _application = application; }
+
+        /// <summary>A new component; a geometry analyser works on the application's project (none without one).</summary>
         public object Create(IRobotComponentType type)
         {
             switch (type)
             {
+                case IRobotComponentType.I_CT_RESULT_QUERY_PARAMS: return new RobotResultQueryParams();
+                case IRobotComponentType.I_CT_STRUCTURE_GEOMETRY_ANALYSER: return _application == null ? null : new RobotStructureGeoAnalyser(_application.Project);
                 case IRobotComponentType.I_CT_GEO_POINT_3D: return new RobotGeoPoint3DClass();
                 case IRobotComponentType.I_CT_GEO_CONTOUR: return new RobotGeoContour();
                 case IRobotComponentType.I_CT_GEO_POLYLINE: return new RobotGeoPolyline();
@@ -74,12 +83,19 @@ namespace RobotOM
     public abstract partial class RobotGeoSegment : IRobotGeoSegment
     {
         public RobotGeoPoint3D P1 { get; private set; } = new RobotGeoPoint3DClass();
+
+        public abstract IRobotGeoSegmentType Type { get; }
     }
 
-    public partial class RobotGeoSegmentLine : RobotGeoSegment { }
+    public partial class RobotGeoSegmentLine : RobotGeoSegment
+    {
+        public override IRobotGeoSegmentType Type => IRobotGeoSegmentType.I_GST_LINE;
+    }
 
     public partial class RobotGeoSegmentArc : RobotGeoSegment, IRobotGeoSegmentArc
     {
+        public override IRobotGeoSegmentType Type => IRobotGeoSegmentType.I_GST_ARC;
+
         public RobotGeoPoint3D P2 { get; private set; } = new RobotGeoPoint3DClass();
         public RobotGeoSegmentDivision Div { get; private set; } = new RobotGeoSegmentDivision();
     }
@@ -174,6 +190,7 @@ namespace RobotOM
         private List<RobotGeoPoint3D> _points = new List<RobotGeoPoint3D>();
 
         public int Size => _points.Count;
+        public int Count => _points.Count;
 
         public void SetSize(int size)
         {
@@ -184,6 +201,13 @@ namespace RobotOM
         }
 
         public void Set(int index, double x, double y, double z) => _points[index - 1].Set(x, y, z);
+
+        public void Get(int index, out double x, out double y, out double z)
+        {
+            x = _points[index - 1].X;
+            y = _points[index - 1].Y;
+            z = _points[index - 1].Z;
+        }
 
         internal IEnumerable<RobotGeoPoint3D> Points => _points;
     }

@@ -7,6 +7,7 @@ namespace RobotOM
 {
     public interface IRobotLabel
     {
+        IRobotLabelType Type { get; }
         string Name { get; }
         object Data { get; }
     }
@@ -35,6 +36,7 @@ namespace RobotOM
         void Store(IRobotLabel label);
         void StoreWithName(IRobotLabel label, string name);
         bool IsAvailable(IRobotLabelType type, string name);
+        bool Exist(IRobotLabelType type, string name);
         IRobotLabel Get(IRobotLabelType type, string name);
         IRobotCollection GetMany(IRobotLabelType type);
         RobotNamesArray GetAvailableNames(IRobotLabelType type);
@@ -59,6 +61,13 @@ namespace RobotOM
                 { IRobotPredefinedLabel.I_PRL_PANEL_DEFLECTION_CONTROL_AS_RIGID_PLATE, Tuple.Create(IRobotLabelType.I_LT_PANEL_CALC_MODEL, "Rigid plate") },
                 { IRobotPredefinedLabel.I_PRL_PANEL_DEFLECTION_CONTROL_BENDING, Tuple.Create(IRobotLabelType.I_LT_PANEL_CALC_MODEL, "Shell") },
                 { IRobotPredefinedLabel.I_PRL_PANEL_REINFORCEMENT_ONLY_MESH_GEN, Tuple.Create(IRobotLabelType.I_LT_PANEL_REINFORCEMENT, "Mesh only") },
+                { IRobotPredefinedLabel.I_PL_STEEL_BEAM, Tuple.Create(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, "Beam") },
+                { IRobotPredefinedLabel.I_PL_STEEL_COLUMN, Tuple.Create(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, "Column") },
+                { IRobotPredefinedLabel.I_PL_STEEL_BRACE, Tuple.Create(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, "Simple Bar") },
+                { IRobotPredefinedLabel.I_PL_BESTLABEL, Tuple.Create(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, "Member") },
+                { IRobotPredefinedLabel.IRP_LA_PANEL_REINFGROUP, Tuple.Create(IRobotLabelType.I_LT_PANEL_REINFGROUP, "Panel reinforcement") },
+                { IRobotPredefinedLabel.IRP_LA_PANEL_CALCULATIONINTERVAL, Tuple.Create(IRobotLabelType.I_LT_PANEL_CALCULATIONINTERVAL, "Panel interval") },
+                { IRobotPredefinedLabel.IRP_O_PANEL_TYPE, Tuple.Create(IRobotLabelType.I_LT_PANEL_CALC_MODEL, "Shell") },
             };
 
         private List<RobotLabel> _labels = new List<RobotLabel>();
@@ -100,6 +109,7 @@ namespace RobotOM
                 case IRobotLabelType.I_LT_PANEL_THICKNESS: return new RobotThicknessData();
                 case IRobotLabelType.I_LT_CLADDING: return new RobotCladdingData();
                 case IRobotLabelType.I_LT_NODE_RIGID_LINK: return new RobotNodeRigidLinkData();
+                case IRobotLabelType.I_LT_BAR_OFFSET: return new RobotBarOffsetData();
                 default: return new RobotLabelData();
             }
         }
@@ -116,12 +126,14 @@ namespace RobotOM
 
         public bool IsAvailable(IRobotLabelType type, string name) => Find(type, name) != null;
 
+        public bool Exist(IRobotLabelType type, string name) => IsAvailable(type, name);
+
         public IRobotLabel Get(IRobotLabelType type, string name) => ProjectFile.Copy(Find(type, name));
 
         internal IRobotLabel GetOrDefault(IRobotLabelType type, string name) => Get(type, name) ?? Create(type, name);
 
         public IRobotCollection GetMany(IRobotLabelType type) =>
-            new RobotCollection(_labels.Where(l => l.Type == type).Select(ProjectFile.Copy));
+            new RobotLabelCollection(_labels.Where(l => l.Type == type).Select(ProjectFile.Copy));
 
         public RobotNamesArray GetAvailableNames(IRobotLabelType type) =>
             new RobotNamesArray(_labels.Where(l => l.Type == type).Select(l => l.Name));
@@ -196,11 +208,51 @@ namespace RobotOM
         public int RZ { get; set; }
     }
 
-    /// <summary>A panel thickness: a uniform thickness [m] and the material of the panel.</summary>
+    /// <summary>
+    /// A panel thickness: a uniform thickness [m], the material of the panel, the stiffness of an elastic foundation
+    /// under it [N/m3] (0 for none) and how it lifts off.
+    /// </summary>
     public partial class RobotThicknessData
     {
         public double Thickness { get; set; }
         public string MaterialName { get; set; } = "";
+        public IRobotThicknessType ThicknessType { get; set; }
+        public IRobotThicknessUpliftType Uplift { get; set; }
+        public double ElasticFoundation { get; set; }
+
+        /// <summary>The thickness as homogeneous data (its constant thickness is Thickness).</summary>
+        public RobotThicknessHomoData Data => new RobotThicknessHomoData(this);
+    }
+
+    public partial class RobotThicknessHomoData
+    {
+        private readonly RobotThicknessData _owner;
+
+        internal RobotThicknessHomoData(RobotThicknessData owner) { _owner = owner; }
+
+        public IRobotThicknessHomoType Type { get; set; }
+
+        public double ThickConst
+        {
+            get => _owner.Thickness;
+            set => _owner.Thickness = value;
+        }
+    }
+
+    /// <summary>Offsets of a bar's ends (UX, UY, UZ) in global or local axes, or a cardinal point it is moved to.</summary>
+    public partial class RobotBarOffsetData
+    {
+        public IRobotGeoCoordinateSystem CoordinateSystem { get; set; }
+        public RobotBarEndOffsetData Start { get; private set; } = new RobotBarEndOffsetData();
+        public RobotBarEndOffsetData End { get; private set; } = new RobotBarEndOffsetData();
+        public IRobotBarOffsetAutoPosition Position { get; set; }
+    }
+
+    public partial class RobotBarEndOffsetData
+    {
+        public double UX { get; set; }
+        public double UY { get; set; }
+        public double UZ { get; set; }
     }
 
     public partial class RobotBarCableData

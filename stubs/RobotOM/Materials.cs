@@ -64,8 +64,12 @@ namespace RobotOM
                 LX = 2.3e-5, RO = 26500, RE = 160e6, DumpCoef = 0.04 },
         };
 
+        internal const string Name = "EUROCODE";
+
         internal static RobotMaterialData Find(string name) => Materials.FirstOrDefault(m => m.Name == name);
 
-        internal static string DefaultName(IRobotMaterialType type) => Materials.First(m => m.Type == type).Name;
+        /// <summary>The names of the materials of a type (I_MT_ALL: of every type).</summary>
+        internal static IEnumerable<string> Names(IRobotMaterialType type) =>
+            Materials.Where(m => type == IRobotMaterialType.I_MT_ALL || m.Type == type).Select(m => m.Name);
     }
 }

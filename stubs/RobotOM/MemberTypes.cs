@@ -48,6 +48,8 @@ namespace RobotOM
     }
 
     // Parameter bags of the other design codes (no project here uses them)
+    public interface IRDimMembParamsCB71 { }
+
     public interface IRDimMembParamsLRFD
     {
         double BuckLenghtCoeffY { get; set; }

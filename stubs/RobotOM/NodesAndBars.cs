@@ -13,6 +13,9 @@ namespace RobotOM
 
         private Dictionary<IRobotLabelType, string> _labels = new Dictionary<IRobotLabelType, string>();
 
+        /// <summary>The id that stays with the element for its life in the structure (0 for parts that have none).</summary>
+        public int UniqueId { get; internal set; }
+
         /// <summary>Sets the label of a type; an empty name removes it.</summary>
         public void SetLabel(IRobotLabelType type, string name)
         {
@@ -32,6 +35,8 @@ namespace RobotOM
         public string GetLabelName(IRobotLabelType type) => _labels.TryGetValue(type, out string name) ? name : "";
 
         public void RemoveLabel(IRobotLabelType type) => _labels.Remove(type);
+
+        internal IEnumerable<KeyValuePair<IRobotLabelType, string>> Labels => _labels;
     }
 
     public interface IRobotNode
@@ -42,7 +47,14 @@ namespace RobotOM
         double Z { get; }
     }
 
-    public partial class RobotNode : RobotLabelledElement, IRobotNode
+    /// <summary>What nodes, bars and objects have in common.</summary>
+    public interface IRobotDataObject
+    {
+        int Number { get; }
+        int UniqueId { get; }
+    }
+
+    public partial class RobotNode : RobotLabelledElement, IRobotNode, IRobotDataObject
     {
         private RobotNode() { }
 
@@ -54,7 +66,7 @@ namespace RobotOM
             Z = z;
         }
 
-        public int Number { get; private set; }
+        public int Number { get; internal set; }
         public double X { get; set; }
         public double Y { get; set; }
         public double Z { get; set; }
@@ -82,15 +94,18 @@ namespace RobotOM
         internal void Attach(RobotStructure owner)
         {
             _owner = owner;
-            _nodes.ForEach(n => n.Owner = owner);
+            _nodes.ForEach(n => { n.Owner = owner; owner.EnsureUniqueId(n); });
         }
 
         internal RobotNode Find(int number) => _nodes.FirstOrDefault(n => n.Number == number);
 
+        /// <summary>Puts a node in; one replacing a node of its number keeps that node's unique id.</summary>
         internal void Put(RobotNode node)
         {
+            node.UniqueId = Find(node.Number)?.UniqueId ?? node.UniqueId;
             _nodes.RemoveAll(n => n.Number == node.Number);
             node.Owner = _owner;
+            _owner.EnsureUniqueId(node);
             _nodes.Add(node);
             _nodes.Sort((a, b) => a.Number.CompareTo(b.Number));
         }
@@ -98,9 +113,22 @@ namespace RobotOM
         /// <summary>Adds (or moves) a node.</summary>
         public void Create(int number, double x, double y, double z) => Put(new RobotNode(number, x, y, z));
 
-        public IRobotCollection GetAll() => new RobotCollection(_nodes);
+        public IRobotCollection GetAll() => new RobotLabelCollection(_nodes);
 
         public IRobotNode Get(int number) => Find(number);
+
+        /// <returns>1 when a node has this number, 0 when not.</returns>
+        public int Exist(int number) => Find(number) != null ? 1 : 0;
+
+        /// <returns>The number of the node of a unique id, 0 when there is none.</returns>
+        public int FindWithId(int uniqueId) => _nodes.FirstOrDefault(n => n.UniqueId == uniqueId)?.Number ?? 0;
+
+        /// <summary>The nodes of a selection that exist.</summary>
+        public IRobotCollection GetMany(RobotSelection selection) => new RobotLabelCollection(_nodes.Where(n => selection.Contains(n.Number)));
+
+        /// <summary>Sets a label on the nodes of a selection.</summary>
+        public void SetLabel(RobotSelection selection, IRobotLabelType type, string name) =>
+            _nodes.Where(n => selection.Contains(n.Number)).ToList().ForEach(n => n.SetLabel(type, name));
 
         public void Delete(int number) => _nodes.RemoveAll(n => n.Number == number);
 
@@ -165,10 +193,30 @@ namespace RobotOM
         int Number { get; }
         int StartNode { get; set; }
         int EndNode { get; set; }
+        int HasLabel(IRobotLabelType type);
+        void SetLabel(IRobotLabelType type, string name);
         void GetLCS(RobotGeoPoint3D axisX, RobotGeoPoint3D axisY, RobotGeoPoint3D axisZ);
     }
 
-    public partial class RobotBar : RobotLabelledElement, IRobotBar
+    /// <summary>An end of a bar: its node and the labels set at that end (brackets).</summary>
+    public partial class RobotBarEnd : RobotLabelledElement
+    {
+        [NonSerialized]
+        private RobotBar _bar;
+        private bool _isStart;
+
+        internal RobotBarEnd Of(RobotBar bar, bool isStart)
+        {
+            _bar = bar;
+            _isStart = isStart;
+            Owner = bar.Owner;
+            return this;
+        }
+
+        public int Node => _isStart ? _bar.StartNode : _bar.EndNode;
+    }
+
+    public partial class RobotBar : RobotLabelledElement, IRobotBar, IRobotDataObject
     {
         private string _nameTemplate = "";
         private List<int> _simpleBars = new List<int>();
@@ -182,16 +230,36 @@ namespace RobotOM
             EndNode = endNode;
         }
 
-        public int Number { get; private set; }
+        private RobotBarEnd _start = new RobotBarEnd(), _end = new RobotBarEnd();
+
+        public int Number { get; internal set; }
         public int StartNode { get; set; }
         public int EndNode { get; set; }
         public IRobotObjectStructuralType StructuralType { get; set; } = IRobotObjectStructuralType.I_OST_BAR_GENERAL;
         public double Gamma { get; set; }
+        public RobotBarEnd Start => _start.Of(this, true);
+        public RobotBarEnd End => _end.Of(this, false);
+
+        /// <summary>A bar left out of the calculation.</summary>
+        public bool InactiveBar { get; set; }
+
+        /// <summary>Whether the shear deformation of the bar is taken into account.</summary>
+        public bool ShearForces { get; set; }
+
+        /// <summary>A bar working in tension or compression only (0: both).</summary>
+        public IRobotBarTensionCompression TensionCompression { get; set; }
+
+        /// <summary>A bar carrying axial forces only.</summary>
+        public bool TrussBar { get; set; }
 
         /// <summary>The name made from the template: %n is the number, %t the element type.</summary>
         public string Name => _nameTemplate.Replace("%n", Number.ToString()).Replace("%t", "Bar");
 
-        public string NameTemplate { set => _nameTemplate = value ?? ""; }
+        public string NameTemplate
+        {
+            get => _nameTemplate;
+            set => _nameTemplate = value ?? "";
+        }
 
         public bool IsSuperBar { get; private set; }
 
@@ -236,15 +304,18 @@ namespace RobotOM
         internal void Attach(RobotStructure owner)
         {
             _owner = owner;
-            _bars.ForEach(b => b.Owner = owner);
+            _bars.ForEach(b => { b.Owner = owner; owner.EnsureUniqueId(b); });
         }
 
         internal RobotBar Find(int number) => _bars.FirstOrDefault(b => b.Number == number);
 
+        /// <summary>Puts a bar in; one replacing a bar of its number keeps that bar's unique id.</summary>
         internal void Put(RobotBar bar)
         {
+            bar.UniqueId = Find(bar.Number)?.UniqueId ?? bar.UniqueId;
             _bars.RemoveAll(b => b.Number == bar.Number);
             bar.Owner = _owner;
+            _owner.EnsureUniqueId(bar);
             _bars.Add(bar);
             _bars.Sort((a, b) => a.Number.CompareTo(b.Number));
         }
@@ -252,9 +323,30 @@ namespace RobotOM
         /// <summary>Adds a bar between two existing nodes.</summary>
         public void Create(int number, int startNode, int endNode) => Put(new RobotBar(number, startNode, endNode));
 
-        public IRobotCollection GetAll() => new RobotCollection(_bars);
+        public IRobotCollection GetAll() => new RobotLabelCollection(_bars);
 
         public IRobotBar Get(int number) => Find(number);
+
+        /// <returns>1 when a bar has this number, 0 when not.</returns>
+        public int Exist(int number) => Find(number) != null ? 1 : 0;
+
+        /// <returns>The number of the bar of a unique id, 0 when there is none.</returns>
+        public int FindWithId(int uniqueId) => _bars.FirstOrDefault(b => b.UniqueId == uniqueId)?.Number ?? 0;
+
+        /// <summary>The bars of a selection that exist.</summary>
+        public IRobotCollection GetMany(RobotSelection selection) => new RobotLabelCollection(_bars.Where(b => selection.Contains(b.Number)));
+
+        /// <summary>Sets a label on the bars of a selection.</summary>
+        public void SetLabel(RobotSelection selection, IRobotLabelType type, string name) =>
+            _bars.Where(b => selection.Contains(b.Number)).ToList().ForEach(b => b.SetLabel(type, name));
+
+        /// <summary>Sets the structural type of the bars of a selection text.</summary>
+        public void SetStructuralType(string barsText, IRobotObjectStructuralType type)
+        {
+            var selection = new RobotSelection(IRobotObjectType.I_OT_BAR);
+            selection.FromText(barsText);
+            _bars.Where(b => selection.Contains(b.Number)).ToList().ForEach(b => b.StructuralType = type);
+        }
 
         public int FreeNumber => _owner.FreeElementNumber();
 

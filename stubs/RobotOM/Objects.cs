@@ -8,10 +8,10 @@ namespace RobotOM
     public interface IRobotObjObject
     {
         int Number { get; }
-        RobotObjPart Main { get; }
+        RobotObjPartMain Main { get; }
     }
 
-    public partial class RobotObjObject : RobotLabelledElement, IRobotObjObject
+    public partial class RobotObjObject : RobotLabelledElement, IRobotObjObject, IRobotDataObject
     {
         private string _nameTemplate = "";
 
@@ -20,17 +20,23 @@ namespace RobotOM
         internal RobotObjObject(int number)
         {
             Number = number;
-            Main = new RobotObjPart();
+            Main = new RobotObjPartMain();
         }
 
-        public int Number { get; private set; }
+        public int Number { get; internal set; }
 
         /// <summary>The object this one is hosted by (a hole in a panel), 0 for none.</summary>
         public int Host { get; internal set; }
 
-        public RobotObjPart Main { get; private set; }
+        public RobotObjPartMain Main { get; private set; }
 
         public int PartsCount => Main.Geometry != null ? 1 : 0;
+
+        /// <summary>The part of an index; an object here has its main part only (index 1).</summary>
+        public RobotObjPartMain GetPart(int index) => index == 1 ? Main : null;
+
+        /// <summary>The mesh settings of the object.</summary>
+        public RobotObjMesh Mesh { get; private set; } = new RobotObjMesh();
 
         public IRobotObjectStructuralType StructuralType { get; set; } = IRobotObjectStructuralType.I_OST_GENERAL_2D;
 
@@ -38,11 +44,17 @@ namespace RobotOM
         public string Name => _nameTemplate.Replace("%n", Number.ToString())
             .Replace("%s", GetLabelName(IRobotLabelType.I_LT_PANEL_THICKNESS)).Replace("%t", "Panel");
 
-        public string NameTemplate { set => _nameTemplate = value ?? ""; }
+        public string NameTemplate
+        {
+            get => _nameTemplate;
+            set => _nameTemplate = value ?? "";
+        }
 
         internal void Attach(RobotStructure owner)
         {
             Owner = owner;
+            owner.EnsureUniqueId(this);
+            Main.Attribs.Object = this;
             Main.EdgeList.ForEach(e => e.Owner = owner);
         }
 
@@ -119,19 +131,31 @@ namespace RobotOM
     }
 
     /// <summary>The main part of an object: its geometry, attributes and edges.</summary>
-    public partial class RobotObjPart
+    public partial class RobotObjPartMain
     {
         public IRobotGeoObject Geometry { get; set; }
 
-        public RobotObjAttribs Attribs { get; private set; } = new RobotObjAttribs();
+        public RobotObjAttributes Attribs { get; private set; } = new RobotObjAttributes();
 
         internal List<RobotObjEdge> EdgeList { get; set; } = new List<RobotObjEdge>();
 
         /// <summary>The edges (RobotObjEdge), 1-based.</summary>
-        public IRobotCollection Edges => new RobotCollection(EdgeList);
+        public RobotObjEdgeCollection Edges => new RobotObjEdgeCollection(EdgeList);
     }
 
-    public partial class RobotObjAttribs
+    public partial class RobotObjEdgeCollection : RobotCollection
+    {
+        internal RobotObjEdgeCollection(IEnumerable<RobotObjEdge> edges) : base(edges) { }
+    }
+
+    /// <summary>The mesh of an object: its mesh settings.</summary>
+    public partial class RobotObjMesh
+    {
+        public RobotMeshParams Params { get; private set; } = new RobotMeshParams();
+    }
+
+    /// <summary>Attributes of an object's part; its labels are the object's labels.</summary>
+    public partial class RobotObjAttributes
     {
         [NonSerialized]
         internal RobotObjObject Object;
@@ -147,11 +171,32 @@ namespace RobotOM
         public void SetDirX(IRobotObjLocalXDirDefinitionType type, double x, double y, double z) =>
             DirX = type == IRobotObjLocalXDirDefinitionType.I_ODT_Vector ? new List<double> { x, y, z } : null;
 
+        /// <summary>How the local x axis is given; the vector when one is given, else 0.</summary>
+        public IRobotObjLocalXDirDefinitionType GetDirX(out double x, out double y, out double z)
+        {
+            x = DirX?[0] ?? 0;
+            y = DirX?[1] ?? 0;
+            z = DirX?[2] ?? 0;
+            return DirX != null ? IRobotObjLocalXDirDefinitionType.I_ODT_Vector : IRobotObjLocalXDirDefinitionType.I_ODT_DEFAULT;
+        }
+
+        public void SetLabel(IRobotLabelType type, string name) => Object.SetLabel(type, name);
+
+        public int HasLabel(IRobotLabelType type) => Object.HasLabel(type);
+
+        public string GetLabelName(IRobotLabelType type) => Object.GetLabelName(type);
+
         public void GetLCS(RobotGeoPoint3D axisX, RobotGeoPoint3D axisY, RobotGeoPoint3D axisZ) => Object.GetLCS(axisX, axisY, axisZ);
     }
 
+    public interface IRobotObjEdge
+    {
+        IRobotCollection Path { get; }
+        void SetLabel(IRobotLabelType type, string name);
+    }
+
     /// <summary>An edge of an object; Path holds its points (RobotGeoPoint3D), 1-based.</summary>
-    public partial class RobotObjEdge : RobotLabelledElement
+    public partial class RobotObjEdge : RobotLabelledElement, IRobotObjEdge
     {
         private List<RobotGeoPoint3D> _path = new List<RobotGeoPoint3D>();
 
@@ -179,44 +224,63 @@ namespace RobotOM
         internal void Attach(RobotStructure owner)
         {
             _owner = owner;
-            _objects.ForEach(o => { o.Attach(owner); o.Main.Attribs.Object = o; });
+            _objects.ForEach(o => o.Attach(owner));
         }
 
         internal RobotObjObject Find(int number) => _objects.FirstOrDefault(o => o.Number == number);
 
-        public IRobotCollection GetAll() => new RobotCollection(_objects);
+        public IRobotCollection GetAll() => new RobotLabelCollection(_objects);
 
         public IRobotObjObject Get(int number) => Find(number);
+
+        /// <returns>The number of the object of a unique id, 0 when there is none.</returns>
+        public int FindWithId(int uniqueId) => _objects.FirstOrDefault(o => o.UniqueId == uniqueId)?.Number ?? 0;
+
+        /// <summary>The objects of a selection that exist.</summary>
+        public IRobotCollection GetMany(RobotSelection selection) => new RobotLabelCollection(_objects.Where(o => selection.Contains(o.Number)));
+
+        /// <summary>Sets a label on the objects of a selection.</summary>
+        public void SetLabel(RobotSelection selection, IRobotLabelType type, string name) =>
+            _objects.Where(o => selection.Contains(o.Number)).ToList().ForEach(o => o.SetLabel(type, name));
 
         public int FreeNumber => _owner.FreeElementNumber();
 
         /// <returns>1 when a bar or an object has this number, 0 when not.</returns>
         public int Exist(int number) => _owner.ElementNumberUsed(number) ? 1 : 0;
 
-        /// <summary>A new object without geometry (replaces an object of the same number).</summary>
-        public RobotObjObject Create(int number)
+        /// <summary>Puts an object in, in place of the object of its number.</summary>
+        internal void Put(RobotObjObject o)
         {
-            Delete(number);
-            var o = new RobotObjObject(number);
+            Delete(o.Number);
             o.Attach(_owner);
-            o.Main.Attribs.Object = o;
             _objects.Add(o);
             _objects.Sort((a, b) => a.Number.CompareTo(b.Number));
+        }
+
+        /// <summary>A new object without geometry (replaces an object of the same number, keeping its unique id).</summary>
+        public RobotObjObject Create(int number)
+        {
+            var o = new RobotObjObject(number) { UniqueId = Find(number)?.UniqueId ?? 0 };
+            Put(o);
             return o;
         }
 
         /// <summary>A new object whose geometry is the closed contour of straight segments through the points.</summary>
-        public void CreateContour(int number, RobotPointsArray points)
+        public void CreateContour(int number, RobotPointsArray points) => CreateChain(number, points, new RobotGeoContour());
+
+        /// <summary>A new object whose geometry is the open polyline of straight segments through the points.</summary>
+        public void CreatePolyline(int number, RobotPointsArray points) => CreateChain(number, points, new RobotGeoPolyline());
+
+        private void CreateChain(int number, RobotPointsArray points, RobotGeoSegmentChain chain)
         {
-            var contour = new RobotGeoContour();
             foreach (RobotGeoPoint3D p in points.Points)
             {
                 var segment = new RobotGeoSegmentLine();
                 segment.P1.Set(p.X, p.Y, p.Z);
-                contour.Add(segment);
+                chain.Add(segment);
             }
             RobotObjObject o = Create(number);
-            o.Main.Geometry = contour;
+            o.Main.Geometry = chain;
             o.Initialize();
         }
 

@@ -1,18 +1,36 @@
 // Stand-in for the analysis host's project file (what Project.Open/SaveAs read and write): a plain XML snapshot.
 //
 // Format of the project file (root element <RobotProject version="1">):
-//   <Preferences t="RobotProjectPreferences" .../>  project preferences (active section databases, mesh settings)
-//   <Structure t="RobotStructure" .../>             the whole structure
+//   <Preferences t="RobotProjectPreferences" .../>  project preferences (active section databases, mesh settings,
+//                                                   units, design codes, default materials, calculation settings)
+//   <Structure t="RobotStructure" .../>             the whole structure, with the project's axis grids, backgrounds,
+//                                                   design components, connections, groups and results
 // Every object is an element whose name is the field that holds it and whose attribute t names its class
 // (RobotNode, RobotBar, RobotObjObject, RobotLabel, RobotSimpleCase, RobotLoadRecordInContour, ...).
 // Fields of simple type (numbers, text, enums by name, booleans) are attributes of that element; numbers use the
 // invariant culture. A list is an element with one child per item (<v>text</v> for simple items, <i t=".."> for
 // objects); a dictionary is an element with <e k=".." v=".."/> children. Fields left out get their defaults.
 // Example:
-//   <Structure t="RobotStructure" Type="I_PT_BUILDING" _lastLoadRecordId="3">
+//   <Structure t="RobotStructure" Type="I_PT_BUILDING" _lastUniqueId="12">
 //     <Nodes t="RobotNodeServer"><_nodes><i t="RobotNode" Number="1" X="0" Y="0" Z="0"><_labels>
 //       <e k="I_LT_SUPPORT" v="Fixed"/></_labels></i></_nodes></Nodes> ...
 //   </Structure>
+//
+// Results (there is no solver; a project's results are written in its file): <Results t="RobotResultServer"> in the
+// structure holds <_records>, one <i t="RobotResultRecord"> per result point, with the attributes
+//   Kind="Bar" Element=bar number, Position=relative place along the bar (0 start, 1 end)
+//   Kind="Node" Element=node number
+//   Kind="Panel" Element=panel (object) number, Node=number of the structure node the values are at
+//   Case=case number, 0 for values of no case (required reinforcement)
+// and a child <Values> of <e k="result id" v="value"/> (SI units). The result ids are listed on RobotResultServer: e.g.
+// 165-170 bar forces, 109-114 reactions, 141-146 node displacements, 492-503 panel forces and moments, 581-584 panel
+// required reinforcement, 919/920 bar required reinforcement. Bar queries interpolate linearly between a bar's points.
+// Example, a bar with its axial force at both ends in case 1 and a support reaction:
+//   <Results t="RobotResultServer"><_records>
+//     <i t="RobotResultRecord" Kind="Bar" Element="1" Case="1" Position="0"><Values><e k="165" v="-12000"/></Values></i>
+//     <i t="RobotResultRecord" Kind="Bar" Element="1" Case="1" Position="1"><Values><e k="165" v="-11000"/></Values></i>
+//     <i t="RobotResultRecord" Kind="Node" Element="1" Case="1"><Values><e k="111" v="23000"/></Values></i>
+//   </_records></Results>
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -79,8 +79,12 @@ namespace RobotOM
             return true;
         }
 
-        /// <summary>Alias 0 is the database a database section comes from.</summary>
-        public string GetAlias(int index) => index == 0 ? _database : "";
+        /// <summary>The number of the section's other names (aliases 1 to AliasCount).</summary>
+        public int AliasCount => _aliases.Count;
+
+        /// <summary>Alias 0 is the database a database section comes from; 1 to AliasCount the other names, by kind.</summary>
+        public string GetAlias(int index) =>
+            index == 0 ? _database : index <= _aliases.Count ? _aliases.OrderBy(a => a.Key, StringComparer.Ordinal).ElementAt(index - 1).Value : "";
 
         public bool FindAlias(string name, out string value) => _aliases.TryGetValue(name, out value);
     }
@@ -162,7 +166,17 @@ namespace RobotOM
             internal double ShearAreaY => 2 * B * Tf;
         }
 
-        internal static readonly string[] DatabaseNames = { "EURO" };
+        internal class Database
+        {
+            internal string Name, FullName, Description;
+        }
+
+        private static readonly List<Database> Databases = new List<Database>
+        {
+            new Database { Name = "EURO", FullName = "European sections", Description = "Rolled I and H sections" },
+        };
+
+        internal static readonly string[] DatabaseNames = Databases.Select(d => d.Name).ToArray();
 
         private static readonly List<Entry> Entries = new List<Entry>
         {
@@ -173,7 +187,9 @@ namespace RobotOM
             new Entry { Name = "HEB 200", Database = "EURO", H = 0.200, B = 0.200, Tw = 0.0090, Tf = 0.0150 },
         };
 
-        internal static bool IsDatabase(string name) => DatabaseNames.Contains(name, StringComparer.OrdinalIgnoreCase);
+        internal static bool IsDatabase(string name) => FindDatabase(name) != null;
+
+        internal static Database FindDatabase(string name) => Databases.FirstOrDefault(d => string.Equals(d.Name, name, StringComparison.OrdinalIgnoreCase));
 
         internal static Entry Find(string name) => Entries.FirstOrDefault(e => e.Name == name);
     }

@@ -17,8 +17,13 @@ namespace RobotOM
         public double TopLevel => Level + Height;
     }
 
+    public interface IRobotStoreyMngr
+    {
+        int Count { get; }
+    }
+
     /// <summary>Storeys stacked on the base level, 1-based from the lowest.</summary>
-    public partial class RobotStoreyMngr
+    public partial class RobotStoreyMngr : IRobotStoreyMngr
     {
         private List<RobotStorey> _storeys = new List<RobotStorey>();
 

@@ -17,20 +17,22 @@ namespace RobotOM
         RobotStoreyMngr Storeys { get; }
         RobotExtParams ExtParams { get; }
         RobotSelectionFactory Selections { get; }
+        RobotResultServer Results { get; }
         RobotStructureCache CreateCache();
         RobotStructureApplyInfo ApplyCache(RobotStructureCache cache);
     }
 
     /// <summary>
     /// The in-memory structure: nodes, bars and objects (bars and objects share one numbering), labels, cases with
-    /// their load records, storeys and ext-param schemas.
+    /// their load records, storeys, ext-param schemas, groups, the project's axis grids, backgrounds, design components
+    /// and connections, and the results read with it. Nodes, bars, objects, cases and load records carry unique ids.
     /// </summary>
     public partial class RobotStructure : IRobotStructure
     {
         /// <summary>Distance under which two nodes are one node [m].</summary>
         internal const double NodeTolerance = 1e-4;
 
-        private int _lastLoadRecordId;
+        private int _lastUniqueId;
 
         private RobotStructure() { }
 
@@ -58,6 +60,13 @@ namespace RobotOM
         public RobotExtParams ExtParams { get; private set; }
         [field: NonSerialized]
         public RobotSelectionFactory Selections { get; private set; }
+        public RobotResultServer Results { get; private set; } = new RobotResultServer();
+        public RobotGroupServer Groups { get; private set; } = new RobotGroupServer();
+        public RobotGroupObjectServer GroupObjects { get; private set; } = new RobotGroupObjectServer();
+        internal RobotStructuralAxisGridMngr AxisGrids { get; private set; } = new RobotStructuralAxisGridMngr();
+        internal RobotBackgroundMngr Backgrounds { get; private set; } = new RobotBackgroundMngr();
+        internal RobotProjectComponentMngr Components { get; private set; } = new RobotProjectComponentMngr();
+        internal RobotJointConnectionServer Connections { get; private set; } = new RobotJointConnectionServer();
 
         public RobotStructureCache CreateCache() => new RobotStructureCache(this);
 
@@ -66,11 +75,14 @@ namespace RobotOM
         /// <summary>Links the servers and their elements back to this structure (after creation or loading).</summary>
         internal void Attach()
         {
-            Selections = new RobotSelectionFactory();
+            Selections = new RobotSelectionFactory(this);
             Nodes.Attach(this);
             Bars.Attach(this);
             Objects.Attach(this);
             Cases.Attach(this);
+            Results.Owner = this;
+            Components.Attach(this);
+            AxisGrids.Attach();
         }
 
         /// <summary>The next number free for a bar or an object.</summary>
@@ -79,8 +91,15 @@ namespace RobotOM
 
         internal bool ElementNumberUsed(int number) => Bars.Find(number) != null || Objects.Find(number) != null;
 
-        /// <summary>Load record ids are unique in the structure and never given again.</summary>
-        internal int NewLoadRecordId() => ++_lastLoadRecordId;
+        /// <summary>Unique ids (of nodes, bars, objects, cases, load records) are never given again in the structure.</summary>
+        internal int NewUniqueId() => ++_lastUniqueId;
+
+        /// <summary>Gives an element loaded without a unique id (or a new one) its id.</summary>
+        internal void EnsureUniqueId(RobotLabelledElement element)
+        {
+            if (element.UniqueId == 0)
+                element.UniqueId = NewUniqueId();
+        }
     }
 
     /// <summary>Nodes and bars gathered to be added in one go; nodes are merged by position.</summary>
@@ -162,12 +181,29 @@ namespace RobotOM
         public object Get(int index) => index >= 1 && index <= _items.Count ? _items[index - 1] : null;
     }
 
+    /// <summary>A collection of labelled elements (nodes, bars, objects) or of labels.</summary>
+    public partial class RobotLabelCollection : RobotCollection
+    {
+        internal RobotLabelCollection(IEnumerable<object> items) : base(items) { }
+    }
+
+    /// <summary>Old-to-new number pairs.</summary>
+    public partial class RobotNumbersDictionary
+    {
+        private readonly Dictionary<int, int> _pairs = new Dictionary<int, int>();
+
+        public void Set(int key, int value) => _pairs[key] = value;
+
+        internal bool TryGet(int key, out int value) => _pairs.TryGetValue(key, out value);
+    }
+
     public interface IRobotNumbersArray
     {
         int Count { get; }
         int Get(int index);
     }
 
+    /// <summary>A 1-based array of numbers.</summary>
     public partial class RobotNumbersArray : IRobotNumbersArray
     {
         private readonly List<int> _items;
@@ -176,6 +212,17 @@ namespace RobotOM
 
         public int Count => _items.Count;
         public int Get(int index) => _items[index - 1];
+
+        /// <summary>Sets the number of items; new ones are 0.</summary>
+        public void SetSize(int size)
+        {
+            while (_items.Count < size)
+                _items.Add(0);
+            if (_items.Count > size)
+                _items.RemoveRange(size, _items.Count - size);
+        }
+
+        public void Set(int index, int value) => _items[index - 1] = value;
     }
 
     public interface IRobotNamesArray
@@ -194,9 +241,58 @@ namespace RobotOM
         public string Get(int index) => _items[index - 1];
     }
 
+    /// <summary>
+    /// Makes selections, and holds the current ones (what the user selected): one of nodes, one of cases and one of bars
+    /// and objects, which share their numbering (also asked for as the raw type -2).
+    /// </summary>
     public partial class RobotSelectionFactory
     {
+        private readonly RobotStructure _owner;
+        private readonly Dictionary<int, RobotSelection> _current = new Dictionary<int, RobotSelection>();
+
+        internal RobotSelectionFactory(RobotStructure owner) { _owner = owner; }
+
         public RobotSelection Create(IRobotObjectType type) => new RobotSelection(type);
+
+        private static int Kind(IRobotObjectType type) =>
+            type == IRobotObjectType.I_OT_NODE || type == IRobotObjectType.I_OT_CASE ? (int)type : (int)IRobotObjectType.I_OT_OBJECT;
+
+        /// <summary>The current selection of a type; changing it changes what is selected.</summary>
+        public RobotSelection Get(IRobotObjectType type)
+        {
+            if (!_current.TryGetValue(Kind(type), out RobotSelection selection))
+                _current[Kind(type)] = selection = new RobotSelection(type);
+            return selection;
+        }
+
+        /// <summary>A selection of all elements of a type.</summary>
+        public RobotSelection CreateFull(IRobotObjectType type)
+        {
+            var selection = new RobotSelection(type);
+            IEnumerable<int> numbers;
+            switch (type)
+            {
+                case IRobotObjectType.I_OT_NODE: numbers = _owner.Nodes.Items.Select(n => n.Number); break;
+                case IRobotObjectType.I_OT_BAR: numbers = _owner.Bars.Items.Select(b => b.Number); break;
+                case IRobotObjectType.I_OT_OBJECT: numbers = _owner.Objects.Items.Select(o => o.Number); break;
+                case IRobotObjectType.I_OT_CASE: numbers = _owner.Cases.Items.Select(c => c.Number); break;
+                default: numbers = _owner.Bars.Items.Select(b => b.Number).Concat(_owner.Objects.Items.Select(o => o.Number)); break;
+            }
+            foreach (int n in numbers)
+                selection.AddOne(n);
+            return selection;
+        }
+
+        /// <summary>A predefined selection: the nodes that carry a support label.</summary>
+        public RobotSelection CreatePredefined(IRobotPredefinedSelection kind)
+        {
+            if (kind != IRobotPredefinedSelection.I_PS_NODE_SUPPORTED)
+                throw new ArgumentOutOfRangeException(nameof(kind), kind, "No such predefined selection.");
+            var selection = new RobotSelection(IRobotObjectType.I_OT_NODE);
+            foreach (RobotNode node in _owner.Nodes.Items.Where(n => n.HasLabel(IRobotLabelType.I_LT_SUPPORT) != 0))
+                selection.AddOne(node.Number);
+            return selection;
+        }
     }
 
     /// <summary>A sorted set of element numbers; as text "1 2 5to8".</summary>
@@ -222,7 +318,14 @@ namespace RobotOM
 
         public void Clear() => _numbers.Clear();
 
-        internal bool Contains(int number) => _numbers.BinarySearch(number) >= 0;
+        public bool Contains(int number) => _numbers.BinarySearch(number) >= 0;
+
+        /// <summary>Adds the numbers of another selection.</summary>
+        public void Add(RobotSelection other)
+        {
+            for (int i = 1; i <= other.Count; i++)
+                AddOne(other.Get(i));
+        }
 
         /// <summary>Keeps only the numbers also in the other selection.</summary>
         public void And(RobotSelection other) => _numbers.RemoveAll(n => !other.Contains(n));
@@ -265,7 +368,12 @@ namespace RobotOM
         }
     }
 
-    public partial class RobotExtParams
+    public interface IRobotParamServer
+    {
+        RobotParamSchemaServer Schemas { get; }
+    }
+
+    public partial class RobotExtParams : IRobotParamServer
     {
         public RobotParamSchemaServer Schemas { get; private set; } = new RobotParamSchemaServer();
     }
@@ -290,8 +398,16 @@ namespace RobotOM
         public void RemoveByName(string name) => _schemas.RemoveAll(s => s.Name == name);
     }
 
-    /// <summary>Text parameters of a schema, each under an index and a name.</summary>
-    public partial class RobotParamSchema
+    public interface IRobotParamSchema
+    {
+        string Name { get; }
+        RobotParamSchemaDef Def { get; }
+        bool GetParam(int index, string name, out string value);
+        void SetParam(int index, string name, string value);
+    }
+
+    /// <summary>Text parameters of a schema, each under an index (a unique id, 0 for the project) and a name.</summary>
+    public partial class RobotParamSchema : IRobotParamSchema
     {
         private Dictionary<string, string> _values = new Dictionary<string, string>();
 
@@ -301,11 +417,45 @@ namespace RobotOM
 
         public string Name { get; private set; }
 
-        public void GetParam(int index, string name, out string value)
-        {
-            _values.TryGetValue(index + "|" + name, out value);
-        }
+        /// <summary>The definitions of the schema's parameters.</summary>
+        public RobotParamSchemaDef Def { get; private set; } = new RobotParamSchemaDef();
+
+        /// <returns>False when no value is set for the index and name.</returns>
+        public bool GetParam(int index, string name, out string value) => _values.TryGetValue(index + "|" + name, out value);
 
         public void SetParam(int index, string name, string value) => _values[index + "|" + name] = value;
+    }
+
+    /// <summary>The parameter definitions of a schema, one per name.</summary>
+    public partial class RobotParamSchemaDef
+    {
+        private List<RobotParamDefClass> _params = new List<RobotParamDefClass>();
+
+        /// <summary>Adds a definition, replacing the one of the same name.</summary>
+        public void AddParam(IRobotParamDef definition)
+        {
+            _params.RemoveAll(p => p.Name == definition.Name);
+            _params.Add(new RobotParamDefClass
+            {
+                Name = definition.Name, ValueType = definition.ValueType, GuiReadOnly = definition.GuiReadOnly, GuiVisible = definition.GuiVisible,
+            });
+        }
+    }
+
+    public interface IRobotParamDef
+    {
+        string Name { get; set; }
+        IRobotParamValueType ValueType { get; set; }
+        bool GuiReadOnly { get; set; }
+        bool GuiVisible { get; set; }
+    }
+
+    /// <summary>A parameter definition: its name, value type and how the user interface shows it.</summary>
+    public partial class RobotParamDefClass : IRobotParamDef
+    {
+        public string Name { get; set; } = "";
+        public IRobotParamValueType ValueType { get; set; }
+        public bool GuiReadOnly { get; set; }
+        public bool GuiVisible { get; set; } = true;
     }
 }

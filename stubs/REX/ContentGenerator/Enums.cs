@@ -4,24 +4,30 @@ namespace REX.ContentGenerator.Families
 {
     public enum ECategoryType
     {
-        eDB_System, DATABASE_BASED = eDB_System, Category_DBSection = eDB_System,
+        eDB_System, DATABASE_BASED = eDB_System, Category_DBSection = eDB_System, Category_Profiles = eDB_System,
         eParametric, PARAMETRIC_BASED = eParametric, Category_ParamSection = eParametric,
         MATERIAL_BASED, Category_Material = MATERIAL_BASED, e_CategoryMaterial = MATERIAL_BASED,
+        /// <summary>A section of either kind: database or parametric, whichever the element is.</summary>
+        Section,
+        /// <summary>A bare section name (a label) to map.</summary>
+        Rectangle,
     }
 
     public enum EElementType
     {
-        eStructFraming,
+        eStructFraming, Element_Family = eStructFraming, e_elemTypeGlobal = eStructFraming,
         eStructBeam, BEAM = eStructBeam, Beam = eStructBeam,
-        eStructColumn, COLUMN = eStructColumn, Column = eStructColumn,
+        // a column's section is symmetric about both axes
+        eStructColumn, COLUMN = eStructColumn, Column = eStructColumn, CrossSectionType_1dSymmXY = eStructColumn,
     }
 
     public enum EMaterial
     {
         eNone, UNKNOWN = eNone, Undefined = eNone,
-        eSteelS235, STEEL = eSteelS235, Steel = eSteelS235,
-        eConcrete, CONCRETE = eConcrete, Concrete = eConcrete,
-        eRebar, WOOD = eRebar, Wood = eRebar,
+        eSteelS235, STEEL = eSteelS235, Steel = eSteelS235, e_MaterialSteel = eSteelS235,
+        eConcrete, CONCRETE = eConcrete, Concrete = eConcrete, e_MaterialConcrete = eConcrete,
+        // the plug-in gives wood sections Steel_I
+        eRebar, WOOD = eRebar, Wood = eRebar, e_MaterialTimber = eRebar, Steel_I = eRebar,
         eAluminium, ALUMINIUM = eAluminium, Aluminium = eAluminium,
     }
 
@@ -29,27 +35,29 @@ namespace REX.ContentGenerator.Families
     public enum ESectionType
     {
         eUNKNOWN, UNKNOWN = eUNKNOWN, Undefined = eUNKNOWN, Unknown = eUNKNOWN,
-        eIShape, IShape = eIShape,
-        eIShapeDOUBLET, IShapeDOUBLET = eIShapeDOUBLET,
-        eTShape, TShape = eTShape,
+        eIShape, IShape = eIShape, IBeam = eIShape,
+        eIShapeDOUBLET, IShapeDOUBLET = eIShapeDOUBLET, AnglesUnequalLegs = eIShapeDOUBLET,
+        eTShape, TShape = eTShape, TUP = eTShape,
         eTSection, TSection = eTSection,
-        eCSection, CSection = eCSection,
+        eCSection, CSection = eCSection, ChanellU = eCSection,
         eDoubleC, Double_C = eDoubleC,
         eHatSection, HatSection = eHatSection,
         eBox, Box = eBox,
-        eRectangular, Rectangular = eRectangular,
-        eRBRectangular, RBRectangular = eRBRectangular,
-        eDoubleRectangular, DoubleRectangular = eDoubleRectangular,
-        eCircular, Circular = eCircular,
-        eCHS, CHS = eCHS,
+        eRectangular, Rectangular = eRectangular, Rectangle = eRectangular,
+        eRBRectangular, RBRectangular = eRBRectangular, RectangleHollow = eRBRectangular,
+        eDoubleRectangular, DoubleRectangular = eDoubleRectangular, RectangleTimber = eDoubleRectangular,
+        eCircular, Circular = eCircular, CircularSolid = eCircular,
+        eCHS, CHS = eCHS, Pipe = eCHS,
         eCross, Cross = eCross,
         ePolygon, Polygon = ePolygon,
         ePolygonHollow, PolygonHollow = ePolygonHollow,
-        eLSection, L_section = eLSection,
+        eLSection, L_section = eLSection, LAsymetric = eLSection,
         eU180, U_180 = eU180,
         eU90, U_90 = eU90,
-        eZSection, Z_section = eZSection,
+        eZSection, Z_section = eZSection, ZfLike = eZSection,
         eZako, Zako = eZako,
+        // shapes only the plug-in's own conversion knows
+        AsymetricIBeam, HSection, TUpRolled, SemiCircle, QuarterCircle, Cable,
     }
 }
 

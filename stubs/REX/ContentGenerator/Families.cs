@@ -31,6 +31,8 @@ namespace REX.ContentGenerator.Families
     /// <summary>The database record: name, main dimensions (height, width, web thickness in m) and the CAD name.</summary>
     public partial class REXSectionDBDescription
     {
+        public string GetName() => NAME;
+
         public string NAME { get; set; } = "";
         public double DIM1 { get; set; }
         public double DIM2 { get; set; }
@@ -125,6 +127,12 @@ namespace REX.ContentGenerator.Families
                     return null;
             }
         }
+    }
+
+    /// <summary>How a parametric section stands in its type: its rotation about the bar axis [rad].</summary>
+    public class REXSectionParamDescription
+    {
+        public double Angle { get; set; }
     }
 
     /// <summary>Dimensions of a parametric section [m]; the names are the SMX ones.</summary>

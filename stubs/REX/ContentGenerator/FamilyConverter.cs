@@ -14,6 +14,9 @@ namespace REX.ContentGenerator.Converters
         public bool MultiThread { get; set; }
         public bool ReleaseDBAfterEachAction { get; set; }
         public bool SupportUserDatabases { get; set; }
+
+        /// <summary>Whether bare section names (labels) take part in mapping.</summary>
+        public bool Labels { get; set; }
     }
 
     /// <summary>
@@ -38,7 +41,41 @@ namespace REX.ContentGenerator.Converters
             new DBSection { Name = "HEB 200", NameRevit = "HEB200", DBName = "EUROPro", Material = EMaterial.eSteelS235, H = 0.200, B = 0.200, Tw = 0.0090 },
         };
 
+        public REXFamilyConverter()
+        {
+            ContentMapper = new Common.ContentMapper();
+            ContentMapper.SetREXConverter(this);
+        }
+
         public REXFamilyConverterSettings Settings { get; } = new REXFamilyConverterSettings();
+
+        /// <summary>Maps sections the program does not know to ones it does.</summary>
+        public Common.ContentMapper ContentMapper { get; }
+
+        /// <summary>True once closed; the converter holds no database open, so nothing else happens.</summary>
+        public bool Closed { get; private set; }
+
+        public void Close() => Closed = true;
+
+        /// <summary>The sections of a database (its name with or without the "Pro"/"Jst" ending), for the mapping dialog.</summary>
+        public List<REXFamilyType_DBSection> GetDBSections(string dbName) =>
+            Database.Where(s => SameDatabase(s.DBName, dbName))
+                .Select(s => GetFamilyDBSection(EElementType.eStructFraming, s.Material, s.Name, s.DBName, GetDatabaseDirectory(ECategoryType.eDB_System))).ToList();
+
+        /// <summary>The databases (in order of first use) that hold the given database families.</summary>
+        public List<REXDBDescription> GetDBList(List<REXFamilyType> families, string path, ECategoryType category) =>
+            (families ?? new List<REXFamilyType>()).OfType<REXFamilyType_DBSection>().Select(f => f.Parameters.DBName)
+                .Where(n => !string.IsNullOrEmpty(n)).Distinct(StringComparer.OrdinalIgnoreCase).Select(n => new REXDBDescription(n)).ToList();
+
+        private static bool SameDatabase(string dbName, string name)
+        {
+            if (string.IsNullOrEmpty(name))
+                return false;
+            if (string.Equals(dbName, name, StringComparison.OrdinalIgnoreCase))
+                return true;
+            string suffix = dbName.Length > name.Length && dbName.StartsWith(name, StringComparison.OrdinalIgnoreCase) ? dbName.Substring(name.Length) : "";
+            return string.Equals(suffix, "Pro", StringComparison.OrdinalIgnoreCase) || string.Equals(suffix, "Jst", StringComparison.OrdinalIgnoreCase);
+        }
 
         public string GetDatabaseDirectory(ECategoryType category) =>
             Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ContentGenerator", "Databases", category.ToString());
@@ -66,6 +103,7 @@ namespace REX.ContentGenerator.Converters
             family.Parameters.Description.DIM2 = found.B;
             family.Parameters.Description.DIM3 = found.Tw;
             family.Parameters.Description.NAME_REVIT = found.NameRevit;
+            family.Description = family.Parameters.Description;
             return family;
         }
 
@@ -77,6 +115,7 @@ namespace REX.ContentGenerator.Converters
             {
                 case ECategoryType.eParametric: family = new REXFamilyType_ParamSection(); break;
                 case ECategoryType.eDB_System: family = new REXFamilyType_DBSection(); break;
+                case ECategoryType.MATERIAL_BASED: family = new REXFamilyType_Material(); break;
                 default: return null;
             }
             family.ElementType = elementType;

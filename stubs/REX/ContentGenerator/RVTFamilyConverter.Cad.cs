@@ -31,9 +31,25 @@ namespace REX.ContentGenerator.Converters
         {
             _document = document;
             ExportChangesToLibrary = exportChangesToLibrary;
+            ContentMapper.SetREXConverter(_converter);
         }
 
+        public RVTFamilyConverter(Autodesk.Revit.UI.ExternalCommandData commandData, bool exportChangesToLibrary)
+            : this(commandData?.Application?.ActiveUIDocument?.Document, exportChangesToLibrary) { }
+
         public bool ExportChangesToLibrary { get; }
+
+        /// <summary>Maps sections of the document to database sections.</summary>
+        public Common.ContentMapper ContentMapper { get; } = new Common.ContentMapper();
+
+        public bool GlobalInitialized { get; private set; }
+
+        /// <summary>Registers the converter's storage schema, so reading and writing families need no schema lookup later.</summary>
+        public void InitGlobal()
+        {
+            DataSchema();
+            GlobalInitialized = true;
+        }
 
         #region stored family data
         private static Schema DataSchema()
@@ -160,6 +176,12 @@ namespace REX.ContentGenerator.Converters
         /// <summary>The family a section type (or instance) or a material stands for; null when it is not one of that category.</summary>
         public REXFamilyType GetFamily(Element element, ECategoryType category)
         {
+            if (category == ECategoryType.Section)
+            {
+                category = GetCertifiedCategoryOfElement(element);
+                if (category == ECategoryType.MATERIAL_BASED)
+                    return null;
+            }
             if (element is Material material)
                 return category == ECategoryType.MATERIAL_BASED ? MaterialFamily(material) : null;
             FamilySymbol symbol = (element as FamilyInstance)?.Symbol ?? element as FamilySymbol;
@@ -210,6 +232,7 @@ namespace REX.ContentGenerator.Converters
                         : ESectionType.eUNKNOWN;
                 }
                 family.Parameters.CalculataMainAxisAndCharacteristics();
+                family.Description = new REXSectionParamDescription { Angle = Num(data, "Angle") };
                 return family;
             }
             return null;
@@ -277,6 +300,7 @@ namespace REX.ContentGenerator.Converters
             {
                 data["SectionType"] = ps.Parameters.SectionType.ToString();
                 data["Tapered"] = ps.Parameters.Tapered.ToString();
+                data["Angle"] = Num((ps.Description as REXSectionParamDescription)?.Angle ?? 0.0);
                 CopyProperties(ps.Parameters.Dimensions, data, "Start.");
                 CopyProperties(ps.Parameters.DimensionsEnd, data, "End.");
                 WriteData(symbol, ECategoryType.eParametric, data);

@@ -5,11 +5,21 @@ using System.Linq;
 
 namespace Autodesk.REX.Framework
 {
+    /// <summary>The host a context runs in; the parts spell the hosts two ways, each spelling an alias of one value.</summary>
     public enum REXInterfaceType
     {
         Standalone,
-        Revit,
-        Robot
+        Revit, REXRevit = Revit,
+        Robot, REXRobot = Robot,
+        Environment,
+        Program,
+        Null,
+    }
+
+    public enum REXUnitsSystemType
+    {
+        Metric,
+        ImperialUSStructural,
     }
 
     /// <summary>Unit quantities; the parts spell some of them several ways, each spelling an alias of one value.</summary>
@@ -59,6 +69,9 @@ namespace Autodesk.REX.Framework
         };
 
         internal REXUnitsEngine() { }
+
+        /// <summary>The unit system the user works in.</summary>
+        public REXUnitsSystemType UnitsSystem { get; set; }
 
         private static double Factor(string unitName, double power, REXInterfaceType interfaceType)
         {

@@ -1,4 +1,5 @@
-// Stand-in for the CAD host's creation objects (Autodesk.Revit.Creation): family instances, boundary conditions, reference planes, category sets.
+// Stand-in for the CAD host's creation objects (Autodesk.Revit.Creation): family instances, groups, boundary conditions, reference planes, plain containers.
+using System.Collections.Generic;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
 
@@ -9,6 +10,18 @@ namespace Autodesk.Revit.Creation
         internal Application() { }
 
         public CategorySet NewCategorySet() => new CategorySet();
+
+        public ElementSet NewElementSet() => new ElementSet();
+
+        public CurveArray NewCurveArray() => new CurveArray();
+
+        public CurveArrArray NewCurveArrArray() => new CurveArrArray();
+
+        public XYZArray NewXYZArray() => new XYZArray();
+
+        public Options NewGeometryOptions() => new Options();
+
+        public IntersectionResultArray NewIntersectionResultArray() => new IntersectionResultArray();
 
         public InstanceBinding NewInstanceBinding(CategorySet categories) => new InstanceBinding(categories);
     }
@@ -21,6 +34,9 @@ namespace Autodesk.Revit.Creation
         {
             _document = document;
         }
+
+        /// <summary>A group of the given elements, of a new group type.</summary>
+        public Group NewGroup(ICollection<ElementId> elementIds) => Group.Create(_document, elementIds);
 
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Level level, StructuralType structuralType) =>
             FamilyInstance.Create(_document, symbol, level, structuralType, location, null);

@@ -31,6 +31,54 @@ namespace Autodesk.Revit.DB
 
         public abstract Curve CreateTransformed(Transform transform);
 
+        /// <summary>The points this curve has in common with another (through both tessellations).</summary>
+        public CurveIntersectResult Intersect(Curve curve, CurveIntersectResultOption resultOption)
+        {
+            var found = new List<CurveOverlapPoint>();
+            IList<XYZ> a = Tessellate(), b = curve.Tessellate();
+            double la = 0;
+            for (int i = 0; i + 1 < a.Count; la += a[i].DistanceTo(a[i + 1]), i++)
+            {
+                double lb = 0;
+                for (int j = 0; j + 1 < b.Count; lb += b[j].DistanceTo(b[j + 1]), j++)
+                {
+                    if (!SegmentIntersection(a[i], a[i + 1], b[j], b[j + 1], out XYZ p))
+                        continue;
+                    if (found.Any(f => f.Point.IsAlmostEqualTo(p, GeometryUtil.OnTolerance)))
+                        continue;
+                    found.Add(new CurveOverlapPoint(p, (la + a[i].DistanceTo(p)) / Length, (lb + b[j].DistanceTo(p)) / curve.Length));
+                }
+            }
+            return new CurveIntersectResult(found);
+        }
+
+        /// <summary>Common point of two segments (closest points of their lines, if both lie on the segments and meet).</summary>
+        internal static bool SegmentIntersection(XYZ p0, XYZ p1, XYZ q0, XYZ q1, out XYZ point)
+        {
+            point = null;
+            XYZ u = p1 - p0, v = q1 - q0, w = p0 - q0;
+            double a = u.DotProduct(u), b = u.DotProduct(v), c = v.DotProduct(v), d = u.DotProduct(w), e = v.DotProduct(w);
+            double den = a * c - b * b;
+            if (den < 1e-18)
+            {
+                // parallel: a shared end point, if any
+                foreach (XYZ x in new[] { p0, p1 })
+                    if (SegmentDistance(q0, q1, x) < GeometryUtil.OnTolerance) { point = x; return true; }
+                foreach (XYZ x in new[] { q0, q1 })
+                    if (SegmentDistance(p0, p1, x) < GeometryUtil.OnTolerance) { point = x; return true; }
+                return false;
+            }
+            double s = (b * e - c * d) / den, t = (a * e - b * d) / den;
+            double ts = GeometryUtil.OnTolerance / Math.Sqrt(a), tt = GeometryUtil.OnTolerance / Math.Sqrt(c);
+            if (s < -ts || s > 1 + ts || t < -tt || t > 1 + tt)
+                return false;
+            XYZ pa = p0 + u * Math.Max(0, Math.Min(1, s)), pb = q0 + v * Math.Max(0, Math.Min(1, t));
+            if (pa.DistanceTo(pb) > GeometryUtil.OnTolerance)
+                return false;
+            point = pa;
+            return true;
+        }
+
         /// <summary>Distance of a point to the curve (through its tessellation).</summary>
         internal double DistanceTo(XYZ point)
         {
@@ -185,6 +233,16 @@ namespace Autodesk.Revit.DB
 
         public Curve get_Item(int index) => _curves[index];
 
+        // the indexed forms the VB part calls: profile(i) and profile.Item(i)
+        public Curve Item(int index) => _curves[index];
+
+        [System.Runtime.CompilerServices.IndexerName("Curve")]
+        public Curve this[int index] => _curves[index];
+
+        public IEnumerator ForwardIterator() => ((IEnumerable)_curves).GetEnumerator();
+
+        public IEnumerator ReverseIterator() => ((IEnumerable)Enumerable.Reverse(_curves).ToList()).GetEnumerator();
+
         public void Clear() => _curves.Clear();
 
         public IEnumerator<Curve> GetEnumerator() => _curves.GetEnumerator();
@@ -321,6 +379,12 @@ namespace Autodesk.Revit.DB
         public XYZ OfPoint(XYZ p) => Origin + OfVector(p);
 
         public XYZ OfVector(XYZ v) => BasisX * v.X + BasisY * v.Y + BasisZ * v.Z;
+
+        /// <summary>This transform after the other one.</summary>
+        public Transform Multiply(Transform right) =>
+            new Transform(OfVector(right.BasisX), OfVector(right.BasisY), OfVector(right.BasisZ), OfPoint(right.Origin));
+
+        public static Transform operator *(Transform left, Transform right) => left.Multiply(right);
 
         /// <summary>Inverse of an orthonormal transform.</summary>
         public Transform Inverse

@@ -17,7 +17,7 @@ namespace Autodesk.Revit.DB
             Application = application;
             Create = new Creation.Document(this);
             Settings = new Settings(this);
-            ParameterBindings = new BindingMap();
+            ParameterBindings = new BindingMap(this);
         }
 
         public Application Application { get; }
@@ -27,6 +27,9 @@ namespace Autodesk.Revit.DB
         public Settings Settings { get; }
 
         public BindingMap ParameterBindings { get; }
+
+        /// <summary>The finished results packages (kept outside transactions, saved with the model file).</summary>
+        internal List<XElement> ResultsPackages { get; } = new List<XElement>();
 
         public DisplayUnit DisplayUnitSystem { get; internal set; } = DisplayUnit.METRIC;
 
@@ -100,6 +103,78 @@ namespace Autodesk.Revit.DB
             Hub.EnsureForAllMembers(this);
         }
 
+        /// <summary>Joins touching elements' geometry; the stand-in's elements carry no solids to join, so this regenerates.</summary>
+        public void AutoJoinElements() => Regenerate();
+
+        /// <summary>Writes views as drawings (format: DrawingExport in Export.cs).</summary>
+        public bool Export(string folder, string name, ICollection<ElementId> views, DWGExportOptions options) =>
+            DrawingExport.Export(this, folder, name, views, options);
+
+        #region families
+        /// <summary>
+        /// Loads the family of a family file: a model file (format: ModelFile.cs) holding one Family and its FamilySymbols.
+        /// False when a family of that name is in the document already.
+        /// </summary>
+        public bool LoadFamily(string filename) => LoadFamily(filename, out Family _);
+
+        public bool LoadFamily(string filename, out Family family)
+        {
+            XElement file = ReadFamilyFile(filename, out XElement familyX);
+            family = Elements.OfType<Family>().FirstOrDefault(f => f.Name == (string)familyX.Attribute("name"));
+            if (family != null)
+                return false;
+            family = CopyFamily(familyX);
+            foreach (XElement s in SymbolsOf(file, familyX))
+                CopySymbol(s, family);
+            return true;
+        }
+
+        /// <summary>Loads one type of the family of a family file (and the family when it is missing); the name is matched exactly, else ignoring case.</summary>
+        public bool LoadFamilySymbol(string filename, string name, out FamilySymbol symbol)
+        {
+            symbol = null;
+            XElement file = ReadFamilyFile(filename, out XElement familyX);
+            List<XElement> symbols = SymbolsOf(file, familyX).ToList();
+            XElement symbolX = symbols.FirstOrDefault(s => (string)s.Attribute("name") == name)
+                ?? symbols.FirstOrDefault(s => string.Equals((string)s.Attribute("name"), name, StringComparison.OrdinalIgnoreCase));
+            if (symbolX == null)
+                return false;
+            Family family = Elements.OfType<Family>().FirstOrDefault(f => f.Name == (string)familyX.Attribute("name")) ?? CopyFamily(familyX);
+            symbol = Elements.OfType<FamilySymbol>().FirstOrDefault(s => s.FamilyId == family.Id && s.Name == (string)symbolX.Attribute("name"))
+                ?? CopySymbol(symbolX, family);
+            return true;
+        }
+
+        private static XElement ReadFamilyFile(string filename, out XElement familyX)
+        {
+            if (!System.IO.File.Exists(filename))
+                throw new Exceptions.ArgumentException("The family file " + filename + " does not exist.");
+            XElement root = XDocument.Load(filename).Root;
+            familyX = root?.Elements("Element").FirstOrDefault(e => (string)e.Attribute("class") == nameof(Family))
+                ?? throw new Exceptions.InvalidOperationException("The file " + filename + " holds no family.");
+            return root;
+        }
+
+        private static IEnumerable<XElement> SymbolsOf(XElement file, XElement familyX) =>
+            file.Elements("Element").Where(e => (string)e.Attribute("class") == nameof(FamilySymbol) && (string)e.Attribute("family") == (string)familyX.Attribute("id"));
+
+        private Family CopyFamily(XElement familyX)
+        {
+            var family = AddElement(new Family());
+            family.FromXml(familyX);
+            return family;
+        }
+
+        private FamilySymbol CopySymbol(XElement symbolX, Family family)
+        {
+            var symbol = AddElement(new FamilySymbol());
+            var x = new XElement(symbolX);
+            x.SetAttributeValue("family", family.Id.Value);
+            symbol.FromXml(x);
+            return symbol;
+        }
+        #endregion
+
         internal void CheckModifiable()
         {
             if (!Loading && ActiveTransaction == null)
@@ -132,18 +207,21 @@ namespace Autodesk.Revit.DB
             public long NextId;
             public List<KeyValuePair<Element, XElement>> States;
             public Dictionary<BuiltInCategory, ElementId> CategoryMaterials;
+            public List<BindingMap.Entry> Bindings;
         }
 
         internal Snapshot TakeSnapshot() => new Snapshot
         {
             NextId = _nextId,
             States = _elements.Values.Select(e => new KeyValuePair<Element, XElement>(e, e.ToXml())).ToList(),
-            CategoryMaterials = Settings.Categories.ToDictionary(c => c.BuiltInCategory, c => c.MaterialId)
+            CategoryMaterials = Settings.Categories.ToDictionary(c => c.BuiltInCategory, c => c.MaterialId),
+            Bindings = ParameterBindings.Entries.ToList()
         };
 
         /// <summary>Puts the document back as it was: created elements become invalid, deleted ones come back with their state.</summary>
         internal void Restore(Snapshot snapshot)
         {
+            ParameterBindings.Restore(snapshot.Bindings);
             var kept = new HashSet<Element>(snapshot.States.Select(s => s.Key));
             foreach (Element e in _elements.Values.Where(e => !kept.Contains(e)))
                 e.IsValidObject = false;

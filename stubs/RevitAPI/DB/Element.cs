@@ -53,25 +53,71 @@ namespace Autodesk.Revit.DB
             }
         }
 
-        public ParameterSet Parameters => new ParameterSet(_builtIn.Values.Concat(_named));
+        public ParameterSet Parameters
+        {
+            get
+            {
+                AddBoundParameters();
+                return new ParameterSet(_builtIn.Values.Concat(_named));
+            }
+        }
 
         public Parameter get_Parameter(BuiltInParameter parameterId)
         {
-            _builtIn.TryGetValue(parameterId, out Parameter p);
+            if (!_builtIn.TryGetValue(parameterId, out Parameter p))
+                p = BuiltInAlias(parameterId);
             return p;
         }
 
+        /// <summary>The shared parameter of the given GUID.</summary>
+        public Parameter get_Parameter(Guid guid)
+        {
+            AddBoundParameters();
+            return guid == Guid.Empty ? null : _named.FirstOrDefault(p => (p.Definition as ExternalDefinition)?.GUID == guid);
+        }
+
+        public Parameter get_Parameter(Definition definition) =>
+            definition is InternalDefinition i ? get_Parameter(i.BuiltInParameter)
+            : definition is ExternalDefinition e && e.GUID != Guid.Empty ? get_Parameter(e.GUID) : LookupParameter(definition?.Name);
+
+        // the indexed-property forms the VB parts call
+        public Parameter Parameter(BuiltInParameter parameterId) => get_Parameter(parameterId);
+
+        public Parameter Parameter(Guid guid) => get_Parameter(guid);
+
+        public Parameter Parameter(Definition definition) => get_Parameter(definition);
+
         public Parameter LookupParameter(string name) => Parameters.FirstOrDefault(p => p.Definition.Name == name);
+
+        /// <summary>A built-in parameter an element class keeps under another parameter (see PropertySetElement).</summary>
+        internal virtual Parameter BuiltInAlias(BuiltInParameter parameterId) => null;
+
+        /// <summary>Gives the element the shared parameters its document binds to its category.</summary>
+        private void AddBoundParameters()
+        {
+            if (Document == null)
+                return;
+            foreach (BindingMap.Entry b in Document.ParameterBindings.For(Category))
+                if (!_named.Any(p => (p.Definition as ExternalDefinition)?.GUID == b.Definition.GUID))
+                    _named.Add(new Parameter(this, b.Definition, Definition.StorageOf(b.Definition.GetDataType()), null, false));
+        }
 
         public virtual ElementId GetTypeId() => ElementId.InvalidElementId;
 
         public virtual Location Location => null;
+
+        /// <summary>The level the element is placed on (invalid when it has none).</summary>
+        public virtual ElementId LevelId => ElementId.InvalidElementId;
 
         internal ElementId DesignOptionId { get; set; } = ElementId.InvalidElementId;
 
         public DesignOption DesignOption => Document?.GetElement(DesignOptionId) as DesignOption;
 
         public virtual GeometryElement get_Geometry(Options options) => new GeometryElement();
+
+        public GeometryElement Geometry(Options options) => get_Geometry(options);
+
+        public virtual BoundingBoxXYZ get_BoundingBox(View view) => get_Geometry(new Options()).GetBoundingBox();
 
         #region extensible storage
         public Entity GetEntity(Schema schema)
@@ -164,6 +210,7 @@ namespace Autodesk.Revit.DB
                 x.Add(new XElement("P", new XAttribute("n", p.BuiltIn.ToString()), p.HasValue ? new XAttribute("v", p.ValueToText()) : null));
             foreach (Parameter p in _named)
                 x.Add(new XElement("P", new XAttribute("name", p.Definition.Name), new XAttribute("type", p.StorageType.ToString()),
+                    p.Definition is ExternalDefinition e && e.GUID != Guid.Empty ? new object[] { new XAttribute("guid", e.GUID), new XAttribute("dataType", e.GetDataType().TypeId) } : null,
                     p.HasValue ? new XAttribute("v", p.ValueToText()) : null));
             foreach (Entity e in _entities.Values)
                 x.Add(e.ToXml());
@@ -177,6 +224,8 @@ namespace Autodesk.Revit.DB
             _pinned = (bool?)x.Attribute("pinned") ?? false;
             DesignOptionId = new ElementId((long?)x.Attribute("designOption") ?? -1L);
             _entities.Clear();
+            _named.RemoveAll(n => (n.Definition as ExternalDefinition)?.GUID != Guid.Empty);
+            ReadXmlFirst(x);
             foreach (XElement p in x.Elements("P"))
             {
                 string bipName = (string)p.Attribute("n");
@@ -184,6 +233,17 @@ namespace Autodesk.Revit.DB
                 {
                     if (Enum.TryParse(bipName, out BuiltInParameter bip) && _builtIn.TryGetValue(bip, out Parameter param))
                         param.ValueFromText((string)p.Attribute("v"));
+                }
+                else if (p.Attribute("guid") != null)
+                {
+                    var guid = Guid.Parse((string)p.Attribute("guid"));
+                    Parameter shared = _named.FirstOrDefault(n => (n.Definition as ExternalDefinition)?.GUID == guid);
+                    if (shared == null)
+                    {
+                        var definition = new ExternalDefinition((string)p.Attribute("name"), new ForgeTypeId((string)p.Attribute("dataType")), guid, null);
+                        _named.Add(shared = new Parameter(this, definition, Definition.StorageOf(definition.GetDataType()), null, false));
+                    }
+                    shared.ValueFromText((string)p.Attribute("v"));
                 }
                 else
                 {
@@ -200,6 +260,11 @@ namespace Autodesk.Revit.DB
         }
 
         internal virtual void WriteXml(XElement x)
+        {
+        }
+
+        /// <summary>State read before the parameters (state that decides which parameters the element has).</summary>
+        internal virtual void ReadXmlFirst(XElement x)
         {
         }
 
@@ -235,7 +300,33 @@ namespace Autodesk.Revit.DB
                 case BuiltInParameter.LOAD_CASE_ID: return "Load Case";
                 case BuiltInParameter.LOAD_CASE_NAME: return "Name";
                 case BuiltInParameter.LOAD_CASE_NATURE: return "Nature";
+                case BuiltInParameter.ALL_MODEL_MARK: return "Mark";
+                case BuiltInParameter.FAMILY_BASE_LEVEL_PARAM: return "Base Level";
+                case BuiltInParameter.FAMILY_TOP_LEVEL_PARAM: return "Top Level";
+                case BuiltInParameter.FAMILY_BASE_LEVEL_OFFSET_PARAM: return "Base Offset";
+                case BuiltInParameter.FAMILY_TOP_LEVEL_OFFSET_PARAM: return "Top Offset";
+                case BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM: return "Reference Level";
+                case BuiltInParameter.INSTANCE_STRUCT_USAGE_PARAM: return "Structural Usage";
+                case BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE: return "Cross-Section Rotation";
+                case BuiltInParameter.BEAM_START_LEVEL_OFFSET: return "Start Level Offset";
+                case BuiltInParameter.BEAM_END_LEVEL_OFFSET: return "End Level Offset";
+                case BuiltInParameter.COLUMN_ANALYTICAL_TOP_PROJECTION: return "Top Vertical Projection";
+                case BuiltInParameter.COLUMN_ANALYTICAL_BOTTOM_PROJECTION: return "Bottom Vertical Projection";
+                case BuiltInParameter.WALL_ANALYTICAL_VERTICAL_PROJECTION: return "Vertical Projection";
+                case BuiltInParameter.WALL_KEY_REF_PARAM: return "Location Line";
+                case BuiltInParameter.FLOOR_HEIGHTABOVELEVEL_PARAM: return "Height Offset From Level";
+                case BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE: return "Start Release";
+                case BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE: return "End Release";
+                case BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE: return "Bottom Release";
+                case BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE: return "Top Release";
                 default:
+                    // member release components: "Start Fx" ... "Bottom Mz"
+                    int r = (int)bip;
+                    string[] ends = { "Start", "End" }, columnEnds = { "Top", "Bottom" }, comps = { "Fx", "Fy", "Fz", "Mx", "My", "Mz" };
+                    if (r <= -1001517 && r >= -1001528)
+                        return ends[(-1001517 - r) / 6] + " " + comps[(-1001517 - r) % 6];
+                    if (r <= -1001538 && r >= -1001549)
+                        return columnEnds[(-1001538 - r) / 6] + " " + comps[(-1001538 - r) % 6];
                     string name = bip.ToString().ToLowerInvariant().Replace('_', ' ');
                     return CultureInfo.InvariantCulture.TextInfo.ToTitleCase(name);
             }
@@ -285,7 +376,7 @@ namespace Autodesk.Revit.DB
 
         public Category this[BuiltInCategory category] => Find(category) ?? throw new Exceptions.ArgumentException("No category " + category);
 
-        public int Size => Enum.GetValues(typeof(BuiltInCategory)).Length - 1;
+        public int Size => this.Count();
 
         internal Category Find(BuiltInCategory category)
         {
@@ -319,7 +410,16 @@ namespace Autodesk.Revit.DB
                 case BuiltInCategory.OST_PointLoads: return "Point Loads";
                 case BuiltInCategory.OST_LineLoads: return "Line Loads";
                 case BuiltInCategory.OST_AreaLoads: return "Area Loads";
-                case BuiltInCategory.OST_LoadCases: return "Load Cases";
+                case BuiltInCategory.OST_LoadCases: return "Structural Load Cases";
+                case BuiltInCategory.OST_Loads: return "Structural Loads";
+                case BuiltInCategory.OST_CurtainWallMullions: return "Curtain Wall Mullions";
+                case BuiltInCategory.OST_CurtainWallPanels: return "Curtain Panels";
+                case BuiltInCategory.OST_CurtainGridsWall: return "Curtain Wall Grids";
+                case BuiltInCategory.OST_IOSModelGroups: return "Model Groups";
+                case BuiltInCategory.OST_ShaftOpening: return "Openings";
+                case BuiltInCategory.OST_StructuralFramingSystem: return "Structural Beam Systems";
+                case BuiltInCategory.OST_StructuralTruss: return "Structural Trusses";
+                case BuiltInCategory.OST_StructConnections: return "Structural Connections";
                 case BuiltInCategory.OST_LoadCasesDead: return "Dead Loads";
                 case BuiltInCategory.OST_LoadCasesLive: return "Live Loads";
                 case BuiltInCategory.OST_LoadCasesRoofLive: return "Roof Live Loads";
@@ -332,21 +432,44 @@ namespace Autodesk.Revit.DB
             }
         }
 
-        public IEnumerator<Category> GetEnumerator() => _items.Values.ToList().GetEnumerator();
+        /// <summary>Every category the stand-in knows.</summary>
+        public IEnumerator<Category> GetEnumerator() =>
+            Enum.GetValues(typeof(BuiltInCategory)).Cast<BuiltInCategory>().Distinct().Select(Find).Where(c => c != null).ToList().GetEnumerator();
 
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    public class CategorySet
+    public class CategorySet : IEnumerable<Category>
     {
         internal List<Category> Items { get; } = new List<Category>();
 
+        public int Size => Items.Count;
+
+        public bool IsEmpty => Items.Count == 0;
+
         public bool Insert(Category category)
         {
-            if (Items.Contains(category)) return false;
+            if (category == null || Contains(category)) return false;
             Items.Add(category);
             return true;
         }
+
+        public bool Contains(Category category) => category != null && Items.Any(c => c.Id == category.Id);
+
+        public int Erase(Category category) => Items.RemoveAll(c => c.Id == category?.Id);
+
+        public void Clear() => Items.Clear();
+
+        internal CategorySet Copy()
+        {
+            var copy = new CategorySet();
+            copy.Items.AddRange(Items);
+            return copy;
+        }
+
+        public IEnumerator<Category> GetEnumerator() => Items.ToList().GetEnumerator();
+
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class Settings

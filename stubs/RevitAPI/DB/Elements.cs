@@ -7,28 +7,117 @@ using Autodesk.Revit.DB.Structure;
 
 namespace Autodesk.Revit.DB
 {
+    /// <summary>Where an element sits; changing it moves the element.</summary>
     public class Location
     {
+        internal Location(Element owner)
+        {
+            Owner = owner;
+        }
+
+        internal Element Owner { get; }
+
+        public virtual bool Move(XYZ translation) => false;
+
+        public virtual bool Rotate(Line axis, double angle) => false;
+
+        /// <summary>The rotation by an angle about a (vertical or any) axis through a point.</summary>
+        internal static Transform RotationAbout(Line axis, double angle)
+        {
+            XYZ u = axis.Direction, o = axis.Origin;
+            double c = Math.Cos(angle), s = Math.Sin(angle);
+            XYZ R(XYZ v) => v * c + u.CrossProduct(v) * s + u * (u.DotProduct(v) * (1 - c));
+            var t = new Transform(R(XYZ.BasisX), R(XYZ.BasisY), R(XYZ.BasisZ), XYZ.Zero);
+            t.Origin = o - t.OfVector(o);
+            return t;
+        }
     }
 
     public class LocationPoint : Location
     {
-        internal LocationPoint(XYZ point)
+        private readonly Func<XYZ> _get;
+        private readonly Action<XYZ> _set;
+
+        internal LocationPoint(Element owner, Func<XYZ> get, Action<XYZ> set) : base(owner)
         {
-            Point = point;
+            _get = get;
+            _set = set;
         }
 
-        public XYZ Point { get; }
+        internal LocationPoint(XYZ point) : this(null, () => point, null) { }
+
+        public XYZ Point
+        {
+            get => _get();
+            set
+            {
+                if (_set == null)
+                    throw new Exceptions.InvalidOperationException("The location cannot be changed.");
+                Owner?.CheckModifiable();
+                _set(value);
+            }
+        }
+
+        /// <summary>Rotation of the element about its own point, in the XY plane (radians).</summary>
+        public double Rotation => (Owner as FamilyInstance)?.Rotation ?? 0.0;
+
+        public override bool Move(XYZ translation)
+        {
+            if (_set == null) return false;
+            Point = Point + translation;
+            return true;
+        }
+
+        public override bool Rotate(Line axis, double angle)
+        {
+            if (_set == null) return false;
+            Point = RotationAbout(axis, angle).OfPoint(Point);
+            if (Owner is FamilyInstance fi)
+                fi.Rotation += angle;
+            return true;
+        }
     }
 
     public class LocationCurve : Location
     {
-        internal LocationCurve(Curve curve)
+        private readonly Func<Curve> _get;
+        private readonly Action<Curve> _set;
+
+        internal LocationCurve(Element owner, Func<Curve> get, Action<Curve> set) : base(owner)
         {
-            Curve = curve;
+            _get = get;
+            _set = set;
         }
 
-        public Curve Curve { get; }
+        internal LocationCurve(Curve curve) : this(null, () => curve, null) { }
+
+        public Curve Curve
+        {
+            get => _get();
+            set
+            {
+                if (_set == null)
+                    throw new Exceptions.InvalidOperationException("The location cannot be changed.");
+                if (value == null)
+                    throw new Exceptions.ArgumentException("The curve is null.");
+                Owner?.CheckModifiable();
+                _set(value);
+            }
+        }
+
+        public override bool Move(XYZ translation)
+        {
+            if (_set == null) return false;
+            Curve = GeometryUtil.Translated(Curve, translation);
+            return true;
+        }
+
+        public override bool Rotate(Line axis, double angle)
+        {
+            if (_set == null) return false;
+            Curve = Curve.CreateTransformed(RotationAbout(axis, angle));
+            return true;
+        }
     }
 
     public class ProjectInfo : Element
@@ -103,6 +192,9 @@ namespace Autodesk.Revit.DB
 
     public class Grid : Element
     {
+        private double? _bottom;
+        private double? _top;
+
         internal Grid() { }
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Grids;
@@ -111,13 +203,59 @@ namespace Autodesk.Revit.DB
 
         public bool IsCurved => Curve is Arc;
 
-        public static Grid Create(Document document, Line line) => document.AddElement(new Grid { Curve = line });
+        /// <summary>Grid names are unique in a document.</summary>
+        public override string Name
+        {
+            get => base.Name;
+            set
+            {
+                if (Document.Elements.OfType<Grid>().Any(g => g != this && g.Name == value))
+                    throw new Exceptions.ArgumentException("The grid name " + value + " is already in use.");
+                base.Name = value;
+            }
+        }
 
-        public static Grid Create(Document document, Arc arc) => document.AddElement(new Grid { Curve = arc });
+        public static Grid Create(Document document, Line line) => Create(document, (Curve)line);
 
-        internal override void WriteXml(XElement x) => x.Add(Curve.ToXml());
+        public static Grid Create(Document document, Arc arc) => Create(document, (Curve)arc);
 
-        internal override void ReadXml(XElement x) => Curve = Curve.FromXml(x.Elements().First(Curve.IsCurve));
+        private static Grid Create(Document document, Curve curve)
+        {
+            var grid = document.AddElement(new Grid { Curve = curve });
+            int n = document.Elements.OfType<Grid>().Count();
+            while (document.Elements.OfType<Grid>().Any(g => g.Name == n.ToString()))
+                n++;
+            grid.SetNameRaw(n.ToString());
+            return grid;
+        }
+
+        /// <summary>Heights the grid spans: its own extent if set, else from the lowest to the highest level (or the curve's height).</summary>
+        internal double Bottom => _bottom ?? Document.Elements.OfType<Level>().Select(l => (double?)l.Elevation).Min() ?? Curve.GetEndPoint(0).Z;
+
+        internal double Top => _top ?? Document.Elements.OfType<Level>().Select(l => (double?)l.Elevation).Max() ?? Curve.GetEndPoint(0).Z;
+
+        /// <summary>The box of the grid's curve over the heights it spans.</summary>
+        public override BoundingBoxXYZ get_BoundingBox(View view)
+        {
+            IList<XYZ> pts = Curve.Tessellate();
+            return BoundingBoxXYZ.Of(pts.Select(p => new XYZ(p.X, p.Y, Bottom)).Concat(pts.Select(p => new XYZ(p.X, p.Y, Top))));
+        }
+
+        internal override void WriteXml(XElement x)
+        {
+            x.Add(Curve.ToXml());
+            if (_bottom.HasValue)
+                x.Add(new XAttribute("bottom", Num(_bottom.Value)));
+            if (_top.HasValue)
+                x.Add(new XAttribute("top", Num(_top.Value)));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            Curve = Curve.FromXml(x.Elements().First(Curve.IsCurve));
+            _bottom = x.Attribute("bottom") == null ? (double?)null : DblAttr(x, "bottom");
+            _top = x.Attribute("top") == null ? (double?)null : DblAttr(x, "top");
+        }
     }
 
     public class Instance : Element
@@ -140,7 +278,72 @@ namespace Autodesk.Revit.DB
             AddParameter(BuiltInParameter.FAMILY_BASE_LEVEL_OFFSET_PARAM, StorageType.Double, 0.0);
             AddParameter(BuiltInParameter.FAMILY_TOP_LEVEL_OFFSET_PARAM, StorageType.Double, 0.0);
             AddParameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM, StorageType.ElementId, ElementId.InvalidElementId, false, SpecTypeId.Reference.Material);
+            AddParameter(BuiltInParameter.ALL_MODEL_MARK, StorageType.String, "");
+            AddParameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM, StorageType.ElementId, ElementId.InvalidElementId);
+            AddParameter(BuiltInParameter.INSTANCE_STRUCT_USAGE_PARAM, StorageType.Integer, (int)StructuralInstanceUsage.Automatic);
+            AddParameter(BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE, StorageType.Double, 0.0, false, SpecTypeId.Angle);
         }
+
+        private StructuralType _structuralType = StructuralType.NonStructural;
+
+        /// <summary>The parameters of a structural kind: releases at the member ends, level offsets of beams, projections of columns.</summary>
+        private void AddStructuralParameters()
+        {
+            if (_structuralType == StructuralType.Column)
+            {
+                AddParameter(BuiltInParameter.COLUMN_ANALYTICAL_TOP_PROJECTION, StorageType.ElementId, new ElementId(-1L));
+                AddParameter(BuiltInParameter.COLUMN_ANALYTICAL_BOTTOM_PROJECTION, StorageType.ElementId, new ElementId(-1L));
+                AddReleaseParameters(BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, -1001544);
+                AddReleaseParameters(BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, -1001538);
+            }
+            else if (_structuralType == StructuralType.Beam || _structuralType == StructuralType.Brace)
+            {
+                AddParameter(BuiltInParameter.BEAM_START_LEVEL_OFFSET, StorageType.Double, 0.0);
+                AddParameter(BuiltInParameter.BEAM_END_LEVEL_OFFSET, StorageType.Double, 0.0);
+                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, -1001517);
+                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, -1001523);
+            }
+        }
+
+        /// <summary>A release type (0 fixed, 1 pinned, 2 bending moment, 3 user defined) and its six components (1 released).</summary>
+        private void AddReleaseParameters(BuiltInParameter type, int firstComponent)
+        {
+            if (get_Parameter(type) != null)
+                return;
+            AddParameter(type, StorageType.Integer, 0);
+            for (int i = 0; i < 6; i++)
+                AddParameter((BuiltInParameter)(firstComponent - i), StorageType.Integer, 0);
+        }
+
+        /// <summary>Components follow a release type other than user defined.</summary>
+        internal override bool OnParameterChanged(Parameter parameter)
+        {
+            int[][] presets = { new[] { 0, 0, 0, 0, 0, 0 }, new[] { 0, 0, 0, 1, 1, 1 }, new[] { 0, 0, 0, 0, 1, 1 } };
+            var types = new[] { (BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, -1001517), (BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, -1001523),
+                (BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, -1001544), (BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, -1001538) };
+            foreach (var (type, first) in types)
+            {
+                if (parameter.BuiltIn == type)
+                {
+                    int value = parameter.AsInteger();
+                    if (value < 0 || value > 3)
+                        return false;
+                    if (value < 3)
+                        for (int i = 0; i < 6; i++)
+                            SetRaw((BuiltInParameter)(first - i), presets[value][i]);
+                }
+                else if ((int)parameter.BuiltIn <= first && (int)parameter.BuiltIn > first - 6)
+                {
+                    int[] comps = Enumerable.Range(0, 6).Select(i => GetInt((BuiltInParameter)(first - i))).ToArray();
+                    int preset = Array.FindIndex(presets, p => p.SequenceEqual(comps));
+                    SetRaw(type, preset < 0 ? 3 : preset);
+                }
+            }
+            return true;
+        }
+
+        internal override void ReadXmlFirst(XElement x) =>
+            StructuralType = (StructuralType)Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType") ?? "NonStructural");
 
         internal ElementId SymbolId { get; set; } = ElementId.InvalidElementId;
 
@@ -160,18 +363,66 @@ namespace Autodesk.Revit.DB
 
         public override Category Category => Symbol?.Category;
 
-        public StructuralType StructuralType { get; internal set; } = StructuralType.NonStructural;
+        public StructuralType StructuralType
+        {
+            get => _structuralType;
+            internal set
+            {
+                _structuralType = value;
+                AddStructuralParameters();
+            }
+        }
 
-        public StructuralInstanceUsage StructuralUsage { get; set; } = StructuralInstanceUsage.Automatic;
+        public StructuralInstanceUsage StructuralUsage
+        {
+            get => (StructuralInstanceUsage)GetInt(BuiltInParameter.INSTANCE_STRUCT_USAGE_PARAM);
+            set
+            {
+                CheckModifiable();
+                SetRaw(BuiltInParameter.INSTANCE_STRUCT_USAGE_PARAM, (int)value);
+            }
+        }
 
-        public ElementId LevelId => GetId(BuiltInParameter.FAMILY_BASE_LEVEL_PARAM);
+        public override ElementId LevelId
+        {
+            get
+            {
+                ElementId id = GetId(BuiltInParameter.FAMILY_BASE_LEVEL_PARAM);
+                return id != ElementId.InvalidElementId ? id : GetId(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM);
+            }
+        }
 
-        public override Location Location => _curve != null ? (Location)new LocationCurve(_curve) : new LocationPoint(_point ?? XYZ.Zero);
+        /// <summary>Whether the instance was mirrored (its type drawn reflected).</summary>
+        public bool Mirrored { get; internal set; }
+
+        /// <summary>The instance this one is a part of (nested families), or null.</summary>
+        public Element SuperComponent => Document.GetElement(SuperComponentId) as FamilyInstance;
+
+        internal ElementId SuperComponentId { get; set; } = ElementId.InvalidElementId;
+
+        /// <summary>The material kind of the instance's family.</summary>
+        public StructuralMaterialType StructuralMaterialType => Symbol?.Family?.StructuralMaterialType ?? StructuralMaterialType.Undefined;
+
+        /// <summary>A column placed along a curve that is not vertical.</summary>
+        public bool IsSlantedColumn => StructuralType == StructuralType.Column && _curve != null &&
+            Math.Abs((_curve.GetEndPoint(1) - _curve.GetEndPoint(0)).Normalize().Z) < 1 - 1e-9;
+
+        /// <summary>The direction the instance faces: the local y of its placement.</summary>
+        public XYZ FacingOrientation => GetTransform().BasisY;
+
+        public XYZ HandOrientation => GetTransform().BasisX;
+
+        public override Location Location => _curve != null
+            ? (Location)new LocationCurve(this, () => _curve, c => _curve = c)
+            : new LocationPoint(this, () => _point ?? XYZ.Zero, p => _point = p);
+
+        /// <summary>Rotation of a point-placed instance about the vertical (radians).</summary>
+        internal double Rotation { get; set; }
 
         public override Transform GetTransform()
         {
             if (_curve == null)
-                return Transform.CreateTranslation(_point ?? XYZ.Zero);
+                return new Transform(new XYZ(Math.Cos(Rotation), Math.Sin(Rotation), 0), new XYZ(-Math.Sin(Rotation), Math.Cos(Rotation), 0), XYZ.BasisZ, _point ?? XYZ.Zero);
             XYZ x = (_curve.GetEndPoint(1) - _curve.GetEndPoint(0)).Normalize();
             XYZ y = (Math.Abs(x.Z) > 0.999 ? XYZ.BasisY : XYZ.BasisZ).CrossProduct(x).Normalize();
             return new Transform(x, y, x.CrossProduct(y), _curve.GetEndPoint(0));
@@ -179,7 +430,8 @@ namespace Autodesk.Revit.DB
 
         public GeometryElement GetOriginalGeometry(Options options) => new GeometryElement();
 
-        public ICollection<ElementId> GetSubComponentIds() => new List<ElementId>();
+        public ICollection<ElementId> GetSubComponentIds() =>
+            Document.Elements.OfType<FamilyInstance>().Where(f => f.SuperComponentId == Id).Select(f => f.Id).ToList();
 
         internal static FamilyInstance Create(Document document, FamilySymbol symbol, Level level, StructuralType structuralType, XYZ point, Curve curve)
         {
@@ -203,17 +455,27 @@ namespace Autodesk.Revit.DB
                 x.Add(_curve.ToXml());
             else if (_point != null)
                 x.Add(new XAttribute("point", _point.ToText()));
+            if (Rotation != 0)
+                x.Add(new XAttribute("rotation", Num(Rotation)));
+            if (Mirrored)
+                x.Add(new XAttribute("mirrored", "true"));
+            if (SuperComponentId != ElementId.InvalidElementId)
+                x.Add(new XAttribute("superComponent", SuperComponentId.Value));
         }
 
         internal override void ReadXml(XElement x)
         {
             SymbolId = IdAttr(x, "symbol");
             StructuralType = (StructuralType)Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType") ?? "NonStructural");
-            StructuralUsage = (StructuralInstanceUsage)Enum.Parse(typeof(StructuralInstanceUsage), (string)x.Attribute("usage") ?? "Automatic");
+            if (x.Attribute("usage") != null)
+                SetRaw(BuiltInParameter.INSTANCE_STRUCT_USAGE_PARAM, (int)Enum.Parse(typeof(StructuralInstanceUsage), (string)x.Attribute("usage")));
             XElement c = x.Elements().FirstOrDefault(Curve.IsCurve);
             _curve = c == null ? null : Curve.FromXml(c);
             string p = (string)x.Attribute("point");
             _point = p == null ? null : XYZ.Parse(p);
+            Rotation = DblAttr(x, "rotation");
+            Mirrored = (bool?)x.Attribute("mirrored") ?? false;
+            SuperComponentId = IdAttr(x, "superComponent");
         }
     }
 
@@ -232,6 +494,17 @@ namespace Autodesk.Revit.DB
         internal override void ReadXml(XElement x) => TypeId = IdAttr(x, "type");
     }
 
+    /// <summary>Which line of a wall its location curve is (WALL_KEY_REF_PARAM).</summary>
+    public enum WallLocationLine
+    {
+        WallCenterline = 0,
+        CoreCenterline = 1,
+        FinishFaceExterior = 2,
+        FinishFaceInterior = 3,
+        CoreExterior = 4,
+        CoreInterior = 5
+    }
+
     public class Wall : HostObject
     {
         private Curve _locationCurve;
@@ -242,6 +515,8 @@ namespace Autodesk.Revit.DB
             AddParameter(BuiltInParameter.WALL_HEIGHT_TYPE, StorageType.ElementId, ElementId.InvalidElementId);
             AddParameter(BuiltInParameter.WALL_BASE_OFFSET, StorageType.Double, 0.0);
             AddParameter(BuiltInParameter.WALL_TOP_OFFSET, StorageType.Double, 0.0);
+            AddParameter(BuiltInParameter.WALL_KEY_REF_PARAM, StorageType.Integer, (int)WallLocationLine.WallCenterline);
+            AddParameter(BuiltInParameter.ALL_MODEL_MARK, StorageType.String, "");
         }
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Walls;
@@ -256,7 +531,15 @@ namespace Autodesk.Revit.DB
             }
         }
 
-        public override Location Location => _locationCurve == null ? null : new LocationCurve(_locationCurve);
+        public override Location Location => _locationCurve == null ? null : new LocationCurve(this, () => _locationCurve, c => _locationCurve = c);
+
+        public override ElementId LevelId => GetId(BuiltInParameter.WALL_BASE_CONSTRAINT);
+
+        /// <summary>The grid of a curtain wall; null for other walls.</summary>
+        public CurtainGrid CurtainGrid => WallType?.Kind == WallKind.Curtain ? new CurtainGrid(this) : null;
+
+        /// <summary>Thickness: the sum of the type's layers.</summary>
+        public double Width => WallType?.GetCompoundStructure()?.GetWidth() ?? 0.0;
 
         /// <summary>A wall from its profile: the location line is the lowest edge of the profile.</summary>
         public static Wall Create(Document document, IList<Curve> profile, ElementId wallTypeId, ElementId levelId, bool structural)
@@ -284,15 +567,40 @@ namespace Autodesk.Revit.DB
         }
     }
 
-    public class Floor : HostObject
+    public class CeilingAndFloor : HostObject
+    {
+        internal CeilingAndFloor() { }
+    }
+
+    public class Floor : CeilingAndFloor
     {
         private List<CurveLoop> _loops = new List<CurveLoop>();
 
-        internal Floor() { }
+        internal Floor()
+        {
+            // which face of the floor its level refers to: 0 top, 1 structural, 2 bottom (the VB part reads it as a code)
+            AddParameter(BuiltInParameter.FLOOR_HEIGHTABOVELEVEL_PARAM, StorageType.Integer, 0);
+            AddParameter(BuiltInParameter.ALL_MODEL_MARK, StorageType.String, "");
+        }
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Floors;
 
-        internal ElementId LevelId { get; set; } = ElementId.InvalidElementId;
+        internal ElementId FloorLevelId { get; set; } = ElementId.InvalidElementId;
+
+        public override ElementId LevelId => FloorLevelId;
+
+        /// <summary>Direction of the span of a one-way floor, in the XY plane (radians).</summary>
+        public double SpanDirectionAngle
+        {
+            get => _spanDirectionAngle;
+            set
+            {
+                CheckModifiable();
+                _spanDirectionAngle = value;
+            }
+        }
+
+        private double _spanDirectionAngle;
 
         public FloorType FloorType
         {
@@ -304,11 +612,13 @@ namespace Autodesk.Revit.DB
             }
         }
 
+        internal IEnumerable<CurveLoop> Loops => _loops;
+
         public static Floor Create(Document document, IList<CurveLoop> profile, ElementId floorTypeId, ElementId levelId)
         {
             if (!(document.GetElement(floorTypeId) is FloorType))
                 throw new Exceptions.ArgumentException("The floor type does not exist.");
-            return document.AddElement(new Floor { TypeId = floorTypeId, LevelId = levelId, _loops = profile.ToList() });
+            return document.AddElement(new Floor { TypeId = floorTypeId, FloorLevelId = levelId, _loops = profile.ToList() });
         }
 
         public static Floor Create(Document document, IList<CurveLoop> profile, ElementId floorTypeId, ElementId levelId, bool structural, Line slopeArrow, double slope) =>
@@ -317,7 +627,9 @@ namespace Autodesk.Revit.DB
         internal override void WriteXml(XElement x)
         {
             base.WriteXml(x);
-            x.Add(new XAttribute("level", LevelId.Value));
+            x.Add(new XAttribute("level", FloorLevelId.Value));
+            if (_spanDirectionAngle != 0)
+                x.Add(new XAttribute("spanDirection", Num(_spanDirectionAngle)));
             foreach (CurveLoop loop in _loops)
                 x.Add(loop.ToXml("Loop"));
         }
@@ -325,7 +637,8 @@ namespace Autodesk.Revit.DB
         internal override void ReadXml(XElement x)
         {
             base.ReadXml(x);
-            LevelId = IdAttr(x, "level");
+            FloorLevelId = IdAttr(x, "level");
+            _spanDirectionAngle = DblAttr(x, "spanDirection");
             _loops = x.Elements("Loop").Select(CurveLoop.FromXml).ToList();
         }
     }

@@ -97,6 +97,30 @@ namespace Autodesk.Revit.DB
             _document = document ?? throw new Exceptions.ArgumentException("The document is null.");
         }
 
+        /// <summary>The elements shown in a view: model elements (not types, not views); a plan shows those on its level and those on no level.</summary>
+        public FilteredElementCollector(Document document, ElementId viewId) : this(document)
+        {
+            if (!(document.GetElement(viewId) is View view))
+                throw new Exceptions.ArgumentException("The view " + viewId + " is not in the document.");
+            Level level = view.GenLevel;
+            WherePasses(new ElementClassFilter(typeof(ElementType), true));
+            WherePasses(new ElementClassFilter(typeof(View), true));
+            if (level != null)
+                WherePasses(new PredicateFilter(e => e.LevelId == ElementId.InvalidElementId || e.LevelId == level.Id));
+        }
+
+        private sealed class PredicateFilter : ElementFilter
+        {
+            private readonly Func<Element, bool> _test;
+
+            public PredicateFilter(Func<Element, bool> test)
+            {
+                _test = test;
+            }
+
+            public override bool PassesFilter(Element element) => element != null && _test(element);
+        }
+
         public FilteredElementCollector OfClass(Type type) => WherePasses(new ElementClassFilter(type));
 
         public FilteredElementCollector OfCategory(BuiltInCategory category) => WherePasses(new ElementCategoryFilter(category));

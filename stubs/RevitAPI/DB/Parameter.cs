@@ -3,6 +3,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 
 namespace Autodesk.Revit.DB
 {
@@ -42,6 +43,12 @@ namespace Autodesk.Revit.DB
         public static ForgeTypeId Length { get; } = new ForgeTypeId("spec:length");
         public static ForgeTypeId Number { get; } = new ForgeTypeId("spec:number");
         public static ForgeTypeId Force { get; } = new ForgeTypeId("spec:force");
+        public static ForgeTypeId Angle { get; } = new ForgeTypeId("spec:angle");
+
+        public static class Boolean
+        {
+            public static ForgeTypeId YesNo { get; } = new ForgeTypeId("spec:bool");
+        }
 
         public static class Int
         {
@@ -99,6 +106,24 @@ namespace Autodesk.Revit.DB
         }
 
         public ForgeTypeId GetDataType() => _dataType;
+
+        /// <summary>The group the parameter shows under: built-in ones under "general", shared ones under the group they were bound with.</summary>
+        internal BuiltInParameterGroup ParameterGroup { get; set; } = BuiltInParameterGroup.PG_GENERAL;
+
+        public ForgeTypeId GetGroupTypeId() => new ForgeTypeId("group:" + ParameterGroup.ToString().Substring(3).ToLowerInvariant());
+
+        /// <summary>How values of a data type are held.</summary>
+        internal static StorageType StorageOf(ForgeTypeId dataType)
+        {
+            string id = dataType?.TypeId ?? "";
+            if (id == SpecTypeId.String.Text.TypeId)
+                return StorageType.String;
+            if (id == SpecTypeId.Int.Integer.TypeId || id == SpecTypeId.Boolean.YesNo.TypeId)
+                return StorageType.Integer;
+            if (id.StartsWith("spec:reference", StringComparison.Ordinal))
+                return StorageType.ElementId;
+            return StorageType.Double;
+        }
     }
 
     public class InternalDefinition : Definition
@@ -111,9 +136,22 @@ namespace Autodesk.Revit.DB
         }
     }
 
+    /// <summary>A parameter defined outside the host: a shared parameter (with its GUID) or a plain named one (empty GUID).</summary>
     public class ExternalDefinition : Definition
     {
-        internal ExternalDefinition(string name, ForgeTypeId dataType) : base(name, dataType) { }
+        internal ExternalDefinition(string name, ForgeTypeId dataType) : this(name, dataType, Guid.Empty, null) { }
+
+        internal ExternalDefinition(string name, ForgeTypeId dataType, Guid guid, DefinitionGroup group) : base(name, dataType)
+        {
+            GUID = guid;
+            OwnerGroup = group;
+        }
+
+        public Guid GUID { get; }
+
+        public DefinitionGroup OwnerGroup { get; }
+
+        public bool Visible => true;
     }
 
     public class Parameter
@@ -143,7 +181,9 @@ namespace Autodesk.Revit.DB
 
         public string AsString() => StorageType == StorageType.String ? (string)_value : null;
 
-        public ElementId AsElementId() => StorageType == StorageType.ElementId ? (ElementId)_value ?? ElementId.InvalidElementId : null;
+        /// <summary>The id held; an integer parameter gives its value as an id.</summary>
+        public ElementId AsElementId() => StorageType == StorageType.ElementId ? (ElementId)_value ?? ElementId.InvalidElementId
+            : StorageType == StorageType.Integer ? new ElementId(AsInteger()) : null;
 
         public string AsValueString()
         {
@@ -223,6 +263,10 @@ namespace Autodesk.Revit.DB
         public int Size => _items.Count;
 
         public bool IsEmpty => _items.Count == 0;
+
+        public IEnumerator ForwardIterator() => ((IEnumerable)_items).GetEnumerator();
+
+        public IEnumerator ReverseIterator() => ((IEnumerable)Enumerable.Reverse(_items).ToList()).GetEnumerator();
 
         public IEnumerator<Parameter> GetEnumerator() => _items.GetEnumerator();
 

@@ -1,6 +1,8 @@
-// Stand-in for the CAD host's element geometry (Options, GeometryElement, Solid, Face, Edge, Mesh): elements of the stand-in carry no solids, so these stay empty.
+// Stand-in for the CAD host's element geometry (Options, GeometryElement, GeometryInstance, Solid, Face, Edge, Mesh): flat-faced solids (prisms) built from outlines.
+using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace Autodesk.Revit.DB
 {
@@ -16,32 +18,128 @@ namespace Autodesk.Revit.DB
     {
         public ViewDetailLevel DetailLevel { get; set; } = ViewDetailLevel.Medium;
         public bool ComputeReferences { get; set; }
+        public bool IncludeNonVisibleObjects { get; set; }
+        public View View { get; set; }
     }
 
     public class GeometryElement : GeometryObject, IEnumerable<GeometryObject>
     {
         internal List<GeometryObject> Objects { get; } = new List<GeometryObject>();
 
+        internal GeometryElement(params GeometryObject[] objects)
+        {
+            Objects.AddRange(objects);
+        }
+
         public IEnumerator<GeometryObject> GetEnumerator() => Objects.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+
+        /// <summary>The box around all the geometry (null when there is none).</summary>
+        public BoundingBoxXYZ GetBoundingBox() => BoundingBoxXYZ.Of(Points(Transform.Identity));
+
+        internal IEnumerable<XYZ> Points(Transform t)
+        {
+            foreach (GeometryObject o in Objects)
+            {
+                if (o is Curve c)
+                    foreach (XYZ p in c.Tessellate()) yield return t.OfPoint(p);
+                else if (o is Solid s)
+                    foreach (Edge e in s.Edges) foreach (XYZ p in e.Tessellate()) yield return t.OfPoint(p);
+                else if (o is Mesh m)
+                    foreach (MeshTriangle tr in m.Triangles) for (int i = 0; i < 3; i++) yield return t.OfPoint(tr.get_Vertex(i));
+                else if (o is GeometryInstance gi && gi.SymbolGeometry != null)
+                    foreach (XYZ p in gi.SymbolGeometry.Points(t.Multiply(gi.Transform))) yield return p;
+            }
+        }
     }
 
     public class GeometryInstance : GeometryObject
     {
-        public GeometryElement SymbolGeometry { get; internal set; }
-        public Transform Transform { get; internal set; }
+        internal GeometryInstance(GeometryElement symbolGeometry, Transform transform)
+        {
+            SymbolGeometry = symbolGeometry;
+            Transform = transform;
+        }
+
+        public GeometryElement SymbolGeometry { get; }
+        public Transform Transform { get; }
+
+        public GeometryElement GetSymbolGeometry() => SymbolGeometry;
+
+        /// <summary>The symbol's geometry placed by the instance's transform.</summary>
+        public GeometryElement GetInstanceGeometry() => new GeometryElement(SymbolGeometry.Objects.Select(o => Transformed(o, Transform)).Where(o => o != null).ToArray());
+
+        private static GeometryObject Transformed(GeometryObject o, Transform t)
+        {
+            switch (o)
+            {
+                case Curve c: return c.CreateTransformed(t);
+                case Solid s: return new Solid(s.PolygonFaces.Select(f => f.Select(t.OfPoint).ToList()));
+                case Mesh m: return m.get_Transformed(t);
+                case GeometryInstance gi: return new GeometryInstance(gi.SymbolGeometry, t.Multiply(gi.Transform));
+                default: return null;
+            }
+        }
     }
 
+    /// <summary>A solid bounded by flat faces, each a closed polygon whose edges run around it.</summary>
     public class Solid : GeometryObject
     {
+        internal Solid(IEnumerable<List<XYZ>> faces)
+        {
+            PolygonFaces = faces.ToList();
+            foreach (List<XYZ> f in PolygonFaces)
+                Faces.Items.Add(new PolygonFace(f));
+            var seen = new List<(XYZ, XYZ)>();
+            foreach (List<XYZ> f in PolygonFaces)
+                for (int i = 0; i < f.Count; i++)
+                {
+                    XYZ a = f[i], b = f[(i + 1) % f.Count];
+                    if (seen.Any(e => (e.Item1.IsAlmostEqualTo(a) && e.Item2.IsAlmostEqualTo(b)) || (e.Item1.IsAlmostEqualTo(b) && e.Item2.IsAlmostEqualTo(a))))
+                        continue;
+                    seen.Add((a, b));
+                    Edges.Items.Add(new Edge(Line.CreateBound(a, b)));
+                }
+        }
+
+        internal List<List<XYZ>> PolygonFaces { get; }
+
+        /// <summary>The prism over a flat outline, extruded along a vector.</summary>
+        internal static Solid Extrusion(IList<XYZ> outline, XYZ extrusion)
+        {
+            var top = outline.Select(p => p + extrusion).ToList();
+            var faces = new List<List<XYZ>> { outline.Reverse().ToList(), top };
+            for (int i = 0; i < outline.Count; i++)
+            {
+                int j = (i + 1) % outline.Count;
+                faces.Add(new List<XYZ> { outline[i], outline[j], top[j], top[i] });
+            }
+            return new Solid(faces);
+        }
+
         public FaceArray Faces { get; } = new FaceArray();
+
+        public EdgeArray Edges { get; } = new EdgeArray();
+
+        public double SurfaceArea => Faces.Sum(f => f.Area);
+
+        /// <summary>Volume by the divergence theorem over the faces.</summary>
+        public double Volume => Math.Abs(PolygonFaces.Sum(f =>
+        {
+            double v = 0;
+            for (int i = 1; i + 1 < f.Count; i++)
+                v += f[0].DotProduct(f[i].CrossProduct(f[i + 1]));
+            return v;
+        }) / 6.0);
     }
 
     public class FaceArray : IEnumerable<Face>
     {
         internal List<Face> Items { get; } = new List<Face>();
         public int Size => Items.Count;
+        public bool IsEmpty => Items.Count == 0;
+        public Face this[int index] => Items[index];
         public IEnumerator<Face> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -57,6 +155,56 @@ namespace Autodesk.Revit.DB
     public abstract class PlanarFace : Face
     {
         public abstract XYZ FaceNormal { get; }
+        public abstract XYZ Origin { get; }
+    }
+
+    /// <summary>A flat face bounded by one polygon.</summary>
+    internal sealed class PolygonFace : PlanarFace
+    {
+        private readonly List<XYZ> _points;
+        private readonly XYZ _normal;
+
+        internal PolygonFace(List<XYZ> points)
+        {
+            _points = points;
+            XYZ n = XYZ.Zero;
+            for (int i = 0; i < points.Count; i++)
+                n = n + points[i].CrossProduct(points[(i + 1) % points.Count]);
+            _area = n.GetLength() / 2;
+            _normal = n.Normalize();
+        }
+
+        private readonly double _area;
+
+        public override double Area => _area;
+
+        public override XYZ FaceNormal => _normal;
+
+        public override XYZ Origin => _points[0];
+
+        public override XYZ ComputeNormal(UV point) => _normal;
+
+        public override EdgeArrayArray EdgeLoops
+        {
+            get
+            {
+                var loop = new EdgeArray();
+                for (int i = 0; i < _points.Count; i++)
+                    loop.Items.Add(new Edge(Line.CreateBound(_points[i], _points[(i + 1) % _points.Count])));
+                var loops = new EdgeArrayArray();
+                loops.Items.Add(loop);
+                return loops;
+            }
+        }
+
+        /// <summary>A fan of triangles from the first corner (the stand-in's outlines are convex).</summary>
+        public override Mesh Triangulate()
+        {
+            var mesh = new Mesh();
+            for (int i = 1; i + 1 < _points.Count; i++)
+                mesh.Triangles.Add(new MeshTriangle(_points[0], _points[i], _points[i + 1]));
+            return mesh;
+        }
     }
 
     public class Edge : GeometryObject
@@ -69,11 +217,18 @@ namespace Autodesk.Revit.DB
         }
 
         public Curve AsCurve() => _curve;
+
+        public IList<XYZ> Tessellate() => _curve.Tessellate();
+
+        public double ApproximateLength => _curve.Length;
     }
 
     public class EdgeArray : IEnumerable<Edge>
     {
         internal List<Edge> Items { get; } = new List<Edge>();
+        public int Size => Items.Count;
+        public bool IsEmpty => Items.Count == 0;
+        public Edge this[int index] => Items[index];
         public IEnumerator<Edge> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -81,6 +236,9 @@ namespace Autodesk.Revit.DB
     public class EdgeArrayArray : IEnumerable<EdgeArray>
     {
         internal List<EdgeArray> Items { get; } = new List<EdgeArray>();
+        public int Size => Items.Count;
+        public bool IsEmpty => Items.Count == 0;
+        public EdgeArray this[int index] => Items[index];
         public IEnumerator<EdgeArray> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }

@@ -76,6 +76,18 @@ namespace Autodesk.Revit.DB
 
         public bool IsActive { get; private set; }
 
+        /// <summary>Footing types keep their width and length under plain names.</summary>
+        internal override Parameter BuiltInAlias(BuiltInParameter parameterId)
+        {
+            if (Category?.Id.Value != (long)BuiltInCategory.OST_StructuralFoundation)
+                return null;
+            if (parameterId == BuiltInParameter.FOOTING_WIDTH)
+                return LookupParameter("Width");
+            if (parameterId == BuiltInParameter.FOOTING_LENGTH)
+                return LookupParameter("Length");
+            return null;
+        }
+
         public void Activate()
         {
             if (!IsActive)
@@ -242,6 +254,42 @@ namespace Autodesk.Revit.DB
         }
     }
 
+    /// <summary>Type of a wall foundation: a strip of a width (or toe and heel) and a thickness.</summary>
+    public class WallFoundationType : ElementType
+    {
+        internal WallFoundationType()
+        {
+            foreach (string name in new[] { "Width", "Heel", "Toe", "Foundation Thickness" })
+                AddNamedParameter(name, StorageType.Double, 0.0, SpecTypeId.Length);
+        }
+
+        internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_StructuralFoundation;
+
+        internal override Parameter BuiltInAlias(BuiltInParameter parameterId)
+        {
+            switch (parameterId)
+            {
+                case BuiltInParameter.CONTINUOUS_FOOTING_WIDTH: return LookupParameter("Width");
+                case BuiltInParameter.CONTINUOUS_FOOTING_HEEL: return LookupParameter("Heel");
+                case BuiltInParameter.CONTINUOUS_FOOTING_TOE: return LookupParameter("Toe");
+                default: return null;
+            }
+        }
+
+        /// <summary>A one-foot piece of the strip: across its width, from its thickness below up to zero.</summary>
+        public override GeometryElement get_Geometry(Options options)
+        {
+            double width = LookupParameter("Width").AsDouble();
+            if (width <= 0)
+                width = LookupParameter("Heel").AsDouble() + LookupParameter("Toe").AsDouble();
+            double thickness = LookupParameter("Foundation Thickness").AsDouble();
+            if (width <= 0 || thickness <= 0)
+                return new GeometryElement();
+            var outline = new List<XYZ> { new XYZ(-width / 2, 0, -thickness), new XYZ(width / 2, 0, -thickness), new XYZ(width / 2, 1, -thickness), new XYZ(-width / 2, 1, -thickness) };
+            return new GeometryElement(Solid.Extrusion(outline, new XYZ(0, 0, thickness)));
+        }
+    }
+
     public class Material : Element
     {
         internal Material() { }
@@ -261,6 +309,27 @@ namespace Autodesk.Revit.DB
             asset.SetNameRaw(name);
             material.StructuralAssetId = asset.Id;
             return material.Id;
+        }
+
+        /// <summary>A copy of the material under a new name, with a copy of its structural asset.</summary>
+        public Material Duplicate(string name)
+        {
+            CheckModifiable();
+            if (string.IsNullOrEmpty(name))
+                throw new Exceptions.ArgumentException("The name is empty.");
+            if (Document.Elements.OfType<Material>().Any(m => m.Name == name))
+                throw new Exceptions.ArgumentException("The material name " + name + " is already in use.");
+            var copy = Document.AddElement(new Material());
+            copy.FromXml(ToXml());
+            copy.SetNameRaw(name);
+            if (Document.GetElement(StructuralAssetId) is PropertySetElement asset)
+            {
+                var assetCopy = Document.AddElement(new PropertySetElement());
+                assetCopy.FromXml(asset.ToXml());
+                assetCopy.SetNameRaw(name);
+                copy.StructuralAssetId = assetCopy.Id;
+            }
+            return copy;
         }
 
         internal override void WriteXml(XElement x) => x.Add(new XAttribute("asset", StructuralAssetId.Value));
@@ -312,12 +381,41 @@ namespace Autodesk.Revit.DB
     /// <summary>The element holding a material's structural asset; its values are parameters of the element.</summary>
     public class PropertySetElement : Element
     {
+        /// <summary>Built-in parameters that are the asset's named values under another name.</summary>
+        private static readonly Dictionary<BuiltInParameter, string> Aliases = new Dictionary<BuiltInParameter, string>
+        {
+            [BuiltInParameter.ASSET_YOUNG_MODULUS_X] = nameof(StructuralAsset.YoungModulus),
+            [BuiltInParameter.ASSET_POISSON_RATIO_XY] = nameof(StructuralAsset.PoissonRatio),
+            [BuiltInParameter.ASSET_SHEAR_MODULUS_XY] = nameof(StructuralAsset.ShearModulus),
+            [BuiltInParameter.ASSET_THERMAL_EXPANSION_X] = nameof(StructuralAsset.ThermalExpansionCoefficient),
+            [BuiltInParameter.ASSET_DENSITY] = nameof(StructuralAsset.Density),
+            [BuiltInParameter.ASSET_MINIMUM_YIELD_STRESS] = nameof(StructuralAsset.MinimumYieldStress),
+            [BuiltInParameter.ASSET_MINIMUM_TENSILE_STRENGTH] = nameof(StructuralAsset.MinimumTensileStrength),
+            [BuiltInParameter.ASSET_CONCRETE_COMPRESSION] = nameof(StructuralAsset.ConcreteCompression),
+            [BuiltInParameter.ASSET_CLASS] = "StructuralAssetClass",
+            [BuiltInParameter.ASSET_ASSET_CLASS] = "StructuralAssetClass"
+        };
+
         internal PropertySetElement()
         {
             AddNamedParameter("StructuralAssetClass", StorageType.Integer, (int)StructuralAssetClass.Undefined);
             foreach (string name in StructuralAsset.PropertyNames)
                 AddNamedParameter(name, StorageType.Double, 0.0);
+            foreach (BuiltInParameter bip in Enum.GetValues(typeof(BuiltInParameter)))
+            {
+                if (!bip.ToString().StartsWith("ASSET_", StringComparison.Ordinal) || Aliases.ContainsKey(bip))
+                    continue;
+                if (bip == BuiltInParameter.ASSET_BEHAVIOR || bip == BuiltInParameter.ASSET_BEHAVIOR_NUMBER || bip == BuiltInParameter.ASSET_MATERIAL_TYPE)
+                    AddParameter(bip, StorageType.Integer, bip == BuiltInParameter.ASSET_MATERIAL_TYPE ? 0 : 1);
+                else if (bip == BuiltInParameter.ASSET_WOOD_SPECIES || bip == BuiltInParameter.ASSET_MATERIAL_GRADE || bip == BuiltInParameter.ASSET_TYPE_NAME)
+                    AddParameter(bip, StorageType.String, "");
+                else
+                    AddParameter(bip, StorageType.Double, 0.0);
+            }
         }
+
+        internal override Parameter BuiltInAlias(BuiltInParameter parameterId) =>
+            Aliases.TryGetValue(parameterId, out string name) ? LookupParameter(name) : null;
 
         public static PropertySetElement Create(Document document, StructuralAsset asset)
         {
@@ -367,8 +465,31 @@ namespace Autodesk.Revit.DB
             ViewFamily = (ViewFamily)Enum.Parse(typeof(ViewFamily), (string)x.Attribute("viewFamily") ?? "FloorPlan");
     }
 
+    public enum ViewType
+    {
+        Undefined,
+        FloorPlan,
+        EngineeringPlan,
+        AreaPlan,
+        CeilingPlan,
+        Elevation,
+        Section,
+        Detail,
+        ThreeD,
+        DraftingView,
+        Schedule,
+        Legend,
+        Report,
+        DrawingSheet,
+        Internal
+    }
+
+    /// <summary>A view of the model; its kind comes from its view family type, its direction from the model file (plans look down).</summary>
     public class View : Element
     {
+        private XYZ _direction;
+        private ViewType? _viewType;
+
         internal View() { }
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_Views;
@@ -389,18 +510,64 @@ namespace Autodesk.Revit.DB
             }
         }
 
-        internal override void WriteXml(XElement x) => x.Add(new XAttribute("type", TypeId.Value));
+        public ViewType ViewType
+        {
+            get
+            {
+                if (_viewType.HasValue)
+                    return _viewType.Value;
+                switch ((Document.GetElement(TypeId) as ViewFamilyType)?.ViewFamily ?? ViewFamily.Invalid)
+                {
+                    case ViewFamily.FloorPlan: return ViewType.FloorPlan;
+                    case ViewFamily.StructuralPlan: return ViewType.EngineeringPlan;
+                    case ViewFamily.CeilingPlan: return ViewType.CeilingPlan;
+                    case ViewFamily.Elevation: return ViewType.Elevation;
+                    case ViewFamily.Section: return ViewType.Section;
+                    case ViewFamily.ThreeDimensional: return ViewType.ThreeD;
+                    default: return ViewType.Undefined;
+                }
+            }
+        }
 
-        internal override void ReadXml(XElement x) => TypeId = IdAttr(x, "type");
+        /// <summary>The direction towards the viewer.</summary>
+        public XYZ ViewDirection => _direction ?? XYZ.BasisZ;
+
+        public bool IsTemplate { get; private set; }
+
+        /// <summary>The level a plan view shows; null for other views.</summary>
+        public virtual Level GenLevel => null;
+
+        internal override void WriteXml(XElement x)
+        {
+            x.Add(new XAttribute("type", TypeId.Value));
+            if (_viewType.HasValue)
+                x.Add(new XAttribute("viewType", _viewType.Value.ToString()));
+            if (_direction != null)
+                x.Add(new XAttribute("direction", _direction.ToText()));
+            if (IsTemplate)
+                x.Add(new XAttribute("template", "true"));
+        }
+
+        internal override void ReadXml(XElement x)
+        {
+            TypeId = IdAttr(x, "type");
+            string vt = (string)x.Attribute("viewType");
+            _viewType = vt == null ? (ViewType?)null : (ViewType)Enum.Parse(typeof(ViewType), vt);
+            string d = (string)x.Attribute("direction");
+            _direction = d == null ? null : XYZ.Parse(d);
+            IsTemplate = (bool?)x.Attribute("template") ?? false;
+        }
     }
 
     public class ViewPlan : View
     {
         internal ViewPlan() { }
 
-        internal ElementId LevelId { get; set; } = ElementId.InvalidElementId;
+        internal ElementId PlanLevelId { get; set; } = ElementId.InvalidElementId;
 
-        public Level GenLevel => Document.GetElement(LevelId) as Level;
+        public override ElementId LevelId => PlanLevelId;
+
+        public override Level GenLevel => Document.GetElement(PlanLevelId) as Level;
 
         public static ViewPlan Create(Document document, ElementId viewFamilyTypeId, ElementId levelId)
         {
@@ -410,7 +577,7 @@ namespace Autodesk.Revit.DB
                 throw new Exceptions.ArgumentException("The view family type is not a plan type.");
             if (level == null)
                 throw new Exceptions.ArgumentException("The level does not exist.");
-            var plan = document.AddElement(new ViewPlan { TypeId = viewFamilyTypeId, LevelId = levelId });
+            var plan = document.AddElement(new ViewPlan { TypeId = viewFamilyTypeId, PlanLevelId = levelId });
             string name = level.Name;
             for (int i = 1; document.Elements.OfType<View>().Any(v => v != plan && v.Name == name); i++)
                 name = level.Name + " (" + i + ")";
@@ -418,18 +585,18 @@ namespace Autodesk.Revit.DB
             return plan;
         }
 
-        internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(LevelId.Value);
+        internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(PlanLevelId.Value);
 
         internal override void WriteXml(XElement x)
         {
             base.WriteXml(x);
-            x.Add(new XAttribute("level", LevelId.Value));
+            x.Add(new XAttribute("level", PlanLevelId.Value));
         }
 
         internal override void ReadXml(XElement x)
         {
             base.ReadXml(x);
-            LevelId = IdAttr(x, "level");
+            PlanLevelId = IdAttr(x, "level");
         }
     }
 }

@@ -96,5 +96,15 @@ namespace Autodesk.Revit.DB
             U = u;
             V = v;
         }
+
+        public static UV operator +(UV a, UV b) => new UV(a.U + b.U, a.V + b.V);
+        public static UV operator -(UV a, UV b) => new UV(a.U - b.U, a.V - b.V);
+        public static UV operator *(UV a, double f) => new UV(a.U * f, a.V * f);
+
+        public double GetLength() => Math.Sqrt(U * U + V * V);
+
+        public double DistanceTo(UV other) => (this - other).GetLength();
+
+        public override string ToString() => string.Format(CultureInfo.InvariantCulture, "({0}, {1})", U, V);
     }
 }

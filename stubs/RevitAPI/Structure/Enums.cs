@@ -37,7 +37,10 @@ namespace Autodesk.Revit.DB.Structure
         TrussChord,
         TrussWeb,
         Wall,
-        Other
+        Other,
+        // the VB part's spellings
+        KBracing = KickerBracing,
+        VerticalBracing = Brace
     }
 
     public enum AnalyticalStructuralRole
@@ -69,7 +72,10 @@ namespace Autodesk.Revit.DB.Structure
         Slab,
         Hanger,
         SlabOnGrade,
-        NotForModel
+        NotForModel,
+        CentreLine,
+        // the VB part's spelling
+        Hangerstrut = Hanger
     }
 
     public enum AnalyticalCurveSelector
@@ -137,6 +143,9 @@ namespace Autodesk.Revit.DB.Structure
         StrengthMin,
         UltimateMax,
         UltimateMin,
-        UserDefined
+        UserDefined,
+        // the VB part's spellings
+        Serviceability = ServiceabilityMax,
+        Ultimate = UltimateMax
     }
 }

@@ -241,6 +241,17 @@ namespace Autodesk.Revit.DB.Structure
             }
         }
 
+        /// <summary>A reaction load (brought back from an analysis, not applied by the user).</summary>
+        public bool IsReaction
+        {
+            get => GetInt(BuiltInParameter.LOAD_IS_REACTION) != 0;
+            set
+            {
+                CheckModifiable();
+                SetRaw(BuiltInParameter.LOAD_IS_REACTION, value ? 1 : 0);
+            }
+        }
+
         public bool IsOrientToPermitted(LoadOrientTo orientTo) => orientTo != LoadOrientTo.HostLocalCoordinateSystem || IsHosted;
 
         /// <summary>Hosting, case and type every created load gets.</summary>
@@ -363,7 +374,17 @@ namespace Autodesk.Revit.DB.Structure
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_LineLoads;
 
-        public bool IsProjected { get; private set; }
+        public bool IsProjected
+        {
+            get => _projected;
+            set
+            {
+                CheckModifiable();
+                _projected = value;
+            }
+        }
+
+        private bool _projected;
 
         public bool IsUniform => GetInt(BuiltInParameter.LOAD_IS_UNIFORM) != 0;
 
@@ -480,7 +501,7 @@ namespace Autodesk.Revit.DB.Structure
         internal override void WriteXml(XElement x)
         {
             base.WriteXml(x);
-            x.Add(new XAttribute("edge", _edgeIndex), new XAttribute("wholeMember", _onWholeMember), new XAttribute("projected", IsProjected));
+            x.Add(new XAttribute("edge", _edgeIndex), new XAttribute("wholeMember", _onWholeMember), new XAttribute("projected", _projected));
             if (_curve != null)
                 x.Add(_curve.ToXml());
         }
@@ -490,7 +511,7 @@ namespace Autodesk.Revit.DB.Structure
             base.ReadXml(x);
             _edgeIndex = (int?)x.Attribute("edge") ?? -1;
             _onWholeMember = (bool?)x.Attribute("wholeMember") ?? false;
-            IsProjected = (bool?)x.Attribute("projected") ?? false;
+            _projected = (bool?)x.Attribute("projected") ?? false;
             XElement c = x.Elements().FirstOrDefault(Curve.IsCurve);
             _curve = c == null ? null : Curve.FromXml(c);
         }
@@ -573,6 +594,14 @@ namespace Autodesk.Revit.DB.Structure
             if (loops == null || loops.Count == 0 || !IsCurveLoopsInsideHostBoundaries(document, hostElemId, loops))
                 throw new Exceptions.ArgumentException("The loops are not inside the host.");
             return New(document, hostElemId, loops, forceVector, symbol, false);
+        }
+
+        /// <summary>A uniform load over free loops (no host).</summary>
+        public static AreaLoad Create(Document document, IList<CurveLoop> loops, XYZ forceVector, AreaLoadType symbol)
+        {
+            if (loops == null || loops.Count == 0 || loops.Any(l => l.IsOpen() || !l.HasPlane()))
+                throw new Exceptions.ArgumentException("The loops are not closed and flat.");
+            return New(document, ElementId.InvalidElementId, loops, forceVector, symbol, false);
         }
 
         internal override void WriteXml(XElement x)

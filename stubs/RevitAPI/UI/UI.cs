@@ -1,4 +1,5 @@
-// Stand-in for the CAD host's UI API (Autodesk.Revit.UI): external events and the active document.
+// Stand-in for the CAD host's UI API (Autodesk.Revit.UI): external commands and events, the active document and its selection.
+using System;
 using System.Collections.Generic;
 using Autodesk.Revit.DB;
 
@@ -26,14 +27,52 @@ namespace Autodesk.Revit.UI
         string GetName();
     }
 
+    public enum TaskDialogResult
+    {
+        None = 0,
+        Ok = 1,
+        Cancel = 2,
+        Retry = 4,
+        Yes = 6,
+        No = 7,
+        Close = 8,
+        CommandLink1 = 1001,
+        CommandLink2 = 1002,
+        CommandLink3 = 1003,
+        CommandLink4 = 1004
+    }
+
+    /// <summary>A command the host runs from its menu: the document, the selection and the journal data come in commandData.</summary>
+    public interface IExternalCommand
+    {
+        Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements);
+    }
+
+    public class ExternalCommandData
+    {
+        public UIApplication Application { get; set; }
+
+        /// <summary>Name/value pairs the command keeps in the host's journal (replayed when the journal runs again).</summary>
+        public IDictionary<string, string> JournalData { get; set; } = new Dictionary<string, string>();
+
+        public View View => Application?.ActiveUIDocument?.ActiveView;
+    }
+
     public class UIDocument
     {
         public UIDocument(Document document)
         {
             Document = document;
+            Selection = new Selection.Selection(document);
         }
 
         public Document Document { get; }
+
+        public Selection.Selection Selection { get; }
+
+        /// <summary>The first plan view of the document, or any view (the stand-in has no windows).</summary>
+        public View ActiveView => (View)new FilteredElementCollector(Document).OfClass(typeof(ViewPlan)).FirstElement()
+            ?? (View)new FilteredElementCollector(Document).OfClass(typeof(View)).FirstElement();
     }
 
     public class UIApplication
@@ -47,6 +86,17 @@ namespace Autodesk.Revit.UI
 
         /// <summary>The document the user works on (set by whoever plays the host).</summary>
         public UIDocument ActiveUIDocument { get; set; }
+
+        /// <summary>Raised before the host shows a dialog; a handler may answer it in the user's place.</summary>
+        public event EventHandler<Events.DialogBoxShowingEventArgs> DialogBoxShowing;
+
+        /// <summary>Asks the handlers of DialogBoxShowing to answer a dialog (called by the host stand-in); 0 when none answered.</summary>
+        public int ShowDialog(int helpId, string message)
+        {
+            var args = new Events.DialogBoxShowingEventArgs(helpId, message);
+            DialogBoxShowing?.Invoke(this, args);
+            return args.Result;
+        }
     }
 
     /// <summary>A request to run a handler on the host's own loop: Raise queues it, the host's loop runs what is pending.</summary>
@@ -106,5 +156,57 @@ namespace Autodesk.Revit.UI
         public void Dispose()
         {
         }
+    }
+}
+
+namespace Autodesk.Revit.UI.Selection
+{
+    /// <summary>The elements the user has picked in the active document.</summary>
+    public class Selection
+    {
+        private readonly Document _document;
+        private List<ElementId> _ids = new List<ElementId>();
+
+        internal Selection(Document document)
+        {
+            _document = document;
+        }
+
+        /// <summary>The picked ids that are still elements of the document.</summary>
+        public ICollection<ElementId> GetElementIds() => _ids.FindAll(id => _document.GetElement(id) != null);
+
+        public void SetElementIds(ICollection<ElementId> elementIds) => _ids = new List<ElementId>(elementIds ?? new List<ElementId>());
+    }
+}
+
+namespace Autodesk.Revit.UI.Events
+{
+    /// <summary>A dialog the host is about to show: a handler may dismiss it with a result of its own.</summary>
+    public class DialogBoxData : EventArgs
+    {
+        internal DialogBoxData(int helpId, string message)
+        {
+            HelpId = helpId;
+            Message = message ?? "";
+        }
+
+        public int HelpId { get; }
+
+        public string Message { get; }
+
+        internal int Result { get; private set; }
+
+        public bool Cancellable => true;
+
+        public bool OverrideResult(int resultCode)
+        {
+            Result = resultCode;
+            return true;
+        }
+    }
+
+    public class DialogBoxShowingEventArgs : DialogBoxData
+    {
+        internal DialogBoxShowingEventArgs(int helpId, string message) : base(helpId, message) { }
     }
 }

@@ -26,7 +26,7 @@ Public Class REXAssemblies
             Dim refAss As System.Reflection.AssemblyName() = System.Reflection.Assembly.GetExecutingAssembly().GetReferencedAssemblies()
             Dim assemblyPath As String = ""
             For Each asm As AssemblyName In refAss
-                If asm.FullName.Split(",", System.StringSplitOptions.None)(0) = args.Name.Split(",", System.StringSplitOptions.None)(0) Then
+                If asm.FullName.Split(","c)(0) = args.Name.Split(","c)(0) Then
                     Dim name As String = args.Name.Substring(0, args.Name.IndexOf(",")) + ".dll"
                     assemblyPath = Path.Combine(rexEnv.GetModulePath(REXEnvironment.PathType.Config, "Shared"), name)
 

@@ -1,0 +1,179 @@
+// Replacement of the extension framework's steel-connection API (REX.API.Steel, REX.Common.Steel.Connections): connections passed between the two hosts.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.REX.Framework;
+using Autodesk.Revit.DB;
+
+namespace REX.API.Steel
+{
+    public enum ESteelConnectionContext
+    {
+        SC_CONTEXT_SYSTEM,
+        SC_CONTEXT_PROJECT_CONFIGURATION,
+        REX_Revit_Source,
+        REX_Robot_Dest,
+    }
+
+    public enum EContentType
+    {
+        SC_CONTENT_TYPE_MATERIAL,
+        SC_CONTENT_TYPE_PROFILE,
+        SC_CONTENT_TYPE_SECTION,
+        SC_CONTENT_TYPE_FULL,
+    }
+
+    /// <summary>Turns materials and profiles of a host into the connection's general content and back.</summary>
+    public interface IContentConverter
+    {
+        void AddConversionInfo(int level, string msg);
+        object ConvertContextToGeneral(ESteelConnectionContext context, EContentType contentType, string contentContextName, string dbName);
+        string ConvertGeneralToContext(ESteelConnectionContext context, EContentType contentType, object generalContent, ref string dbName);
+    }
+}
+
+namespace REX.Common.Steel.Connections
+{
+    using REX.API.Steel;
+
+    public enum EConnectionExportResult
+    {
+        eces_Success,
+        eces_NoContext,
+        eces_ConnectionNotFound,
+        eces_NoElements,
+        eces_ElementsNotMapped,
+    }
+
+    /// <summary>Maps the elements of one host to those of the other; null when one of them has no counterpart.</summary>
+    public interface IElementMapper
+    {
+        object[] MapElements(ESteelConnectionContext source, ESteelConnectionContext dest, object[] elements);
+    }
+
+    /// <summary>One connection passed on: what it was, its elements in the source host and in the destination.</summary>
+    public class REXSteelConnectionExport
+    {
+        public ESteelConnectionContext Source { get; set; }
+        public ESteelConnectionContext Dest { get; set; }
+
+        /// <summary>The analysis host's connection number, or the CAD host's connection element.</summary>
+        public object Connection { get; set; }
+
+        public object[] Elements { get; set; }
+        public object[] MappedElements { get; set; }
+    }
+
+    /// <summary>
+    /// Passes connections from the source host to the destination: it finds the elements a connection
+    /// joins (in the analysis host, the elements of its connection record; in the CAD host, the beams and
+    /// columns whose axis passes through the connection's point), maps them with the element mapper and
+    /// keeps the result in Exports. The content converter is kept for the conversions of materials and
+    /// profiles.
+    /// </summary>
+    public class REXSteelConnectionManager
+    {
+        private const double Tolerance = 1e-3;   // feet
+        private const long StructuralConnectionsCategory = -2009030;
+
+        public REXSteelConnectionManager(REXContext context, IContentConverter contentConverter, IElementMapper elementMapper)
+        {
+            Context = context;
+            ContentConverter = contentConverter;
+            ElementMapper = elementMapper;
+        }
+
+        public REXContext Context { get; }
+        public IContentConverter ContentConverter { get; }
+        public IElementMapper ElementMapper { get; }
+        public ESteelConnectionContext? Source { get; private set; }
+        public object SourceObject { get; private set; }
+        public ESteelConnectionContext? Dest { get; private set; }
+        public object DestObject { get; private set; }
+        public List<REXSteelConnectionExport> Exports { get; } = new List<REXSteelConnectionExport>();
+
+        public void SetSourceContext(ESteelConnectionContext context, object hostObject)
+        {
+            Source = context;
+            SourceObject = hostObject;
+        }
+
+        public void SetDestContext(ESteelConnectionContext context, object hostObject)
+        {
+            Dest = context;
+            DestObject = hostObject;
+        }
+
+        /// <summary>A connection of the analysis host, by number.</summary>
+        public void Export(int connectionNumber, ref EConnectionExportResult result)
+        {
+            object[] elements = null;
+            if (Source != null && Dest != null)
+            {
+                try
+                {
+                    dynamic info = ((dynamic)SourceObject).Project.Connections.GetInfo(connectionNumber);
+                    dynamic numbers = info.Elements;
+                    int count = numbers.Count;
+                    elements = Enumerable.Range(1, count).Select(i => (object)(int)numbers.Get(i)).ToArray();
+                }
+                catch (Exception)
+                {
+                    result = EConnectionExportResult.eces_ConnectionNotFound;
+                    return;
+                }
+            }
+            result = Pass(connectionNumber, elements);
+        }
+
+        /// <summary>A connection element of the CAD host.</summary>
+        public void Export(Element connection, ref EConnectionExportResult result) =>
+            result = Pass(connection, Source != null && Dest != null ? JoinedElements(connection) : null);
+
+        /// <summary>
+        /// True for a structural connection of the CAD host; with a module name, only for one whose
+        /// family bears that name.
+        /// </summary>
+        public bool IsRexSourceConnection(Element element, string moduleName)
+        {
+            if (!(element is FamilyInstance instance) || instance.Category?.Id.Value != StructuralConnectionsCategory)
+                return false;
+            return string.IsNullOrEmpty(moduleName) || string.Equals(instance.Symbol?.Family?.Name, moduleName, StringComparison.OrdinalIgnoreCase);
+        }
+
+        private EConnectionExportResult Pass(object connection, object[] elements)
+        {
+            if (Source == null || Dest == null)
+                return EConnectionExportResult.eces_NoContext;
+            if (elements == null || elements.Length == 0)
+                return EConnectionExportResult.eces_NoElements;
+            object[] mapped = ElementMapper?.MapElements(Source.Value, Dest.Value, elements);
+            if (mapped == null)
+                return EConnectionExportResult.eces_ElementsNotMapped;
+            Exports.Add(new REXSteelConnectionExport { Source = Source.Value, Dest = Dest.Value, Connection = connection, Elements = elements, MappedElements = mapped });
+            return EConnectionExportResult.eces_Success;
+        }
+
+        /// <summary>The beams and columns of the connection's document whose axis passes through its point.</summary>
+        private static object[] JoinedElements(Element connection)
+        {
+            if (!(connection?.Location is LocationPoint lp) || connection.Document == null)
+                return null;
+            XYZ p = lp.Point;
+            return new FilteredElementCollector(connection.Document).OfClass(typeof(FamilyInstance)).Cast<FamilyInstance>()
+                .Where(fi => fi.Id != connection.Id && (fi.StructuralType == Autodesk.Revit.DB.Structure.StructuralType.Beam
+                    || fi.StructuralType == Autodesk.Revit.DB.Structure.StructuralType.Brace || fi.StructuralType == Autodesk.Revit.DB.Structure.StructuralType.Column))
+                .Where(fi => fi.Location is LocationCurve lc ? DistanceToSegment(p, lc.Curve.GetEndPoint(0), lc.Curve.GetEndPoint(1)) <= Tolerance
+                    : fi.Location is LocationPoint cp && Math.Abs(cp.Point.X - p.X) <= Tolerance && Math.Abs(cp.Point.Y - p.Y) <= Tolerance)
+                .Cast<object>().ToArray();
+        }
+
+        private static double DistanceToSegment(XYZ p, XYZ a, XYZ b)
+        {
+            XYZ ab = b - a;
+            double ll = ab.DotProduct(ab);
+            double t = ll > 0 ? Math.Max(0, Math.Min(1, (p - a).DotProduct(ab) / ll)) : 0;
+            return p.DistanceTo(a + ab * t);
+        }
+    }
+}
