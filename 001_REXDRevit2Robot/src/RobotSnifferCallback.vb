@@ -7,6 +7,7 @@ Imports Autodesk.SMX.Core
 ''' Receives text messages and confirmation requests from the transfer and records when it starts
 ''' and finishes.
 ''' </summary>
+<System.ServiceModel.CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=System.ServiceModel.ConcurrencyMode.Multiple)>
 Friend Class RobotSnifferCallback
 
     Implements IRobotSnifferCallback
@@ -27,14 +28,14 @@ Friend Class RobotSnifferCallback
         robotTransfer.Message(Autodesk.SMX.Core.Message.ParseFromText(mess))
     End Sub
 
-    Public Sub OnStarted()
+    Public Sub OnStarted() Implements IRobotSnifferCallback.Started
         Started = True
     End Sub
 
     ''' <summary>
     ''' Stores the outcome. ErrorMessage and StrOutSMX are only set once this has run.
     ''' </summary>
-    Public Sub OnFinished(ByVal errMessage As String, ByVal strSMX As String)
+    Public Sub OnFinished(ByVal errMessage As String, ByVal strSMX As String) Implements IRobotSnifferCallback.Finished
         Finished = True
         ErrorMessage = errMessage
         StrOutSMX = strSMX

@@ -403,17 +403,17 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
             ' identical settings.
             stTranSettings.Close()
 
+            ' The same callback serves the transfer wait and the epilog wait. Both flags are
+            ' cleared before each call, otherwise the second wait would end at once on the
+            ' first one's Finished flag.
+            callBack.Finished = False
+            callBack.ErrorMessage = ""
             ' The empty first argument sends no model. In this direction the model comes back
             ' through callBack.strOutSMX.
             revitInterface.RunTransfer("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
             AppActivate(revit.Id)
 
             Try
-                ' The same callback serves the transfer wait and the epilog wait. Both flags are
-                ' cleared before each wait, otherwise the second wait would end at once on the
-                ' first one's Finished flag.
-                callBack.Finished = False
-                callBack.ErrorMessage = ""
                 RobotDoEvents(mainWindow, callBack, revitInterface)
                 'Если в ходе передачи произошла ошибка -> остановим передачу
                 If callBack.ErrorMessage.Length > 0 Then
@@ -444,12 +444,12 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                 End Using
 
                 ' The epilog runs only after the import returned Normal.
+                callBack.Finished = False
+                callBack.ErrorMessage = ""
                 revitInterface.RunEpilog("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
                 AppActivate(revit.Id)
 
                 Try
-                    callBack.Finished = False
-                    callBack.ErrorMessage = ""
                     RobotDoEvents(mainWindow, callBack, revitInterface)
                     'Если в ходе передачи произошла ошибка -> остановим передачу
                     If callBack.ErrorMessage.Length > 0 Then
@@ -479,6 +479,11 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         callBack = New RobotSnifferCallback
         callBack.robotTransfer = Me
         callBack.mainWindow = mainWindow
+        Dim binding As New ServiceModel.NetTcpBinding(ServiceModel.SecurityMode.None) With {.MaxBufferPoolSize = 1000000000, .MaxBufferSize = 1000000000,
+            .MaxReceivedMessageSize = 1000000000, .SendTimeout = New TimeSpan(24, 0, 0), .ReceiveTimeout = New TimeSpan(24, 0, 0),
+            .ReaderQuotas = System.Xml.XmlDictionaryReaderQuotas.Max}
+        pipeFactory = New ServiceModel.DuplexChannelFactory(Of IRobotSniffer)(New ServiceModel.InstanceContext(callBack), binding, RobotSnifferEndpoint.Address)
+        revit = pipeFactory.CreateChannel()
     End Sub
 
     Private Sub RobotDoEvents(mainWindow As RobotI32Window, callBack As RobotSnifferCallback, revitInterface As IRobotSniffer)
@@ -554,6 +559,8 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
             mySerializer.Serialize(stTranSettings, transferSettings)
             stTranSettings.Close()
 
+            callBack.Finished = False
+            callBack.ErrorMessage = ""
             revitInterface.RunTransfer(strSMX, stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
             AppActivate(revitProcess.Id)
         Catch ex As Exception
@@ -568,8 +575,6 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         Progress.SetProgressStage(My.Resources.Resources.R2R_WaitingForRevit, True)
 
         Try
-            callBack.Finished = False
-            callBack.ErrorMessage = ""
             RobotDoEvents(mainWindow, callBack, revitInterface)
             'Если в ходе передачи произошла ошибка -> остановим передачу
             If callBack.ErrorMessage.Length > 0 Then

@@ -32,13 +32,13 @@ Public Interface IRobotSniffer
     Function RevitIsSniffing() As Boolean
 
     ''' <summary>
-    ''' WCF sends the updated strSMX back to the caller when the operation returns.
+    ''' Returns when the transfer has finished; the resulting model comes back through the callback's Finished.
     ''' </summary>
     <OperationContract()> _
-    Sub RunTransfer(ByRef strSMX As String, ByVal transferSettings As String, ByVal assemblyPath As String)
+    Sub RunTransfer(ByVal strSMX As String, ByVal transferSettings As String, ByVal assemblyPath As String)
 
     <OperationContract()> _
-    Sub RunEpilog(ByRef strSMX As String, ByVal transferSettings As String, ByVal assemblyPath As String)
+    Sub RunEpilog(ByVal strSMX As String, ByVal transferSettings As String, ByVal assemblyPath As String)
 
     <OperationContract()> _
     Sub Cancel()
@@ -47,8 +47,14 @@ End Interface
 
 Public Interface IRobotSnifferCallback
 
-    <OperationContract()> _
+    <OperationContract(IsOneWay:=True)> _
     Sub Message(ByVal mess As String)
+
+    <OperationContract(IsOneWay:=True)> _
+    Sub Started()
+
+    <OperationContract(IsOneWay:=True)> _
+    Sub Finished(ByVal errorMessage As String, ByVal strSMX As String)
 
     ''' <summary>
     ''' This callback returns a value, so the service waits for the client's answer.
@@ -57,3 +63,20 @@ Public Interface IRobotSnifferCallback
     Function Confirm(ByVal observerConfirmationDesc As Integer) As Boolean
 
 End Interface
+
+''' <summary>
+''' Where the connector add-in serves IRobotSniffer: the address in the environment variable SMX_CONNECTOR_ADDRESS,
+''' else a fixed port on this machine.
+''' </summary>
+Public Module RobotSnifferEndpoint
+
+    Public Const AddressVariable As String = "SMX_CONNECTOR_ADDRESS"
+
+    Public ReadOnly Property Address As String
+        Get
+            Dim value As String = Environment.GetEnvironmentVariable(AddressVariable)
+            Return If(String.IsNullOrEmpty(value), "net.tcp://localhost:8731/Revit2RobotConnector", value)
+        End Get
+    End Property
+
+End Module

@@ -24,19 +24,50 @@ namespace RobotOM
     /// The analysis host as an in-memory application: one project with one structure, no solver. Once an application
     /// is shown (Visible) or handed to the user (UserControl) it is the running program, and every application made
     /// later connects to it; until then each application runs on its own.
+    /// A program running outside this process is a project file named by the environment variable
+    /// ANALYSIS_HOST_PROJECT: when the file exists, the first application opens it as the running program's project;
+    /// the running program's project is written to that file when it is handed to the user and when the process ends.
     /// </summary>
     public partial class RobotApplication : IRobotApplication
     {
         /// <summary>The version of the host's API the stand-in serves.</summary>
         internal const double ApiVersion = 30.0;
 
+        /// <summary>The environment variable naming the file of the running program's open project.</summary>
+        public const string RunningProjectVariable = "ANALYSIS_HOST_PROJECT";
+
         private static Host s_running;
         private readonly Host _host;
 
+        static RobotApplication()
+        {
+            AppDomain.CurrentDomain.ProcessExit += (sender, e) => SaveRunning();
+        }
+
         public RobotApplication()
         {
-            _host = s_running ?? new Host();
+            _host = s_running ?? OpenRunning() ?? new Host();
             CmpntFactory = new RobotComponentFactory(this);
+        }
+
+        private static string RunningProjectFile => Environment.GetEnvironmentVariable(RunningProjectVariable);
+
+        /// <summary>The program running outside this process, shown, with the project of its file; null when there is no file.</summary>
+        private static Host OpenRunning()
+        {
+            string path = RunningProjectFile;
+            if (string.IsNullOrEmpty(path) || !File.Exists(path))
+                return null;
+            var host = new Host { Visible = -1 };
+            host.Project.Open(path);
+            return s_running = host;
+        }
+
+        private static void SaveRunning()
+        {
+            string path = RunningProjectFile;
+            if (s_running != null && !string.IsNullOrEmpty(path))
+                s_running.Project.SaveToFormat(IRobotProjectSaveFormat.I_PSF_STR, path);
         }
 
         /// <summary>The state all applications connected to one program share.</summary>
@@ -79,7 +110,10 @@ namespace RobotOM
             {
                 _host.UserControl = value;
                 if (value)
+                {
                     s_running = s_running ?? _host;
+                    SaveRunning();
+                }
             }
         }
 

@@ -48,6 +48,19 @@ namespace Autodesk.Revit.UI
         Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements);
     }
 
+    /// <summary>An add-in the host starts with itself and stops when it closes.</summary>
+    public interface IExternalApplication
+    {
+        Result OnStartup(UIControlledApplication application);
+
+        Result OnShutdown(UIControlledApplication application);
+    }
+
+    /// <summary>The host as an add-in sees it while starting and stopping (the add-ins here ask nothing of it).</summary>
+    public class UIControlledApplication
+    {
+    }
+
     public class ExternalCommandData
     {
         public UIApplication Application { get; set; }

@@ -12,7 +12,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
 
     [ServiceContract(CallbackContract = typeof(IRobotSnifferCallback))]
-    interface IRobotSniffer
+    public interface IRobotSniffer
     {
         /// <summary> RevitIsSniffing method is used to check if service is running.</summary>
         ///

@@ -4,18 +4,18 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
 
     // ReSharper disable once InconsistentNaming
-    interface IRobotSnifferCallback
+    public interface IRobotSnifferCallback
     {
-        [OperationContract]
+        [OperationContract(IsOneWay = true)]
         void Message(string mess);
 
 
 
 
-        [OperationContract]
+        [OperationContract(IsOneWay = true)]
         void Started();
 
-        [OperationContract]
+        [OperationContract(IsOneWay = true)]
         void Finished(string errorMessage, string strSMX);
 
         [OperationContract]

@@ -63,7 +63,8 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
     // ReSharper disable once InconsistentNaming
     /// <summary> RobotSniffer class. An instance of this class is used as callback in service.</summary>
 
-    class RobotSniffer : IRobotSniffer
+    [ServiceBehavior(ConcurrencyMode = ConcurrencyMode.Multiple)]
+    public class RobotSniffer : IRobotSniffer
     {
         /// <summary> RevitIsSniffing method is used to check if service is running.</summary>
         ///
@@ -132,7 +133,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
             string messageText =  Autodesk.SMX.Core.Message.SerializeToText(message);
 
-            Revit2RobotConnectorApplication.callback.Message(messageText);
+            Revit2RobotConnectorApplication.callback?.Message(messageText);
 
         }
 
@@ -153,12 +154,12 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
         public bool Confirm(ObserverConfirmationDesc observerConfirmationDesc)
         {
-            return Revit2RobotConnectorApplication.callback.Confirm((int)observerConfirmationDesc);
+            return Revit2RobotConnectorApplication.callback?.Confirm((int)observerConfirmationDesc) ?? true;
         }
     }
 
 
-    class Revit2RobotExternalEventHandler : IExternalEventHandler
+    public class Revit2RobotExternalEventHandler : IExternalEventHandler
     {
  
 
@@ -177,7 +178,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
                 SMXObserver smxObserver =  new SMXObserver ();
                 
-                bool transferResult = REX.DRevit2Robot.RobotTransferRVT.RunTransferRVT(doc, strInSMX, strSettings, smxObserver);
+                bool transferResult = global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRVT(doc, strInSMX, strSettings, smxObserver);
                                         
                 return transferResult;
         }
@@ -191,7 +192,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
             SMXObserver smxObserver = new SMXObserver ();
 
 
-            string  outSMX = REX.DRevit2Robot.RobotTransferRVT.RunTransferRSA(doc, strSettings, smxObserver, isEpilog);
+            string  outSMX = global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRSA(doc, strSettings, smxObserver, isEpilog);
 
             strOutSMX = outSMX;            
 
@@ -205,7 +206,8 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
         public void Execute(UIApplication api)
         {
-            if (Revit2RobotConnectorApplication.Cancelled) return;
+            if (Revit2RobotConnectorApplication.Cancelled) { Revit2RobotConnectorApplication.finished.Set(); return; }
+            strOutSMX = null;
 
             string error = "";
 
@@ -263,6 +265,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
 
                 }
+                Revit2RobotConnectorApplication.finished.Set();
             }
         }
 
@@ -280,7 +283,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
     }
 
 
-    class Revit2RobotConnectorApplication : IExternalApplication
+    public class Revit2RobotConnectorApplication : IExternalApplication
     {
         public static  Revit2RobotExternalEventHandler externalEventHandler;
         public static  ExternalEvent externalEvent;
@@ -289,6 +292,11 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         public static Assembly r2r = null;
 
         public static bool Cancelled = false;
+
+        /// <summary>Set when the raised transfer has run (Finished sent): the service operation returns then.</summary>
+        internal static readonly System.Threading.ManualResetEvent finished = new System.Threading.ManualResetEvent(false);
+
+        private static ServiceHost serviceHost;
 
 
         /// <summary> Executes the application.OnStartup operation.</summary>
@@ -304,12 +312,17 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
                 externalEventHandler = new Revit2RobotExternalEventHandler();
                 externalEvent = ExternalEvent.Create(externalEventHandler);
 
-                NetHttpBinding bind = new System.ServiceModel.NetHttpBinding(BasicHttpSecurityMode.None);
+                NetTcpBinding bind = new System.ServiceModel.NetTcpBinding(SecurityMode.None);
                 bind.MaxBufferPoolSize = 1000000000;
                 bind.MaxBufferSize = 1000000000;
                 bind.MaxReceivedMessageSize = 1000000000;
                 bind.SendTimeout = new TimeSpan(24, 0, 0);
                 bind.ReceiveTimeout = new TimeSpan(24, 0, 0);
+                bind.ReaderQuotas = System.Xml.XmlDictionaryReaderQuotas.Max;
+
+                serviceHost = new ServiceHost(typeof(RobotSniffer));
+                serviceHost.AddServiceEndpoint(typeof(IRobotSniffer), bind, global::REX.DRevit2Robot.RobotSnifferEndpoint.Address);
+                serviceHost.Open();
 
             }
             catch (Exception ee)
@@ -330,7 +343,8 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
             try
             {
-                
+                serviceHost?.Abort();
+                serviceHost = null;
             }
             catch (Exception ee)
             {
@@ -357,7 +371,9 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
             externalEventHandler.strSettings = transferSettings;
             externalEventHandler.isEpilog = false;
 
+            finished.Reset();
             externalEvent.Raise();
+            finished.WaitOne();
 
         }
 
@@ -376,7 +392,9 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
             externalEventHandler.strSettings = transferSettings;
             externalEventHandler.isEpilog = true;
 
+            finished.Reset();
             externalEvent.Raise();
+            finished.WaitOne();
 
         }
 
