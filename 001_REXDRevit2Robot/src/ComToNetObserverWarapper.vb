@@ -15,8 +15,8 @@ Public Class ComToNetObserverWarapper
     End Sub
 
     ''' <summary>
-    ''' Unlike the sniffer callback, this one has no TemplateIsNotStructural case, so that code
-    ''' throws here.
+    ''' Unlike the sniffer callback, this one has no TemplateIsNotStructural case: that code, like
+    ''' any other it does not list, is answered No.
     ''' </summary>
     Public Function Confirm(ByVal confirmation As Integer) As Boolean Implements IComToNetObserverWarapper.Confirm
         Dim strConfMsg As String
@@ -27,7 +27,7 @@ Public Class ComToNetObserverWarapper
                 Return CBool(Autodesk.REX.Framework.REXEnvironment.Current.GetRegistryData(
                                 ObserverConfirmationDesc.UnknownConfirmationMessage.ToString()))
             Case Else
-                Throw New NotImplementedException
+                Return False
         End Select
         ' The answer is No unless the user picks Yes.
         Return (System.Windows.Forms.MessageBox.Show(RevitUtl.TheRevitI32Window, strConfMsg, My.Resources.R2R_MsgConfirmation, MessageBoxButtons.YesNo, MessageBoxIcon.Question,

@@ -152,14 +152,22 @@ Partial Module CurtainWalls
                     End If
 
                     Dim MaterType As Integer = GetRevitMaterialType(MullionType)
+                    Dim MaterName As String = MaterSteel
 
                     If (IsRevitMaterialConcrete(MaterType)) Then
-
+                        MaterName = MaterConcrete
                     ElseIf (MaterType = 3) Then
-
+                        MaterName = MaterTimber
                     End If
 
                     If (isMullionIn_Xplan = True Or isMullionIn_YPlan = True Or isMullionIn_ZPlan = True) Then
+                        ' The mullion becomes a bar between its snapped ends, its profile the section.
+                        m_NodNumberStart = cache.EnsureNodeExist(x1, y1, z1)
+                        m_NodNumberEnd = cache.EnsureNodeExist(x10, y10, z10)
+                        m_ObjNumber += 1
+                        MullionBarNumber = m_ObjNumber
+                        Sections.SectionsAdd(MullionBarNumber, Mullion.Id, New SectionsCommon.SecRSFullDesc(Profile, ""), MaterType, MaterName, True)
+                        cache.AddBar(MullionBarNumber, m_NodNumberStart, m_NodNumberEnd, "", "", 0)
                         CurtainWallFigure.AddMullion(Mullion, MullionBarNumber)
                     End If
                 End If

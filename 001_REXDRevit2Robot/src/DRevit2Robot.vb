@@ -38,7 +38,7 @@ Public Class DirectRevitAccess
 
         'vytvorenie servera
         Dim env As New REXEnvironment("2027")
-        ' If the engine does not load, execution falls through to Exit Function.
+        ' If the engine does not load, the command fails.
         If env.LoadEngine(RevitContext) Then
             'vytvorenie instancie aplikacie
             If AppRef.Create(RevitContext) Then
@@ -73,6 +73,7 @@ Public Class DirectRevitAccess
                 Return Autodesk.Revit.UI.Result.Failed
             End If
         End If
+        Return Autodesk.Revit.UI.Result.Failed
 quitAddIn:
         Exit Function
 REXErrorHandler:
@@ -212,6 +213,7 @@ Public Class Application
         Else
             cmdResult = cmd.Execute(commandData, message, elements)
         End If
+        m_AppContext.Product.Data("Message") = message
 
         If message <> "" Then
             System.Windows.Forms.MessageBox.Show(TheRevitI32Window, message, My.Resources.R2R_TITLE, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)

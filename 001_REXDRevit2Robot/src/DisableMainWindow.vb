@@ -18,6 +18,15 @@ Public Class RobotI32Window : Implements System.Windows.Forms.IWin32Window
 
     End Sub
 
+    ''' <summary>
+    ''' The process main window as the owner of message boxes; Nothing when the process has none
+    ''' (zero handle), so that they are shown without an owner.
+    ''' </summary>
+    Public Shared Function MainWindowOrNothing() As RobotI32Window
+        Dim window As New RobotI32Window()
+        Return If(window.Handle = IntPtr.Zero, Nothing, window)
+    End Function
+
 End Class
 
 

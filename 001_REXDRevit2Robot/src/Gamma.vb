@@ -101,7 +101,9 @@ Module Gamma
             Dim transELCS2WCS As Autodesk.Revit.DB.Transform = transWCS2ELCS.Inverse
 
             Dim _handFlipped As Boolean = False
-            Dim basisX As Autodesk.Revit.DB.XYZ = Nothing
+            ' The bar axis runs along the instance's curve; an instance placed by a point has none.
+            Dim axis As Autodesk.Revit.DB.Curve = RevitUtlCommon.GetFamilyInstanceCurveFromLocation(familyInstance)
+            Dim basisX As Autodesk.Revit.DB.XYZ = If(axis Is Nothing, Nothing, (axis.GetEndPoint(1) - axis.GetEndPoint(0)).Normalize())
             Dim basisZ As Autodesk.Revit.DB.XYZ
 
             If basisX Is Nothing Then Exit Sub

@@ -724,7 +724,7 @@ Friend Module Loads
 
         If (j <= 3) Then
           ' Only the first three reference points are sent. Point j writes its force to slots
-          ' 3j..3j+2 and its position to point j+1, so j = 2 uses slots 6, 7, 8 and point 3.
+          ' 3(j-1)..3(j-1)+2 and its position to point j, so j = 2 uses slots 3, 4, 5 and point 2.
           Select Case j
             Case 1
               vTmpXYZ = AreaLoad.ForceVector1
@@ -734,11 +734,11 @@ Friend Module Loads
               vTmpXYZ = AreaLoad.ForceVector3
           End Select
           ' An area force component is divided by 0.3048 overall, so 1.0 becomes 3.2808.
-          LoadRecordInContour.SetValue(3 * j + 0, ((vTmpXYZ.X * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
-          LoadRecordInContour.SetValue(3 * j + 1, ((vTmpXYZ.Y * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
-          LoadRecordInContour.SetValue(3 * j + 2, ((vTmpXYZ.Z * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
-          Dim vTmpXYZPt As XYZ = clTransform.Instance.PointRST2RSA(AreaLoad.GetRefPoint(j))
-          LoadRecordInContour.SetPoint(j + 1, vTmpXYZPt.X, vTmpXYZPt.Y, vTmpXYZPt.Z)
+          LoadRecordInContour.SetValue(3 * (j - 1) + 0, ((vTmpXYZ.X * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
+          LoadRecordInContour.SetValue(3 * (j - 1) + 1, ((vTmpXYZ.Y * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
+          LoadRecordInContour.SetValue(3 * (j - 1) + 2, ((vTmpXYZ.Z * KG2N * FEET2METERS) / (FEET2METERS * FEET2METERS)))
+          Dim vTmpXYZPt As XYZ = clTransform.Instance.PointRST2RSA(AreaLoad.GetRefPoint(j - 1))
+          LoadRecordInContour.SetPoint(j, vTmpXYZPt.X, vTmpXYZPt.Y, vTmpXYZPt.Z)
         End If
 
       Next j

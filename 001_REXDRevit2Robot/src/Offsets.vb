@@ -113,7 +113,9 @@ Module Offsets
         ' 0 means no automatic position.
         cardinalPoint = 0
 
-        Dim am1 As XYZ, am2 As XYZ
+        ' The analytical ends are the ends of the instance's curve.
+        Dim axis As Curve = RevitUtlCommon.GetFamilyInstanceCurveFromLocation(familyInstance)
+        Dim am1 As XYZ = axis.GetEndPoint(0), am2 As XYZ = axis.GetEndPoint(1)
 
         Dim analyser As New REXAnalyseElement(TheRevitCommandData)
         Dim cog1 As XYZ, cog2 As XYZ

@@ -317,8 +317,8 @@ Public Class TransferEpilog
                 End Try
             End If
             'Grids/levels initialization (clear .Keep  flags) -> for earlier levels/grids in ROBOT 
-            GridsInit()
-            StoreysInit()
+            GridsEnd()
+            StoreysEnd()
         End If
 
         EpilogEnd()
@@ -804,6 +804,7 @@ Public Class TransferEpilog
         TheRevitDocument = doc
         TheRevitApplication = TheRevitDocument.Application
         TheRevitParameters = New clRevitParameters
+        TheRevitParameters.RevitParametersInit()
 
         TheREXFamilyConverter = New Global.REX.ContentGenerator.Converters.REXFamilyConverter
         TheRVTFamilyConverter = New Global.REX.ContentGenerator.Converters.RVTFamilyConverter(TheRevitDocument, False)

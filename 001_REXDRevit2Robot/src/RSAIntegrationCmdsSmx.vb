@@ -41,12 +41,12 @@ Public Class RSAIntegrationCmdsSmx : Inherits OptionsBase
 
 
         If TheCommonOptions.IsTransferDirSend Then
-            ' PerformClick raises CheckedChanged, which refreshes the button texts through
+            ' Checking raises CheckedChanged, which refreshes the button texts through
             ' UpdateControls.
-            RadioButtonSend.PerformClick()
+            RadioButtonSend.Checked = True
 
         Else
-            RadioButtonUpdate.PerformClick()
+            RadioButtonUpdate.Checked = True
 
         End If
 

@@ -592,11 +592,9 @@ Module Results
                                                 If (Not resSurf.ContainsKey(RSTIdValue)) Then
                                                     resSurf.Add(RSTIdValue, New Dictionary(Of Long, Dictionary(Of Long, ResultsBuilder.Storage.SurfacePointResults)))
                                                     ' The first row of each element records the
-                                                    ' element's local coordinate system for writing.
-                                                    ' Item throws when rowRuid has no entry, and entries
-                                                    ' exist only for panels whose x direction is defined
-                                                    ' locally.
-                                                    mapRSTId2BarLcs.Add(RSTIdValue, mapRsaBarLcs.Item(rowRuid))
+                                                    ' element's local coordinate system for writing,
+                                                    ' when its x direction is defined locally.
+                                                    If mapRsaBarLcs.ContainsKey(rowRuid) Then mapRSTId2BarLcs.Add(RSTIdValue, mapRsaBarLcs.Item(rowRuid))
                                                 End If
                                                 '
                                                 Dim rowNodeIdRSA As Integer = rowP.GetParam(IRobotResultParamType.I_RPT_NODE)
@@ -1027,7 +1025,7 @@ Module Results
                                 If (RSTIdValue <> ElementId.InvalidElementId.Value) Then
                                     If (Not resSurf.ContainsKey(RSTIdValue)) Then
                                         resSurf.Add(RSTIdValue, New Dictionary(Of Long, List(Of Double)))
-                                        mapRSTId2BarLcs.Add(RSTIdValue, mapRsaBarLcs.Item(rowRuid))
+                                        If mapRsaBarLcs.ContainsKey(rowRuid) Then mapRSTId2BarLcs.Add(RSTIdValue, mapRsaBarLcs.Item(rowRuid))
                                         ' lpa marks that the value lists of the current element
                                         ' exist. It is reset only when a new element first
                                         ' appears, so rows of one element must arrive together.

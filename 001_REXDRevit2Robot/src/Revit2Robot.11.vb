@@ -380,7 +380,7 @@ Partial Module Revit2Robot
         Iter.Reset()
         Dim iCheck As Integer = 0
         Do While Iter.MoveNext()
-            REl = DirectCast(Iter.Current, Autodesk.Revit.DB.Element)
+            REl = TheRevitDocument.GetElement(CType(Iter.Current, ElementId))
             iCheck += 1
             ' Progress text is refreshed every 100 items to keep large selections from flooding
             ' the display.

@@ -180,7 +180,11 @@ Partial Module Revit2Robot
 	End Function
 
 	Private Sub Revit_RegisterFooting(FamilyInstance As FamilyInstance)
-
+		' A footing placed by a point is listed at that point (model coordinates).
+		If TypeOf FamilyInstance.Location Is LocationPoint Then
+			Dim Point As XYZ = CType(FamilyInstance.Location, LocationPoint).Point
+			AddFootingInstance(Point.X, Point.Y, Point.Z, FamilyInstance)
+		End If
 	End Sub
 
 	Public Sub FindRevitFootingElements()

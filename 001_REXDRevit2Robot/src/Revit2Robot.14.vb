@@ -320,6 +320,12 @@ Partial Module Revit2Robot
                     ElseIf TypeOf TheRevitElement Is Autodesk.Revit.DB.Structure.PointLoadType Then
                         LoadsRegisterPointLoadType(CType(TheRevitElement, Autodesk.Revit.DB.Structure.PointLoadType))
                     End If
+                    ' Floors, walls, beams, columns and braces are the elements compared below.
+                    If TheFloor IsNot Nothing Or TheWall IsNot Nothing Or IsBeam Or IsColumn Or IsBrace Then
+                        nElem = nElem + 1
+                        ReDim Preserve vElem(nElem)
+                        vElem(nElem - 1) = TheRevitElement.Id
+                    End If
 
                 Next TheRevitElement
                 Progress.SetProgressStage(My.Resources.R2R_ProgReadElem & ": " & Format(nRevitObjects), 0) 'Reading Revit elements 
@@ -350,6 +356,9 @@ Partial Module Revit2Robot
 
                 If m_RMProjectValidated Then
 
+                    ' As for the send, the current-selection scope needs elements selected; without any
+                    ' the entire project is updated.
+                    If TheFilter.NoFilter AndAlso TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.CurrentRevitSelection Then TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.EntireProject
                     If TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.CurrentRevitSelection Then
                         PrepareRevitSelection(vElem, nElem)
                     ElseIf TheUpdateOptions.Selection = clUpdateOptions.SelectionEnum.CurrentRobotSelection Then
@@ -508,7 +517,7 @@ Partial Module Revit2Robot
 
                             TheChangesColector.UpdateEpsilons()
                             TheChangesColector.AutoAssignActions()
-                            TheRes = DialogResult.OK
+                            TheRes = TheDialog.ShowDialog(RevitUtl.TheRevitI32Window)
                         End If
                         If TheRes = DialogResult.OK Then
                             ' Model changes are applied only when something was found. The flag is

@@ -57,6 +57,8 @@ L0:
 
     Public Function GetRMHostUNum(ByVal HostElement As Element) As Integer
         On Error GoTo L0
+        ' A floor or wall sent as a panel keeps the panel's number in its user number parameter.
+        If TypeOf HostElement Is Floor Or TypeOf HostElement Is Wall Then Return TheRevitParameters.GetElementUserNumber(HostElement)
         Return 0
 L0:
     End Function

@@ -243,6 +243,7 @@ Partial Module Revit2Robot
                         If TheFilter.NoFilter Or TheSendOptions.Selection = clSendOptions.SelectionEnum.EntireProject Then
                             TheRevitParameters.ResetIDParameters(RevitElement)
                         End If
+                        RM_ImportPanel(RevitElement, RevitFloor.GetLoops(), nStructuralElements, vObj2ProcessRobotRuid, iObj2Process)
 
                     ElseIf TypeOf RevitElement Is Autodesk.Revit.DB.Wall Then
                         RevitWall = CType(RevitElement, Autodesk.Revit.DB.Wall)
@@ -276,6 +277,7 @@ Partial Module Revit2Robot
                             If TheFilter.NoFilter Or TheSendOptions.Selection = clSendOptions.SelectionEnum.EntireProject Then
                                 TheRevitParameters.ResetIDParameters(RevitElement)
                             End If
+                            RM_ImportPanel(RevitElement, RevitWall.GetLoops(), nStructuralElements, vObj2ProcessRobotRuid, iObj2Process)
                         End If
                     End If
                 End If
@@ -286,10 +288,15 @@ Partial Module Revit2Robot
                 If iObjType = 2 Then
                     If TypeOf RevitElement Is Autodesk.Revit.DB.Opening Then
                         Dim RevitOpening As Autodesk.Revit.DB.Opening = CType(RevitElement, Autodesk.Revit.DB.Opening)
+                        RM_ImportPanelWithHoles(RevitOpening, RevitOpening.BoundaryCurves, 0, True)
                     ElseIf TypeOf RevitElement Is Autodesk.Revit.DB.WallFoundation Then 'wall foundation
                         Dim RevitWallFoundation As Autodesk.Revit.DB.WallFoundation = CType(RevitElement, Autodesk.Revit.DB.WallFoundation)
                     ElseIf TypeOf RevitElement Is Autodesk.Revit.DB.Structure.BoundaryConditions Then
                         Dim RevitBoundaryConditions As Autodesk.Revit.DB.Structure.BoundaryConditions = CType(RevitElement, Autodesk.Revit.DB.Structure.BoundaryConditions)
+                        Dim Loops As List(Of CurveLoop) = Nothing
+                        If RevitUtlCommon.SafeGetLoops4BoundaryCondition(RevitBoundaryConditions, Loops) Then
+                            RM_ImportLinearSupport(RevitElement, RevitUtlCommon.IList2CurveArray(Loops.SelectMany(Function(l) l).ToList()), RevitUtl.TheRevitDocument.GetElement(RevitBoundaryConditions.HostElementId), RevitBoundaryConditions)
+                        End If
                     End If
                 End If
             Next iObj2Process
@@ -303,6 +310,18 @@ Partial Module Revit2Robot
         Progress.ProgressSteps = 0
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' A floor or a wall becomes a panel on its first (outer) loop, and its other loops become
+    ''' openings. The panel's unique id goes to RobotRuids(Index) when the array has that slot.
+    ''' </summary>
+    Private Sub RM_ImportPanel(Element As Element, Loops As IList(Of CurveLoop), ByRef nStructuralElements As Integer, RobotRuids() As Integer, Index As Integer)
+        Dim PanelObjRuids As New List(Of Integer)
+        If Loops.Count = 0 OrElse Not RM_ImportPanelLoops(Element, {Loops(0)}, PanelObjRuids) Then Exit Sub
+        RM_ImportOpeningLoops(Element, Loops.Skip(1).ToList())
+        nStructuralElements += 1
+        If Index <= UBound(RobotRuids) Then RobotRuids(Index) = PanelObjRuids(0)
+    End Sub
 
 #Region "Materials"
     ''' <summary>
@@ -442,6 +461,12 @@ Partial Module Revit2Robot
                         End If
 
                         cache.AddBar(m_ObjNumber, m_NodNumberStart, m_NodNumberEnd, "", "", 0)
+                        ' The bar and its ends are listed for the loads that lie on it.
+                        nElem += 1
+                        ReDim Preserve vElemId(nElem), vElemRMNumber(nElem), vElemStartX(nElem), vElemStartY(nElem), vElemStartZ(nElem), vElemEndX(nElem), vElemEndY(nElem), vElemEndZ(nElem)
+                        vElemId(nElem - 1) = Element.Id : vElemRMNumber(nElem - 1) = m_ObjNumber
+                        vElemStartX(nElem - 1) = XStart : vElemStartY(nElem - 1) = YStart : vElemStartZ(nElem - 1) = ZStart
+                        vElemEndX(nElem - 1) = XEnd : vElemEndY(nElem - 1) = YEnd : vElemEndZ(nElem - 1) = ZEnd
 
                         vRobotUNums.Add(m_ObjNumber)
                         col.Add(m_ObjNumber, Nothing, Nothing, Nothing)
@@ -576,6 +601,11 @@ Partial Module Revit2Robot
                     If m_NodFreeNumber <= m_NodNumber Then m_NodFreeNumber = m_NodNumber + 1
 
                     BoundaryConditions.BoundaryConditionsAdd(RevitElement, m_NodNumber, 0)
+                ElseIf CType(RevitElement, Autodesk.Revit.DB.Structure.BoundaryConditions).GetCurve() IsNot Nothing Then
+                    ' A line condition gets a linear support along its curve.
+                    Dim LineCondition As Autodesk.Revit.DB.Structure.BoundaryConditions = CType(RevitElement, Autodesk.Revit.DB.Structure.BoundaryConditions)
+                    RM_ImportLinearSupport(RevitElement, RevitUtlCommon.IList2CurveArray({LineCondition.GetCurve()}), RevitUtl.TheRevitDocument.GetElement(LineCondition.HostElementId), LineCondition)
+                    nStructuralElements += 1
                 End If
             ElseIf TypeOf RevitElement Is Autodesk.Revit.DB.Wall Then
                 'curtain wall model transcription done only in case "Detailed" is selected
@@ -586,10 +616,18 @@ Partial Module Revit2Robot
             ElseIf TypeOf RevitElement Is Autodesk.Revit.DB.FamilyInstance Then
                 Dim FamilyInstance As FamilyInstance = CType(RevitElement, FamilyInstance)
 
-                If (FamilyInstance.StructuralType = StructuralTypeBeam) Then
-                ElseIf (FamilyInstance.StructuralType = StructuralTypeColumn) Then
-                ElseIf (FamilyInstance.StructuralType = StructuralTypeBrace) Then
-                ElseIf (FamilyInstance.StructuralType = StructuralTypeFooting) Then
+                Dim Curve As Curve = RevitUtlCommon.GetFamilyInstanceCurveFromLocation(FamilyInstance)
+                ' Beams, columns and braces become bars along their location curve, in the
+                ' material of their family (the project default of that kind when none is found).
+                If (FamilyInstance.StructuralType = StructuralTypeBeam Or FamilyInstance.StructuralType = StructuralTypeColumn Or FamilyInstance.StructuralType = StructuralTypeBrace) And Curve IsNot Nothing Then
+                    Dim MaterType As Integer = Materials.GetRevitMaterialType(FamilyInstance)
+                    Dim MaterName As String = If(Materials.IsRevitMaterialConcrete(MaterType), MaterConcrete, If(Materials.IsRevitMaterialWood(MaterType), MaterTimber, MaterSteel))
+                    RM_CreateElements4Curves(RevitElement, iElement, vElem2ProcessOneToManyRobotUNums, GeometryOptions, MaterType, MaterName, RevitUtlCommon.IList2CurveArray({Curve}), NodeCache, SupportRobotUnum, nNode)
+                    nStructuralElements += 1
+                ElseIf (FamilyInstance.StructuralType = StructuralTypeFooting) AndAlso TypeOf FamilyInstance.Location Is LocationPoint Then
+                    clTransform.Instance.PointRST2RSA(CType(FamilyInstance.Location, LocationPoint).Point, XStart, YStart, ZStart)
+                    RegisterSupport4Process(FamilyInstance, NodeCache, XStart, YStart, ZStart, nRobotNodeSupport2Process, vRobotNodeSupport2Process, vRevitSupportX, vRevitSupportY, vRevitSupportZ, vRevitFootingId, vRevitSupportName, vRobotNodeSupportRadius)
+                    nStructuralElements += 1
                 End If
                 If TheFilter.NoFilter Or TheSendOptions.Selection = clSendOptions.SelectionEnum.EntireProject Then
                     TheRevitParameters.ResetIDParameters(RevitElement)

@@ -65,7 +65,7 @@ Public Class SendToRobot
                     Else
                         smx = Nothing
                         Using smxExproter = New Autodesk.SMX.RvtNewAM.SMXExporter(RevitUtl.TheRevitDocument, Me)
-                            If Revit2Robot.TheSendOptions.Selection = clSendOptions.SelectionEnum.CurrentSelection Then
+                            If Revit2Robot.TheSendOptions.Selection = clSendOptions.SelectionEnum.CurrentSelection AndAlso Not Revit2Robot.TheFilter.NoFilter Then
                                 Dim selectedElementsIds As List(Of Autodesk.Revit.DB.ElementId) = New List(Of Autodesk.Revit.DB.ElementId)
                                 For Each selementId In commandData.Application.ActiveUIDocument.Selection.GetElementIds()
                                     ' Group members are expanded here so the exporter receives
@@ -88,7 +88,11 @@ Public Class SendToRobot
                         End If
                     End If
                 Else
-                    Revit2Robot.Revit2RobotExport("")
+                    Using transaction As New Autodesk.Revit.DB.Transaction(RevitUtl.TheRevitDocument, "Revit2Robot")
+                        transaction.Start()
+                        Revit2Robot.Revit2RobotExport("")
+                        transaction.Commit()
+                    End Using
                 End If
                 bChecked = False
             End If
@@ -285,7 +289,7 @@ Public Class SendToRobotFile
 
                         Using smxExproter = New Autodesk.SMX.RvtNewAM.SMXExporter(RevitUtl.TheRevitDocument, Me)
                             smx = Nothing
-                            If Revit2Robot.TheSendOptions.Selection = clSendOptions.SelectionEnum.CurrentSelection Then
+                            If Revit2Robot.TheSendOptions.Selection = clSendOptions.SelectionEnum.CurrentSelection AndAlso Not Revit2Robot.TheFilter.NoFilter Then
                                 Dim selectedElementsIds As List(Of Autodesk.Revit.DB.ElementId) = New List(Of Autodesk.Revit.DB.ElementId)
                                 For Each selementId In commandData.Application.ActiveUIDocument.Selection.GetElementIds()
                                     ' Unlike the live send, groups are not expanded: only the
@@ -307,7 +311,11 @@ Public Class SendToRobotFile
                             End If
                         End Using
                     Else
-                        Revit2Robot.Revit2RobotExport(sFileName)
+                        Using transaction As New Autodesk.Revit.DB.Transaction(RevitUtl.TheRevitDocument, "Revit2Robot")
+                            transaction.Start()
+                            Revit2Robot.Revit2RobotExport(sFileName)
+                            transaction.Commit()
+                        End Using
                     End If
                     bChecked = False
                 End If
@@ -359,9 +367,10 @@ Public Class RevitToRobotCmd
 
         If bUseSMX Then clOptions.UseRevitParams = False
         Revit2Robot.InitRevitContext()
-        ' Each run starts as a success with no message; later steps may overwrite these.
+        ' Each run starts as a success with no message and no file; later steps may overwrite these.
         Revit2Robot.m_resultMessage = ""
         Revit2Robot.m_result = Autodesk.Revit.UI.Result.Succeeded
+        Revit2Robot.TheFilePath = ""
         Try
             Revit2Robot.TheRevitJournal.SetCommandData(commandData)
         Catch ex As Exception
@@ -383,6 +392,10 @@ Public Class RevitToRobotCmd
         Revit2Robot.TheSendOptions = New clSendOptions()
         Revit2Robot.TheUpdateOptions = New clUpdateOptions()
 
+        ' The older transfer keeps its options in parameters of the document: their bindings and
+        ' the values the dialogs store are written in one transaction, ended before the transfer.
+        Dim optionsTransaction As New Autodesk.Revit.DB.Transaction(RevitUtl.TheRevitDocument, "Revit2Robot")
+        If Not bUseSMX Then optionsTransaction.Start()
         ' Runs before FromParams, so the parameter bindings and seeded defaults it sets are in
         ' place when options are read.
         Me.PrepareToExecution()
@@ -436,6 +449,7 @@ Public Class RevitToRobotCmd
 
                 ' Runs whatever the dialog outcome, including a failed show.
                 Revit2Robot.TheRegressionTest.AfterDialogAction()
+                If optionsTransaction.HasStarted() Then optionsTransaction.Commit()
 
                 Dim allowExecution As Boolean = True
 
@@ -465,6 +479,7 @@ Public Class RevitToRobotCmd
             Revit2Robot.TheSendOptions.FromParams()
             Revit2Robot.TheUpdateOptions.FromParams()
             Revit2Robot.TheFilePath = CStr(Revit2Robot.TheCommonOptions.SilentModeFileName)
+            If optionsTransaction.HasStarted() Then optionsTransaction.Commit()
             res = Me.ExecuteSilent(commandData, message, Elements)
         End If
 

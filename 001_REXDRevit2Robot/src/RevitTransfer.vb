@@ -125,8 +125,8 @@ Public Class RevitTransfer
          Case ObserverConfirmationDesc.ShouldImportStructuralTemplate
             Return MessageBox.Show(TheRevitI32Window, My.Resources.R2R_WarnNotStructuralTemplate, My.Resources.R2R_MsgConfirmation, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2, Revit2RobotRSAOnly.topMostMessageBox) = DialogResult.Yes
          Case Else
-            ' Any confirmation kind not listed here fails instead of being answered silently.
-            Throw New NotImplementedException()
+            ' Any confirmation kind not listed here is answered No, so the import does not go on.
+            Return False
       End Select
    End Function
 
@@ -157,7 +157,11 @@ Public Class RevitTransfer
          If reset.IsEmbededSMXData() Then
             Dim informMessage = "The current project contains information coming from a previous use of integration option." & vbCrLf & "You are about to remove this information from the model." & vbCrLf & "Are you sure you want to continue?"
             If MessageBox.Show(TheRevitI32Window, informMessage, contextTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
-               reset.RemoveEmbededSMXData()
+               Using transaction As New Transaction(RevitUtl.TheRevitDocument, "Revit2Robot")
+                  transaction.Start()
+                  reset.RemoveEmbededSMXData()
+                  transaction.Commit()
+               End Using
                result = True
             End If
          End If
@@ -194,11 +198,12 @@ Public Class UpdateFromRobot
 
       ' Returned unchanged when an exception keeps Wasgpf True, because Epilog then does not read
       ' the stored result.
-      Dim commandResult = -1
+      Dim commandResult = Result.Failed
 
       Dim Wasgpf As Boolean = True
       Try
          SectionsCommon.SectionsInit()
+         Revit2Robot.TheRevitGroupsScope = New clRevitGroupsScope
 
          Progress.ProgressShow()
          RevitUtl.RevitAppActivate()
@@ -309,7 +314,11 @@ Public Class UpdateFromRobot
       Progress.ProgressHide()
 
       If Not WasGPF Then
+         ' The stored super bars and the linked file's name are written in a transaction of their own.
+         Dim transaction As New Transaction(RevitUtl.TheRevitDocument, "Revit2Robot")
+         transaction.Start()
          SectionNames.ShowUpdateLog()
+         transaction.Commit()
          message = Revit2Robot.GetRevitMessage()
          Epilog = Revit2Robot.GetRevitResult()
       End If
@@ -462,7 +471,7 @@ Public Class UpdateFromRobotFile
          As Result
 
       ' Returned as is when the file is missing or no file was chosen.
-      Dim commandResult = -1
+      Dim commandResult = Result.Failed
 
       Dim application = commandData.Application.Application
 

@@ -15,7 +15,20 @@ Module RevitUtl
     Public TheRevitCommandData As Autodesk.Revit.UI.ExternalCommandData
     Public TheRevitApplication As Autodesk.Revit.ApplicationServices.Application
     Public TheRevitDocument As Autodesk.Revit.DB.Document
-    Public TheRevitI32Window As RevitI32Window
+    Private m_RevitI32Window As RevitI32Window
+    ''' <summary>
+    ''' The host window that owns the dialogs; Nothing while it has no window handle, so that
+    ''' message boxes are then shown without an owner.
+    ''' </summary>
+    Public Property TheRevitI32Window As RevitI32Window
+        Get
+            If m_RevitI32Window IsNot Nothing AndAlso m_RevitI32Window.Handle = IntPtr.Zero Then Return Nothing
+            Return m_RevitI32Window
+        End Get
+        Set(value As RevitI32Window)
+            m_RevitI32Window = value
+        End Set
+    End Property
     Public TheRevitProjectInfoElement As Autodesk.Revit.DB.Element
 
     ''' <summary>

@@ -715,7 +715,7 @@ Public Function MoveRevitElement(element As Autodesk.Revit.DB.FamilyInstance, By
         IsFraming = True
     ElseIf StructuralType_ = Autodesk.Revit.DB.Structure.StructuralType.Beam Then
         IsBeamSystem = True
-        OffsetPoint2 = Point2(2) - TheLevelPoint1.ProjectElevation
+        If TheLevelPoint1 IsNot Nothing Then OffsetPoint2 = Point2(2) - TheLevelPoint1.ProjectElevation
     End If
     
     bRes = False
@@ -900,7 +900,7 @@ Public Function MoveRevitElement(element As Autodesk.Revit.DB.FamilyInstance, By
                 theLocationCurve.Curve = NewLine
             End If
         End If
-        
+        bRes = True
     End If
     MoveRevitElement = bRes
 End Function

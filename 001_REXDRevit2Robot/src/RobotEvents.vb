@@ -11,8 +11,8 @@ Friend Module RobotEvents
     Public Sub RobotEvents_SetRobotApplication(ByVal RobotApplication As RobotOM.RobotApplication)
 
         TheRobotApplication = RobotApplication
+        ' Project events are not traced (ROBOT_EVENTS_ENABLED), so no project is kept to trace.
         m_RobotProject = Nothing
-        If Not TheRobotApplication Is Nothing Then m_RobotProject = TheRobotApplication.Project
     End Sub
 
     Public Sub RobotEvents_UnSetRobotApplication()

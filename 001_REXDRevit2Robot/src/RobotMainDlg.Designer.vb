@@ -84,7 +84,6 @@ Partial Class RobotMainDlg
         'cmdOK
         '
         resources.ApplyResources(Me.cmdOK, "cmdOK")
-        Me.cmdOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.cmdOK.Name = "cmdOK"
         '
         'GroupBoxFile

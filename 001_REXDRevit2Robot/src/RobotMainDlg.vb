@@ -30,6 +30,7 @@ Partial Public Class RobotMainDlg
         End Get
         Set(ByVal value As Boolean)
             _SelectedInRobot = value
+            UpdateControls()
         End Set
     End Property
 
@@ -59,7 +60,6 @@ Partial Public Class RobotMainDlg
                 updateOptionsDlg.GroupBoxDeadLoadCase.Enabled = False
             End If
 
-            updateOptionsDlg.GroupBoxDeadLoadCase.Enabled = False
             If updateOptionsDlg.ShowDialog() = DialogResult.OK Then
                 updateSettings = updateOptionsDlg.GetSettings()
             End If
@@ -181,8 +181,8 @@ Partial Public Class RobotMainDlg
 
 
     ''' <summary>
-    ''' Runs before the dialog closes. cmdOK carries DialogResult.OK, so resetting it to None when
-    ''' the file dialog is cancelled keeps this dialog open.
+    ''' Closes the dialog with OK, except when the file dialog is cancelled: this dialog then stays
+    ''' open. cmdOK carries no DialogResult itself, as Mono closes a modal form once one is set.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         If Me.RadioButtonUseSmxx.Checked Then
@@ -217,9 +217,10 @@ Partial Public Class RobotMainDlg
             If fdlg.ShowDialog() = DialogResult.OK Then
                 SmxxFileName = fdlg.FileName
             Else
-                Me.DialogResult = DialogResult.None
+                Return
             End If
         End If
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     Private Sub RadioButtonDirect_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles RadioButtonDirect.CheckedChanged

@@ -65,7 +65,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
     End Function
 
     Public Sub Run()
-        mainWindow = New RobotI32Window()
+        mainWindow = RobotI32Window.MainWindowOrNothing()
         Progress.Show(mainWindow)
         Try
             If transferSettings.Direction = RobotTransferSettings.EDirection.Update Then
@@ -113,10 +113,10 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                     Revit2RobotRSAOnly.TheRobotApplication = New RobotOM.RobotApplication()
                     Revit2RobotRSAOnly.TheRobotStructure = CType(Revit2RobotRSAOnly.TheRobotApplication.Project, RobotOM.RobotProject).Structure
                     If transferSettings.Direction = RobotTransferSettings.EDirection.SendWithResults Then
-                        ' If results cannot be set up, nothing is sent, but execution still falls
-                        ' through to the summary dialog below.
+                        ' A cancelled results dialog sends nothing and ends quietly, without the
+                        ' summary dialog below.
                         If Not Revit2RobotRSAOnly.SetUpdateResults(False, transferSettings) Then 'по умолчанию результаты NotAvaible
-                            ProceedWithExport = False
+                            Throw New OperationCanceledException("")
                         End If
                     End If
                     If ProceedWithExport Then
@@ -222,7 +222,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                 "You are about to remove this information from the model." + vbCrLf +
                 "Are you sure you want to continue?"
 
-                If MessageBox.Show(New RobotI32Window(), message, contextTitle,
+                If MessageBox.Show(RobotI32Window.MainWindowOrNothing(), message, contextTitle,
                 MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
                     smxReset.RemoveEmbededSMXData()
                     ret = True
@@ -333,12 +333,41 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         End Select
     End Function
 
+    ''' <summary>
+    ''' The environment variable naming the folder the connector add-in is installed in, where it is
+    ''' not installed in its usual folder.
+    ''' </summary>
+    Public Const ConnectorFolderVariable As String = "SMX_CONNECTOR_FOLDER"
+
+    ''' <summary>
+    ''' The environment variable naming the CAD host's process, where it is not Revit.
+    ''' </summary>
+    Public Const CadHostProcessVariable As String = "CAD_HOST_PROCESS"
+
+    ''' <summary>
+    ''' The running CAD host: a process of that name or, as a host run by a managed runtime bears
+    ''' the runtime's name, one that has a module of that name loaded. Nothing when none runs.
+    ''' </summary>
+    Private Shared Function FindRevitProcess() As Process
+        Dim name As String = If(Environment.GetEnvironmentVariable(CadHostProcessVariable), "Revit")
+        Return If(Process.GetProcessesByName(name).FirstOrDefault(), Process.GetProcesses().FirstOrDefault(Function(p) HasModule(p, name)))
+    End Function
+
+    Private Shared Function HasModule(process As Process, name As String) As Boolean
+        Try
+            Return process.Modules.Cast(Of ProcessModule)().Any(Function(m) System.IO.Path.GetFileNameWithoutExtension(m.ModuleName) = name)
+        Catch ex As Exception
+            ' A process that cannot be inspected (another user's, or one that has ended) is not it.
+            Return False
+        End Try
+    End Function
+
     Private Sub CheckToolkitInstallation(mainWindow As RobotI32Window)
         'проверим, что система правильно установлена
         Try
             ' Any failure of this check, including access errors, ends the same way as a missing
             ' folder: with the installation message.
-            If Not System.IO.Directory.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles) & "\Common Files\Autodesk Shared\Extensions 2027\Modules\RSA\Revit2RobotConnector") Then
+            If Not System.IO.Directory.Exists(If(Environment.GetEnvironmentVariable(ConnectorFolderVariable), System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles) & "\Common Files\Autodesk Shared\Extensions 2027\Modules\RSA\Revit2RobotConnector")) Then
                 Throw New System.IO.DirectoryNotFoundException()
             End If
         Catch ex As Exception
@@ -352,7 +381,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         CheckToolkitInstallation(mainWindow)
 
         'Выбираем запущенный процесс Revit
-        Dim revit As Process = Process.GetProcessesByName("Revit").FirstOrDefault()
+        Dim revit As Process = FindRevitProcess()
 
         'Если Революта нет, то выходим
         If revit Is Nothing Then
@@ -377,7 +406,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
         Try
 
             'Выбираем запущенный процесс Revit
-            Dim revit As Process = Process.GetProcessesByName("Revit").FirstOrDefault()
+            Dim revit As Process = FindRevitProcess()
 
             'Если Революта нет, то выходим
             If revit Is Nothing Then
@@ -410,7 +439,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
             callBack.ErrorMessage = ""
             ' The empty first argument sends no model. In this direction the model comes back
             ' through callBack.strOutSMX.
-            revitInterface.RunTransfer("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
+            BeginCall(callBack, Sub() revitInterface.RunTransfer("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location))
             AppActivate(revit.Id)
 
             Try
@@ -446,7 +475,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                 ' The epilog runs only after the import returned Normal.
                 callBack.Finished = False
                 callBack.ErrorMessage = ""
-                revitInterface.RunEpilog("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
+                BeginCall(callBack, Sub() revitInterface.RunEpilog("", stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location))
                 AppActivate(revit.Id)
 
                 Try
@@ -461,7 +490,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                     Throw New OperationCanceledException(REXEx.Message)
                 End Try
             End If
-        Catch ex As ServiceModel.EndpointNotFoundException
+        Catch ex As Exception When TypeOf ex Is ServiceModel.EndpointNotFoundException OrElse TypeOf ex Is Net.Sockets.SocketException
             Progress.Hide()
 
             Throw New OperationCanceledException(String.Format(My.Resources.Resources.R2R_RevitNotRun, "2027"))
@@ -484,6 +513,30 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
             .ReaderQuotas = System.Xml.XmlDictionaryReaderQuotas.Max}
         pipeFactory = New ServiceModel.DuplexChannelFactory(Of IRobotSniffer)(New ServiceModel.InstanceContext(callBack), binding, RobotSnifferEndpoint.Address)
         revit = pipeFactory.CreateChannel()
+    End Sub
+
+    ''' <summary>
+    ''' Makes a call to the CAD host on another thread, so that RobotDoEvents keeps this one
+    ''' responsive while it waits for Finished; a call that fails finishes with its error.
+    ''' </summary>
+    Private Shared Sub BeginCall(callBack As RobotSnifferCallback, transferCall As Action)
+        Threading.Tasks.Task.Run(transferCall).ContinueWith(Sub(t) If t.IsFaulted Then callBack.OnFinished(t.Exception.GetBaseException().Message, Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' Tells the CAD host to cancel the transfer it has not started, on a channel of its own, as
+    ''' Mono's service takes a channel's next call only once the running one has returned.
+    ''' </summary>
+    Private Sub CancelInRevit(mainWindow As RobotI32Window)
+        Dim revit As IRobotSniffer = Nothing
+        Dim pipeFactory As ServiceModel.DuplexChannelFactory(Of IRobotSniffer) = Nothing
+        Try
+            CreateRobotSniffer(mainWindow, revit, pipeFactory, Nothing)
+            revit.Cancel()
+            pipeFactory.Close()
+        Catch ex As Exception
+            ' A CAD host that has gone has nothing left to cancel.
+        End Try
     End Sub
 
     Private Sub RobotDoEvents(mainWindow As RobotI32Window, callBack As RobotSnifferCallback, revitInterface As IRobotSniffer)
@@ -512,11 +565,11 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
                             Else
                                 ' Revit is told to cancel before the loop is left without Finished
                                 ' being set.
-                                revitInterface.Cancel()
+                                CancelInRevit(mainWindow)
                                 Progress.Hide()
 
                                 MessageBox.Show(mainWindow, My.Resources.Resources.R2R_RevitNotResponding, My.Resources.Resources.R2R_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, Revit2RobotRSAOnly.topMostMessageBox)
-                                Exit While 'Ошибка: дальше идти нет смысла
+                                Throw New OperationCanceledException("") 'Ошибка: дальше идти нет смысла
                             End If
                         End If
                     End If
@@ -536,7 +589,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
 
             'Информируем революту о готовности
             revitInterface.RevitIsSniffing()
-        Catch ex As ServiceModel.EndpointNotFoundException
+        Catch ex As Exception When TypeOf ex Is ServiceModel.EndpointNotFoundException OrElse TypeOf ex Is Net.Sockets.SocketException
             'Revit is not installed on a client machine or not running
             Progress.Hide()
             Logger.Log(REXLogger.Level.lvERROR, ex.Message, ex)
@@ -561,7 +614,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
 
             callBack.Finished = False
             callBack.ErrorMessage = ""
-            revitInterface.RunTransfer(strSMX, stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location)
+            BeginCall(callBack, Sub() revitInterface.RunTransfer(strSMX, stTranSettings.ToString, System.Reflection.Assembly.GetExecutingAssembly().Location))
             AppActivate(revitProcess.Id)
         Catch ex As Exception
             Progress.Hide()

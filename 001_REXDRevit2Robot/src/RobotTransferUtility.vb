@@ -70,13 +70,14 @@ Public Class RobotTransferUtility
     ''' robotContext argument is not used.
     ''' </summary>
     Public Shared Sub ShowSectionMappingDialog(ByVal robotApp As RobotOM.RobotApplication, ByVal model As Model, ByVal robotContext As REXContext, ByVal observer As IObserver)
-        Dim SMXId_IndexId As New Dictionary(Of String, Integer)
+        Dim SMXId_IndexId As New Dictionary(Of Integer, Integer)
         Dim SMX_IDs As New Dictionary(Of Integer, List(Of Integer))
 
         For Each bar As Autodesk.SMX.Core.Schema.Bar In model.Data.Bars
-            Dim sid As String = ExternalSmxParams.GetSmxRobotId(bar)
-            ' Add throws if two bars share the same exported id.
-            SMXId_IndexId.Add(sid, bar.SectionId)
+            ' A bar made of several bars here has each of their numbers.
+            For Each sid As Integer In ExternalSmxParams.GetSmxRobotIds(bar)
+                SMXId_IndexId(sid) = bar.SectionId
+            Next
         Next
 
         Dim bars = robotApp.Project.Structure.Bars.GetAll
@@ -128,7 +129,7 @@ Public Class RobotTransferUtility
             robotApp.Window.Activate()
             If robotHelper.ContentMapper.LaunchMapDialog(context) Then
                 For Each kvp_id As Integer In SMX_IDs.Keys
-                    If kvp_id >= 0 Then
+                    If kvp_id > 0 Then
                         Dim rexfamilytype_label As REXFamilyType_Label = New REXFamilyType_Label(ECategoryType.Rectangle, model.Data.SectionsById(kvp_id).Name)
                         ' Nothing means the user left this section unmapped.
                         Dim robotMapElement As REXFamilyType = robotHelper.ContentMapper.GetMapElement(rexfamilytype_label, ECategoryType.Rectangle)
@@ -157,7 +158,7 @@ Public Class RobotTransferUtility
             Else  'dialog was canceled
                 ' On cancel, every section gets a warning, and no label is assigned.
                 For Each kvp_id As Integer In SMX_IDs.Keys
-                    If kvp_id >= 0 Then
+                    If kvp_id > 0 Then
                         Dim warnMsg As New Autodesk.SMX.Core.Message()
                         warnMsg.Type = Message.MessageType.Warning
                         warnMsg.Data = My.Resources.R2R_SectionLabelNotCreated & " " & model.Data.SectionsById(kvp_id).Name

@@ -62,7 +62,7 @@ Module Sections
         Dim Reported As New HashSet(Of Integer)
         For j As Integer = 0 To nSecElem - 1
             Dim iSec As Integer = vElemSec(j)
-            If iSec < 0 Or iSec >= nSec OrElse Not BarServ.Exist(vElemNum(j)) Then Continue For
+            If iSec < 0 Or iSec >= nSec OrElse BarServ.Exist(vElemNum(j)) = 0 Then Continue For
             Dim Bar As RobotBar = BarServ.Get(vElemNum(j))
             If vSecCreated(iSec) Then
                 Bar.SetLabel(IRobotLabelType.I_LT_BAR_SECTION, SectionLabelName(vSecName(iSec)))

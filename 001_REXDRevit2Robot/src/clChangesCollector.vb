@@ -25,7 +25,7 @@ Public Class clChangesCollector
                                                     ByVal RSAStartPoint As Double(),
                                                     ByVal RSAEndPoint As Double())
 
-        Dim RSTCurve As Curve = Nothing
+        Dim RSTCurve As Curve = RevitUtlCommon.GetFamilyInstanceCurveFromLocation(FamilyInstance)
         Dim RSAStartPointXYZ As XYZ = New XYZ(RSAStartPoint(0), RSAStartPoint(1), RSAStartPoint(2))
         Dim RSAEndPointXYZ As XYZ = New XYZ(RSAEndPoint(0), RSAEndPoint(1), RSAEndPoint(2))
         Dim RSACurve As Curve = Nothing
@@ -119,11 +119,13 @@ Public Class clChangesCollector
             If (Slab.FloorType IsNot Nothing) AndAlso (Slab.FloorType.Name IsNot Nothing) Then
                 RSATypeName = Slab.FloorType.Name
             End If
+            RSACurveLoop = Slab.GetLoops().FirstOrDefault()
         ElseIf TypeOf Element Is Autodesk.Revit.DB.Wall Then
             Dim Wall As Autodesk.Revit.DB.Wall = Element
             If (Wall.WallType IsNot Nothing) AndAlso (Wall.WallType.Name IsNot Nothing) Then
                 RSATypeName = Wall.WallType.Name
             End If
+            RSACurveLoop = Wall.GetLoops().FirstOrDefault()
         End If
 
         If RSACurveLoop IsNot Nothing Then
@@ -257,6 +259,8 @@ Public Class clChangesCollector
 
     Public Function EnsureAMLinePlacement(ByRef element As Element, ByVal startPoint As XYZ, ByVal endPoint As XYZ, Optional FirstPlacementFailure As Boolean = False) As Boolean
         Dim f_bResult As Boolean = False
+        ' The beam, column or brace is moved onto the analysis bar's ends.
+        If TypeOf element Is FamilyInstance Then f_bResult = RevitUtlCommon.MoveRevitElement(CType(element, FamilyInstance), {startPoint.X, startPoint.Y, startPoint.Z}, {endPoint.X, endPoint.Y, endPoint.Z})
 
         Return f_bResult
     End Function

@@ -25,9 +25,10 @@ Public Class clFilter
         NoFilter = False
         Dim el As Element
         Dim elid As ElementId
-        Dim csubElIds As ICollection(Of ElementId)
+        Dim csubElIds As ICollection(Of ElementId) = New List(Of ElementId)
         Dim subelid As ElementId
         For Each elid In mvarSelection
+          el = RevitUtl.TheRevitDocument.GetElement(elid)
           If TypeOf el Is Group Then
             Dim subelids As IList(Of ElementId) = CType(el, Group).GetMemberIds()
             If subelids IsNot Nothing Then

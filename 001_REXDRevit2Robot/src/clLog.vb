@@ -90,7 +90,8 @@ Friend Class clLog
     Public Sub Add(sMsg As String, Optional nItemId As Integer = 0, Optional isError As Boolean = False, Optional isWarning As Boolean = False, Optional isEvent As Boolean = True)
         Init()
 
-        If Not REXErrors Is Nothing Then
+            ' The counts are kept also without an errors object, so the summary still tells errors
+            ' and warnings apart.
             Dim nSeverity As REXErrorLevel = REXErrorLevel.REXLevelInfo
             If isError Then
                 nSeverity = REXErrorLevel.REXLevelError
@@ -102,6 +103,7 @@ Friend Class clLog
                 mAnyEvents = True
             End If
 
+        If Not REXErrors Is Nothing Then
             Dim sSynthMsg As String
             Dim sSecondMsg As String = ""
             Dim oElementId As Object = Nothing
@@ -252,11 +254,8 @@ Friend Class clLog
     Public Sub Show(window As System.Windows.Forms.IWin32Window)
         Init()
         If Not REXErrors Is Nothing Then
-            ' Nothing is shown while TheRevitI32Window is Nothing, even when another window is
-            ' passed.
-            If Not TheRevitI32Window Is Nothing Then
-                REXErrors.Show(True, window)
-            End If
+            ' Without a host window (TheRevitI32Window Nothing) the list is shown without an owner.
+            REXErrors.Show(True, window)
         End If
     End Sub
 End Class

@@ -368,8 +368,9 @@ Partial Module Revit2Robot
         Progress.ProgressSteps = 0
     End Sub
     ''' <summary>
-    ''' Resets ID parameters on footings, but only for unfiltered or whole-project sends. The three
-    ''' accumulators are flushed after the loop, member-type labels first and structural types last.
+    ''' Resets ID parameters on footings, but only for unfiltered or whole-project sends, and gives
+    ''' the bars of beams, columns and braces their attributes. The three accumulators are flushed
+    ''' after the loop, member-type labels first and structural types last.
     ''' </summary>
     Private Sub RM_AttributeElements(ByRef nElem2Process As Integer, _
                                      ByRef vElem2Process() As Autodesk.Revit.DB.ElementId,
@@ -407,6 +408,25 @@ Partial Module Revit2Robot
                         TheRevitParameters.ResetIDParameters(elem)
                     End If
                 End If
+            End If
+            ' The bars made for a beam, column or brace get its structural type, rotation,
+            ' releases and offsets; the element keeps the number and unique id of its last bar.
+            If TypeOf elem Is Autodesk.Revit.DB.FamilyInstance AndAlso vElem2ProcessOneToManyRobotUNums.ContainsKey(i) Then
+                Dim FamilyInstance As Autodesk.Revit.DB.FamilyInstance = CType(elem, Autodesk.Revit.DB.FamilyInstance)
+                Dim Rotation As Double
+                For Each BarNumber As Integer In vElem2ProcessOneToManyRobotUNums(i)
+                    Dim Bar As RobotOM.RobotBar = m_BarServ.Get(BarNumber)
+                    RM_RegisterFamilyInstanceStructuralType(Bar, FamilyInstance, structtypeacc)
+                    Gamma.RotationRST2RSA(FamilyInstance, Rotation, Nothing)
+                    Bar.Gamma = Rotation
+                    Releases.AddBarRelease(Bar, FamilyInstance)
+                    Offsets.AddBarOffset(Bar, FamilyInstance, TheSendOptions.AnalyticalOffsets, TheSendOptions.AnalyticalOffsets)
+                    vElem2ProcessRobotUNum(i) = BarNumber
+                    If i <= UBound(vElem2ProcessRobotRuid) Then vElem2ProcessRobotRuid(i) = Bar.UniqueId
+                    If TheFilter.NoFilter Or TheSendOptions.Selection = clSendOptions.SelectionEnum.EntireProject Then
+                        TheRevitParameters.SetIDParameters(elem, BarNumber, Bar.UniqueId)
+                    End If
+                Next
             End If
         Next i
         setlabelacc.SetRegisteredLabels()

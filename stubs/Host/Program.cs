@@ -14,7 +14,7 @@ namespace Host
 {
     public static class Program
     {
-        private const string Usage = "usage: Host cad <model.xml> [element ids...] [--serve] | Host analysis <project.xml> | Host other";
+        private const string Usage = "usage: Host cad <model.xml> [element ids...] [--serve] | Host analysis <project.xml> [bar or object numbers...] | Host other";
 
         [STAThread]
         public static int Main(string[] args)
@@ -30,7 +30,7 @@ namespace Host
             }
             if (command == "analysis" && args.Length > 1)
             {
-                Console.WriteLine("Result: " + Analysis(args[1]));
+                Console.WriteLine("Result: " + Analysis(args[1], args.Skip(2).Select(int.Parse).ToArray()));
                 return 0;
             }
             if (command == "other")
@@ -63,7 +63,10 @@ namespace Host
                 if (serve)
                     Serve(ui);
                 else
+                {
+                    HeldKeys.PassHeldCtrl();
                     result = new REX.DRevit2Robot.DirectRevitAccess().Execute(new ExternalCommandData { Application = ui }, ref message, new ElementSet());
+                }
                 ExternalEvent.ExecutePending(ui);
             }
             finally
@@ -95,13 +98,16 @@ namespace Host
 
         /// <summary>
         /// The analysis host: opens the project file as the running program's project (this process is that program, so
-        /// no outside one is looked for), runs the extension in its context and saves the project to its file.
+        /// no outside one is looked for), selects the given bars or objects, runs the extension in its context and saves
+        /// the project to its file.
         /// </summary>
-        public static REXResultType Analysis(string projectFile)
+        public static REXResultType Analysis(string projectFile, params int[] selectedObjects)
         {
             Environment.SetEnvironmentVariable(RobotApplication.RunningProjectVariable, null);
             var robot = new RobotApplication();
             robot.Project.Open(projectFile);
+            foreach (int number in selectedObjects)
+                robot.Project.Structure.Selections.Get(IRobotObjectType.I_OT_OBJECT).AddOne(number);
             robot.Visible = -1;
             REXResultType result = RunExtension(REXInterfaceType.REXRobot, robot);
             robot.Project.Save();

@@ -207,7 +207,19 @@ namespace RobotOM
             }
         }
 
-        public IRobotResultRow CurrentRow => _current >= 0 && _current < _rows.Count ? _rows[_current] : null;
+        /// <summary>The row at the cursor; it follows the cursor, so a row taken once reads each row MoveNext reaches.</summary>
+        public IRobotResultRow CurrentRow => _current >= 0 && _current < _rows.Count ? new Cursor(this) : null;
+
+        private sealed class Cursor : IRobotResultRow
+        {
+            private readonly RobotResultRowSet _set;
+
+            internal Cursor(RobotResultRowSet set) => _set = set;
+
+            public object GetParam(IRobotResultParamType type) => _set._rows[_set._current].GetParam(type);
+
+            public double GetValue(int resultId) => _set._rows[_set._current].GetValue(resultId);
+        }
 
         public bool MoveFirst() => (_current = 0) < _rows.Count;
 

@@ -12,6 +12,10 @@ Imports Autodesk.Revit.UI.Revit2RobotConnector
 ''' </summary>
 Public Class StartTests
 
+    Public Sub New()
+        NewSession.Begin()
+    End Sub
+
     ''' <summary>
     ''' Runs start; the first dialog that shows is cancelled (Cancel button, else closed). Returns the dialog's class
     ''' name and, for a message box, its text.

@@ -363,6 +363,9 @@ namespace Autodesk.Revit.DB
 
         public override Category Category => Symbol?.Category;
 
+        /// <summary>An instance is named by its type.</summary>
+        public override string Name { get => Symbol?.Name ?? base.Name; set => base.Name = value; }
+
         public StructuralType StructuralType
         {
             get => _structuralType;
@@ -405,7 +408,17 @@ namespace Autodesk.Revit.DB
 
         /// <summary>A column placed along a curve that is not vertical.</summary>
         public bool IsSlantedColumn => StructuralType == StructuralType.Column && _curve != null &&
-            Math.Abs((_curve.GetEndPoint(1) - _curve.GetEndPoint(0)).Normalize().Z) < 1 - 1e-9;
+            Math.Abs((Placed.GetEndPoint(1) - Placed.GetEndPoint(0)).Normalize().Z) < 1 - 1e-9;
+
+        /// <summary>The curve as placed: a straight beam's or brace's ends are raised by its start and end level offsets.</summary>
+        private Curve Placed => Offset(_curve, 1);
+
+        private Curve Offset(Curve c, double sign)
+        {
+            double start = GetDouble(BuiltInParameter.BEAM_START_LEVEL_OFFSET), end = GetDouble(BuiltInParameter.BEAM_END_LEVEL_OFFSET);
+            return c is Line && (start != 0 || end != 0)
+                ? Line.CreateBound(c.GetEndPoint(0) + new XYZ(0, 0, sign * start), c.GetEndPoint(1) + new XYZ(0, 0, sign * end)) : c;
+        }
 
         /// <summary>The direction the instance faces: the local y of its placement.</summary>
         public XYZ FacingOrientation => GetTransform().BasisY;
@@ -413,7 +426,7 @@ namespace Autodesk.Revit.DB
         public XYZ HandOrientation => GetTransform().BasisX;
 
         public override Location Location => _curve != null
-            ? (Location)new LocationCurve(this, () => _curve, c => _curve = c)
+            ? (Location)new LocationCurve(this, () => Placed, c => _curve = Offset(c, -1))
             : new LocationPoint(this, () => _point ?? XYZ.Zero, p => _point = p);
 
         /// <summary>Rotation of a point-placed instance about the vertical (radians).</summary>
@@ -423,9 +436,12 @@ namespace Autodesk.Revit.DB
         {
             if (_curve == null)
                 return new Transform(new XYZ(Math.Cos(Rotation), Math.Sin(Rotation), 0), new XYZ(-Math.Sin(Rotation), Math.Cos(Rotation), 0), XYZ.BasisZ, _point ?? XYZ.Zero);
-            XYZ x = (_curve.GetEndPoint(1) - _curve.GetEndPoint(0)).Normalize();
+            XYZ x = (Placed.GetEndPoint(1) - Placed.GetEndPoint(0)).Normalize();
             XYZ y = (Math.Abs(x.Z) > 0.999 ? XYZ.BasisY : XYZ.BasisZ).CrossProduct(x).Normalize();
-            return new Transform(x, y, x.CrossProduct(y), _curve.GetEndPoint(0));
+            // the section axes turn about the curve by the cross-section rotation, in the left-hand sense
+            double a = -GetDouble(BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE);
+            XYZ z = x.CrossProduct(y);
+            return new Transform(x, y * Math.Cos(a) + z * Math.Sin(a), z * Math.Cos(a) - y * Math.Sin(a), Placed.GetEndPoint(0));
         }
 
         public GeometryElement GetOriginalGeometry(Options options) => new GeometryElement();
@@ -508,6 +524,7 @@ namespace Autodesk.Revit.DB
     public class Wall : HostObject
     {
         private Curve _locationCurve;
+        private CurveLoop _profile;
 
         internal Wall()
         {
@@ -547,9 +564,30 @@ namespace Autodesk.Revit.DB
             if (!(document.GetElement(wallTypeId) is WallType))
                 throw new Exceptions.ArgumentException("The wall type does not exist.");
             Curve bottom = profile.OrderBy(c => c.GetEndPoint(0).Z + c.GetEndPoint(1).Z).First();
-            var wall = document.AddElement(new Wall { TypeId = wallTypeId, _locationCurve = bottom });
+            var wall = document.AddElement(new Wall { TypeId = wallTypeId, _locationCurve = bottom, _profile = CurveLoop.Create(profile.Select(c => c.Clone()).ToList()) });
             wall.SetRaw(BuiltInParameter.WALL_BASE_CONSTRAINT, levelId);
             return wall;
+        }
+
+        /// <summary>
+        /// The outline of the wall in its plane: the profile it was made from, else its location line between its base
+        /// (base level and offset) and its top (top level and offset); none without a top above the base.
+        /// </summary>
+        public IList<CurveLoop> GetLoops()
+        {
+            if (_profile != null)
+                return new List<CurveLoop> { CurveLoop.CreateViaCopy(_profile) };
+            double bottom = ((Document.GetElement(LevelId) as Level)?.Elevation ?? 0.0) + GetDouble(BuiltInParameter.WALL_BASE_OFFSET);
+            if (_locationCurve == null || !(Document.GetElement(GetId(BuiltInParameter.WALL_HEIGHT_TYPE)) is Level top) ||
+                top.Elevation + GetDouble(BuiltInParameter.WALL_TOP_OFFSET) <= bottom)
+                return new List<CurveLoop>();
+            XYZ p0 = _locationCurve.GetEndPoint(0);
+            Curve lower = GeometryUtil.Translated(_locationCurve, new XYZ(0, 0, bottom - p0.Z));
+            Curve upper = GeometryUtil.Translated(_locationCurve, new XYZ(0, 0, top.Elevation + GetDouble(BuiltInParameter.WALL_TOP_OFFSET) - p0.Z));
+            IList<XYZ> points = upper.Tessellate();
+            upper = upper is Arc ? Arc.Create(upper.GetEndPoint(1), upper.GetEndPoint(0), points[points.Count / 2]) : (Curve)Line.CreateBound(upper.GetEndPoint(1), upper.GetEndPoint(0));
+            return new List<CurveLoop> { CurveLoop.Create(new List<Curve> { lower, Line.CreateBound(lower.GetEndPoint(1), upper.GetEndPoint(0)), upper,
+                Line.CreateBound(upper.GetEndPoint(1), lower.GetEndPoint(0)) }) };
         }
 
         internal override void WriteXml(XElement x)
@@ -557,6 +595,8 @@ namespace Autodesk.Revit.DB
             base.WriteXml(x);
             if (_locationCurve != null)
                 x.Add(_locationCurve.ToXml());
+            if (_profile != null)
+                x.Add(_profile.ToXml("Loop"));
         }
 
         internal override void ReadXml(XElement x)
@@ -564,6 +604,8 @@ namespace Autodesk.Revit.DB
             base.ReadXml(x);
             XElement c = x.Elements().FirstOrDefault(Curve.IsCurve);
             _locationCurve = c == null ? null : Curve.FromXml(c);
+            XElement loop = x.Element("Loop");
+            _profile = loop == null ? null : CurveLoop.FromXml(loop);
         }
     }
 
@@ -613,6 +655,9 @@ namespace Autodesk.Revit.DB
         }
 
         internal IEnumerable<CurveLoop> Loops => _loops;
+
+        /// <summary>The floor's outline loops: its boundary first, then the holes in it.</summary>
+        public IList<CurveLoop> GetLoops() => _loops.Select(CurveLoop.CreateViaCopy).ToList();
 
         public static Floor Create(Document document, IList<CurveLoop> profile, ElementId floorTypeId, ElementId levelId)
         {

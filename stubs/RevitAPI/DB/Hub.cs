@@ -70,7 +70,8 @@ namespace Autodesk.Revit.DB
         /// <summary>Removes the hubs no member ends at (and the links on them); returns the removed ids.</summary>
         internal static IEnumerable<long> RemoveOrphans(Document document)
         {
-            var orphans = document.Elements.OfType<Hub>().Where(h => !h.ConnectedMembers().Any()).Select(h => h.Id).ToList();
+            var linked = new HashSet<ElementId>(document.Elements.OfType<Structure.AnalyticalLink>().SelectMany(l => new[] { l.StartHubId, l.EndHubId }));
+            var orphans = document.Elements.OfType<Hub>().Where(h => !h.ConnectedMembers().Any() && !linked.Contains(h.Id)).Select(h => h.Id).ToList();
             return orphans.Count == 0 ? new long[0] : document.Delete(orphans).Select(id => id.Value);
         }
 

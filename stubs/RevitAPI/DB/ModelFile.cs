@@ -20,7 +20,7 @@
 //         FamilyInstance:    symbol= structuralType= usage= point="x y z" | <Line/> [rotation="rad"] [mirrored="true"] [superComponent="id"]
 //         Mullion, Panel:    as FamilyInstance, host="curtain wall"; Panel: thickness= <Loop/> (the cell it fills)
 //         CurtainGridLine:   host="curtain wall" u="true|false" <Line/>
-//         Wall:              type= <Line/> (location line); Floor: type= level= [spanDirection="rad"] <Loop/>...
+//         Wall:              type= <Line/> (location line) [<Loop/> (its profile)]; Floor: type= level= [spanDirection="rad"] <Loop/>... (boundary first, then holes)
 //         WallFoundationType:<P name="Width|Heel|Toe|Foundation Thickness" .../>; footing FamilySymbol: <P name="Width|Length|Thickness" .../>
 //         Grid:              <Line/>|<Arc/> [bottom="z" top="z"] (heights it spans; default: lowest to highest level); MultiSegmentGrid: grids="id id"
 //         View, ViewPlan:    type="ViewFamilyType" [viewType="Elevation|Section|ThreeD|..."] [direction="x y z"] [template="true"]; ViewPlan: level=

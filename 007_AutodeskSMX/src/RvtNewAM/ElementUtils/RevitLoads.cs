@@ -299,12 +299,13 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 
         private SMX.Core.Schema.LoadOrientation GetLoadOrientation(LoadOrientTo orientation)
         {
+            // GLOBAL is the analysis side's global axes, which are the project's.
             switch (orientation)
             {
                 case LoadOrientTo.Project:
-                    return SMX.Core.Schema.LoadOrientation.PROJECT;
-                case LoadOrientTo.WorkPlane:
                     return SMX.Core.Schema.LoadOrientation.GLOBAL;
+                case LoadOrientTo.WorkPlane:
+                    return SMX.Core.Schema.LoadOrientation.PROJECT;
                 case LoadOrientTo.HostLocalCoordinateSystem:
                     return SMX.Core.Schema.LoadOrientation.LOCAL;
                 default:
@@ -789,6 +790,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         private string NatureName2RST(string smxNatureName)
          {
              if (smxNatureName != null && smxNatureName != "") {
+                 // A nature has several names of one value; ToString may give any of them, the host's is the first declared.
+                 smxNatureName = typeof(SMX.Core.Schema.LoadCaseNature).GetFields().First(f => f.IsLiteral && f.GetValue(null).Equals(Enum.Parse(typeof(SMX.Core.Schema.LoadCaseNature), smxNatureName))).Name;
                  return smxNatureName.Substring(0, 1).ToUpper() + smxNatureName.Substring(1).ToLower();
              }
              return "";
@@ -844,9 +847,9 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
              {
                  
                  case SMX.Core.Schema.LoadOrientation.PROJECT:
-                     return LoadOrientTo.Project;
-                 case SMX.Core.Schema.LoadOrientation.GLOBAL:
                      return LoadOrientTo.WorkPlane;
+                 case SMX.Core.Schema.LoadOrientation.GLOBAL:
+                     return LoadOrientTo.Project;
                  case SMX.Core.Schema.LoadOrientation.LOCAL:
                      return LoadOrientTo.HostLocalCoordinateSystem;
                  default:

@@ -343,7 +343,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
             try
             {
-                serviceHost?.Abort();
+                serviceHost?.Close();
                 serviceHost = null;
             }
             catch (Exception ee)
