@@ -16,8 +16,6 @@ Public Class CadSmxTransferTests
         NewSession.Begin()
     End Sub
 
-    Private Shared ReadOnly Strings As New Resources.ResourceManager("REX.DRevit2Robot.Resources", GetType(RevitTransfer).Assembly)
-
     ''' <summary>
     ''' Runs Host cad on a model file with the given elements selected and the given analysis project as the running
     ''' analysis host's. Each dialog that comes on top is given to answer (on its thread) with how many times a dialog of
@@ -26,36 +24,11 @@ Public Class CadSmxTransferTests
     ''' </summary>
     Private Shared Function Cad(model As String, project As String, selected As Long(), answer As Func(Of Form, Integer, Boolean),
                                 Optional seen As List(Of String) = Nothing) As Result
-        seen = If(seen, New List(Of String))
-        Dim shown As List(Of String) = seen
-        Dim last As Form = Nothing
-        Dim unchanged As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
         Dim result As Result = Result.Failed
         Environment.SetEnvironmentVariable(RobotOM.RobotApplication.RunningProjectVariable, project)
         Try
-            Using timer As New System.Windows.Forms.Timer() With {.Interval = 100}
-                AddHandler timer.Tick,
-                    Sub()
-                        Dim top As Form = Nothing
-                        Try
-                            top = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.GetType().Name <> "ProgressForm")
-                        Catch ex As InvalidOperationException
-                            Return
-                        End Try
-                        ' A dialog left unanswered for a minute is closed, so that a failing test ends.
-                        If top IsNot Nothing AndAlso top Is last AndAlso unchanged.Elapsed.TotalSeconds > 60 Then top.BeginInvoke(Sub() top.Close())
-                        If top Is Nothing OrElse top Is last Then Return
-                        last = top
-                        unchanged.Restart()
-                        Dim text As FieldInfo = top.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                        shown.Add(top.GetType().Name & If(text Is Nothing, "", ": " & CStr(text.GetValue(top))))
-                        Dim count As Integer = shown.Where(Function(s) s.Split(":"c)(0) = top.GetType().Name).Count()
-                        top.BeginInvoke(Sub() If Not answer(top, count) Then Usual(top))
-                    End Sub
-                timer.Start()
-                Dim message As String = Nothing
-                result = Host.Program.Cad(model, selected, False, message)
-            End Using
+            Dim shown = Drive(Sub() result = Host.Program.Cad(model, selected, False, Nothing), Sub(f, n) If Not answer(f, n) Then Usual(f))
+            seen?.AddRange(shown)
         Finally
             ' The running analysis host ends with the run: its project is written to its file as when the process ends.
             GetType(RobotOM.RobotApplication).GetMethod("SaveRunning", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing)
@@ -64,34 +37,6 @@ Public Class CadSmxTransferTests
         End Try
         Return result
     End Function
-
-    Private Shared Sub Usual(form As Form)
-        If form.GetType().Name <> "MessageBoxForm" Then
-            form.Close()
-        ElseIf Has(form, "No") AndAlso {"R2R_FinishedMessage02", "R2R_FinishedMessage04", "R2R_FinishedMessage06"}.Any(Function(k) BoxText(form).Contains(Strings.GetString(k))) Then
-            Click(form, "No")
-        Else
-            Click(form, If(Has(form, "Yes"), "Yes", "OK"))
-        End If
-    End Sub
-
-    Private Shared Function BoxText(form As Form) As String
-        Return CStr(form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form))
-    End Function
-
-    Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
-    End Function
-
-    Private Shared Function Has(form As Form, caption As String) As Boolean
-        Return AllControls(form).Any(Function(c) c.Text.Replace("&", "") = caption)
-    End Function
-
-    ''' <summary>Checks a radio button, or presses a button, found by its name or else by its caption.</summary>
-    Private Shared Sub Click(form As Form, name As String)
-        Dim control As Control = If(AllControls(form).FirstOrDefault(Function(c) c.Name = name), AllControls(form).First(Function(c) c.Text.Replace("&", "") = name))
-        If TypeOf control Is RadioButton Then CType(control, RadioButton).Checked = True Else CType(control, IButtonControl).PerformClick()
-    End Sub
 
     ''' <summary>Answers the main dialog by checking the given radio buttons and pressing OK.</summary>
     Private Shared Function MainDialog(form As Form, ParamArray radios As String()) As Boolean
@@ -103,16 +48,6 @@ Public Class CadSmxTransferTests
         Return True
     End Function
 
-    ''' <summary>Types a file name into a file dialog and accepts it; Nothing cancels it.</summary>
-    Private Shared Sub PickFile(form As Form, path As String)
-        If path Is Nothing Then
-            Click(form, "Cancel")
-            Return
-        End If
-        AllControls(form).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
-        Click(form, If(Has(form, "Save"), "Save", "Open"))
-    End Sub
-
     Private Shared Function Press(form As Form, name As String) As Boolean
         Click(form, name)
         Return True
@@ -121,10 +56,6 @@ Public Class CadSmxTransferTests
     Private Shared Function Pick(form As Form, path As String) As Boolean
         PickFile(form, path)
         Return True
-    End Function
-
-    Private Shared Function TempFile(name As String) As String
-        Return Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & "-" & name)
     End Function
 
     ''' <summary>A copy of a model file of this folder (CadSmxTransferTests.*.xml).</summary>

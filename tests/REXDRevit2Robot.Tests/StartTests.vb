@@ -17,24 +17,11 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
-    ''' Runs start; the first dialog that shows is cancelled (Cancel button, else closed). Returns the dialog's class
+    ''' Runs start; each dialog that shows is cancelled (Cancel button, else closed). Returns the first one's class
     ''' name and, for a message box, its text.
     ''' </summary>
     Private Shared Function CancelFirstDialog(start As Action) As String
-        Dim seen As String = Nothing
-        Using timer As New System.Windows.Forms.Timer() With {.Interval = 200}
-            AddHandler timer.Tick,
-                Sub()
-                    Dim dialog As Form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible)
-                    If dialog Is Nothing OrElse seen IsNot Nothing Then Return
-                    Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    seen = dialog.GetType().Name & If(text Is Nothing, "", ": " & CStr(text.GetValue(dialog)))
-                    If dialog.CancelButton IsNot Nothing Then dialog.CancelButton.PerformClick() Else dialog.Close()
-                End Sub
-            timer.Start()
-            start()
-        End Using
-        Return seen
+        Return Drive(start, Sub(dialog, n) If dialog.CancelButton IsNot Nothing Then dialog.CancelButton.PerformClick() Else dialog.Close()).First()
     End Function
 
     ''' <summary>A copy of an example file of stubs/Host/examples, dated long ago so that saving it shows.</summary>
