@@ -416,7 +416,7 @@ Class ConnectionsElementMapper
     '                   Only the first invalid element of an element collection should be tested for null.
     Public Function MapElements(source As REX.API.Steel.ESteelConnectionContext, dest As REX.API.Steel.ESteelConnectionContext, elements() As Object) As Object() Implements REX.Common.Steel.Connections.IElementMapper.MapElements
         Dim MappedElements As Object() = Nothing
-        Dim CurMappedElements As Object() = New Object(elements.Length) {}
+        Dim CurMappedElements As Object() = New Object(elements.Length - 1) {}
         Dim MappedElement As Integer = Nothing
         Dim ElIdx As Integer
 

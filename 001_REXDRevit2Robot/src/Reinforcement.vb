@@ -201,7 +201,7 @@ Module Reinforcement
         isRCElement = retval
     End Function
 
-    Public Function isRCBeam(ByVal Beam As FamilyInstance) As Boolean
+    Public Function isRCBeam(ByVal Beam As Element) As Boolean
         Dim retval As Boolean = False
         If (RobotCOMVersion.RM_COMVersion > 22.0#) Then
             retval = isRCElement(Beam, RCRexTypeEnum.RCRexTypeBeams)
@@ -209,7 +209,7 @@ Module Reinforcement
         isRCBeam = retval
     End Function
 
-    Public Function isRCColumn(ByVal Column As FamilyInstance) As Boolean
+    Public Function isRCColumn(ByVal Column As Element) As Boolean
         Dim retval As Boolean = False
         If (RobotCOMVersion.RM_COMVersion > 22.0#) Then
             retval = isRCElement(Column, RCRexTypeEnum.RCRexTypeColumns)
@@ -234,15 +234,17 @@ Module Reinforcement
         Dim filterList As New List(Of Type)()
         filterList.Add(GetType(FamilyInstance))
         filterList.Add(GetType(Floor))
+        ' The transfer maps the analytical members of beams and columns.
+        filterList.Add(GetType(AnalyticalMember))
         Dim elements As IList(Of Element) = RevitUtl.GetAllElements(TheRevitDocument, filterList)
         For Each element As Element In elements
             REM ===== Beams/columns/footings
-            If (TypeOf (element) Is FamilyInstance) Then
-                Dim bstBeam As FamilyInstance = element
+            If (TypeOf (element) Is FamilyInstance OrElse TypeOf (element) Is AnalyticalMember) Then
+                Dim bstBeam As Element = element
                 ' Beams and columns count only when the element was already mapped to Robot, and
                 ' their Robot number is the mapped bar number.
                 If (Revit2Robot.TheMapping.RSId2RMId.ContainsKey(CInt(element.Id.Value()))) Then
-                    If bstBeam.StructuralType() = StructuralType.Beam Then
+                    If RCStructuralType(bstBeam) = StructuralType.Beam Then
                         If (isRCBeam(bstBeam)) Then
                             TheNRevitRCBeams = TheNRevitRCBeams + 1
                             ' ReDim Preserve to the count leaves one spare slot, since VB upper
@@ -252,7 +254,7 @@ Module Reinforcement
                             ReDim Preserve TheRMUserNumberRCBeams(TheNRevitRCBeams)
                             TheRMUserNumberRCBeams(TheNRevitRCBeams - 1) = MapBarRS2RM(CInt(element.Id.Value()), 0)
                         End If
-                    ElseIf bstBeam.StructuralType() = StructuralType.Column Then
+                    ElseIf RCStructuralType(bstBeam) = StructuralType.Column Then
                         If (isRCColumn(bstBeam)) Then
                             TheNRevitRCColumns = TheNRevitRCColumns + 1
                             ReDim Preserve TheRevitRCColumns(TheNRevitRCColumns)
@@ -265,7 +267,7 @@ Module Reinforcement
                     ' Footings are only looked for among family instances that are absent from the
                     ' element mapping. Their Robot number comes from MapFootingRS2RMUNum, not from
                     ' the bar mapping.
-                    If bstBeam.StructuralType() = StructuralType.Footing Then
+                    If RCStructuralType(bstBeam) = StructuralType.Footing Then
                         If (isRCFooting(bstBeam)) Then
                             TheNRevitRCFootings = TheNRevitRCFootings + 1
                             ReDim Preserve TheRevitRCFootings(TheNRevitRCFootings)
@@ -291,6 +293,18 @@ Module Reinforcement
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' The structural kind of a family instance, or of an analytical member by its role.
+    ''' </summary>
+    Private Function RCStructuralType(ByVal element As Element) As StructuralType
+        If TypeOf element Is FamilyInstance Then Return CType(element, FamilyInstance).StructuralType
+        Select Case CType(element, AnalyticalMember).StructuralRole
+            Case AnalyticalStructuralRole.StructuralRoleBeam : Return StructuralType.Beam
+            Case AnalyticalStructuralRole.StructuralRoleColumn : Return StructuralType.Column
+        End Select
+        Return StructuralType.NonStructural
+    End Function
 
     Private Sub DoRC_RM2RS(ByVal RCRexType As RCRexTypeEnum, ByRef OtherUpdate As Boolean)
         Dim UserNumbersStr As String

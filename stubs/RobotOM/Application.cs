@@ -117,7 +117,8 @@ namespace RobotOM
             }
         }
 
-        public string ProgramVersion => ApiVersion.ToString("0.0", System.Globalization.CultureInfo.InvariantCulture);
+        /// <summary>Version, patch and build, as "30.0.0.0".</summary>
+        public string ProgramVersion => ApiVersion.ToString("0.0", System.Globalization.CultureInfo.InvariantCulture) + ".0.0";
         public double Version => ApiVersion;
 
         /// <summary>The program runs without an online subscription here.</summary>

@@ -182,6 +182,8 @@ namespace RobotOM
         public string Name { get; set; } = "";
         public int Node { get; set; }
         public IRobotNumbersArray Elements => new RobotNumbersArray(_elements);
+
+        internal void SetElements(IEnumerable<int> bars) => _elements = bars.ToList();
     }
 
     /// <summary>The steel connections of the project (read with the project file), by number.</summary>
@@ -196,5 +198,28 @@ namespace RobotOM
         public IRJointConnectionInfo GetInfo(int number) => _connections.FirstOrDefault(c => c.Number == number);
 
         public void Delete(int number) => _connections.RemoveAll(c => c.Number == number);
+
+        /// <summary>
+        /// A new joint-only connection joining bars at a node; its type is the one whose name reads as the type name given
+        /// (case, spaces and underscores aside, e.g. "Knee bolted"). Returns its number, one above the largest; 0 for an unknown type.
+        /// </summary>
+        public int Create(string typeName, string name, int node, int[] bars)
+        {
+            string key = (typeName ?? "").Replace(" ", "").Replace("_", "").ToUpperInvariant();
+            var types = Enum.GetValues(typeof(IRJointConnectionType)).Cast<IRJointConnectionType>();
+            if (!types.Any(t => t.ToString().Substring(6).Replace("_", "") == key))
+                return 0;
+            var connection = new RobotJointConnection
+            {
+                Number = _connections.Select(c => c.Number).DefaultIfEmpty(0).Max() + 1,
+                DefType = IRJointConnectionDefType.I_JCDT_JOINTONLY,
+                Type = types.First(t => t.ToString().Substring(6).Replace("_", "") == key),
+                Name = name ?? "",
+                Node = node,
+            };
+            connection.SetElements(bars);
+            _connections.Add(connection);
+            return connection.Number;
+        }
     }
 }

@@ -22,7 +22,7 @@ Public Class CadSmxTransferTests
     ''' its class came on top; one answer leaves (returns False) gets the usual answer: Yes to a question, No to seeing the
     ''' report, OK to a message. Returns the command's result; seen gets the dialogs in turn (class name, box text).
     ''' </summary>
-    Private Shared Function Cad(model As String, project As String, selected As Long(), answer As Func(Of Form, Integer, Boolean),
+    Friend Shared Function Cad(model As String, project As String, selected As Long(), answer As Func(Of Form, Integer, Boolean),
                                 Optional seen As List(Of String) = Nothing) As Result
         Dim result As Result = Result.Failed
         Environment.SetEnvironmentVariable(RobotOM.RobotApplication.RunningProjectVariable, project)
@@ -66,7 +66,7 @@ Public Class CadSmxTransferTests
     End Function
 
     ''' <summary>The items of a class (attribute t) in an analysis project file.</summary>
-    Private Shared Function Items(project As String, type As String) As List(Of XElement)
+    Friend Shared Function Items(project As String, type As String) As List(Of XElement)
         Return XDocument.Load(project).Root.Descendants("i").Where(Function(i) CStr(i.Attribute("t")) = type).ToList()
     End Function
 

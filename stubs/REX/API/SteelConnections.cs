@@ -66,9 +66,9 @@ namespace REX.Common.Steel.Connections
 
     /// <summary>
     /// Passes connections from the source host to the destination: it finds the elements a connection
-    /// joins (in the analysis host, the elements of its connection record; in the CAD host, the beams and
-    /// columns whose axis passes through the connection's point), maps them with the element mapper and
-    /// keeps the result in Exports. The content converter is kept for the conversions of materials and
+    /// joins (in the analysis host, the elements of its connection record; in the CAD host, the beams,
+    /// columns and analytical members whose axis passes through the connection's point), maps them with the
+    /// element mapper, keeps the result in Exports and makes the connection in the destination. The content converter is kept for the conversions of materials and
     /// profiles.
     /// </summary>
     public class REXSteelConnectionManager
@@ -151,6 +151,58 @@ namespace REX.Common.Steel.Connections
             if (mapped == null)
                 return EConnectionExportResult.eces_ElementsNotMapped;
             Exports.Add(new REXSteelConnectionExport { Source = Source.Value, Dest = Dest.Value, Connection = connection, Elements = elements, MappedElements = mapped });
+            return Dest == ESteelConnectionContext.REX_Robot_Dest ? CreateInAnalysis((Element)connection, mapped) : CreateInCad((int)connection, mapped);
+        }
+
+        /// <summary>
+        /// The connection in the analysis project: of the type its family type names, at the node the mapped bars share.
+        /// </summary>
+        private EConnectionExportResult CreateInAnalysis(Element connection, object[] bars)
+        {
+            dynamic structure = ((dynamic)DestObject).Project.Structure;
+            IEnumerable<int> nodes = null;
+            foreach (object bar in bars)
+            {
+                dynamic b = structure.Bars.Get((int)bar);
+                int[] ends = { (int)b.StartNode, (int)b.EndNode };
+                nodes = nodes == null ? ends : nodes.Intersect(ends);
+            }
+            int node = nodes?.FirstOrDefault() ?? 0;
+            string type = (connection as FamilyInstance)?.Symbol?.Name ?? connection.Name;
+            int number = ((dynamic)DestObject).Project.Connections.Create(type, connection.Name, node, bars.Select(b => (int)b).ToArray());
+            return number > 0 ? EConnectionExportResult.eces_Success : EConnectionExportResult.eces_ConnectionNotFound;
+        }
+
+        /// <summary>
+        /// The connection in the CAD document: a connection element of the family type named like the connection's type, at
+        /// the end point the mapped elements share; a connection element already there is kept.
+        /// </summary>
+        private EConnectionExportResult CreateInCad(int connectionNumber, object[] elementIds)
+        {
+            var document = (Document)DestObject;
+            IEnumerable<XYZ> points = null;
+            foreach (object id in elementIds)
+            {
+                Curve curve = (document.GetElement(new ElementId(Convert.ToInt64(id))) as Autodesk.Revit.DB.Structure.AnalyticalMember)?.GetCurve();
+                if (curve == null)
+                    return EConnectionExportResult.eces_ElementsNotMapped;
+                XYZ[] ends = { curve.GetEndPoint(0), curve.GetEndPoint(1) };
+                points = points == null ? ends : points.Where(p => ends.Any(e => e.DistanceTo(p) <= Tolerance)).ToList();
+            }
+            XYZ point = points?.FirstOrDefault();
+            if (point == null)
+                return EConnectionExportResult.eces_NoElements;
+            var connections = new FilteredElementCollector(document).OfClass(typeof(FamilyInstance)).Cast<FamilyInstance>()
+                .Where(fi => fi.Category?.Id.Value == StructuralConnectionsCategory).ToList();
+            if (connections.Any(fi => fi.Location is LocationPoint lp && lp.Point.DistanceTo(point) <= Tolerance))
+                return EConnectionExportResult.eces_Success;
+            string type = ((dynamic)SourceObject).Project.Connections.GetInfo(connectionNumber).Type.ToString().Substring(6).Replace("_", "");
+            FamilySymbol symbol = new FilteredElementCollector(document).OfClass(typeof(FamilySymbol)).Cast<FamilySymbol>()
+                .FirstOrDefault(s => s.Family?.FamilyCategory?.Id.Value == StructuralConnectionsCategory
+                    && string.Equals(s.Name.Replace(" ", "").Replace("_", ""), type, StringComparison.OrdinalIgnoreCase));
+            if (symbol == null)
+                return EConnectionExportResult.eces_ConnectionNotFound;
+            document.Create.NewFamilyInstance(point, symbol, null, Autodesk.Revit.DB.Structure.StructuralType.NonStructural);
             return EConnectionExportResult.eces_Success;
         }
 
@@ -165,7 +217,10 @@ namespace REX.Common.Steel.Connections
                     || fi.StructuralType == Autodesk.Revit.DB.Structure.StructuralType.Brace || fi.StructuralType == Autodesk.Revit.DB.Structure.StructuralType.Column))
                 .Where(fi => fi.Location is LocationCurve lc ? DistanceToSegment(p, lc.Curve.GetEndPoint(0), lc.Curve.GetEndPoint(1)) <= Tolerance
                     : fi.Location is LocationPoint cp && Math.Abs(cp.Point.X - p.X) <= Tolerance && Math.Abs(cp.Point.Y - p.Y) <= Tolerance)
-                .Cast<object>().ToArray();
+                .Cast<object>()
+                .Concat(new FilteredElementCollector(connection.Document).OfClass(typeof(Autodesk.Revit.DB.Structure.AnalyticalMember)).Cast<Autodesk.Revit.DB.Structure.AnalyticalMember>()
+                    .Where(m => DistanceToSegment(p, m.GetCurve().GetEndPoint(0), m.GetCurve().GetEndPoint(1)) <= Tolerance))
+                .ToArray();
         }
 
         private static double DistanceToSegment(XYZ p, XYZ a, XYZ b)
