@@ -12,9 +12,6 @@ Imports Autodesk.Revit.DB.Structure
 ''' </summary>
 Partial Module RevitUtl
 
-    Private Const CATEGORY_STRUCTURAL_COLUMNS As Long = -2001330
-    Private Const CATEGORY_STRUCTURAL_FRAMING As Long = -2001320
-
     ''' <summary>
     ''' A wall on the storey level at or below Elevation, built on the wall profile. A profile with
     ''' no height gives Nothing.
@@ -153,9 +150,9 @@ Partial Module RevitUtl
         Dim P1 As New XYZ(Point1(0), Point1(1), Point1(2))
         Dim P2 As New XYZ(Point2(0), Point2(1), Point2(2))
         Dim BarType As StructuralType = GetBarStructuralType(RobotBar, P1, P2)
-        SectionId = CATEGORY_STRUCTURAL_FRAMING
+        SectionId = RevitCategories.CategoryIdStructuralFraming
         If BarType = StructuralType.Column Then
-            SectionId = CATEGORY_STRUCTURAL_COLUMNS
+            SectionId = RevitCategories.CategoryIdStructuralColumns
             ' Model columns run upwards.
             If P1.Z > P2.Z Then
                 Dim P As XYZ = P1
@@ -185,7 +182,7 @@ Partial Module RevitUtl
         If Not RobotBar.HasLabel(RobotOM.IRobotLabelType.I_LT_BAR_SECTION) Then Exit Function
         Dim sUtl As New clStringUtl
         Dim Label As RobotOM.RobotLabel = RobotBar.GetLabel(RobotOM.IRobotLabelType.I_LT_BAR_SECTION)
-        Dim CategoryId As Long = CATEGORY_STRUCTURAL_FRAMING
+        Dim CategoryId As Long = RevitCategories.CategoryIdStructuralFraming
         If Instance.Category IsNot Nothing Then CategoryId = Instance.Category.Id.Value
         Dim Symbol As FamilySymbol = FindSectionSymbol(sUtl.NoSpaces(StripRMSectionLabelGeom(Label.Name)), Instance.StructuralType, CategoryId)
         If Symbol Is Nothing AndAlso RobotCOMVersion.RM_IsCOMWithSectionAlias() Then

@@ -99,7 +99,6 @@ Partial Friend Module Storeys
     ''' The same for a point given as an array of coordinates.
     ''' </summary>
     Function FindStorey4Point(ByVal point As Object) As Level
-        If TypeOf point Is XYZ Then Return FindStorey4Point(CType(point, XYZ))
         Return FindStorey4Point(New XYZ(point(0), point(1), point(2)))
     End Function
 

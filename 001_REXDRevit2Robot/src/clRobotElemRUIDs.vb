@@ -18,12 +18,10 @@ Public Class clRobotElemRUIDs
     End Sub
     '-------------------------------------------------------------------------------------------------------
     ''' <summary>
-    ''' The unique id recorded for the element, or 0. Add keys by the Long id value and Retrieve by
-    ''' an Integer, so both are looked up.
+    ''' The unique id recorded for the element, or 0.
     ''' </summary>
     Public Function GetRUID(ByVal Elem As Element) As Integer
         If RUIDsDict.Exists(Elem.Id.Value) Then Return RUIDsDict.Item(Elem.Id.Value)
-        If RUIDsDict.Exists(CInt(Elem.Id.Value)) Then Return RUIDsDict.Item(CInt(Elem.Id.Value))
         Return 0
     End Function
     '-------------------------------------------------------------------------------------------------------

@@ -5,10 +5,6 @@ namespace Autodesk.SMX.Core
 {
     public class Contour3D : List<Point3D>
     {
-        public Contour3D()
-        {
-        }
-
         public Contour3D(IEnumerable<Point3D> points) : base(points)
         {
         }

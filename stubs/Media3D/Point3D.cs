@@ -20,7 +20,6 @@ namespace System.Windows.Media.Media3D
         public static bool operator ==(Point3D a, Point3D b) => a.X == b.X && a.Y == b.Y && a.Z == b.Z;
         public static bool operator !=(Point3D a, Point3D b) => !(a == b);
 
-        public bool Equals(Point3D other) => this == other;
         public override bool Equals(object o) => o is Point3D p && this == p;
         public override int GetHashCode() => X.GetHashCode() ^ Y.GetHashCode() ^ Z.GetHashCode();
         public override string ToString() => string.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", X, Y, Z);

@@ -10,23 +10,18 @@ namespace System.Windows.Media.Media3D
             Angle = angle;
         }
 
-        public Vector3D Axis { get; set; }
-        public double Angle { get; set; }
+        public Vector3D Axis { get; }
+        public double Angle { get; }
     }
 
-    public abstract class Transform3D
-    {
-        public abstract Vector3D Transform(Vector3D vector);
-    }
-
-    public class RotateTransform3D : Transform3D
+    public class RotateTransform3D
     {
         public RotateTransform3D(AxisAngleRotation3D rotation) { Rotation = rotation; }
 
-        public AxisAngleRotation3D Rotation { get; set; }
+        public AxisAngleRotation3D Rotation { get; }
 
         /// <summary>Rotates the vector (Rodrigues' formula); a zero axis leaves it as it is.</summary>
-        public override Vector3D Transform(Vector3D vector)
+        public Vector3D Transform(Vector3D vector)
         {
             Vector3D k = Rotation.Axis;
             if (k.Length == 0)

@@ -259,22 +259,10 @@ namespace RobotOM
         public double ToleranceValue { get; set; } = RobotStructure.NodeTolerance;
     }
 
-    public interface IRobotProject
-    {
-        RobotProjectPreferences Preferences { get; }
-        IRobotStructure Structure { get; }
-        IRobotCalcEngine CalcEngine { get; }
-        bool IsActive { get; }
-        void New(IRobotProjectType type);
-        void Open(string fileName);
-        void SaveAs(string fileName);
-        void Close();
-    }
+    /// <summary>The project seen through its exchange interface.</summary>
+    public interface _IRobotSMX { }
 
-    /// <summary>The project seen through its exchange interface (the calls go to the project itself).</summary>
-    public interface _IRobotSMX : IRobotProject { }
-
-    public partial class RobotProject : IRobotProject, _IRobotSMX
+    public partial class RobotProject : _IRobotSMX
     {
         private RobotStructure _structure = new RobotStructure(IRobotProjectType.I_PT_BUILDING);
 
@@ -350,7 +338,6 @@ namespace RobotOM
         RobotMaterialDatabase Materials { get; }
         RobotMeshParams MeshParams { get; }
         RobotSectionDatabaseList SectionsActive { get; }
-        RobotSectionDatabaseList SectionsFound { get; }
         RobotUnitMngr Units { get; }
         bool MeshAutoAdjust { get; set; }
         bool CalcModelCoherence { get; set; }
@@ -408,8 +395,6 @@ namespace RobotOM
 
     public interface IRobotMaterialDatabase
     {
-        string Name { get; }
-        RobotNamesArray Get(IRobotMaterialType type);
         string GetDefault(IRobotMaterialType type);
         void SetDefault(IRobotMaterialType type, string name);
     }
@@ -572,11 +557,7 @@ namespace RobotOM
 
     public interface IRobotUnitMngr
     {
-        bool UseMetricAsDefault { get; set; }
-        RobotUnitData Get(IRobotUnitType type);
-        void Set(IRobotUnitType type, IRobotUnitData data);
         double GetCoeff(IRobotUnitType type);
-        void Refresh();
     }
 
     /// <summary>

@@ -8,16 +8,12 @@ namespace RobotOM
     public interface IRobotStructuralAxisGrid
     {
         IRobotStructuralAxisGridType Type { get; }
-        string Name { get; }
     }
 
     public interface IRobotStructuralAxisGridMngr
     {
         int Count { get; }
         IRobotStructuralAxisGrid Get(int index);
-        int FindByName(string name);
-        void Delete(int index);
-        IRobotStructuralAxisGrid Create(IRobotStructuralAxisGridType type, string name);
     }
 
     /// <summary>The axis grids of the project, 1-based; their names are unique.</summary>

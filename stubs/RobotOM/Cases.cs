@@ -8,7 +8,6 @@ namespace RobotOM
     public interface IRobotCase
     {
         int Number { get; }
-        int UniqueId { get; }
         string Name { get; set; }
         IRobotCaseNature Nature { get; set; }
         IRobotCaseType Type { get; }
@@ -73,7 +72,6 @@ namespace RobotOM
 
     public interface IRobotCaseCombination : IRobotCase
     {
-        IRobotCombinationType CombinationType { get; set; }
         RobotCaseFactorMngr CaseFactors { get; }
     }
 
@@ -290,8 +288,7 @@ namespace RobotOM
         private List<RobotGeoPoint3D> _contour = new List<RobotGeoPoint3D>();
         private List<RobotGeoPoint3D> _points = new List<RobotGeoPoint3D>();
         private List<double> _vector = new List<double> { 0, 0, 1 };
-
-        public RobotGeoLayer Limits { get; private set; }
+        private RobotGeoLayer _limits;
 
         public void SetContourPoint(int index, double x, double y, double z) => Point(_contour, index).Set(x, y, z);
 
@@ -304,7 +301,7 @@ namespace RobotOM
 
         public void SetVector(double x, double y, double z) => _vector = new List<double> { x, y, z };
 
-        public void SetGeoLimits(RobotGeoLayer layer) => Limits = ProjectFile.Copy(layer);
+        public void SetGeoLimits(RobotGeoLayer layer) => _limits = ProjectFile.Copy(layer);
 
         private static RobotGeoPoint3D Point(List<RobotGeoPoint3D> list, int index)
         {

@@ -7,8 +7,6 @@ namespace RobotOM
 {
     public interface IRobotProjectComponent
     {
-        IRobotProjectComponentType Type { get; }
-        string Name { get; }
         object Data { get; }
     }
 

@@ -77,7 +77,6 @@ namespace RobotOM
     {
         /// <summary>A point on the arc between its start and the start of the next segment.</summary>
         RobotGeoPoint3D P2 { get; }
-        RobotGeoSegmentDivision Div { get; }
     }
 
     public abstract partial class RobotGeoSegment : IRobotGeoSegment
@@ -113,8 +112,6 @@ namespace RobotOM
         public abstract IRobotGeoObjectType Type { get; }
 
         public IRobotCollection Segments => new RobotCollection(_segments);
-
-        internal IReadOnlyList<RobotGeoSegment> SegmentList => _segments;
 
         public void Add(RobotGeoSegment segment) => _segments.Add(segment);
 

@@ -32,16 +32,7 @@ namespace RobotOM
 
     public interface IRobotLabelServer
     {
-        IRobotLabel Create(IRobotLabelType type, string name);
-        void Store(IRobotLabel label);
-        void StoreWithName(IRobotLabel label, string name);
-        bool IsAvailable(IRobotLabelType type, string name);
-        bool Exist(IRobotLabelType type, string name);
         IRobotLabel Get(IRobotLabelType type, string name);
-        IRobotCollection GetMany(IRobotLabelType type);
-        RobotNamesArray GetAvailableNames(IRobotLabelType type);
-        void Delete(IRobotLabelType type, string name);
-        string GetPredefinedName(IRobotPredefinedLabel label);
     }
 
     /// <summary>
@@ -108,7 +99,6 @@ namespace RobotOM
                 case IRobotLabelType.I_LT_BAR_MEMBER_TYPE: return new RDimMembDefData();
                 case IRobotLabelType.I_LT_PANEL_THICKNESS: return new RobotThicknessData();
                 case IRobotLabelType.I_LT_CLADDING: return new RobotCladdingData();
-                case IRobotLabelType.I_LT_NODE_RIGID_LINK: return new RobotNodeRigidLinkData();
                 case IRobotLabelType.I_LT_BAR_OFFSET: return new RobotBarOffsetData();
                 default: return new RobotLabelData();
             }
@@ -145,8 +135,6 @@ namespace RobotOM
 
     /// <summary>Data of labels whose content nobody reads (calculation model, reinforcement, ...).</summary>
     public partial class RobotLabelData { }
-
-    public partial class RobotNodeRigidLinkData { }
 
     public interface IRobotCladdingData
     {

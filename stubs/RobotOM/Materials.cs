@@ -6,7 +6,6 @@ namespace RobotOM
 {
     public interface IRobotMaterialData
     {
-        string Name { get; }
         IRobotMaterialType Type { get; }
     }
 

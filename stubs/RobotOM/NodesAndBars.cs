@@ -51,7 +51,6 @@ namespace RobotOM
     public interface IRobotDataObject
     {
         int Number { get; }
-        int UniqueId { get; }
     }
 
     public partial class RobotNode : RobotLabelledElement, IRobotNode, IRobotDataObject
@@ -191,8 +190,6 @@ namespace RobotOM
     public interface IRobotBar
     {
         int Number { get; }
-        int StartNode { get; set; }
-        int EndNode { get; set; }
         int HasLabel(IRobotLabelType type);
         void SetLabel(IRobotLabelType type, string name);
         void GetLCS(RobotGeoPoint3D axisX, RobotGeoPoint3D axisY, RobotGeoPoint3D axisZ);

@@ -7,7 +7,6 @@ namespace RobotOM
 {
     public interface IRobotObjObject
     {
-        int Number { get; }
         RobotObjPartMain Main { get; }
     }
 
@@ -192,7 +191,6 @@ namespace RobotOM
     public interface IRobotObjEdge
     {
         IRobotCollection Path { get; }
-        void SetLabel(IRobotLabelType type, string name);
     }
 
     /// <summary>An edge of an object; Path holds its points (RobotGeoPoint3D), 1-based.</summary>

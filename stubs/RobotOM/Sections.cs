@@ -7,10 +7,8 @@ namespace RobotOM
 {
     public interface IRobotBarSectionData
     {
-        IRobotBarSectionType Type { get; set; }
         IRobotBarSectionShapeType ShapeType { get; set; }
         string MaterialName { get; set; }
-        bool IsConcrete { get; }
         bool IsJoist { get; }
         double GetValue(IRobotBarSectionDataValue value);
         bool LoadFromDBase(string name);
@@ -92,7 +90,6 @@ namespace RobotOM
     public interface IRobotBarSectionNonstdData
     {
         void SetValue(IRobotBarSectionNonstdDataValue value, double v);
-        double GetValue(IRobotBarSectionNonstdDataValue value);
     }
 
     public partial class RobotBarSectionNonstdData : IRobotBarSectionNonstdData

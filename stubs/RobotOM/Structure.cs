@@ -17,7 +17,6 @@ namespace RobotOM
         RobotStoreyMngr Storeys { get; }
         RobotExtParams ExtParams { get; }
         RobotSelectionFactory Selections { get; }
-        RobotResultServer Results { get; }
         RobotStructureCache CreateCache();
         RobotStructureApplyInfo ApplyCache(RobotStructureCache cache);
     }
@@ -400,7 +399,6 @@ namespace RobotOM
 
     public interface IRobotParamSchema
     {
-        string Name { get; }
         RobotParamSchemaDef Def { get; }
         bool GetParam(int index, string name, out string value);
         void SetParam(int index, string name, string value);

@@ -1,48 +1,21 @@
 // Stand-in for the scripting runtime's Dictionary (ProgId "Scripting.Dictionary"): keyed items in insertion order.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
 namespace Scripting
 {
-    public enum CompareMethod
-    {
-        BinaryCompare = 0,
-        TextCompare = 1,
-    }
-
     /// <summary>
     /// Items by key, kept in the order they were added. Numeric keys are equal when their values are
-    /// (an Integer 5 finds the Long 5); string keys compare by CompareMode. Reading a missing key adds
-    /// it with an empty item, writing one adds it.
+    /// (an Integer 5 finds the Long 5). Reading a missing key adds it with an empty item, writing one
+    /// adds it.
     /// </summary>
-    [ComVisible(true)]
     [ProgId("Scripting.Dictionary")]
-    public class Dictionary : IEnumerable
+    public class Dictionary
     {
         private readonly List<object> _keys = new List<object>();
         private readonly List<object> _items = new List<object>();
-        private Dictionary<object, int> _index;
-        private CompareMethod _compareMode = CompareMethod.BinaryCompare;
-
-        public Dictionary()
-        {
-            _index = new Dictionary<object, int>(new KeyComparer(_compareMode));
-        }
-
-        /// <summary>Can change only while the dictionary is empty.</summary>
-        public CompareMethod CompareMode
-        {
-            get => _compareMode;
-            set
-            {
-                if (_keys.Count > 0)
-                    throw new InvalidOperationException("The compare mode of a dictionary that holds items cannot change.");
-                _compareMode = value;
-                _index = new Dictionary<object, int>(new KeyComparer(value));
-            }
-        }
+        private readonly Dictionary<object, int> _index = new Dictionary<object, int>();
 
         public int Count => _keys.Count;
 
@@ -82,30 +55,11 @@ namespace Scripting
 
         public object[] Items() => _items.ToArray();
 
-        public void Remove(object key)
-        {
-            if (!_index.TryGetValue(Normalize(key), out int i))
-                throw new ArgumentException("Element not found.");
-            _keys.RemoveAt(i);
-            _items.RemoveAt(i);
-            Reindex();
-        }
-
         public void RemoveAll()
         {
             _keys.Clear();
             _items.Clear();
             _index.Clear();
-        }
-
-        /// <summary>Enumerates the keys, as the scripting runtime does.</summary>
-        public IEnumerator GetEnumerator() => _keys.ToArray().GetEnumerator();
-
-        private void Reindex()
-        {
-            _index.Clear();
-            for (int i = 0; i < _keys.Count; i++)
-                _index.Add(Normalize(_keys[i]), i);
         }
 
         /// <summary>Numbers of any type stand by their value; everything else by itself.</summary>
@@ -119,21 +73,6 @@ namespace Scripting
                     return Convert.ToDouble(key);
                 default: return key;
             }
-        }
-
-        private class KeyComparer : IEqualityComparer<object>
-        {
-            private readonly StringComparer _strings;
-
-            internal KeyComparer(CompareMethod mode)
-            {
-                _strings = mode == CompareMethod.TextCompare ? StringComparer.OrdinalIgnoreCase : StringComparer.Ordinal;
-            }
-
-            public new bool Equals(object x, object y) =>
-                x is string sx && y is string sy ? _strings.Equals(sx, sy) : object.Equals(x, y);
-
-            public int GetHashCode(object obj) => obj is string s ? _strings.GetHashCode(s) : obj.GetHashCode();
         }
     }
 }

@@ -1,6 +1,5 @@
 // Stand-in for the scripting runtime's file system objects (ProgId "Scripting.FileSystemObject"): files, folders, text streams.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -11,35 +10,16 @@ namespace Scripting
     public enum IOMode
     {
         ForReading = 1,
-        ForWriting = 2,
-        ForAppending = 8,
-    }
-
-    public interface IFileSystem
-    {
-        bool FileExists(string FileSpec);
-        bool FolderExists(string FolderSpec);
-        Folder GetFolder(string FolderPath);
-        string GetAbsolutePathName(string Path);
-        string GetParentFolderName(string Path);
-        string GetFileName(string Path);
-        string GetBaseName(string Path);
-        string GetDriveName(string Path);
-        string GetExtensionName(string Path);
-        void DeleteFile(string FileSpec, bool Force = false);
-        void CopyFile(string Source, string Destination, bool OverWriteFiles = true);
-        TextStream OpenTextFile(string FileName, IOMode IOMode = IOMode.ForReading, bool Create = false);
     }
 
     /// <summary>
     /// Files and folders of the local disk. Paths may use either '\' or '/' between their parts (the
     /// callers join paths with '\'); the names handed back use the system's separator.
     /// </summary>
-    [ComVisible(true)]
     [ProgId("Scripting.FileSystemObject")]
-    public class FileSystemObject : IFileSystem
+    public class FileSystemObject
     {
-        internal static string Native(string path) =>
+        private static string Native(string path) =>
             string.IsNullOrEmpty(path) ? path ?? "" : path.Replace('\\', System.IO.Path.DirectorySeparatorChar).Replace('/', System.IO.Path.DirectorySeparatorChar);
 
         public bool FileExists(string FileSpec) => System.IO.File.Exists(Native(FileSpec));
@@ -94,19 +74,13 @@ namespace Scripting
         public TextStream OpenTextFile(string FileName, IOMode IOMode = IOMode.ForReading, bool Create = false)
         {
             string path = Native(FileName);
-            if (!System.IO.File.Exists(path) && !Create)
-                throw new FileNotFoundException("File not found: " + FileName, FileName);
-            switch (IOMode)
+            if (!System.IO.File.Exists(path))
             {
-                case IOMode.ForReading:
-                    if (!System.IO.File.Exists(path))
-                        System.IO.File.WriteAllText(path, "");
-                    return new TextStream(new StreamReader(path));
-                case IOMode.ForAppending:
-                    return new TextStream(new StreamWriter(path, true));
-                default:
-                    return new TextStream(new StreamWriter(path, false));
+                if (!Create)
+                    throw new FileNotFoundException("File not found: " + FileName, FileName);
+                System.IO.File.WriteAllText(path, "");
             }
+            return new TextStream(new StreamReader(path));
         }
     }
 
@@ -119,86 +93,36 @@ namespace Scripting
 
         public string Path { get; }
 
-        public string Name => System.IO.Path.GetFileName(Path.TrimEnd(System.IO.Path.DirectorySeparatorChar));
-
         /// <summary>The files of the folder, by name.</summary>
-        public Files Files => new Files(Directory.GetFiles(Path).OrderBy(f => f, StringComparer.Ordinal).Select(f => new File(f)));
+        public List<File> Files => Directory.GetFiles(Path).OrderBy(f => f, StringComparer.Ordinal).Select(f => new File(f)).ToList();
 
-        public Folders SubFolders => new Folders(Directory.GetDirectories(Path).OrderBy(f => f, StringComparer.Ordinal).Select(d => new Folder(d)));
+        public List<Folder> SubFolders => Directory.GetDirectories(Path).OrderBy(f => f, StringComparer.Ordinal).Select(d => new Folder(d)).ToList();
     }
 
     public class File
     {
         internal File(string path)
         {
-            Path = path;
+            Name = System.IO.Path.GetFileName(path);
         }
 
-        public string Path { get; }
-
-        public string Name => System.IO.Path.GetFileName(Path);
+        public string Name { get; }
     }
 
-    public class Files : IEnumerable
-    {
-        private readonly List<File> _files;
-
-        internal Files(IEnumerable<File> files)
-        {
-            _files = files.ToList();
-        }
-
-        public int Count => _files.Count;
-
-        public IEnumerator GetEnumerator() => _files.GetEnumerator();
-    }
-
-    public class Folders : IEnumerable
-    {
-        private readonly List<Folder> _folders;
-
-        internal Folders(IEnumerable<Folder> folders)
-        {
-            _folders = folders.ToList();
-        }
-
-        public int Count => _folders.Count;
-
-        public IEnumerator GetEnumerator() => _folders.GetEnumerator();
-    }
-
-    /// <summary>A text file opened for reading or for writing.</summary>
+    /// <summary>A text file opened for reading.</summary>
     public class TextStream
     {
         private readonly StreamReader _reader;
-        private readonly StreamWriter _writer;
 
         internal TextStream(StreamReader reader)
         {
             _reader = reader;
         }
 
-        internal TextStream(StreamWriter writer)
-        {
-            _writer = writer;
-        }
+        public bool AtEndOfStream => _reader.Peek() < 0;
 
-        public bool AtEndOfStream => Reader.Peek() < 0;
-
-        public string ReadLine() => Reader.ReadLine() ?? throw new EndOfStreamException("Input past end of file.");
+        public string ReadLine() => _reader.ReadLine() ?? throw new EndOfStreamException("Input past end of file.");
 
         public void SkipLine() => ReadLine();
-
-        public void WriteLine(string Text = "") => Writer.WriteLine(Text);
-
-        public void Close()
-        {
-            _reader?.Dispose();
-            _writer?.Dispose();
-        }
-
-        private StreamReader Reader => _reader ?? throw new IOException("The file is not open for reading.");
-
-        private StreamWriter Writer => _writer ?? throw new IOException("The file is not open for writing.");
     }
 }

@@ -38,7 +38,6 @@ namespace syspathsLib
     }
 
     /// <summary>The paths service; created by ProgId or directly.</summary>
-    [ComVisible(true)]
     [ProgId("syspathsLib.SysN")]
     public class SysNClass : ISysn
     {
@@ -51,44 +50,36 @@ namespace syspathsLib
     /// I_PN_USERDIR) under the system's temporary folder, &lt;mnemonic&gt;/&lt;version&gt;. A path comes
     /// back as the library hands out strings: ending with the separator and a terminating NUL.
     /// </summary>
-    [ComVisible(true)]
     public class REPClass : IREP
     {
         private const int ApplicationPathType = 257;
         private const int DataPathCode = 19;
 
-        public SYSNProductEnum Product { get; private set; }
-        public string Mnemonic { get; private set; } = "";
-        public string RegistryPath { get; private set; } = "";
-        public string Version { get; private set; } = "";
-        public string Patch { get; private set; } = "";
-        public long Build { get; private set; }
-        public bool Initialized { get; private set; }
+        private SYSNProductEnum _product;
+        private string _mnemonic = "";
+        private string _registryPath = "";
+        private string _version = "";
+        private bool _initialized;
 
-        public void InitProductByEnum(SYSNProductEnum product) => Product = product;
+        public void InitProductByEnum(SYSNProductEnum product) => _product = product;
 
         /// <summary>The product's registry key: Software\&lt;mnemonic&gt;\&lt;version&gt;[\&lt;subKey&gt;].</summary>
         public string CreateProductAppRegPath(string version, string mnemonic, string subKey)
         {
-            Mnemonic = mnemonic ?? "";
-            string path = @"Software\" + Mnemonic + @"\" + version;
+            _mnemonic = mnemonic ?? "";
+            string path = @"Software\" + _mnemonic + @"\" + version;
             return string.IsNullOrEmpty(subKey) ? path : path + @"\" + subKey;
         }
 
-        public void SetRegistryPath(string registryPath) => RegistryPath = registryPath ?? "";
+        public void SetRegistryPath(string registryPath) => _registryPath = registryPath ?? "";
 
-        public void InitProductVersion(string version, string displayVersion, string patch, long build)
-        {
-            Version = version ?? "";
-            Patch = patch ?? "";
-            Build = build;
-        }
+        public void InitProductVersion(string version, string displayVersion, string patch, long build) => _version = version ?? "";
 
         public void Init()
         {
-            if (Product == 0 || string.IsNullOrEmpty(RegistryPath) || string.IsNullOrEmpty(Version))
+            if (_product == 0 || string.IsNullOrEmpty(_registryPath) || string.IsNullOrEmpty(_version))
                 throw new InvalidOperationException("The product, its registry path and its version must be set before Init.");
-            Initialized = true;
+            _initialized = true;
         }
 
         /// <summary>
@@ -97,13 +88,13 @@ namespace syspathsLib
         /// </summary>
         public bool Repert(int pathType, int pathCode, string create, ref string path)
         {
-            if (!Initialized)
+            if (!_initialized)
                 throw new InvalidOperationException("The paths service is not initialized.");
             string folder;
             if (pathType == ApplicationPathType && pathCode == DataPathCode)
-                folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Mnemonic, Version, "Data");
+                folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), _mnemonic, _version, "Data");
             else if (pathType == (int)SYSNPathTypeDummy.I_PT_TIM && pathCode == (int)SYSNPaths.I_PN_USERDIR)
-                folder = Path.Combine(Path.GetTempPath(), Mnemonic, Version);
+                folder = Path.Combine(Path.GetTempPath(), _mnemonic, _version);
             else
             {
                 path = "";

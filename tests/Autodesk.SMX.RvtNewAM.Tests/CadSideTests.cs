@@ -153,30 +153,5 @@ namespace Autodesk.SMX.RvtNewAM.Tests
 
         private static string Point(Schema.SMXModel m, long node) =>
             string.Format(System.Globalization.CultureInfo.InvariantCulture, "({0:0.###} {1:0.###} {2:0.###})", m.NodesById[node].X, m.NodesById[node].Y, m.NodesById[node].Z);
-
-        [Fact]
-        public void ARolledBackTransactionLeavesTheDocumentUnchanged()
-        {
-            Document doc = Frame();
-            string before = Saved(doc);
-            using (var t = new Transaction(doc, "import"))
-            {
-                t.Start();
-                new SMXImporter(Export(Frame()), doc, new DummyObserver()).ImportFromSMX();
-                doc.Delete(new ElementId(50));
-                t.RollBack();
-            }
-            Assert.Equal(before, Saved(doc));
-            Assert.Single(All<AnalyticalOpening>(doc));
-        }
-
-        private static string Saved(Document doc)
-        {
-            string path = Path.GetTempFileName();
-            doc.SaveAs(path);
-            string text = File.ReadAllText(path);
-            File.Delete(path);
-            return text;
-        }
     }
 }

@@ -23,13 +23,6 @@ Public Class AnalysisSmxTransferTests
         Return seen.Contains(Strings.GetString("R2R_FinishedMessage05"))
     End Function
 
-    ''' <summary>A copy of an example file of stubs/Host/examples.</summary>
-    Private Shared Function Copy(example As String) As String
-        Dim file As String = TempFile(example)
-        IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, example), file)
-        Return file
-    End Function
-
     ''' <summary>The example project with a second bar (2, a beam from the column's top), and bar forces and a reaction.</summary>
     Private Shared Function TwoBarProjectWithResults() As String
         Dim project As String = Copy("project.xml")
@@ -67,7 +60,7 @@ Public Class AnalysisSmxTransferTests
         Return Autodesk.SMX.Core.Model.ImportFromXmlString(RobotTransferRVT.RunTransferRSA(document, SettingsXml(New RobotTransferSettings()), New NetToComObserverWarapper(Nothing), False))
     End Function
 
-    Private Shared Function SettingsXml(settings As RobotTransferSettings) As String
+    Friend Shared Function SettingsXml(settings As RobotTransferSettings) As String
         Dim writer As New StringWriter()
         Call New Xml.Serialization.XmlSerializer(GetType(RobotTransferSettings)).Serialize(writer, settings)
         Return writer.ToString()
@@ -107,7 +100,7 @@ Public Class AnalysisSmxTransferTests
     ''' raised events on a document of a model file (no document for Nothing), and the settings by which the analysis
     ''' host's side finds both (README).
     ''' </summary>
-    Private NotInheritable Class CadHost : Implements IDisposable
+    Friend NotInheritable Class CadHost : Implements IDisposable
         Private Shared ReadOnly Variables As String() = {RobotSnifferEndpoint.AddressVariable, RobotTransfer.ConnectorFolderVariable, RobotTransfer.CadHostProcessVariable}
         Public ReadOnly Document As Autodesk.Revit.DB.Document
         Private ReadOnly connector As New Revit2RobotConnectorApplication()

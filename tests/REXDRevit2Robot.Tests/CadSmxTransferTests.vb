@@ -60,9 +60,7 @@ Public Class CadSmxTransferTests
 
     ''' <summary>A copy of a model file of this folder (CadSmxTransferTests.*.xml).</summary>
     Private Shared Function ModelCopy(name As String) As String
-        Dim file As String = TempFile(name & ".xml")
-        IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CadSmxTransferTests." & name & ".xml"), file)
-        Return file
+        Return Copy("CadSmxTransferTests." & name & ".xml")
     End Function
 
     ''' <summary>The items of a class (attribute t) in an analysis project file.</summary>

@@ -91,4 +91,11 @@ Friend Module Dialogs
         Return Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & "-" & name)
     End Function
 
+    ''' <summary>A copy of a file of the tests' folder (an example of stubs/Host/examples, a model of a test).</summary>
+    Function Copy(name As String) As String
+        Dim file As String = TempFile(name)
+        IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), file)
+        Return file
+    End Function
+
 End Module

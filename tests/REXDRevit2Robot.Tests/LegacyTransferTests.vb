@@ -64,10 +64,6 @@ Public Class LegacyTransferTests
  <Loop><Line p0='0 0 10' p1='20 0 10'/><Line p0='20 0 10' p1='20 15 10'/><Line p0='20 15 10' p1='0 15 10'/><Line p0='0 15 10' p1='0 0 10'/></Loop></Element>
 </CadModel>"
 
-    Private Shared Function TempPath(name As String) As String
-        Return Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & "-" & name)
-    End Function
-
     ''' <summary>Holds or releases Ctrl the way a key press leaves it in the window system's keyboard state.</summary>
     Private Shared Sub HoldCtrl(down As Boolean)
         Dim x11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
@@ -76,62 +72,41 @@ Public Class LegacyTransferTests
         CType(keyboard.GetType().GetField("key_state_table", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(keyboard), Byte())(&H11) = If(down, &H80, 0)
     End Sub
 
-    Private Shared Function Descendants(parent As Control) As List(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Descendants(c))).ToList()
-    End Function
-
     Private Shared Function Find(Of T As Control)(form As Control, name As String) As T
         Return CType(form.Controls.Find(name, True).Single(), T)
     End Function
 
     ''' <summary>
-    ''' Runs Host cad on the model with Ctrl held. Each dialog that shows is answered by the step of its class (and
-    ''' then closed with OK); file dialogs get the path; message boxes are answered No. Returns the dialogs seen.
+    ''' Runs Host cad on the model with Ctrl held. Each dialog that comes on top is answered by the step of its class (and
+    ''' then closed with OK); file dialogs get the path; message boxes are answered No. Returns the dialogs' classes seen.
     ''' </summary>
     Private Shared Function RunCad(model As String, selected As Long(), steps As Dictionary(Of String, Action(Of Form)), Optional file As String = "") As List(Of String)
-        Dim seen As New List(Of String)
-        Dim done As New HashSet(Of Form)
-        Dim optionsShown As Boolean = False
-        Using timer As New Timer() With {.Interval = 100}
-            AddHandler timer.Tick,
-                Sub()
-                    Dim dialog As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
-                    If dialog Is Nothing OrElse Not done.Add(dialog) Then Return
-                    Dim name As String = dialog.GetType().Name
-                    If name = "ProgressForm" Then done.Remove(dialog) : Return
-                    seen.Add(name)
-                    If name = "MessageBoxForm" Then
-                        dialog.DialogResult = DialogResult.No
-                    ElseIf name = "DialogForm" Then
-                        Dim controls = Descendants(dialog)
-                        controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
-                        Dim ok As Button = controls.OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open")
-                        dialog.BeginInvoke(New Action(AddressOf ok.PerformClick))
-                    ElseIf steps.ContainsKey(name) Then
-                        steps(name)(dialog)
-                        Dim button As Button = CType(dialog.AcceptButton, Button)
-                        If name = "RSAIntegrationCmds" AndAlso Not optionsShown AndAlso (steps.ContainsKey("SendOptions") OrElse steps.ContainsKey("UpdateOptions")) Then
-                            ' The options dialog opens first; the main dialog is answered once it is closed.
-                            optionsShown = True
-                            done.Remove(dialog)
-                            button = Find(Of Button)(dialog, "ButtonOptions")
-                        End If
-                        dialog.BeginInvoke(New Action(AddressOf button.PerformClick))
-                    Else
-                        dialog.Close()
-                    End If
-                End Sub
-            timer.Start()
-            HoldCtrl(True)
-            Try
-                Dim message As String = Nothing
-                Dim result As Result = Host.Program.Cad(model, selected, False, message)
-                Assert.True(result = Result.Succeeded, result.ToString() & ": " & message)
-            Finally
-                HoldCtrl(False)
-            End Try
-        End Using
-        Return seen
+        Dim options As Boolean = steps.ContainsKey("SendOptions") OrElse steps.ContainsKey("UpdateOptions")
+        Dim seen = Drive(Sub()
+                             HoldCtrl(True)
+                             Try
+                                 Dim message As String = Nothing
+                                 Dim result As Result = Host.Program.Cad(model, selected, False, message)
+                                 Assert.True(result = Result.Succeeded, result.ToString() & ": " & message)
+                             Finally
+                                 HoldCtrl(False)
+                             End Try
+                         End Sub,
+                         Sub(dialog, count)
+                             Dim name As String = dialog.GetType().Name
+                             If name = "MessageBoxForm" Then
+                                 dialog.DialogResult = DialogResult.No
+                             ElseIf name = "DialogForm" Then
+                                 PickFile(dialog, file)
+                             ElseIf steps.ContainsKey(name) Then
+                                 steps(name)(dialog)
+                                 ' The options dialog opens first; the main dialog is answered once it is closed.
+                                 If name = "RSAIntegrationCmds" AndAlso options AndAlso count = 1 Then Click(dialog, "ButtonOptions") Else dialog.AcceptButton.PerformClick()
+                             Else
+                                 dialog.Close()
+                             End If
+                         End Sub)
+        Return seen.Select(Function(s) s.Split(":"c)(0)).ToList()
     End Function
 
     ''' <summary>The main dialog's choice: send or update, directly or through a file.</summary>
@@ -143,14 +118,14 @@ Public Class LegacyTransferTests
     End Function
 
     Private Shared Function NewModel() As String
-        Dim path As String = TempPath("legacy.xml")
+        Dim path As String = TempFile("legacy.xml")
         File.WriteAllText(path, ModelXml)
         Return path
     End Function
 
     ''' <summary>The running analysis program's project is kept in a file of its own.</summary>
     Private Shared Sub KeepRunningProject()
-        Environment.SetEnvironmentVariable(RobotApplication.RunningProjectVariable, TempPath("running.xml"))
+        Environment.SetEnvironmentVariable(RobotApplication.RunningProjectVariable, TempFile("running.xml"))
     End Sub
 
     Private Shared Function Elements(model As String) As Dictionary(Of String, XElement)
@@ -248,7 +223,7 @@ Public Class LegacyTransferTests
     <Fact>
     Public Sub SendToAFileAndUpdateTheSelectionFromIt()
         Dim model As String = NewModel()
-        Dim project As String = TempPath("project.rtd")
+        Dim project As String = TempFile("project.rtd")
         RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {{"RSAIntegrationCmds", Main(True, True)}}, project)
         Dim robot As New RobotApplication()
         robot.Project.Open(project)

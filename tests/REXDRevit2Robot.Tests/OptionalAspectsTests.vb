@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Windows.Forms
 Imports System.Xml.Linq
 
@@ -17,21 +16,16 @@ Public Class OptionalAspectsTests
     Private Shared Function Cad(model As String, project As String, update As Boolean, ParamArray boxes As String()) As Autodesk.Revit.UI.Result
         Dim answer As Func(Of Form, Integer, Boolean) =
             Function(f, n)
-                Dim controls = AllControls(f).ToList()
                 If f.GetType().Name = "RSAIntegrationCmdsSmx" Then
-                    If n = 1 Then
-                        If update Then controls.OfType(Of RadioButton)().Single(Function(c) c.Name = "RadioButtonUpdate").Checked = True
-                        controls.OfType(Of Button)().Single(Function(c) c.Name = "ButtonOptions").PerformClick()
-                    Else
-                        controls.OfType(Of Button)().Single(Function(c) c.Name = "cmdOK").PerformClick()
-                    End If
+                    If n = 1 AndAlso update Then Click(f, "RadioButtonUpdate")
+                    Click(f, If(n = 1, "ButtonOptions", "cmdOK"))
                     Return True
                 End If
                 If f.GetType().Name <> "SendOptionsSmx" AndAlso f.GetType().Name <> "UpdateOptionsSmx" Then Return False
-                For Each box As CheckBox In controls.OfType(Of CheckBox)().Where(Function(c) c.Name.StartsWith("CheckBox") AndAlso c.Enabled)
+                For Each box As CheckBox In AllControls(f).OfType(Of CheckBox)().Where(Function(c) c.Name.StartsWith("CheckBox") AndAlso c.Enabled)
                     box.Checked = boxes.Contains(box.Name)
                 Next
-                controls.OfType(Of Button)().Single(Function(c) c.Name = "cmdOK").PerformClick()
+                Click(f, "cmdOK")
                 Return True
             End Function
         Return CadSmxTransferTests.Cad(model, project, {}, answer)
@@ -39,8 +33,7 @@ Public Class OptionalAspectsTests
 
     ''' <summary>Sends a copy of the model with the given options into a new project; returns (model, project).</summary>
     Private Shared Function Send(ParamArray boxes As String()) As String()
-        Dim model As String = TempFile("model.xml")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OptionalAspectsTests.model.xml"), model)
+        Dim model As String = Copy("OptionalAspectsTests.model.xml")
         Dim project As String = TempFile("project.xml")
         Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, Cad(model, project, False, boxes))
         Return {model, project}

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.REX.Framework
 Imports Autodesk.Revit.UI
@@ -26,8 +25,7 @@ Public Class StartTests
 
     ''' <summary>A copy of an example file of stubs/Host/examples, dated long ago so that saving it shows.</summary>
     Private Shared Function OldCopy(example As String) As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & "-" & example)
-        File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, example), path)
+        Dim path As String = Copy(example)
         File.SetLastWriteTimeUtc(path, New DateTime(2000, 1, 1))
         Return path
     End Function
@@ -64,15 +62,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub ConnectorServesThePlugInsClient()
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
-        Environment.SetEnvironmentVariable(REX.DRevit2Robot.RobotSnifferEndpoint.AddressVariable, "net.tcp://localhost:" & port & "/Revit2RobotConnector")
-        Dim connector As New Revit2RobotConnectorApplication()
-        Dim controlled As New UIControlledApplication()
-        Assert.Equal(Result.Succeeded, connector.OnStartup(controlled))
-        Try
+        Using cad As New AnalysisSmxTransferTests.CadHost(OldCopy("model.xml"))
             ' The client side as the analysis host's side of a direct transfer makes it.
             Dim context As New REXContext()
             context.Product.Type = REXInterfaceType.REXRobot
@@ -86,17 +76,7 @@ Public Class StartTests
             Assert.True(sniffer.RevitIsSniffing())
 
             ' A transfer from the CAD host: the host's loop runs the raised event, the call returns once Finished is sent.
-            Dim application As New Autodesk.Revit.ApplicationServices.Application()
-            Dim ui As New UIApplication(application) With {.ActiveUIDocument = New UIDocument(application.OpenDocumentFile(OldCopy("model.xml")))}
-            Dim hostLoop As New Thread(Sub()
-                                           While ExternalEvent.ExecutePending(ui) = 0
-                                               Thread.Sleep(10)
-                                           End While
-                                       End Sub) With {.IsBackground = True}
-            hostLoop.Start()
-            Dim settings As New StringWriter()
-            Call New Xml.Serialization.XmlSerializer(GetType(REX.DRevit2Robot.RobotTransferSettings)).Serialize(settings, New REX.DRevit2Robot.RobotTransferSettings())
-            sniffer.RunTransfer("", settings.ToString(), GetType(REX.DRevit2Robot.RobotTransfer).Assembly.Location)
+            sniffer.RunTransfer("", AnalysisSmxTransferTests.SettingsXml(New REX.DRevit2Robot.RobotTransferSettings()), GetType(REX.DRevit2Robot.RobotTransfer).Assembly.Location)
             Dim callBack As Object = args(3)
             Assert.True(callBack.Started AndAlso callBack.Finished)
             Assert.Equal("", callBack.ErrorMessage)
@@ -106,10 +86,7 @@ Public Class StartTests
             sniffer.Cancel()
             Assert.True(Revit2RobotConnectorApplication.Cancelled)
             CType(args(2), ServiceModel.ICommunicationObject).Abort()
-        Finally
-            connector.OnShutdown(controlled)
-            Environment.SetEnvironmentVariable(REX.DRevit2Robot.RobotSnifferEndpoint.AddressVariable, Nothing)
-        End Try
+        End Using
     End Sub
 
 End Class

@@ -7,13 +7,6 @@ namespace Autodesk.SMX.Core.Utils
     }
 }
 
-namespace Autodesk.SMX.Core.Util
-{
-    internal static class NamespacePlaceholder
-    {
-    }
-}
-
 namespace Autodesk.SMX.Core.REXCommon
 {
     internal static class NamespacePlaceholder

@@ -803,7 +803,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                     || smxBarIncoming.StructuralType != smxBarBase.StructuralType
                     || smxBarIncoming.StructuralInstanceUsage != smxBarBase.StructuralInstanceUsage)
                 {
-                    if (0 == barRsa.HasLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE))
+                    if (-1 == barRsa.HasLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE))
                         return;
                     switch (sectIncoming.MaterialType)
                     {

@@ -41,91 +41,77 @@ namespace REX.API.Interfaces
         List<string> GetErrorMessages();
     }
 
-    /// <summary>One operation asked of the reinforcement design.</summary>
-    public class REXReinforcementOperation
-    {
-        public string Kind { get; set; }
-        public long ElementId { get; set; }
-        public object Project { get; set; }
-        public bool Design { get; set; }
-        public bool Done { get; set; }
-        public bool Succeeded { get; set; }
-    }
-
     /// <summary>
     /// The reinforcement kept on the CAD elements: an element holds designed reinforcement when it
     /// carries an entity of this design's schema, which an import from an analysis project writes
-    /// (the project's name). An export hands the element to the analysis project and is kept in
-    /// Operations.
+    /// (the project's name). An export hands the element to the analysis project.
     /// </summary>
     public class REXReinforcementDesign : IReinforcementDesign
     {
         private static readonly Guid SchemaGuid = new Guid("2B7E4C1A-9D35-4E8B-A6F0-3C1D5B7A9E42");
         private readonly List<string> _errors = new List<string>();
         private bool _status;
+        private (string Kind, long ElementId, object Project)? _asked;
 
         internal REXReinforcementDesign() { }
 
         /// <summary>The CAD document the elements are in; null until the extension gets a context with command data.</summary>
-        public Document Document { get; internal set; }
+        internal Document Document { get; set; }
 
-        public List<REXReinforcementOperation> Operations { get; } = new List<REXReinforcementOperation>();
+        public bool IsElementWithRexReinf(long elementId) => Ask("IsElementWithRexReinf", elementId, null);
 
-        public bool IsElementWithRexReinf(long elementId) => Ask("IsElementWithRexReinf", elementId, null, false);
+        public bool ImportFromRSA2RST(long elementId, object rcProject) => Ask("ImportFromRSA2RST", elementId, rcProject);
 
-        public bool ImportFromRSA2RST(long elementId, object rcProject) => Ask("ImportFromRSA2RST", elementId, rcProject, false);
-
-        public bool ExportFromRST2RSA(long elementId, object rcProject, bool design) => Ask("ExportFromRST2RSA", elementId, rcProject, design);
+        public bool ExportFromRST2RSA(long elementId, object rcProject, bool design) => Ask("ExportFromRST2RSA", elementId, rcProject);
 
         public bool GetOperationStatus() => _status;
 
         public List<string> GetErrorMessages() => new List<string>(_errors);
 
-        private bool Ask(string kind, long elementId, object project, bool design)
+        private bool Ask(string kind, long elementId, object project)
         {
-            Operations.Add(new REXReinforcementOperation { Kind = kind, ElementId = elementId, Project = project, Design = design });
+            _asked = (kind, elementId, project);
             return true;
         }
 
         /// <summary>Carries out the operation asked last; nothing to do when it is done already.</summary>
         internal bool Run()
         {
-            REXReinforcementOperation op = Operations.Count > 0 ? Operations[Operations.Count - 1] : null;
-            if (op == null || op.Done)
+            if (_asked == null)
                 return false;
+            var (kind, elementId, project) = _asked.Value;
+            _asked = null;
             _errors.Clear();
-            op.Done = true;
             try
             {
-                Element element = Document?.GetElement(new ElementId(op.ElementId));
+                Element element = Document?.GetElement(new ElementId(elementId));
                 if (element == null)
-                    throw new InvalidOperationException("Element " + op.ElementId + " is not in the document.");
+                    throw new InvalidOperationException("Element " + elementId + " is not in the document.");
                 Schema schema = Schema.Lookup(SchemaGuid);
-                switch (op.Kind)
+                switch (kind)
                 {
                     case "IsElementWithRexReinf":
-                        op.Succeeded = schema != null && element.GetEntity(schema).IsValid();
+                        _status = schema != null && element.GetEntity(schema).IsValid();
                         break;
                     case "ImportFromRSA2RST":
                         var entity = new Entity(schema ?? MakeSchema());
-                        entity.Set("Project", ProjectName(op.Project));
+                        entity.Set("Project", ProjectName(project));
                         element.SetEntity(entity);
-                        op.Succeeded = true;
+                        _status = true;
                         break;
                     default:
-                        op.Succeeded = op.Project != null;
-                        if (!op.Succeeded)
-                            _errors.Add("No analysis project for element " + op.ElementId + ".");
+                        _status = project != null;
+                        if (!_status)
+                            _errors.Add("No analysis project for element " + elementId + ".");
                         break;
                 }
             }
             catch (Exception e)
             {
-                op.Succeeded = false;
+                _status = false;
                 _errors.Add(e.Message);
             }
-            _status = op.Succeeded;
-            return op.Succeeded;
+            return _status;
         }
 
         private static Schema MakeSchema()
@@ -155,6 +141,7 @@ namespace REX.API.Interfaces
     public class REXReinforcementDesignExtension : IREXApplication2, IExtensionAPI
     {
         private readonly REXReinforcementDesign _design = new REXReinforcementDesign();
+        private bool _created;
 
         public REXReinforcementDesignExtension()
         {
@@ -163,10 +150,6 @@ namespace REX.API.Interfaces
 
         public REXReinforcementAPI Reinforcement { get; }
 
-        public REXContext Context { get; private set; }
-
-        public bool Created { get; private set; }
-
         public object Command(ref REXCommand commandStruct)
         {
             switch (commandStruct?.CommandType)
@@ -174,7 +157,7 @@ namespace REX.API.Interfaces
                 case REXCommandType.QueryInterface when commandStruct.CommandObject == "APIInterface":
                     return this;
                 case REXCommandType.Run:
-                    return Created && _design.Run();
+                    return _created && _design.Run();
                 default:
                     return null;
             }
@@ -184,12 +167,11 @@ namespace REX.API.Interfaces
 
         public bool Create(ref REXContext appContext)
         {
-            Context = appContext;
             object commandData = null;
             appContext?.Product.Objects.TryGetValue("ExternalCommandData", out commandData);
             _design.Document = (commandData as ExternalCommandData)?.Application?.ActiveUIDocument?.Document;
-            Created = appContext != null;
-            return Created;
+            _created = appContext != null;
+            return _created;
         }
 
         public bool Create(ref REXApplicationContext appContext)
@@ -203,11 +185,11 @@ namespace REX.API.Interfaces
         public bool Modal(ref REXApplicationContext appContext) => Create(ref appContext) && Show();
 
         /// <summary>The extension has no window of its own.</summary>
-        public bool Show() => Created;
+        public bool Show() => _created;
 
         public object Event(ref REXEvent eventStruct) => null;
 
-        public void Close() => Created = false;
+        public void Close() => _created = false;
     }
 }
 
@@ -222,15 +204,10 @@ namespace REX.Reinforcement.ReinfAreas
         private static readonly Guid SchemaGuid = new Guid("8F41D2C7-5B0E-4A9C-93D6-E17A2C4B6F05");
         private readonly BuiltInCategory _category;
 
-        protected REXReinfAreas(Autodesk.Revit.ApplicationServices.Application application, BuiltInCategory category)
+        protected REXReinfAreas(BuiltInCategory category)
         {
-            Application = application;
             _category = category;
         }
-
-        public Autodesk.Revit.ApplicationServices.Application Application { get; }
-
-        public List<ElementId> Removed { get; } = new List<ElementId>();
 
         /// <summary>Removes the areas from a host of this kind; false when it had none or is of another kind.</summary>
         public bool RemoveFromHost(FamilyInstance host)
@@ -239,18 +216,17 @@ namespace REX.Reinforcement.ReinfAreas
             if (host?.Category?.Id.Value != (long)_category || schema == null || !host.GetEntity(schema).IsValid())
                 return false;
             host.DeleteEntity(schema);
-            Removed.Add(host.Id);
             return true;
         }
     }
 
     public class REXReinfAreasBeam : REXReinfAreas
     {
-        public REXReinfAreasBeam(Autodesk.Revit.ApplicationServices.Application application) : base(application, BuiltInCategory.OST_StructuralFraming) { }
+        public REXReinfAreasBeam(Autodesk.Revit.ApplicationServices.Application application) : base(BuiltInCategory.OST_StructuralFraming) { }
     }
 
     public class REXReinfAreasColumn : REXReinfAreas
     {
-        public REXReinfAreasColumn(Autodesk.Revit.ApplicationServices.Application application) : base(application, BuiltInCategory.OST_StructuralColumns) { }
+        public REXReinfAreasColumn(Autodesk.Revit.ApplicationServices.Application application) : base(BuiltInCategory.OST_StructuralColumns) { }
     }
 }

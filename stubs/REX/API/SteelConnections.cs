@@ -51,68 +51,47 @@ namespace REX.Common.Steel.Connections
         object[] MapElements(ESteelConnectionContext source, ESteelConnectionContext dest, object[] elements);
     }
 
-    /// <summary>One connection passed on: what it was, its elements in the source host and in the destination.</summary>
-    public class REXSteelConnectionExport
-    {
-        public ESteelConnectionContext Source { get; set; }
-        public ESteelConnectionContext Dest { get; set; }
-
-        /// <summary>The analysis host's connection number, or the CAD host's connection element.</summary>
-        public object Connection { get; set; }
-
-        public object[] Elements { get; set; }
-        public object[] MappedElements { get; set; }
-    }
-
     /// <summary>
     /// Passes connections from the source host to the destination: it finds the elements a connection
     /// joins (in the analysis host, the elements of its connection record; in the CAD host, the beams,
     /// columns and analytical members whose axis passes through the connection's point), maps them with the
-    /// element mapper, keeps the result in Exports and makes the connection in the destination. The content converter is kept for the conversions of materials and
-    /// profiles.
+    /// element mapper and makes the connection in the destination.
     /// </summary>
     public class REXSteelConnectionManager
     {
         private const double Tolerance = 1e-3;   // feet
-        private const long StructuralConnectionsCategory = -2009030;
+        private const long StructuralConnectionsCategory = (long)BuiltInCategory.OST_StructConnections;
+
+        private readonly IElementMapper _elementMapper;
+        private ESteelConnectionContext? _source, _dest;
+        private object _sourceObject, _destObject;
 
         public REXSteelConnectionManager(REXContext context, IContentConverter contentConverter, IElementMapper elementMapper)
         {
-            Context = context;
-            ContentConverter = contentConverter;
-            ElementMapper = elementMapper;
+            _elementMapper = elementMapper;
         }
-
-        public REXContext Context { get; }
-        public IContentConverter ContentConverter { get; }
-        public IElementMapper ElementMapper { get; }
-        public ESteelConnectionContext? Source { get; private set; }
-        public object SourceObject { get; private set; }
-        public ESteelConnectionContext? Dest { get; private set; }
-        public object DestObject { get; private set; }
-        public List<REXSteelConnectionExport> Exports { get; } = new List<REXSteelConnectionExport>();
 
         public void SetSourceContext(ESteelConnectionContext context, object hostObject)
         {
-            Source = context;
-            SourceObject = hostObject;
+            _source = context;
+            _sourceObject = hostObject;
         }
 
         public void SetDestContext(ESteelConnectionContext context, object hostObject)
         {
-            Dest = context;
-            DestObject = hostObject;
+            _dest = context;
+            _destObject = hostObject;
         }
 
         /// <summary>A connection of the analysis host, by number.</summary>
         public void Export(int connectionNumber, ref EConnectionExportResult result)
         {
             object[] elements = null;
-            if (Source != null && Dest != null)
+            if (_source != null && _dest != null)
             {
                 try
                 {
-                    dynamic info = ((dynamic)SourceObject).Project.Connections.GetInfo(connectionNumber);
+                    dynamic info = ((dynamic)_sourceObject).Project.Connections.GetInfo(connectionNumber);
                     dynamic numbers = info.Elements;
                     int count = numbers.Count;
                     elements = Enumerable.Range(1, count).Select(i => (object)(int)numbers.Get(i)).ToArray();
@@ -128,7 +107,7 @@ namespace REX.Common.Steel.Connections
 
         /// <summary>A connection element of the CAD host.</summary>
         public void Export(Element connection, ref EConnectionExportResult result) =>
-            result = Pass(connection, Source != null && Dest != null ? JoinedElements(connection) : null);
+            result = Pass(connection, _source != null && _dest != null ? JoinedElements(connection) : null);
 
         /// <summary>
         /// True for a structural connection of the CAD host; with a module name, only for one whose
@@ -143,15 +122,14 @@ namespace REX.Common.Steel.Connections
 
         private EConnectionExportResult Pass(object connection, object[] elements)
         {
-            if (Source == null || Dest == null)
+            if (_source == null || _dest == null)
                 return EConnectionExportResult.eces_NoContext;
             if (elements == null || elements.Length == 0)
                 return EConnectionExportResult.eces_NoElements;
-            object[] mapped = ElementMapper?.MapElements(Source.Value, Dest.Value, elements);
+            object[] mapped = _elementMapper?.MapElements(_source.Value, _dest.Value, elements);
             if (mapped == null)
                 return EConnectionExportResult.eces_ElementsNotMapped;
-            Exports.Add(new REXSteelConnectionExport { Source = Source.Value, Dest = Dest.Value, Connection = connection, Elements = elements, MappedElements = mapped });
-            return Dest == ESteelConnectionContext.REX_Robot_Dest ? CreateInAnalysis((Element)connection, mapped) : CreateInCad((int)connection, mapped);
+            return _dest == ESteelConnectionContext.REX_Robot_Dest ? CreateInAnalysis((Element)connection, mapped) : CreateInCad((int)connection, mapped);
         }
 
         /// <summary>
@@ -159,7 +137,7 @@ namespace REX.Common.Steel.Connections
         /// </summary>
         private EConnectionExportResult CreateInAnalysis(Element connection, object[] bars)
         {
-            dynamic structure = ((dynamic)DestObject).Project.Structure;
+            dynamic structure = ((dynamic)_destObject).Project.Structure;
             IEnumerable<int> nodes = null;
             foreach (object bar in bars)
             {
@@ -169,7 +147,7 @@ namespace REX.Common.Steel.Connections
             }
             int node = nodes?.FirstOrDefault() ?? 0;
             string type = (connection as FamilyInstance)?.Symbol?.Name ?? connection.Name;
-            int number = ((dynamic)DestObject).Project.Connections.Create(type, connection.Name, node, bars.Select(b => (int)b).ToArray());
+            int number = ((dynamic)_destObject).Project.Connections.Create(type, connection.Name, node, bars.Select(b => (int)b).ToArray());
             return number > 0 ? EConnectionExportResult.eces_Success : EConnectionExportResult.eces_ConnectionNotFound;
         }
 
@@ -179,7 +157,7 @@ namespace REX.Common.Steel.Connections
         /// </summary>
         private EConnectionExportResult CreateInCad(int connectionNumber, object[] elementIds)
         {
-            var document = (Document)DestObject;
+            var document = (Document)_destObject;
             IEnumerable<XYZ> points = null;
             foreach (object id in elementIds)
             {
@@ -196,7 +174,7 @@ namespace REX.Common.Steel.Connections
                 .Where(fi => fi.Category?.Id.Value == StructuralConnectionsCategory).ToList();
             if (connections.Any(fi => fi.Location is LocationPoint lp && lp.Point.DistanceTo(point) <= Tolerance))
                 return EConnectionExportResult.eces_Success;
-            string type = ((dynamic)SourceObject).Project.Connections.GetInfo(connectionNumber).Type.ToString().Substring(6).Replace("_", "");
+            string type = ((dynamic)_sourceObject).Project.Connections.GetInfo(connectionNumber).Type.ToString().Substring(6).Replace("_", "");
             FamilySymbol symbol = new FilteredElementCollector(document).OfClass(typeof(FamilySymbol)).Cast<FamilySymbol>()
                 .FirstOrDefault(s => s.Family?.FamilyCategory?.Id.Value == StructuralConnectionsCategory
                     && string.Equals(s.Name.Replace(" ", "").Replace("_", ""), type, StringComparison.OrdinalIgnoreCase));

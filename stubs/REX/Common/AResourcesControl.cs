@@ -17,7 +17,7 @@ namespace Autodesk.Common.AResourcesControl
     public class Manager
     {
         /// <summary>The language numbers of the cultures the framework knows.</summary>
-        public static readonly IReadOnlyDictionary<long, string> Languages = new Dictionary<long, string>
+        private static readonly IReadOnlyDictionary<long, string> Languages = new Dictionary<long, string>
         {
             [1] = "en-US", [2] = "fr-FR", [3] = "de-DE", [4] = "es-ES", [5] = "it-IT", [6] = "nl-NL", [7] = "pl-PL", [8] = "ru-RU",
             [9] = "cs-CZ", [10] = "hu-HU", [11] = "ja-JP", [12] = "ko-KR", [13] = "zh-CN", [14] = "zh-TW", [15] = "pt-BR",
@@ -35,9 +35,9 @@ namespace Autodesk.Common.AResourcesControl
             Loaded = HasResources(Assembly, CultureInfoName, SubPath);
         }
 
-        public Assembly Assembly { get; }
-        public string SubPath { get; }
-        public string CultureInfoName { get; private set; }
+        private Assembly Assembly { get; }
+        private string SubPath { get; }
+        protected string CultureInfoName { get; private set; }
         public bool Loaded { get; private set; }
 
         /// <summary>The language's number; setting it takes effect on Load.</summary>
@@ -66,7 +66,7 @@ namespace Autodesk.Common.AResourcesControl
             return Loaded;
         }
 
-        internal static bool HasResources(Assembly assembly, string cultureInfoName, string subPath)
+        private static bool HasResources(Assembly assembly, string cultureInfoName, string subPath)
         {
             if (assembly == null)
                 return false;

@@ -14,12 +14,9 @@ namespace REX.Common.Geometry
     {
         public REXCompoundSectionProfile(IList<REXxyz> points, TransformREXxyz transform)
         {
-            Points = points.ToList();
             Transform = transform;
-            Profiles = new List<REXSectionProfile> { new REXSectionProfile(new REXShape(Points)) };
+            Profiles = new List<REXSectionProfile> { new REXSectionProfile(new REXShape(points)) };
         }
-
-        public List<REXxyz> Points { get; }
 
         public TransformREXxyz Transform { get; }
 
@@ -29,10 +26,11 @@ namespace REX.Common.Geometry
         public bool GetMinMax(out REXxyz min, out REXxyz max)
         {
             min = max = null;
-            if (Points.Count == 0)
+            List<REXxyz> points = Profiles[0].Shape.Points;
+            if (points.Count == 0)
                 return false;
-            min = new REXxyz(Points.Min(p => p.x), Points.Min(p => p.y), Points.Min(p => p.z));
-            max = new REXxyz(Points.Max(p => p.x), Points.Max(p => p.y), Points.Max(p => p.z));
+            min = new REXxyz(points.Min(p => p.x), points.Min(p => p.y), points.Min(p => p.z));
+            max = new REXxyz(points.Max(p => p.x), points.Max(p => p.y), points.Max(p => p.z));
             return true;
         }
 

@@ -9,16 +9,16 @@ namespace REX.Common.Revit.Storage
     /// </summary>
     public class REXStorageGeneral
     {
-        public Autodesk.Revit.ApplicationServices.Application Application { get; private set; }
+        private Autodesk.Revit.ApplicationServices.Application _application;
 
-        public void Setup(Autodesk.Revit.ApplicationServices.Application application) => Application = application;
+        public void Setup(Autodesk.Revit.ApplicationServices.Application application) => _application = application;
 
         /// <summary>Selects the stored region; false when there is none stored (or it is not known, or Setup was not called).</summary>
         public bool LoadRegionalSettings(IREXPreferences2 preferences)
         {
-            if (Application == null || preferences == null)
+            if (_application == null || preferences == null)
                 return false;
-            string region = new REXEnvironment(Application.VersionNumber).GetRegistryData("RegionalSettings") as string;
+            string region = new REXEnvironment(_application.VersionNumber).GetRegistryData("RegionalSettings") as string;
             return !string.IsNullOrEmpty(region) && preferences.RegionalSettings.Select(region);
         }
     }

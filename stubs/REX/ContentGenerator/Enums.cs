@@ -4,9 +4,9 @@ namespace REX.ContentGenerator.Families
 {
     public enum ECategoryType
     {
-        eDB_System, DATABASE_BASED = eDB_System, Category_DBSection = eDB_System, Category_Profiles = eDB_System,
-        eParametric, PARAMETRIC_BASED = eParametric, Category_ParamSection = eParametric,
-        MATERIAL_BASED, Category_Material = MATERIAL_BASED, e_CategoryMaterial = MATERIAL_BASED,
+        eDB_System, DATABASE_BASED = eDB_System, Category_Profiles = eDB_System,
+        eParametric, PARAMETRIC_BASED = eParametric,
+        MATERIAL_BASED, e_CategoryMaterial = MATERIAL_BASED,
         /// <summary>A section of either kind: database or parametric, whichever the element is.</summary>
         Section,
         /// <summary>A bare section name (a label) to map.</summary>
@@ -28,7 +28,7 @@ namespace REX.ContentGenerator.Families
         eConcrete, CONCRETE = eConcrete, Concrete = eConcrete, e_MaterialConcrete = eConcrete,
         // the plug-in gives wood sections Steel_I
         eRebar, WOOD = eRebar, Wood = eRebar, e_MaterialTimber = eRebar, Steel_I = eRebar,
-        eAluminium, ALUMINIUM = eAluminium, Aluminium = eAluminium,
+        eAluminium, ALUMINIUM = eAluminium,
     }
 
     /// <summary>Section shapes; each also carries the name of its SMX section type, by which the two are converted.</summary>

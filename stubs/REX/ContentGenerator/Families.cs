@@ -16,12 +16,12 @@ namespace REX.ContentGenerator.Families
     }
 
     /// <summary>A section of a section database.</summary>
-    public partial class REXFamilyType_DBSection : REXFamilyType
+    public class REXFamilyType_DBSection : REXFamilyType
     {
         public REXSectionDBParameters Parameters { get; } = new REXSectionDBParameters();
     }
 
-    public partial class REXSectionDBParameters
+    public class REXSectionDBParameters
     {
         /// <summary>The database the section belongs to.</summary>
         public string DBName { get; set; } = "";
@@ -29,7 +29,7 @@ namespace REX.ContentGenerator.Families
     }
 
     /// <summary>The database record: name, main dimensions (height, width, web thickness in m) and the CAD name.</summary>
-    public partial class REXSectionDBDescription
+    public class REXSectionDBDescription
     {
         public string GetName() => NAME;
 
@@ -41,12 +41,12 @@ namespace REX.ContentGenerator.Families
     }
 
     /// <summary>A section given by its shape and dimensions.</summary>
-    public partial class REXFamilyType_ParamSection : REXFamilyType
+    public class REXFamilyType_ParamSection : REXFamilyType
     {
         public REXSectionParamParameters Parameters { get; } = new REXSectionParamParameters();
     }
 
-    public partial class REXSectionParamParameters
+    public class REXSectionParamParameters
     {
         public ESectionType SectionType { get; set; }
 
@@ -136,7 +136,7 @@ namespace REX.ContentGenerator.Families
     }
 
     /// <summary>Dimensions of a parametric section [m]; the names are the SMX ones.</summary>
-    public partial class REXSectionParamDimensions
+    public class REXSectionParamDimensions
     {
         public double h { get; set; }
         public double b { get; set; }
@@ -163,7 +163,7 @@ namespace REX.ContentGenerator.Families
     }
 
     /// <summary>Characteristics of a section: area [m2], torsion constant and second moments [m4].</summary>
-    public partial class REXSectionParamCharacteristics
+    public class REXSectionParamCharacteristics
     {
         public double A { get; set; }
         public double Ix { get; set; }

@@ -7,7 +7,8 @@ namespace REX.ContentGenerator.Converters
 {
     public partial class REXFamilyConverter
     {
-        private static string Key(string name) => (name ?? "").Replace(" ", "").Replace("_", "").ToUpperInvariant();
+        /// <summary>A name as sections are compared: case, spaces and underscores ignored.</summary>
+        internal static string Key(string name) => (name ?? "").Replace(" ", "").Replace("_", "").ToUpperInvariant();
 
         /// <summary>The database name of the section a name or alias stands for ("IPE200", "ipe 200" give "IPE 200"); "" when none.</summary>
         public string GetNameForAlias(string alias, ECategoryType category)

@@ -7,7 +7,7 @@ using REX.ContentGenerator.Families;
 
 namespace REX.ContentGenerator.Converters
 {
-    public partial class REXFamilyConverterSettings
+    public class REXFamilyConverterSettings
     {
         public EDBAccess DatabaseAccess { get; set; }
         public bool MultiSearch { get; set; }
@@ -52,13 +52,11 @@ namespace REX.ContentGenerator.Converters
         /// <summary>Maps sections the program does not know to ones it does.</summary>
         public Common.ContentMapper ContentMapper { get; }
 
-        /// <summary>True once closed; the converter holds no database open, so nothing else happens.</summary>
-        public bool Closed { get; private set; }
-
-        public void Close() => Closed = true;
+        /// <summary>The converter holds no database open: nothing to close.</summary>
+        public void Close() { }
 
         /// <summary>The sections of a database (its name with or without the "Pro"/"Jst" ending), for the mapping dialog.</summary>
-        public List<REXFamilyType_DBSection> GetDBSections(string dbName) =>
+        internal List<REXFamilyType_DBSection> GetDBSections(string dbName) =>
             Database.Where(s => SameDatabase(s.DBName, dbName))
                 .Select(s => GetFamilyDBSection(EElementType.eStructFraming, s.Material, s.Name, s.DBName, GetDatabaseDirectory(ECategoryType.eDB_System))).ToList();
 

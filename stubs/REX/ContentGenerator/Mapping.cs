@@ -13,14 +13,14 @@ namespace REX.ContentGenerator.Families
     /// <summary>The name of a family and nothing more.</summary>
     public class REXFamilyDescription
     {
+        private readonly string _name;
+
         public REXFamilyDescription(string name)
         {
-            Name = name ?? "";
+            _name = name ?? "";
         }
 
-        public string Name { get; }
-
-        public string GetName() => Name;
+        public string GetName() => _name;
     }
 
     /// <summary>A section known by its name only (a label of the analysis host, a section to map).</summary>
@@ -33,7 +33,7 @@ namespace REX.ContentGenerator.Families
             Description = new REXFamilyDescription(TypeName);
         }
 
-        public ECategoryType Category { get; }
+        internal ECategoryType Category { get; }
     }
 
     /// <summary>A section database.</summary>
@@ -83,9 +83,9 @@ namespace REX.ContentGenerator.Common
 
         public REXMapDialogSettings DialogSettings { get; } = new REXMapDialogSettings();
 
-        public REXFamilyConverter REXConverter { get; private set; }
+        private REXFamilyConverter _converter;
 
-        public void SetREXConverter(REXFamilyConverter converter) => REXConverter = converter;
+        public void SetREXConverter(REXFamilyConverter converter) => _converter = converter;
 
         public void AddLabel(REXFamilyType label)
         {
@@ -94,12 +94,12 @@ namespace REX.ContentGenerator.Common
         }
 
         /// <summary>What can be mapped to: the labels, then the sections of the databases listed.</summary>
-        public List<REXFamilyType> Targets()
+        private List<REXFamilyType> Targets()
         {
             var targets = new List<REXFamilyType>(_labels);
-            if (REXConverter != null)
+            if (_converter != null)
                 foreach (string db in DialogSettings.SectionSettings.Databases ?? new List<string>())
-                    targets.AddRange(REXConverter.GetDBSections(db));
+                    targets.AddRange(_converter.GetDBSections(db));
             return targets;
         }
 
@@ -108,7 +108,7 @@ namespace REX.ContentGenerator.Common
             element != null && _map.TryGetValue(Key(element, category), out REXFamilyType target) ? target : null;
 
         /// <summary>Sets a mapping as the dialog does (null removes it).</summary>
-        public void SetMapElement(REXFamilyType element, REXFamilyType target)
+        private void SetMapElement(REXFamilyType element, REXFamilyType target)
         {
             string key = Key(element, CategoryOf(element));
             if (target == null)
@@ -140,8 +140,6 @@ namespace REX.ContentGenerator.Common
 
         internal static string Name(REXFamilyType family) =>
             (family?.Description as REXFamilyDescription)?.GetName() ?? (family?.Description as REXSectionDBDescription)?.GetName() ?? family?.TypeName ?? "";
-
-        internal static string NameKey(string name) => (name ?? "").Replace(" ", "").Replace("_", "").ToUpperInvariant();
 
         private static ECategoryType CategoryOf(REXFamilyType family) => family is REXFamilyType_Label l ? l.Category : family.CategoryType;
 
@@ -184,9 +182,9 @@ namespace REX.ContentGenerator.Common
                 string name = ContentMapper.Name(elements[i]);
                 var box = new ComboBox { Name = "Map" + i, DropDownStyle = ComboBoxStyle.DropDownList, Dock = DockStyle.Fill };
                 box.Items.AddRange(names);
-                int same = targets.FindIndex(t => ContentMapper.NameKey(ContentMapper.Name(t)) == ContentMapper.NameKey(name));
+                int same = targets.FindIndex(t => REXFamilyConverter.Key(ContentMapper.Name(t)) == REXFamilyConverter.Key(name));
                 box.SelectedIndex = same + 1;
-                Boxes.Add(box);
+                _boxes.Add(box);
                 table.Controls.Add(new Label { Text = name, Dock = DockStyle.Fill, TextAlign = ContentAlignment.MiddleLeft }, 0, i);
                 table.Controls.Add(box, 1, i);
             }
@@ -204,14 +202,14 @@ namespace REX.ContentGenerator.Common
         }
 
         /// <summary>The list of targets of each section, in order.</summary>
-        public List<ComboBox> Boxes { get; } = new List<ComboBox>();
+        private readonly List<ComboBox> _boxes = new List<ComboBox>();
 
         /// <summary>The target chosen for a section; null when none.</summary>
-        public REXFamilyType Chosen(int index) => Boxes[index].SelectedIndex > 0 ? _targets[Boxes[index].SelectedIndex - 1] : null;
+        internal REXFamilyType Chosen(int index) => _boxes[index].SelectedIndex > 0 ? _targets[_boxes[index].SelectedIndex - 1] : null;
 
         private void Accept()
         {
-            if (_allMapped && Boxes.Any(b => b.SelectedIndex <= 0))
+            if (_allMapped && _boxes.Any(b => b.SelectedIndex <= 0))
             {
                 MessageBox.Show(this, "Map every section before leaving.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 return;

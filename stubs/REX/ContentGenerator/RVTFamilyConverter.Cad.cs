@@ -30,26 +30,16 @@ namespace REX.ContentGenerator.Converters
         public RVTFamilyConverter(Document document, bool exportChangesToLibrary)
         {
             _document = document;
-            ExportChangesToLibrary = exportChangesToLibrary;
-            ContentMapper.SetREXConverter(_converter);
         }
 
         public RVTFamilyConverter(Autodesk.Revit.UI.ExternalCommandData commandData, bool exportChangesToLibrary)
             : this(commandData?.Application?.ActiveUIDocument?.Document, exportChangesToLibrary) { }
 
-        public bool ExportChangesToLibrary { get; }
-
         /// <summary>Maps sections of the document to database sections.</summary>
         public Common.ContentMapper ContentMapper { get; } = new Common.ContentMapper();
 
-        public bool GlobalInitialized { get; private set; }
-
         /// <summary>Registers the converter's storage schema, so reading and writing families need no schema lookup later.</summary>
-        public void InitGlobal()
-        {
-            DataSchema();
-            GlobalInitialized = true;
-        }
+        public void InitGlobal() => DataSchema();
 
         #region stored family data
         private static Schema DataSchema()

@@ -26,19 +26,8 @@ namespace Autodesk.REX.Framework
         public string CommandObject { get; }
     }
 
-    /// <summary>An event the host passes on to an extension.</summary>
-    public class REXEvent
-    {
-        public REXEvent(string name, object data = null)
-        {
-            Name = name ?? "";
-            Data = data;
-        }
-
-        public string Name { get; }
-
-        public object Data { get; }
-    }
+    /// <summary>An event the host passes on to an extension; none is sent here.</summary>
+    public class REXEvent { }
 
     public interface IREXApplication
     {
@@ -65,18 +54,13 @@ namespace Autodesk.REX.Framework
     /// <summary>A loaded extension.</summary>
     public class REXApplicationInstance
     {
-        internal REXApplicationInstance(string name, IREXApplication2 extension)
+        internal REXApplicationInstance(IREXApplication2 extension)
         {
-            Name = name;
             Extension = extension;
         }
 
-        public string Name { get; }
-
         /// <summary>Null once freed.</summary>
         public IREXApplication2 Extension { get; private set; }
-
-        public bool Freed => Extension == null;
 
         /// <summary>Closes the extension and lets it go.</summary>
         public void FreeExtension()
@@ -97,6 +81,6 @@ namespace Autodesk.REX.Framework
 
         /// <summary>A new instance of the module's extension; null for a module there is none of.</summary>
         public static REXApplicationInstance LoadStandardExtension(string moduleName) =>
-            StandardExtensions.TryGetValue(moduleName ?? "", out var create) ? new REXApplicationInstance(moduleName, create()) : null;
+            StandardExtensions.TryGetValue(moduleName ?? "", out var create) ? new REXApplicationInstance(create()) : null;
     }
 }

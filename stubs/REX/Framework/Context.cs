@@ -77,15 +77,8 @@ namespace Autodesk.REX.Framework
         public IREXPreferences2 Preferences { get; } = new REXPreferences();
     }
 
-    /// <summary>What a host hands a hosted extension: the product it runs in and how.</summary>
-    public class REXApplicationContext
-    {
-        public REXInterfaceType Type { get; set; }
-        public string VersionName { get; set; } = "";
-        public string CultureInfoName { get; set; } = "";
-        public object Parent { get; set; }
-        public Dictionary<string, object> Objects { get; } = new Dictionary<string, object>();
-    }
+    /// <summary>What a host that hosts extensions itself hands one; no such host is here, so it carries nothing.</summary>
+    public class REXApplicationContext { }
 
     public class REXContext
     {
@@ -117,17 +110,8 @@ namespace Autodesk.REX.Framework
             Engine = context.Engine;
         }
 
-        public REXContext(REXApplicationContext applicationContext)
-        {
-            if (applicationContext == null)
-                return;
-            Product.Type = applicationContext.Type;
-            Product.VersionName = applicationContext.VersionName;
-            Control.CultureInfoName = applicationContext.CultureInfoName;
-            Control.Parent = applicationContext.Parent;
-            foreach (var o in applicationContext.Objects)
-                Product.Objects[o.Key] = o.Value;
-        }
+        /// <summary>A context of an application context, which carries nothing: an empty one.</summary>
+        public REXContext(REXApplicationContext applicationContext) { }
 
         public REXControl Control { get; } = new REXControl();
         public REXProduct Product { get; } = new REXProduct();
@@ -155,7 +139,6 @@ namespace Autodesk.REX.Framework
         private class Installation
         {
             internal readonly Dictionary<string, string> ModulePaths = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-            internal readonly List<string> InternalModules = new List<string>();
             internal string CultureInfoName;
         }
 
@@ -185,10 +168,6 @@ namespace Autodesk.REX.Framework
 
         public string VersionName { get; }
 
-        public bool SettingsLoaded { get; private set; }
-
-        public IReadOnlyList<string> InternalModuleNames => State.InternalModules;
-
         /// <summary>Gives the context an engine (it keeps the one it has) and the product's version; false without a context.</summary>
         public bool LoadEngine(ref REXContext context)
         {
@@ -211,14 +190,10 @@ namespace Autodesk.REX.Framework
         }
 
         /// <summary>There are no stored settings here; the defaults stay.</summary>
-        public void LoadSettings() => SettingsLoaded = true;
+        public void LoadSettings() { }
 
-        public void RegisterInternalModuleName(string moduleName)
-        {
-            lock (State)
-                if (!State.InternalModules.Contains(moduleName))
-                    State.InternalModules.Add(moduleName);
-        }
+        /// <summary>Nothing here tells internal modules from others; their folders are kept by RegisterModulePath.</summary>
+        public void RegisterInternalModuleName(string moduleName) { }
 
         public void RegisterModulePath(string moduleName, string modulePath)
         {
@@ -227,7 +202,7 @@ namespace Autodesk.REX.Framework
         }
 
         /// <summary>The folder a module was registered with; null for a module not registered.</summary>
-        public string GetRegisteredModulePath(string moduleName)
+        internal string GetRegisteredModulePath(string moduleName)
         {
             lock (State)
                 return State.ModulePaths.TryGetValue(moduleName ?? "", out string path) ? path : null;

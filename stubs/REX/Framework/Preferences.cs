@@ -38,7 +38,7 @@ namespace Autodesk.REX.Framework
     /// <summary>The regions known, the one selected and the catalogues of databases per region.</summary>
     public class REXRegionalSettings
     {
-        public IReadOnlyList<REXRegional> Regions { get; } = new List<REXRegional>
+        private static readonly IReadOnlyList<REXRegional> Regions = new List<REXRegional>
         {
             new REXRegional("United States", "United States", 1, "US"),
             new REXRegional("United Kingdom", "United Kingdom", 44, "GB"),
@@ -48,7 +48,7 @@ namespace Autodesk.REX.Framework
         };
 
         /// <summary>Null until settings are loaded.</summary>
-        public REXRegional Selected { get; set; }
+        public REXRegional Selected { get; private set; }
 
         public REXCatalogues Catalogues { get; } = new REXCatalogues();
 
@@ -86,7 +86,7 @@ namespace Autodesk.REX.Framework
 
         private readonly Dictionary<KnownNames, REXCatalogue> _catalogues = new Dictionary<KnownNames, REXCatalogue>
         {
-            [KnownNames.Robot] = new REXCatalogue(KnownNames.Robot.ToString(), new[]
+            [KnownNames.Robot] = new REXCatalogue(new[]
             {
                 new REXDatabase("AISCPro", "United States"),
                 new REXDatabase("BSPro", "United Kingdom"),
@@ -104,13 +104,10 @@ namespace Autodesk.REX.Framework
     /// <summary>The databases of one program, each for a region.</summary>
     public class REXCatalogue
     {
-        internal REXCatalogue(string name, IEnumerable<REXDatabase> databases)
+        internal REXCatalogue(IEnumerable<REXDatabase> databases)
         {
-            Name = name;
             Databases = new REXDatabases(databases);
         }
-
-        public string Name { get; }
 
         public REXDatabases Databases { get; }
     }

@@ -36,7 +36,7 @@ namespace Autodesk.REX.Framework
         public IREXProgress Progress { get; } = new REXProgress();
     }
 
-    /// <summary>Help and about of the modules; each request is kept in Requests.</summary>
+    /// <summary>Help and about of the modules.</summary>
     public class REXModules
     {
         private static readonly string[] HelpExtensions = { ".chm", ".html", ".htm", ".pdf" };
@@ -47,15 +47,12 @@ namespace Autodesk.REX.Framework
             _environment = environment;
         }
 
-        public List<string> Requests { get; } = new List<string>();
-
         /// <summary>
         /// Opens the module's help file (&lt;module&gt;.chm/.html/.htm/.pdf in its registered folder or its
         /// program-extension folder) at the given context; returns the file, or null when the module has none.
         /// </summary>
         public string Help(string moduleName, long context)
         {
-            Requests.Add("Help\t" + moduleName + "\t" + context);
             string file = new[] { _environment.GetRegisteredModulePath(moduleName), _environment.GetModulePath(REXEnvironment.PathType.ProgramExtension, moduleName) }
                 .Where(d => !string.IsNullOrEmpty(d))
                 .SelectMany(d => HelpExtensions.Select(e => Path.Combine(d, moduleName + e)))
@@ -68,7 +65,6 @@ namespace Autodesk.REX.Framework
         /// <summary>Shows what a module says about itself: tab-separated assembly name, licence level, product name and version.</summary>
         public void About(string info)
         {
-            Requests.Add("About\t" + info);
             string[] parts = (info ?? "").Split('\t');
             string product = parts.Length > 2 ? parts[2] : parts[0];
             string version = parts.Length > 3 ? parts[3] : "";
@@ -140,8 +136,6 @@ namespace Autodesk.REX.Framework
             set { _header = value ?? ""; Refresh(); }
         }
 
-        public bool Visible { get; private set; }
-
         /// <summary>Advances the bar one step, not beyond its end.</summary>
         public void Step()
         {
@@ -152,7 +146,6 @@ namespace Autodesk.REX.Framework
 
         public void Show(IWin32Window owner)
         {
-            Visible = true;
             if (_form == null || _form.IsDisposed)
                 _form = new ProgressForm();
             Refresh();
@@ -167,7 +160,6 @@ namespace Autodesk.REX.Framework
 
         public void Hide()
         {
-            Visible = false;
             if (_form != null && !_form.IsDisposed)
                 OnFormThread(() => _form.Hide());
         }
@@ -226,37 +218,28 @@ namespace Autodesk.REX.Framework
         void Show(bool modal, IWin32Window owner);
     }
 
-    /// <summary>One entry of an error list.</summary>
-    public class REXErrorEntry
-    {
-        public string Message { get; set; }
-        public string Description { get; set; }
-        public object ElementId { get; set; }
-        public REXErrorLevel Level { get; set; }
-    }
-
     /// <summary>Messages gathered during a run, shown together at its end in a list window.</summary>
     public class REXSystemErrors : IREXSystemErrors3
     {
-        public List<REXErrorEntry> Entries { get; } = new List<REXErrorEntry>();
+        private readonly List<(string Message, object ElementId, REXErrorLevel Level)> _entries = new List<(string, object, REXErrorLevel)>();
 
-        public int Count => Entries.Count;
+        public int Count => _entries.Count;
 
         public IREXSystemErrors3 CreateNewInstance() => new REXSystemErrors();
 
         public void AddError(string message, string description, object elementId, REXErrorLevel level) =>
-            Entries.Add(new REXErrorEntry { Message = message ?? "", Description = description ?? "", ElementId = elementId, Level = level });
+            _entries.Add((message ?? "", elementId, level));
 
-        public void Clear() => Entries.Clear();
+        public void Clear() => _entries.Clear();
 
         /// <summary>Lists the entries (nothing to show when there are none).</summary>
         public void Show(bool modal, IWin32Window owner)
         {
-            if (Entries.Count == 0)
+            if (_entries.Count == 0)
                 return;
             var form = new Form
             {
-                Text = Entries.Any(e => e.Level == REXErrorLevel.REXLevelError) ? "Errors" : Entries.Any(e => e.Level == REXErrorLevel.REXLevelWarning) ? "Warnings" : "Messages",
+                Text = _entries.Any(e => e.Level == REXErrorLevel.REXLevelError) ? "Errors" : _entries.Any(e => e.Level == REXErrorLevel.REXLevelWarning) ? "Warnings" : "Messages",
                 ClientSize = new Size(640, 320),
                 StartPosition = FormStartPosition.CenterScreen,
                 ShowInTaskbar = false,
@@ -265,7 +248,7 @@ namespace Autodesk.REX.Framework
             list.Columns.Add("Level", 80);
             list.Columns.Add("Message", 460);
             list.Columns.Add("Element", 80);
-            foreach (REXErrorEntry e in Entries)
+            foreach (var e in _entries)
                 list.Items.Add(new ListViewItem(new[] { e.Level.ToString().Replace("REXLevel", ""), e.Message, Convert.ToString(e.ElementId) }));
             var ok = new Button { Text = "OK", Dock = DockStyle.Bottom, DialogResult = DialogResult.OK };
             form.Controls.Add(list);

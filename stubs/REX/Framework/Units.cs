@@ -1,7 +1,6 @@
 // Replacement of the extension framework's unit engine (Autodesk.REX.Framework): converts between the host's internal units and the base (SI) units.
 using System;
 using System.Collections.Generic;
-using System.Linq;
 
 namespace Autodesk.REX.Framework
 {
@@ -40,12 +39,8 @@ namespace Autodesk.REX.Framework
 
     public static class REXUnits
     {
-        // the first spelling of each quantity is its name
-        private static readonly Dictionary<EUnitType, string> Names = typeof(EUnitType)
-            .GetFields(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static)
-            .GroupBy(f => (EUnitType)f.GetValue(null)).ToDictionary(g => g.Key, g => g.First().Name);
-
-        public static string GetUnitName(EUnitType unit) => Names[unit];
+        /// <summary>One of the quantity's spellings; each reads back as the quantity.</summary>
+        public static string GetUnitName(EUnitType unit) => unit.ToString();
     }
 
     /// <summary>Base units are SI (m, N, N*m, rad); the host's internal ones are feet and kg*ft/s^2.</summary>
@@ -53,19 +48,19 @@ namespace Autodesk.REX.Framework
     {
         private const double Foot = 0.3048;
 
-        private static readonly Dictionary<string, double> HostToBase = new Dictionary<string, double>
+        private static readonly Dictionary<EUnitType, double> HostToBase = new Dictionary<EUnitType, double>
         {
-            [nameof(EUnitType.Length)] = Foot,
-            [nameof(EUnitType.Force)] = Foot,
-            [nameof(EUnitType.Moment)] = Foot * Foot,
-            [nameof(EUnitType.LinearForce)] = 1.0,
-            [nameof(EUnitType.LinearMoment)] = Foot,
-            [nameof(EUnitType.AreaForce)] = 1.0 / Foot,
-            [nameof(EUnitType.PointSpring)] = 1.0,
-            [nameof(EUnitType.PointRotationalSpring)] = Foot * Foot,
-            [nameof(EUnitType.LineSpring)] = 1.0 / Foot,
-            [nameof(EUnitType.LineRotationalSpring)] = Foot,
-            [nameof(EUnitType.AreaSpring)] = 1.0 / (Foot * Foot),
+            [EUnitType.Length] = Foot,
+            [EUnitType.Force] = Foot,
+            [EUnitType.Moment] = Foot * Foot,
+            [EUnitType.LinearForce] = 1.0,
+            [EUnitType.LinearMoment] = Foot,
+            [EUnitType.AreaForce] = 1.0 / Foot,
+            [EUnitType.PointSpring] = 1.0,
+            [EUnitType.PointRotationalSpring] = Foot * Foot,
+            [EUnitType.LineSpring] = 1.0 / Foot,
+            [EUnitType.LineRotationalSpring] = Foot,
+            [EUnitType.AreaSpring] = 1.0 / (Foot * Foot),
         };
 
         internal REXUnitsEngine() { }
@@ -75,7 +70,7 @@ namespace Autodesk.REX.Framework
 
         private static double Factor(string unitName, double power, REXInterfaceType interfaceType)
         {
-            if (!HostToBase.TryGetValue(unitName, out double factor))
+            if (!Enum.TryParse(unitName, out EUnitType unit) || !HostToBase.TryGetValue(unit, out double factor))
                 throw new ArgumentException("Unknown unit " + unitName);
             return interfaceType == REXInterfaceType.Revit ? Math.Pow(factor, power) : 1.0;
         }

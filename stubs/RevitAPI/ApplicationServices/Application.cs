@@ -11,7 +11,6 @@ namespace Autodesk.Revit.ApplicationServices
     /// <summary>The language of the host's user interface.</summary>
     public enum LanguageType
     {
-        Unknown = -1,
         English_USA,
         German,
         Spanish,
@@ -27,7 +26,6 @@ namespace Autodesk.Revit.ApplicationServices
         Polish,
         Hungarian,
         Brazilian_Portuguese,
-        English_GB
     }
 
     public class Application
@@ -41,18 +39,12 @@ namespace Autodesk.Revit.ApplicationServices
 
         public string VersionNumber => "2027";
 
-        public string SubVersionNumber => "2027.0";
-
         public string VersionName => "CAD host stand-in 2027";
 
         public string VersionBuild => "2027.0.0.0";
 
-        private Dictionary<string, string> _libraryPaths = new Dictionary<string, string>();
-
-        /// <summary>The named folders families are loaded from (set by whoever plays the host).</summary>
-        public IDictionary<string, string> GetLibraryPaths() => new Dictionary<string, string>(_libraryPaths);
-
-        public void SetLibraryPaths(IDictionary<string, string> paths) => _libraryPaths = new Dictionary<string, string>(paths);
+        /// <summary>The named folders families are loaded from: the stand-in host has none.</summary>
+        public IDictionary<string, string> GetLibraryPaths() => new Dictionary<string, string>();
 
         public LanguageType Language { get; set; } = LanguageType.English_USA;
 
@@ -131,10 +123,6 @@ namespace Autodesk.Revit.DB
             _file = file;
         }
 
-        public int Size => _groups.Count;
-
-        public bool IsEmpty => _groups.Count == 0;
-
         public DefinitionGroup get_Item(string name) => _groups.FirstOrDefault(g => g.Name == name);
 
         public DefinitionGroup Create(string name)
@@ -183,13 +171,7 @@ namespace Autodesk.Revit.DB
             _group = group;
         }
 
-        public int Size => _items.Count;
-
-        public bool IsEmpty => _items.Count == 0;
-
         public Definition get_Item(string name) => _items.FirstOrDefault(d => d.Name == name);
-
-        public bool Contains(Definition definition) => _items.Contains(definition);
 
         public Definition Create(ExternalDefinitionCreationOptions options)
         {
@@ -211,7 +193,6 @@ namespace Autodesk.Revit.DB
     /// <summary>A set of parameter definitions.</summary>
     public class DefinitionSet : List<Definition>
     {
-        public int Size => Count;
     }
 
     public class ExternalDefinitionCreationOptions
@@ -261,10 +242,6 @@ namespace Autodesk.Revit.DB
             _document = document;
         }
 
-        public int Size => _items.Count;
-
-        public bool IsEmpty => _items.Count == 0;
-
         private Entry Find(Definition key) => key is ExternalDefinition e ? _items.FirstOrDefault(i => i.Definition.GUID == e.GUID) : null;
 
         public Binding this[Definition key] => Find(key)?.Binding;
@@ -284,12 +261,6 @@ namespace Autodesk.Revit.DB
                 return false;
             _items.Add(new Entry { Definition = definition, Binding = new InstanceBinding(binding.Categories.Copy()), Group = parameterGroup });
             return true;
-        }
-
-        public bool Remove(Definition key)
-        {
-            _document.CheckModifiable();
-            return _items.Remove(Find(key));
         }
 
         /// <summary>The definitions bound to a category.</summary>

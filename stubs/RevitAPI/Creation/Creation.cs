@@ -15,10 +15,6 @@ namespace Autodesk.Revit.Creation
 
         public CurveArray NewCurveArray() => new CurveArray();
 
-        public CurveArrArray NewCurveArrArray() => new CurveArrArray();
-
-        public XYZArray NewXYZArray() => new XYZArray();
-
         public Options NewGeometryOptions() => new Options();
 
         public IntersectionResultArray NewIntersectionResultArray() => new IntersectionResultArray();

@@ -20,7 +20,6 @@ namespace Autodesk.Revit.DB
         OST_StructuralFraming = -2001320,
         OST_StructuralColumns = -2001330,
         OST_StructuralFoundation = -2001300,
-        OST_Footings = -2001301,
         OST_StructuralFramingSystem = -2001322,
         OST_StructuralTruss = -2001323,
         OST_StructConnections = -2009030,
@@ -64,7 +63,6 @@ namespace Autodesk.Revit.DB
         // material
         FAMILY_STRUCT_MATERIAL_TYPE = -999989,
         STRUCTURAL_MATERIAL_TYPE = -999988,
-        STRUCTURAL_FAMILY_PARAMETER_STRUCTURAL_MATERIAL_TYPE = -999987,
         STRUCTURAL_MATERIAL_PARAM = -999986,
         REBAR_ELEM_BAR_TYPE = -999985,
         HUB_ANALYTICAL_NODE = -999984,
@@ -225,7 +223,6 @@ namespace Autodesk.Revit.DB
 
     public enum BuiltInParameterGroup
     {
-        INVALID = -1,
         PG_DATA = -5000000,
         PG_GENERAL = -5000001,
     }

@@ -26,10 +26,6 @@ namespace Autodesk.Revit.DB
 
         public ICollection<ElementId> GetPanelIds() => Hosted<Panel>().Select(p => p.Id).ToList();
 
-        public int NumULines => GetUGridLineIds().Count;
-
-        public int NumVLines => GetVGridLineIds().Count;
-
         public ICollection<CurtainCell> GetCurtainCells() => Hosted<Panel>().Select(p => new CurtainCell(p.Outline)).ToList();
     }
 
@@ -125,8 +121,6 @@ namespace Autodesk.Revit.DB
         public ElementId HostId { get; private set; } = ElementId.InvalidElementId;
 
         public Curve LocationCurve => (Location as LocationCurve)?.Curve;
-
-        public bool Lockable => false;
 
         internal override bool DependsOn(ISet<long> deletedIds) => base.DependsOn(deletedIds) || deletedIds.Contains(HostId.Value);
 

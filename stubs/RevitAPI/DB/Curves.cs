@@ -229,8 +229,6 @@ namespace Autodesk.Revit.DB
 
         public int Size => _curves.Count;
 
-        public bool IsEmpty => _curves.Count == 0;
-
         public Curve get_Item(int index) => _curves[index];
 
         // the indexed forms the VB part calls: profile(i) and profile.Item(i)
@@ -240,8 +238,6 @@ namespace Autodesk.Revit.DB
         public Curve this[int index] => _curves[index];
 
         public IEnumerator ForwardIterator() => ((IEnumerable)_curves).GetEnumerator();
-
-        public IEnumerator ReverseIterator() => ((IEnumerable)Enumerable.Reverse(_curves).ToList()).GetEnumerator();
 
         public void Clear() => _curves.Clear();
 
@@ -351,8 +347,6 @@ namespace Autodesk.Revit.DB
                 throw new Exceptions.ArgumentException("The normal has zero length.");
             return new Plane(normal, origin);
         }
-
-        public static Plane CreateByThreePoints(XYZ p1, XYZ p2, XYZ p3) => CreateByNormalAndOrigin((p2 - p1).CrossProduct(p3 - p1), p1);
     }
 
     public class Transform
@@ -383,8 +377,6 @@ namespace Autodesk.Revit.DB
         /// <summary>This transform after the other one.</summary>
         public Transform Multiply(Transform right) =>
             new Transform(OfVector(right.BasisX), OfVector(right.BasisY), OfVector(right.BasisZ), OfPoint(right.Origin));
-
-        public static Transform operator *(Transform left, Transform right) => left.Multiply(right);
 
         /// <summary>Inverse of an orthonormal transform.</summary>
         public Transform Inverse

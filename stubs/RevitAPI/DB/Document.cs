@@ -59,8 +59,6 @@ namespace Autodesk.Revit.DB
             return e;
         }
 
-        public Element GetElement(Reference reference) => reference == null ? null : GetElement(reference.ElementId);
-
         public ICollection<ElementId> Delete(ElementId elementId) => Delete(new List<ElementId> { elementId });
 
         /// <summary>Deletes the elements and everything that depends on them (openings of a panel, loads and supports on a host, ...).</summary>
@@ -273,7 +271,6 @@ namespace Autodesk.Revit.DB
         Started,
         RolledBack,
         Committed,
-        Error
     }
 
     /// <summary>A change set of a document: everything done between Start and RollBack is undone.</summary>
@@ -294,19 +291,7 @@ namespace Autodesk.Revit.DB
 
         public void SetName(string name) => _name = name;
 
-        public string GetName() => _name;
-
-        public TransactionStatus GetStatus() => _status;
-
         public bool HasStarted() => _status == TransactionStatus.Started;
-
-        public bool HasEnded() => _status == TransactionStatus.Committed || _status == TransactionStatus.RolledBack;
-
-        public TransactionStatus Start(string name)
-        {
-            _name = name;
-            return Start();
-        }
 
         public TransactionStatus Start()
         {

@@ -76,16 +76,10 @@ namespace Autodesk.Revit.DB
             return guid == Guid.Empty ? null : _named.FirstOrDefault(p => (p.Definition as ExternalDefinition)?.GUID == guid);
         }
 
-        public Parameter get_Parameter(Definition definition) =>
-            definition is InternalDefinition i ? get_Parameter(i.BuiltInParameter)
-            : definition is ExternalDefinition e && e.GUID != Guid.Empty ? get_Parameter(e.GUID) : LookupParameter(definition?.Name);
-
         // the indexed-property forms the VB parts call
         public Parameter Parameter(BuiltInParameter parameterId) => get_Parameter(parameterId);
 
         public Parameter Parameter(Guid guid) => get_Parameter(guid);
-
-        public Parameter Parameter(Definition definition) => get_Parameter(definition);
 
         public Parameter LookupParameter(string name) => Parameters.FirstOrDefault(p => p.Definition.Name == name);
 
@@ -141,7 +135,6 @@ namespace Autodesk.Revit.DB
             return _entities.Remove(schema.GUID);
         }
 
-        public IList<Guid> GetEntitySchemaGuids() => _entities.Keys.ToList();
         #endregion
 
         #region parameters of the stand-in's classes
@@ -376,8 +369,6 @@ namespace Autodesk.Revit.DB
 
         public Category this[BuiltInCategory category] => Find(category) ?? throw new Exceptions.ArgumentException("No category " + category);
 
-        public int Size => this.Count();
-
         internal Category Find(BuiltInCategory category)
         {
             if (category == BuiltInCategory.INVALID || !Enum.IsDefined(typeof(BuiltInCategory), category))
@@ -389,8 +380,6 @@ namespace Autodesk.Revit.DB
             }
             return c;
         }
-
-        internal Category Find(ElementId id) => id == null ? null : Find((BuiltInCategory)id.Value);
 
         private static string CategoryName(BuiltInCategory category)
         {
@@ -443,10 +432,6 @@ namespace Autodesk.Revit.DB
     {
         internal List<Category> Items { get; } = new List<Category>();
 
-        public int Size => Items.Count;
-
-        public bool IsEmpty => Items.Count == 0;
-
         public bool Insert(Category category)
         {
             if (category == null || Contains(category)) return false;
@@ -455,8 +440,6 @@ namespace Autodesk.Revit.DB
         }
 
         public bool Contains(Category category) => category != null && Items.Any(c => c.Id == category.Id);
-
-        public int Erase(Category category) => Items.RemoveAll(c => c.Id == category?.Id);
 
         public void Clear() => Items.Clear();
 

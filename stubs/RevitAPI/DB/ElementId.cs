@@ -14,8 +14,6 @@ namespace Autodesk.Revit.DB
             Value = id;
         }
 
-        public int IntegerValue => (int)Value;
-
         public static bool operator ==(ElementId a, ElementId b)
         {
             if (ReferenceEquals(a, b)) return true;

@@ -44,8 +44,6 @@ namespace Autodesk.Revit.DB
             _set = set;
         }
 
-        internal LocationPoint(XYZ point) : this(null, () => point, null) { }
-
         public XYZ Point
         {
             get => _get();
@@ -57,9 +55,6 @@ namespace Autodesk.Revit.DB
                 _set(value);
             }
         }
-
-        /// <summary>Rotation of the element about its own point, in the XY plane (radians).</summary>
-        public double Rotation => (Owner as FamilyInstance)?.Rotation ?? 0.0;
 
         public override bool Move(XYZ translation)
         {
@@ -88,8 +83,6 @@ namespace Autodesk.Revit.DB
             _get = get;
             _set = set;
         }
-
-        internal LocationCurve(Curve curve) : this(null, () => curve, null) { }
 
         public Curve Curve
         {
@@ -216,8 +209,6 @@ namespace Autodesk.Revit.DB
         }
 
         public static Grid Create(Document document, Line line) => Create(document, (Curve)line);
-
-        public static Grid Create(Document document, Arc arc) => Create(document, (Curve)arc);
 
         private static Grid Create(Document document, Curve curve)
         {
@@ -423,8 +414,6 @@ namespace Autodesk.Revit.DB
         /// <summary>The direction the instance faces: the local y of its placement.</summary>
         public XYZ FacingOrientation => GetTransform().BasisY;
 
-        public XYZ HandOrientation => GetTransform().BasisX;
-
         public override Location Location => _curve != null
             ? (Location)new LocationCurve(this, () => Placed, c => _curve = Offset(c, -1))
             : new LocationPoint(this, () => _point ?? XYZ.Zero, p => _point = p);
@@ -517,8 +506,6 @@ namespace Autodesk.Revit.DB
         CoreCenterline = 1,
         FinishFaceExterior = 2,
         FinishFaceInterior = 3,
-        CoreExterior = 4,
-        CoreInterior = 5
     }
 
     public class Wall : HostObject
@@ -703,8 +690,6 @@ namespace Autodesk.Revit.DB
 
         public static SketchPlane Create(Document document, Plane plane) => document.AddElement(new SketchPlane { _plane = plane });
 
-        public Plane GetPlane() => _plane;
-
         internal override void WriteXml(XElement x) =>
             x.Add(new XAttribute("origin", _plane.Origin.ToText()), new XAttribute("normal", _plane.Normal.ToText()));
 
@@ -719,8 +704,6 @@ namespace Autodesk.Revit.DB
         internal XYZ BubbleEnd { get; set; }
         internal XYZ FreeEnd { get; set; }
         internal XYZ ThirdPoint { get; set; }
-
-        public Plane GetPlane() => Plane.CreateByThreePoints(BubbleEnd, FreeEnd, ThirdPoint);
 
         internal override void WriteXml(XElement x) =>
             x.Add(new XAttribute("p0", BubbleEnd.ToText()), new XAttribute("p1", FreeEnd.ToText()), new XAttribute("p2", ThirdPoint.ToText()));

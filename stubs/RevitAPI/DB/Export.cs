@@ -10,9 +10,6 @@ namespace Autodesk.Revit.DB
     {
         Default,
         R2007,
-        R2010,
-        R2013,
-        R2018
     }
 
     public enum ExportUnit

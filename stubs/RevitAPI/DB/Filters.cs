@@ -9,8 +9,6 @@ namespace Autodesk.Revit.DB
     public abstract class ElementFilter
     {
         public abstract bool PassesFilter(Element element);
-
-        public bool PassesFilter(Document document, ElementId id) => PassesFilter(document.GetElement(id));
     }
 
     /// <summary>Elements of the class or of a class derived from it.</summary>
@@ -64,26 +62,13 @@ namespace Autodesk.Revit.DB
         {
             Filters = new List<ElementFilter>(filters);
         }
-
-        public IList<ElementFilter> GetFilters() => new List<ElementFilter>(Filters);
     }
 
     public class LogicalOrFilter : ElementLogicalFilter
     {
         public LogicalOrFilter(IList<ElementFilter> filters) : base(filters) { }
 
-        public LogicalOrFilter(ElementFilter a, ElementFilter b) : base(new[] { a, b }) { }
-
         public override bool PassesFilter(Element element) => Filters.Any(f => f.PassesFilter(element));
-    }
-
-    public class LogicalAndFilter : ElementLogicalFilter
-    {
-        public LogicalAndFilter(IList<ElementFilter> filters) : base(filters) { }
-
-        public LogicalAndFilter(ElementFilter a, ElementFilter b) : base(new[] { a, b }) { }
-
-        public override bool PassesFilter(Element element) => Filters.All(f => f.PassesFilter(element));
     }
 
     /// <summary>The elements of a document passing all the filters applied to the collector, in id order.</summary>
@@ -123,25 +108,17 @@ namespace Autodesk.Revit.DB
 
         public FilteredElementCollector OfClass(Type type) => WherePasses(new ElementClassFilter(type));
 
-        public FilteredElementCollector OfCategory(BuiltInCategory category) => WherePasses(new ElementCategoryFilter(category));
-
-        public FilteredElementCollector OfCategoryId(ElementId categoryId) => WherePasses(new ElementCategoryFilter(categoryId));
-
         public FilteredElementCollector WherePasses(ElementFilter filter)
         {
             _filters.Add(filter);
             return this;
         }
 
-        public FilteredElementCollector WhereElementIsElementType() => WherePasses(new ElementClassFilter(typeof(ElementType)));
-
         public FilteredElementCollector WhereElementIsNotElementType() => WherePasses(new ElementClassFilter(typeof(ElementType), true));
 
         public IList<Element> ToElements() => this.ToList();
 
         public ICollection<ElementId> ToElementIds() => this.Select(e => e.Id).ToList();
-
-        public Element FirstElement() => this.FirstOrDefault();
 
         public int GetElementCount() => this.Count();
 

@@ -19,15 +19,6 @@ namespace Autodesk.Revit.DB
         internal GroupType() { }
 
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_IOSModelGroups;
-
-        public GroupSet Groups => new GroupSet(Document.Elements.OfType<Group>().Where(g => g.TypeId == Id));
-    }
-
-    public class GroupSet : List<Group>
-    {
-        internal GroupSet(IEnumerable<Group> groups) : base(groups) { }
-
-        public int Size => Count;
     }
 
     /// <summary>A named set of elements that move together; its members stay elements of the document.</summary>
@@ -135,8 +126,6 @@ namespace Autodesk.Revit.DB
         internal override BuiltInCategory DefaultCategory => BuiltInCategory.OST_ShaftOpening;
 
         internal ElementId HostId { get; set; } = ElementId.InvalidElementId;
-
-        public Element Host => Document.GetElement(HostId);
 
         public CurveArray BoundaryCurves
         {

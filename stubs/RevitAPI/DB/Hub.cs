@@ -129,10 +129,6 @@ namespace Autodesk.Revit.DB
 
         internal void Add(Connector c) => _items.Add(c);
 
-        public int Size => _items.Count;
-
-        public bool IsEmpty => _items.Count == 0;
-
         public IEnumerator<Connector> GetEnumerator() => _items.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

@@ -42,7 +42,6 @@ namespace Autodesk.Revit.DB
     {
         public static ForgeTypeId Length { get; } = new ForgeTypeId("spec:length");
         public static ForgeTypeId Number { get; } = new ForgeTypeId("spec:number");
-        public static ForgeTypeId Force { get; } = new ForgeTypeId("spec:force");
         public static ForgeTypeId Angle { get; } = new ForgeTypeId("spec:angle");
 
         public static class Boolean
@@ -85,11 +84,6 @@ namespace Autodesk.Revit.DB
             if (unit == UnitTypeId.KilonewtonMetersPerDegreePerMeter)
                 return value * FootInMeters * (Math.PI / 180.0) / 1000.0;
             throw new Exceptions.ArgumentException("Unit not known to the stand-in: " + unit);
-        }
-
-        public static double ConvertToInternalUnits(double value, ForgeTypeId unit)
-        {
-            return value / ConvertFromInternalUnits(1.0, unit);
         }
     }
 
@@ -150,8 +144,6 @@ namespace Autodesk.Revit.DB
         public Guid GUID { get; }
 
         public DefinitionGroup OwnerGroup { get; }
-
-        public bool Visible => true;
     }
 
     public class Parameter
@@ -224,8 +216,6 @@ namespace Autodesk.Revit.DB
         /// <summary>Sets the value without the checks and notifications of Set (element's own bookkeeping, model file).</summary>
         internal void SetRaw(object value) => _value = value;
 
-        internal object RawValue => _value;
-
         internal string ValueToText()
         {
             if (_value == null) return null;
@@ -261,8 +251,6 @@ namespace Autodesk.Revit.DB
         }
 
         public int Size => _items.Count;
-
-        public bool IsEmpty => _items.Count == 0;
 
         public IEnumerator ForwardIterator() => ((IEnumerable)_items).GetEnumerator();
 

@@ -18,8 +18,6 @@ namespace Autodesk.Revit.DB
     {
         public ViewDetailLevel DetailLevel { get; set; } = ViewDetailLevel.Medium;
         public bool ComputeReferences { get; set; }
-        public bool IncludeNonVisibleObjects { get; set; }
-        public View View { get; set; }
     }
 
     public class GeometryElement : GeometryObject, IEnumerable<GeometryObject>
@@ -64,23 +62,6 @@ namespace Autodesk.Revit.DB
 
         public GeometryElement SymbolGeometry { get; }
         public Transform Transform { get; }
-
-        public GeometryElement GetSymbolGeometry() => SymbolGeometry;
-
-        /// <summary>The symbol's geometry placed by the instance's transform.</summary>
-        public GeometryElement GetInstanceGeometry() => new GeometryElement(SymbolGeometry.Objects.Select(o => Transformed(o, Transform)).Where(o => o != null).ToArray());
-
-        private static GeometryObject Transformed(GeometryObject o, Transform t)
-        {
-            switch (o)
-            {
-                case Curve c: return c.CreateTransformed(t);
-                case Solid s: return new Solid(s.PolygonFaces.Select(f => f.Select(t.OfPoint).ToList()));
-                case Mesh m: return m.get_Transformed(t);
-                case GeometryInstance gi: return new GeometryInstance(gi.SymbolGeometry, t.Multiply(gi.Transform));
-                default: return null;
-            }
-        }
     }
 
     /// <summary>A solid bounded by flat faces, each a closed polygon whose edges run around it.</summary>
@@ -121,25 +102,12 @@ namespace Autodesk.Revit.DB
         public FaceArray Faces { get; } = new FaceArray();
 
         public EdgeArray Edges { get; } = new EdgeArray();
-
-        public double SurfaceArea => Faces.Sum(f => f.Area);
-
-        /// <summary>Volume by the divergence theorem over the faces.</summary>
-        public double Volume => Math.Abs(PolygonFaces.Sum(f =>
-        {
-            double v = 0;
-            for (int i = 1; i + 1 < f.Count; i++)
-                v += f[0].DotProduct(f[i].CrossProduct(f[i + 1]));
-            return v;
-        }) / 6.0);
     }
 
     public class FaceArray : IEnumerable<Face>
     {
         internal List<Face> Items { get; } = new List<Face>();
         public int Size => Items.Count;
-        public bool IsEmpty => Items.Count == 0;
-        public Face this[int index] => Items[index];
         public IEnumerator<Face> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -155,7 +123,6 @@ namespace Autodesk.Revit.DB
     public abstract class PlanarFace : Face
     {
         public abstract XYZ FaceNormal { get; }
-        public abstract XYZ Origin { get; }
     }
 
     /// <summary>A flat face bounded by one polygon.</summary>
@@ -179,8 +146,6 @@ namespace Autodesk.Revit.DB
         public override double Area => _area;
 
         public override XYZ FaceNormal => _normal;
-
-        public override XYZ Origin => _points[0];
 
         public override XYZ ComputeNormal(UV point) => _normal;
 
@@ -219,16 +184,11 @@ namespace Autodesk.Revit.DB
         public Curve AsCurve() => _curve;
 
         public IList<XYZ> Tessellate() => _curve.Tessellate();
-
-        public double ApproximateLength => _curve.Length;
     }
 
     public class EdgeArray : IEnumerable<Edge>
     {
         internal List<Edge> Items { get; } = new List<Edge>();
-        public int Size => Items.Count;
-        public bool IsEmpty => Items.Count == 0;
-        public Edge this[int index] => Items[index];
         public IEnumerator<Edge> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -236,9 +196,6 @@ namespace Autodesk.Revit.DB
     public class EdgeArrayArray : IEnumerable<EdgeArray>
     {
         internal List<EdgeArray> Items { get; } = new List<EdgeArray>();
-        public int Size => Items.Count;
-        public bool IsEmpty => Items.Count == 0;
-        public EdgeArray this[int index] => Items[index];
         public IEnumerator<EdgeArray> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }

@@ -151,8 +151,6 @@ namespace Autodesk.Revit.DB
             _layers = layers.Select(l => l.Copy()).ToList();
         }
 
-        public static CompoundStructure CreateSimpleCompoundStructure(IList<CompoundStructureLayer> layers) => new CompoundStructure(layers);
-
         public IList<CompoundStructureLayer> GetLayers() => _layers.Select(l => l.Copy()).ToList();
 
         public int LayerCount => _layers.Count;
@@ -206,7 +204,6 @@ namespace Autodesk.Revit.DB
 
     public enum WallKind
     {
-        Unknown = -1,
         Basic,
         Curtain,
         Stacked
@@ -345,9 +342,6 @@ namespace Autodesk.Revit.DB
         Metal,
         Concrete,
         Wood,
-        Liquid,
-        Gas,
-        Plastic
     }
 
     /// <summary>Structural properties of a material (values in internal units).</summary>
@@ -417,13 +411,6 @@ namespace Autodesk.Revit.DB
         internal override Parameter BuiltInAlias(BuiltInParameter parameterId) =>
             Aliases.TryGetValue(parameterId, out string name) ? LookupParameter(name) : null;
 
-        public static PropertySetElement Create(Document document, StructuralAsset asset)
-        {
-            var element = document.AddElement(new PropertySetElement());
-            element.SetStructuralAsset(asset);
-            return element;
-        }
-
         public StructuralAsset GetStructuralAsset()
         {
             var asset = new StructuralAsset(Name, (StructuralAssetClass)LookupParameter("StructuralAssetClass").AsInteger());
@@ -477,11 +464,6 @@ namespace Autodesk.Revit.DB
         Detail,
         ThreeD,
         DraftingView,
-        Schedule,
-        Legend,
-        Report,
-        DrawingSheet,
-        Internal
     }
 
     /// <summary>A view of the model; its kind comes from its view family type, its direction from the model file (plans look down).</summary>

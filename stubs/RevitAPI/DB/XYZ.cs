@@ -27,8 +27,6 @@ namespace Autodesk.Revit.DB
             Z = z;
         }
 
-        public double this[int index] => index == 0 ? X : index == 1 ? Y : Z;
-
         public static XYZ operator +(XYZ a, XYZ b) => new XYZ(a.X + b.X, a.Y + b.Y, a.Z + b.Z);
         public static XYZ operator -(XYZ a, XYZ b) => new XYZ(a.X - b.X, a.Y - b.Y, a.Z - b.Z);
         public static XYZ operator -(XYZ a) => new XYZ(-a.X, -a.Y, -a.Z);
@@ -36,7 +34,6 @@ namespace Autodesk.Revit.DB
         public static XYZ operator *(XYZ a, double f) => a.Multiply(f);
         public static XYZ operator /(XYZ a, double f) => a.Divide(f);
 
-        public XYZ Add(XYZ other) => this + other;
         public XYZ Subtract(XYZ other) => this - other;
         public XYZ Negate() => -this;
         public XYZ Multiply(double f) => new XYZ(X * f, Y * f, Z * f);
@@ -62,12 +59,6 @@ namespace Autodesk.Revit.DB
 
         public bool IsAlmostEqualTo(XYZ other, double tolerance) =>
             Math.Abs(X - other.X) <= tolerance && Math.Abs(Y - other.Y) <= tolerance && Math.Abs(Z - other.Z) <= tolerance;
-
-        public double AngleTo(XYZ other)
-        {
-            double c = DotProduct(other) / (GetLength() * other.GetLength());
-            return Math.Acos(Math.Max(-1.0, Math.Min(1.0, c)));
-        }
 
         public override string ToString() =>
             string.Format(CultureInfo.InvariantCulture, "({0}, {1}, {2})", X, Y, Z);
@@ -97,9 +88,7 @@ namespace Autodesk.Revit.DB
             V = v;
         }
 
-        public static UV operator +(UV a, UV b) => new UV(a.U + b.U, a.V + b.V);
         public static UV operator -(UV a, UV b) => new UV(a.U - b.U, a.V - b.V);
-        public static UV operator *(UV a, double f) => new UV(a.U * f, a.V * f);
 
         public double GetLength() => Math.Sqrt(U * U + V * V);
 

@@ -57,12 +57,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             }
         }
 
-        public static IList<Schema> ListSchemas()
-        {
-            lock (Registry)
-                return Registry.Values.ToList();
-        }
-
         public Field GetField(string name) => _fields.FirstOrDefault(f => f.FieldName == name);
 
         public IList<Field> ListFields() => _fields.ToList();
@@ -90,8 +84,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         }
 
         internal string FieldName { get; }
-
-        public FieldBuilder SetDocumentation(string documentation) => this;
     }
 
     public class SchemaBuilder
@@ -120,8 +112,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         }
 
         public FieldBuilder AddSimpleField(string name, Type type) => Add(name, ContainerType.Simple, type, null);
-
-        public FieldBuilder AddArrayField(string name, Type type) => Add(name, ContainerType.Array, type, null);
 
         public FieldBuilder AddMapField(string name, Type keyType, Type valueType) => Add(name, ContainerType.Map, valueType, keyType);
 
@@ -161,8 +151,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         {
             Schema = schema ?? throw new Exceptions.ArgumentException("The schema is null.");
         }
-
-        public Entity(Guid schemaGuid) : this(Schema.Lookup(schemaGuid)) { }
 
         internal Entity(Entity other)
         {

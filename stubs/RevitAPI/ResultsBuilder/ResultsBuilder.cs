@@ -11,15 +11,12 @@ namespace Autodesk.Revit.DB.ResultsBuilder
     public enum UnitsSystem
     {
         Metric,
-        Imperial
     }
 
     public enum ResultsPackageTypes
     {
-        None = 0,
         Static = 1,
         RequiredReinforcement = 2,
-        All = 3
     }
 
     /// <summary>Kinds of values kept per point of a surface (the parts cast numbers to it).</summary>
@@ -71,15 +68,6 @@ namespace Autodesk.Revit.DB.ResultsBuilder
         public Guid GUID => Guid.Parse((string)Data.Attribute("guid"));
         public string Name => (string)Data.Attribute("name") ?? "";
         public string ProviderName => (string)Data.Attribute("provider") ?? "";
-        public string ModelName => (string)Data.Attribute("modelName") ?? "";
-        public string AnalysisName => (string)Data.Attribute("analysisName") ?? "";
-        public string Description => (string)Data.Attribute("description") ?? "";
-        public ResultsPackageTypes PackageType => (ResultsPackageTypes)Enum.Parse(typeof(ResultsPackageTypes), (string)Data.Attribute("type") ?? "Static");
-        public UnitsSystem UnitsSystem => (UnitsSystem)Enum.Parse(typeof(UnitsSystem), (string)Data.Attribute("units") ?? "Metric");
-
-        /// <summary>Ids of the elements the package holds results for.</summary>
-        public IList<ElementId> GetElementIds() =>
-            Data.Elements().Select(r => (long)r.Attribute("element")).Distinct().Select(v => new ElementId(v)).ToList();
     }
 
     /// <summary>The results packages of a document: create, list, delete.</summary>

@@ -74,10 +74,6 @@ namespace Autodesk.Revit.DB.Structure
             CurveSelector = selector;
         }
 
-        public AnalyticalModelSelector(AnalyticalCurveSelector selector) : this(null, selector) { }
-
-        public AnalyticalModelSelector(Curve curve) : this(curve, AnalyticalCurveSelector.WholeCurve) { }
-
         public Curve Curve { get; }
 
         public AnalyticalCurveSelector CurveSelector { get; }

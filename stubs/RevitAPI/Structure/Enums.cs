@@ -8,7 +8,6 @@ namespace Autodesk.Revit.DB.Structure
         Brace,
         Column,
         Footing,
-        UnknownFraming
     }
 
     public enum StructuralMaterialType
@@ -90,7 +89,6 @@ namespace Autodesk.Revit.DB.Structure
         Fixed,
         Pinned,
         BendingMoment,
-        UserDefined
     }
 
     /// <summary>The parts cast the BOUNDARY_CONDITIONS_TYPE value to this: Point=0, Line=1, Area=2.</summary>

@@ -47,8 +47,6 @@ namespace Autodesk.Revit.DB.Structure
 
         internal LoadCaseCategory LoadCaseCategory { get; private set; }
 
-        public ElementId NatureId => GetId(BuiltInParameter.LOAD_CASE_NATURE);
-
         /// <summary>The load-case subcategory of the case's category (dead, live, ...).</summary>
         public ElementId SubcategoryId => Document.Settings.Categories[Subcategory(LoadCaseCategory)].Id;
 
@@ -150,16 +148,6 @@ namespace Autodesk.Revit.DB.Structure
             }
         }
 
-        public LoadCombinationType Type
-        {
-            get => _type;
-            set
-            {
-                CheckModifiable();
-                _type = value;
-            }
-        }
-
         /// <summary>The components whose case or combination is still in the document.</summary>
         private IEnumerable<LoadComponent> Live() => _components.Where(c => Document.GetElement(c.LoadCaseOrCombinationId) != null);
 
@@ -178,8 +166,6 @@ namespace Autodesk.Revit.DB.Structure
             }
             _components = components.Select(c => new LoadComponent(c.LoadCaseOrCombinationId, c.Factor)).ToList();
         }
-
-        public IList<ElementId> GetUsageIds() => new List<ElementId>(_usages);
 
         public void SetUsageIds(IList<ElementId> usageIds)
         {

@@ -16,8 +16,6 @@ namespace Autodesk.Revit.UI
     {
         Accepted,
         Pending,
-        Denied,
-        TimedOut
     }
 
     public interface IExternalEventHandler
@@ -29,17 +27,7 @@ namespace Autodesk.Revit.UI
 
     public enum TaskDialogResult
     {
-        None = 0,
-        Ok = 1,
-        Cancel = 2,
-        Retry = 4,
         Yes = 6,
-        No = 7,
-        Close = 8,
-        CommandLink1 = 1001,
-        CommandLink2 = 1002,
-        CommandLink3 = 1003,
-        CommandLink4 = 1004
     }
 
     /// <summary>A command the host runs from its menu: the document, the selection and the journal data come in commandData.</summary>
@@ -67,8 +55,6 @@ namespace Autodesk.Revit.UI
 
         /// <summary>Name/value pairs the command keeps in the host's journal (replayed when the journal runs again).</summary>
         public IDictionary<string, string> JournalData { get; set; } = new Dictionary<string, string>();
-
-        public View View => Application?.ActiveUIDocument?.ActiveView;
     }
 
     public class UIDocument
@@ -82,10 +68,6 @@ namespace Autodesk.Revit.UI
         public Document Document { get; }
 
         public Selection.Selection Selection { get; }
-
-        /// <summary>The first plan view of the document, or any view (the stand-in has no windows).</summary>
-        public View ActiveView => (View)new FilteredElementCollector(Document).OfClass(typeof(ViewPlan)).FirstElement()
-            ?? (View)new FilteredElementCollector(Document).OfClass(typeof(View)).FirstElement();
     }
 
     public class UIApplication
@@ -102,14 +84,6 @@ namespace Autodesk.Revit.UI
 
         /// <summary>Raised before the host shows a dialog; a handler may answer it in the user's place.</summary>
         public event EventHandler<Events.DialogBoxShowingEventArgs> DialogBoxShowing;
-
-        /// <summary>Asks the handlers of DialogBoxShowing to answer a dialog (called by the host stand-in); 0 when none answered.</summary>
-        public int ShowDialog(int helpId, string message)
-        {
-            var args = new Events.DialogBoxShowingEventArgs(helpId, message);
-            DialogBoxShowing?.Invoke(this, args);
-            return args.Result;
-        }
     }
 
     /// <summary>A request to run a handler on the host's own loop: Raise queues it, the host's loop runs what is pending.</summary>
@@ -125,15 +99,6 @@ namespace Autodesk.Revit.UI
         }
 
         public static ExternalEvent Create(IExternalEventHandler handler) => new ExternalEvent(handler ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The handler is null."));
-
-        public bool IsPending
-        {
-            get
-            {
-                lock (Pending)
-                    return _queued;
-            }
-        }
 
         public ExternalEventRequest Raise()
         {
@@ -165,10 +130,6 @@ namespace Autodesk.Revit.UI
                 count++;
             }
         }
-
-        public void Dispose()
-        {
-        }
     }
 }
 
@@ -197,19 +158,14 @@ namespace Autodesk.Revit.UI.Events
     /// <summary>A dialog the host is about to show: a handler may dismiss it with a result of its own.</summary>
     public class DialogBoxData : EventArgs
     {
-        internal DialogBoxData(int helpId, string message)
+        internal DialogBoxData(int helpId)
         {
             HelpId = helpId;
-            Message = message ?? "";
         }
 
         public int HelpId { get; }
 
-        public string Message { get; }
-
         internal int Result { get; private set; }
-
-        public bool Cancellable => true;
 
         public bool OverrideResult(int resultCode)
         {
@@ -220,6 +176,6 @@ namespace Autodesk.Revit.UI.Events
 
     public class DialogBoxShowingEventArgs : DialogBoxData
     {
-        internal DialogBoxShowingEventArgs(int helpId, string message) : base(helpId, message) { }
+        internal DialogBoxShowingEventArgs(int helpId) : base(helpId) { }
     }
 }

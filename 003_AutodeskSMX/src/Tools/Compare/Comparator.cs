@@ -51,8 +51,10 @@ namespace Autodesk.SMX.Tools.Compare
                 if (value is double)
                     field.SetValue(obj, Math.Round((double)value, digits));
                 else if (value is System.Collections.IEnumerable && !(value is string))
+                {
                     foreach (var item in (System.Collections.IEnumerable)value)
                         if (item != null && item.GetType().Assembly == typeof(Model).Assembly) RoundDoubles(item, digits);
+                }
                 else if (value != null && value.GetType().IsClass && value.GetType().Assembly == typeof(Model).Assembly)
                     RoundDoubles(value, digits);
             }

@@ -12,12 +12,11 @@ namespace Autodesk.SMX.Tools.Validation
 	{
 		private IObserver _observer;
 		private Model _model;
-		private ValidatorSettings _settings;
+		private ValidatorSettings _settings = new ValidatorSettings();
 		private Dictionary<long, PanelGeometry> _Panels;
 		
-		public Validator(Model model, IObserver observer, ValidatorSettings settings = null)
+		public Validator(Model model, IObserver observer)
 		{
-			_settings = settings ?? new ValidatorSettings();
 			_observer = observer;
 			_model = model;
 		}

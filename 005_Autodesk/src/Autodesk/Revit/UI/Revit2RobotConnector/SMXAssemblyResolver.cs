@@ -133,7 +133,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
             string messageText =  Autodesk.SMX.Core.Message.SerializeToText(message);
 
-            Revit2RobotConnectorApplication.callback?.Message(messageText);
+            Revit2RobotConnectorApplication.callback.Message(messageText);
 
         }
 
@@ -154,7 +154,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
 
         public bool Confirm(ObserverConfirmationDesc observerConfirmationDesc)
         {
-            return Revit2RobotConnectorApplication.callback?.Confirm((int)observerConfirmationDesc) ?? true;
+            return Revit2RobotConnectorApplication.callback.Confirm((int)observerConfirmationDesc);
         }
     }
 
