@@ -54,8 +54,8 @@ Friend Class RobotSnifferCallback
                 Return CBool(Autodesk.REX.Framework.REXEnvironment.Current.GetRegistryData(
                                 ObserverConfirmationDesc.UnknownConfirmationMessage.ToString()))
             Case Else
-                ' Any other confirmation code throws.
-                Throw New NotImplementedException
+                ' Any other confirmation code is answered No.
+                Return False
         End Select
         ' No is the default button, so pressing Enter declines.
         Return (MessageBox.Show(mainWindow, strConfMsg, My.Resources.R2R_MsgConfirmation, MessageBoxButtons.YesNo, MessageBoxIcon.Question,

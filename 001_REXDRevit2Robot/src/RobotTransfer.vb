@@ -327,9 +327,8 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
             Case Autodesk.SMX.Core.ObserverConfirmationDesc.AutomaticUpdateDiscardCheckNeeded
                 Return CBool(Autodesk.REX.Framework.REXEnvironment.Current.GetRegistryData(Autodesk.SMX.Core.ObserverConfirmationDesc.AutomaticUpdateDiscardCheckNeeded.ToString))
             Case Else
-                ' Any other confirmation kind throws. Each new kind the SMX library raises needs
-                ' its own case here.
-                Throw New NotImplementedException()
+                ' Any other confirmation kind is answered No, so the import does not go on.
+                Return False
         End Select
     End Function
 

@@ -266,7 +266,9 @@ Public Class clChangesCollector
     End Function
 
     Public Shared Sub EnsureAMContourPlacement(ByRef element As Element, ByVal RSAContour As CurveLoop)
-
+        ' The slab or wall takes the analysis panel's contour as its outline.
+        If TypeOf element Is Floor Then CType(element, Floor).SetBoundary(RSAContour)
+        If TypeOf element Is Wall Then CType(element, Wall).SetBoundary(RSAContour)
     End Sub
 
     ''' <summary>

@@ -191,10 +191,12 @@ Public Class LegacyTransferTests
         RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {{"RSAIntegrationCmds", Main(True, False)}})
         Dim robot As New RobotApplication()
 
-        ' In the analysis program: the top of the second column moves, the first column takes another section, the
-        ' brace goes, and a new slab comes.
+        ' In the analysis program: the top of the second column moves, and the slab's corner with it; the first column
+        ' takes another section, the brace goes, and a new slab comes.
         Dim str As RobotStructure = robot.Project.Structure
         CType(str.Nodes.Get(4), RobotNode).X = 6.5
+        Dim contour = CType(CType(str.Objects.Get(6), RobotObjObject).Main.Geometry, RobotGeoContour)
+        Enumerable.Range(1, contour.Segments.Count).Select(Function(i) CType(contour.Segments.Get(i), RobotGeoSegment).P1).Single(Function(p) Math.Abs(p.X - 6.096) < 0.000001 AndAlso p.Y = 0).X = 6.5
         str.Labels.Store(str.Labels.Create(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300"))
         str.Bars.Get(1).SetLabel(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300")
         str.Bars.Delete(3)
@@ -215,6 +217,7 @@ Public Class LegacyTransferTests
         ' The same column and beam now end at the moved node (6.5 m is 21.3255 ft); no element is made twice.
         Assert.Equal("<Line p0=""20 0 0"" p1=""21.325459317585302 0 10"" />", after("41").Element("Line").ToString())
         Assert.Equal("<Line p0=""0 0 10"" p1=""21.325459317585302 0 10"" />", after("44").Element("Line").ToString())
+        Assert.Contains("<Line p0=""0 0 10"" p1=""21.325459317585302 0 10"" />", after("50").Element("Loop").ToString())
         Assert.Equal("16", CStr(after("40").Attribute("symbol")))
         Assert.False(after.ContainsKey("42"))
         Assert.Equal({"Floor"}, after.Keys.Except(before.Keys).Select(Function(id) CStr(after(id).Attribute("class"))))

@@ -560,6 +560,14 @@ namespace Autodesk.Revit.DB
         /// The outline of the wall in its plane: the profile it was made from, else its location line between its base
         /// (base level and offset) and its top (top level and offset); none without a top above the base.
         /// </summary>
+        /// <summary>Replaces the wall's outline; its location line becomes the lowest edge, as for a wall made from a profile.</summary>
+        public void SetBoundary(CurveLoop boundary)
+        {
+            CheckModifiable();
+            _profile = CurveLoop.CreateViaCopy(boundary);
+            _locationCurve = _profile.OrderBy(c => c.GetEndPoint(0).Z + c.GetEndPoint(1).Z).First().Clone();
+        }
+
         public IList<CurveLoop> GetLoops()
         {
             if (_profile != null)
@@ -645,6 +653,13 @@ namespace Autodesk.Revit.DB
 
         /// <summary>The floor's outline loops: its boundary first, then the holes in it.</summary>
         public IList<CurveLoop> GetLoops() => _loops.Select(CurveLoop.CreateViaCopy).ToList();
+
+        /// <summary>Replaces the floor's boundary; its holes stay.</summary>
+        public void SetBoundary(CurveLoop boundary)
+        {
+            CheckModifiable();
+            _loops[0] = CurveLoop.CreateViaCopy(boundary);
+        }
 
         public static Floor Create(Document document, IList<CurveLoop> profile, ElementId floorTypeId, ElementId levelId)
         {
