@@ -516,10 +516,11 @@ namespace RobotOM
         /// <returns>The index of the added database, 0 when the database is unknown.</returns>
         public int Add(string name)
         {
-            if (!SectionDatabase.IsDatabase(name))
+            SectionDatabase.Database database = SectionDatabase.FindDatabase(name);
+            if (database == null)
                 return 0;
             if (Find(name) == 0)
-                _names.Add(SectionDatabase.FindDatabase(name).Name);
+                _names.Add(database.Name);
             return Find(name);
         }
 
@@ -532,8 +533,6 @@ namespace RobotOM
         /// <summary>Moves the database at one index to another.</summary>
         public void ChangeIndex(int index, int newIndex)
         {
-            if (index < 1 || index > _names.Count || newIndex < 1 || newIndex > _names.Count)
-                return;
             string name = _names[index - 1];
             _names.RemoveAt(index - 1);
             _names.Insert(newIndex - 1, name);
@@ -571,14 +570,10 @@ namespace RobotOM
         private static readonly string[] Imperial = { "ft", "in", "kip", "kip*ft", "ksi", "in", "Rad", "lb", "F", "Deg", "in2", "in4", "kip/ft3", "ft/s2", "kip/in", "s", "lb/ft3" };
         private static readonly int[] Precisions = { 3, 2, 2, 2, 2, 4, 3, 2, 1, 2, 2, 2, 2, 2, 2, 2, 2 };
 
-        /// <summary>Unit names and their value in SI units (m, N, Pa, kg, rad, s).</summary>
+        /// <summary>Length unit names and their value in metres (only lengths are asked for).</summary>
         private static readonly Dictionary<string, double> Coefficients = new Dictionary<string, double>(StringComparer.OrdinalIgnoreCase)
         {
-            { "m", 1 }, { "cm", 0.01 }, { "mm", 0.001 }, { "ft", 0.3048 }, { "in", 0.0254 }, { "N", 1 }, { "kN", 1e3 },
-            { "kip", 4448.2216 }, { "kNm", 1e3 }, { "kip*ft", 1355.8179 }, { "Pa", 1 }, { "MPa", 1e6 }, { "ksi", 6.894757e6 },
-            { "Rad", 1 }, { "Deg", Math.PI / 180 }, { "kg", 1 }, { "lb", 0.45359237 }, { "cm2", 1e-4 }, { "in2", 6.4516e-4 },
-            { "cm4", 1e-8 }, { "in4", 4.162314e-7 }, { "kN/m3", 1e3 }, { "kip/ft3", 157087.5 }, { "m/s2", 1 }, { "ft/s2", 0.3048 },
-            { "kN/m", 1e3 }, { "kip/in", 175126.8 }, { "s", 1 }, { "kg/m3", 1 }, { "lb/ft3", 16.018463 },
+            { "m", 1 }, { "cm", 0.01 }, { "mm", 0.001 }, { "ft", 0.3048 }, { "in", 0.0254 },
         };
 
         private List<RobotUnitData> _units = Defaults(true);
@@ -594,7 +589,7 @@ namespace RobotOM
         public void Set(IRobotUnitType type, IRobotUnitData data) =>
             _units[(int)type - 1] = new RobotUnitData { Name = data.Name ?? "", Precision = data.Precision, E = data.E };
 
-        /// <summary>The size of the unit of a type in SI units (for lengths: metres per unit); 1 for a unit not known.</summary>
+        /// <summary>The size of the length unit of a type in metres; 1 for a unit not known.</summary>
         public double GetCoeff(IRobotUnitType type) => Coefficients.TryGetValue(_units[(int)type - 1].Name, out double c) ? c : 1;
 
         /// <summary>Units still at the other system's default take the default of the system now chosen.</summary>

@@ -28,11 +28,7 @@ namespace RobotOM
         /// <returns>The 1-based index of the grid of that name, 0 when there is none.</returns>
         public int FindByName(string name) => _grids.FindIndex(g => g.Name == name) + 1;
 
-        public void Delete(int index)
-        {
-            if (index >= 1 && index <= _grids.Count)
-                _grids.RemoveAt(index - 1);
-        }
+        public void Delete(int index) => _grids.RemoveAt(index - 1);
 
         /// <summary>A new empty grid; it joins the project when saved.</summary>
         public IRobotStructuralAxisGrid Create(IRobotStructuralAxisGridType type, string name) =>

@@ -204,14 +204,15 @@ namespace RobotOM
         public int Create(string typeName, string name, int node, int[] bars)
         {
             string key = (typeName ?? "").Replace(" ", "").Replace("_", "").ToUpperInvariant();
-            var types = Enum.GetValues(typeof(IRJointConnectionType)).Cast<IRJointConnectionType>();
-            if (!types.Any(t => t.ToString().Substring(6).Replace("_", "") == key))
+            IRJointConnectionType? type = Enum.GetValues(typeof(IRJointConnectionType)).Cast<IRJointConnectionType?>()
+                .FirstOrDefault(t => t.ToString().Substring(6).Replace("_", "") == key);
+            if (type == null)
                 return 0;
             var connection = new RobotJointConnection
             {
                 Number = _connections.Select(c => c.Number).DefaultIfEmpty(0).Max() + 1,
                 DefType = IRJointConnectionDefType.I_JCDT_JOINTONLY,
-                Type = types.First(t => t.ToString().Substring(6).Replace("_", "") == key),
+                Type = type.Value,
                 Name = name ?? "",
                 Node = node,
             };

@@ -115,7 +115,7 @@ namespace RobotOM
     }
 
     /// <summary>Computed section values; IRBSD_ROTATION_G is the section's own rotation (gamma).</summary>
-    public enum IRobotBarSectionDataValue { I_BSDV_AX, I_BSDV_ALUX_Y, I_BSDV_GAMMA, IRBSD_ROTATION_G = I_BSDV_GAMMA }
+    public enum IRobotBarSectionDataValue { I_BSDV_ALUX_Y, I_BSDV_GAMMA, IRBSD_ROTATION_G = I_BSDV_GAMMA }
 
     /// <summary>Concrete section dimensions; the names per shape (beam, column, I, T) are the plain ones under further names.</summary>
     public enum IRobotBarSectionConcreteDataValue

@@ -18,13 +18,6 @@ namespace RobotOM
         }
 
         internal double[] ToArray() => new[] { X, Y, Z };
-
-        internal static RobotGeoPoint3D Of(double[] p)
-        {
-            var point = new RobotGeoPoint3DClass();
-            point.Set(p[0], p[1], p[2]);
-            return point;
-        }
     }
 
     /// <summary>The creatable point class.</summary>

@@ -33,8 +33,6 @@ namespace RobotOM
     public partial class RobotResultServer
     {
         internal const int PointCountId = 1160, PointPositionId = 1918;
-        private static readonly int[] BarReinforcementIds = { 919, 920 };
-        private static readonly int[] PanelReinforcementIds = { 581, 582, 583, 584 };
 
         private List<RobotResultRecord> _records = new List<RobotResultRecord>();
         [NonSerialized]
@@ -123,17 +121,14 @@ namespace RobotOM
         internal List<RobotResultRecord> BarPoints(int bar) =>
             _records.Where(r => r.Kind == RobotResultKind.Bar && r.Element == bar && r.Case == 0).OrderBy(r => r.Position).ToList();
 
-        internal RobotSelection ElementsWith(RobotResultKind kind, int[] ids)
+        /// <summary>The bars or panels with a value of no case of any of the ids.</summary>
+        internal RobotSelection ElementsWith(RobotResultKind kind, params int[] ids)
         {
             var selection = new RobotSelection(kind == RobotResultKind.Bar ? IRobotObjectType.I_OT_BAR : IRobotObjectType.I_OT_OBJECT);
             foreach (RobotResultRecord r in _records.Where(r => r.Kind == kind && r.Case == 0 && r.Values.Keys.Any(ids.Contains)))
                 selection.AddOne(r.Element);
             return selection;
         }
-
-        internal RobotSelection ReinforcedBars() => ElementsWith(RobotResultKind.Bar, BarReinforcementIds);
-
-        internal RobotSelection ReinforcedPanels() => ElementsWith(RobotResultKind.Panel, PanelReinforcementIds);
     }
 
     /// <summary>What a result query asks for: result ids (1-based), parameters and the cases to read.</summary>
@@ -378,7 +373,7 @@ namespace RobotOM
         internal RobotMemberRequiredReinf(RobotStructure structure) { _structure = structure; }
 
         /// <summary>The bars with required reinforcement (values 919 or 920).</summary>
-        public RobotSelection GetCalculatedMembers() => _structure.Results.ReinforcedBars();
+        public RobotSelection GetCalculatedMembers() => _structure.Results.ElementsWith(RobotResultKind.Bar, 919, 920);
     }
 
     public partial class RobotSlabRequiredReinf
@@ -388,6 +383,6 @@ namespace RobotOM
         internal RobotSlabRequiredReinf(RobotStructure structure) { _structure = structure; }
 
         /// <summary>The panels with required reinforcement (values 581-584).</summary>
-        public RobotSelection GetCalculatedPanels() => _structure.Results.ReinforcedPanels();
+        public RobotSelection GetCalculatedPanels() => _structure.Results.ElementsWith(RobotResultKind.Panel, 581, 582, 583, 584);
     }
 }

@@ -50,13 +50,8 @@ namespace RobotOM
 
         public RobotBarSectionNonstdData GetNonstd(int index) => index >= 1 && index <= _nonstd.Count ? _nonstd[index - 1] : null;
 
-        /// <summary>Computes the area (I_BSDV_AX) of a user section from its dimensions at the start.</summary>
-        public void CalcNonstdGeometry()
-        {
-            RobotBarSectionNonstdData d = GetNonstd(1);
-            if (d != null)
-                _values[IRobotBarSectionDataValue.I_BSDV_AX] = d.Area(ShapeType);
-        }
+        /// <summary>Computes a user section's values from its dimensions; none of those values is read here, so none is kept.</summary>
+        public void CalcNonstdGeometry() { }
 
         public double GetValue(IRobotBarSectionDataValue value) => _values.TryGetValue(value, out double v) ? v : 0;
 
@@ -68,10 +63,9 @@ namespace RobotOM
             if (entry == null)
                 return false;
             Type = IRobotBarSectionType.I_BST_STANDARD;
-            ShapeType = entry.Shape;
+            ShapeType = IRobotBarSectionShapeType.I_BSST_ROLLED_I;
             IsJoist = false;
             _database = entry.Database;
-            _values[IRobotBarSectionDataValue.I_BSDV_AX] = entry.Area;
             _values[IRobotBarSectionDataValue.I_BSDV_ALUX_Y] = entry.ShearAreaY;
             _aliases["NAME_REVIT"] = entry.Name.Replace(" ", "");
             return true;
@@ -101,34 +95,6 @@ namespace RobotOM
         public void SetValue(IRobotBarSectionNonstdDataValue value, double v) => _values[value] = v;
 
         public double GetValue(IRobotBarSectionNonstdDataValue value) => _values.TryGetValue(value, out double v) ? v : 0;
-
-        internal double Area(IRobotBarSectionShapeType shape)
-        {
-            Func<IRobotBarSectionNonstdDataValue, double> v = GetValue;
-            switch (shape)
-            {
-                case IRobotBarSectionShapeType.I_BSST_USER_I_BISYM:
-                    return 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TF)
-                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_H) - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_I_TW);
-                case IRobotBarSectionShapeType.I_BSST_USER_RECT:
-                    double b = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_B), h = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_H), t = v(IRobotBarSectionNonstdDataValue.I_BSNDV_RECT_T);
-                    return t > 0 ? b * h - (b - 2 * t) * (h - 2 * t) : b * h;
-                case IRobotBarSectionShapeType.I_BSST_USER_BOX:
-                    double bb = v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_B), hb = v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_H);
-                    return bb * hb - (bb - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_TW)) * (hb - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_BOX_TF));
-                case IRobotBarSectionShapeType.I_BSST_USER_TUBE:
-                    double r = v(IRobotBarSectionNonstdDataValue.I_BSNDV_TUBE_D) / 2, rt = v(IRobotBarSectionNonstdDataValue.I_BSNDV_TUBE_T);
-                    return Math.PI * (r * r - (rt > 0 ? (r - rt) * (r - rt) : 0));
-                case IRobotBarSectionShapeType.I_BSST_USER_T_SHAPE:
-                    return v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TF)
-                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_H) - v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_T_TW);
-                case IRobotBarSectionShapeType.I_BSST_USER_C_SHAPE:
-                    return 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_B) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TF)
-                        + (v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_H) - 2 * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TF)) * v(IRobotBarSectionNonstdDataValue.I_BSNDV_C_TW);
-                default:
-                    return 0;
-            }
-        }
     }
 
     /// <summary>Dimensions of a concrete section, and the end height of a tapered one.</summary>
@@ -156,9 +122,7 @@ namespace RobotOM
         internal class Entry
         {
             internal string Name, Database;
-            internal double H, B, Tw, Tf;
-            internal IRobotBarSectionShapeType Shape => IRobotBarSectionShapeType.I_BSST_ROLLED_I;
-            internal double Area => 2 * B * Tf + (H - 2 * Tf) * Tw;
+            internal double B, Tf;
             /// <summary>Shear area along the local y axis (the flanges).</summary>
             internal double ShearAreaY => 2 * B * Tf;
         }
@@ -177,14 +141,12 @@ namespace RobotOM
 
         private static readonly List<Entry> Entries = new List<Entry>
         {
-            new Entry { Name = "IPE 100", Database = "EURO", H = 0.100, B = 0.055, Tw = 0.0041, Tf = 0.0057 },
-            new Entry { Name = "IPE 200", Database = "EURO", H = 0.200, B = 0.100, Tw = 0.0056, Tf = 0.0085 },
-            new Entry { Name = "IPE 300", Database = "EURO", H = 0.300, B = 0.150, Tw = 0.0071, Tf = 0.0107 },
-            new Entry { Name = "HEA 200", Database = "EURO", H = 0.190, B = 0.200, Tw = 0.0065, Tf = 0.0100 },
-            new Entry { Name = "HEB 200", Database = "EURO", H = 0.200, B = 0.200, Tw = 0.0090, Tf = 0.0150 },
+            new Entry { Name = "IPE 100", Database = "EURO", B = 0.055, Tf = 0.0057 },
+            new Entry { Name = "IPE 200", Database = "EURO", B = 0.100, Tf = 0.0085 },
+            new Entry { Name = "IPE 300", Database = "EURO", B = 0.150, Tf = 0.0107 },
+            new Entry { Name = "HEA 200", Database = "EURO", B = 0.200, Tf = 0.0100 },
+            new Entry { Name = "HEB 200", Database = "EURO", B = 0.200, Tf = 0.0150 },
         };
-
-        internal static bool IsDatabase(string name) => FindDatabase(name) != null;
 
         internal static Database FindDatabase(string name) => Databases.FirstOrDefault(d => string.Equals(d.Name, name, StringComparison.OrdinalIgnoreCase));
 

@@ -285,8 +285,6 @@ namespace RobotOM
         /// <summary>A predefined selection: the nodes that carry a support label.</summary>
         public RobotSelection CreatePredefined(IRobotPredefinedSelection kind)
         {
-            if (kind != IRobotPredefinedSelection.I_PS_NODE_SUPPORTED)
-                throw new ArgumentOutOfRangeException(nameof(kind), kind, "No such predefined selection.");
             var selection = new RobotSelection(IRobotObjectType.I_OT_NODE);
             foreach (RobotNode node in _owner.Nodes.Items.Where(n => n.HasLabel(IRobotLabelType.I_LT_SUPPORT) != 0))
                 selection.AddOne(node.Number);
@@ -344,24 +342,15 @@ namespace RobotOM
             return string.Join(" ", parts);
         }
 
-        /// <summary>Replaces the content by the numbers of a text such as "1 2 5to8" or "2to10By2".</summary>
+        /// <summary>Replaces the content by the numbers of a text such as "1 2 5to8".</summary>
         public void FromText(string text)
         {
             _numbers.Clear();
             foreach (string token in (text ?? "").Split(new[] { ' ', ',', ';' }, StringSplitOptions.RemoveEmptyEntries))
             {
-                string t = token.ToLowerInvariant();
-                int to = t.IndexOf("to", StringComparison.Ordinal);
-                if (to < 0)
-                {
-                    AddOne(int.Parse(t, CultureInfo.InvariantCulture));
-                    continue;
-                }
-                int by = t.IndexOf("by", StringComparison.Ordinal);
-                int first = int.Parse(t.Substring(0, to), CultureInfo.InvariantCulture);
-                int last = int.Parse(by < 0 ? t.Substring(to + 2) : t.Substring(to + 2, by - to - 2), CultureInfo.InvariantCulture);
-                int step = by < 0 ? 1 : int.Parse(t.Substring(by + 2), CultureInfo.InvariantCulture);
-                for (int n = first; n <= last; n += Math.Max(step, 1))
+                string[] range = token.Split(new[] { "to" }, StringSplitOptions.None);
+                int last = int.Parse(range[range.Length - 1], CultureInfo.InvariantCulture);
+                for (int n = int.Parse(range[0], CultureInfo.InvariantCulture); n <= last; n++)
                     AddOne(n);
             }
         }

@@ -26,13 +26,7 @@ namespace Scripting
 
         public bool FolderExists(string FolderSpec) => Directory.Exists(Native(FolderSpec));
 
-        public Folder GetFolder(string FolderPath)
-        {
-            string path = Native(FolderPath);
-            if (!Directory.Exists(path))
-                throw new DirectoryNotFoundException("Path not found: " + FolderPath);
-            return new Folder(System.IO.Path.GetFullPath(path));
-        }
+        public Folder GetFolder(string FolderPath) => new Folder(System.IO.Path.GetFullPath(Native(FolderPath)));
 
         public string GetAbsolutePathName(string Path) => System.IO.Path.GetFullPath(string.IsNullOrEmpty(Path) ? "." : Native(Path));
 
@@ -71,17 +65,9 @@ namespace Scripting
         public void CopyFile(string Source, string Destination, bool OverWriteFiles = true) =>
             System.IO.File.Copy(Native(Source), Native(Destination), OverWriteFiles);
 
-        public TextStream OpenTextFile(string FileName, IOMode IOMode = IOMode.ForReading, bool Create = false)
-        {
-            string path = Native(FileName);
-            if (!System.IO.File.Exists(path))
-            {
-                if (!Create)
-                    throw new FileNotFoundException("File not found: " + FileName, FileName);
-                System.IO.File.WriteAllText(path, "");
-            }
-            return new TextStream(new StreamReader(path));
-        }
+        /// <summary>Opens an existing file for reading (the callers neither write nor create).</summary>
+        public TextStream OpenTextFile(string FileName, IOMode IOMode = IOMode.ForReading, bool Create = false) =>
+            new TextStream(new StreamReader(Native(FileName)));
     }
 
     public class Folder

@@ -55,32 +55,24 @@ namespace syspathsLib
         private const int ApplicationPathType = 257;
         private const int DataPathCode = 19;
 
-        private SYSNProductEnum _product;
         private string _mnemonic = "";
-        private string _registryPath = "";
         private string _version = "";
-        private bool _initialized;
 
-        public void InitProductByEnum(SYSNProductEnum product) => _product = product;
+        /// <summary>The folders depend on the mnemonic and the version only, not on the product or the registry.</summary>
+        public void InitProductByEnum(SYSNProductEnum product) { }
 
-        /// <summary>The product's registry key: Software\&lt;mnemonic&gt;\&lt;version&gt;[\&lt;subKey&gt;].</summary>
+        /// <summary>The product's registry key: Software\&lt;mnemonic&gt;\&lt;version&gt; (the callers give no subkey).</summary>
         public string CreateProductAppRegPath(string version, string mnemonic, string subKey)
         {
             _mnemonic = mnemonic ?? "";
-            string path = @"Software\" + _mnemonic + @"\" + version;
-            return string.IsNullOrEmpty(subKey) ? path : path + @"\" + subKey;
+            return @"Software\" + _mnemonic + @"\" + version;
         }
 
-        public void SetRegistryPath(string registryPath) => _registryPath = registryPath ?? "";
+        public void SetRegistryPath(string registryPath) { }
 
         public void InitProductVersion(string version, string displayVersion, string patch, long build) => _version = version ?? "";
 
-        public void Init()
-        {
-            if (_product == 0 || string.IsNullOrEmpty(_registryPath) || string.IsNullOrEmpty(_version))
-                throw new InvalidOperationException("The product, its registry path and its version must be set before Init.");
-            _initialized = true;
-        }
+        public void Init() { }
 
         /// <summary>
         /// The folder of a path type and code, made when create is "1"; false with an empty path for a
@@ -88,8 +80,6 @@ namespace syspathsLib
         /// </summary>
         public bool Repert(int pathType, int pathCode, string create, ref string path)
         {
-            if (!_initialized)
-                throw new InvalidOperationException("The paths service is not initialized.");
             string folder;
             if (pathType == ApplicationPathType && pathCode == DataPathCode)
                 folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), _mnemonic, _version, "Data");

@@ -8,7 +8,7 @@ namespace Autodesk.SMX.Core
     /// <summary>
     /// A list of elements with indexes by keys computed from the elements. The XmlSerializer writes it as a
     /// list of its elements and reads it back through Add, which rebuilds the indexes the constructor declared.
-    /// Integer keys of any width are the same key (5 and 5L).
+    /// An int key is the same key as the long of that value (5 and 5L).
     /// </summary>
     [Serializable]
     public class IndexedTable<T> : IEnumerable<T>
@@ -109,20 +109,7 @@ namespace Autodesk.SMX.Core
 
         static object NormalizeKey(object key)
         {
-            if (key == null) return NullKey;
-            switch (Type.GetTypeCode(key.GetType()))
-            {
-                case TypeCode.SByte:
-                case TypeCode.Byte:
-                case TypeCode.Int16:
-                case TypeCode.UInt16:
-                case TypeCode.Int32:
-                case TypeCode.UInt32:
-                case TypeCode.Int64:
-                    return Convert.ToInt64(key);
-                default:
-                    return key;
-            }
+            return key == null ? NullKey : key is int i ? (long)i : key;
         }
     }
 

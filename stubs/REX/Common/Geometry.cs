@@ -25,13 +25,11 @@ namespace REX.Common.Geometry
 
         public bool GetMinMax(out REXxyz min, out REXxyz max)
         {
-            min = max = null;
-            List<REXxyz> points = Profiles[0].Shape.Points;
-            if (points.Count == 0)
-                return false;
-            min = new REXxyz(points.Min(p => p.x), points.Min(p => p.y), points.Min(p => p.z));
-            max = new REXxyz(points.Max(p => p.x), points.Max(p => p.y), points.Max(p => p.z));
-            return true;
+            var box = new BoundingBoxREXxyz();
+            Profiles[0].Shape.Points.ForEach(box.AddPoint);
+            min = box.Min;
+            max = box.Max;
+            return min != null;
         }
 
         public REXxyz GetCenter()
@@ -195,10 +193,10 @@ namespace REX.Common.Revit.Geometry
 
             internal static Section Of(FamilySymbol symbol)
             {
-                double Dim(string name) => symbol.LookupParameter(name)?.AsDouble() ?? 0.0;
+                ContentGenerator.Families.ESectionType st = ContentGenerator.Converters.RVTFamilyConverter.SectionOf(symbol, out Dictionary<string, double> dims);
+                double Dim(string name) => dims.TryGetValue(name, out double v) ? v : 0.0;
                 var s = new Section { H = Dim("h"), B = Dim("b"), Tw = Dim("tw"), Tf = Dim("tf"), D = Dim("d"), T = Dim("t") };
-                string shape = symbol.LookupParameter("Section Shape")?.AsString() ?? "";
-                switch (Enum.TryParse(shape, out ContentGenerator.Families.ESectionType st) ? st : ContentGenerator.Families.ESectionType.eUNKNOWN)
+                switch (st)
                 {
                     case ContentGenerator.Families.ESectionType.eRectangular: s.Type = REXSectionType.eRectangle; break;
                     case ContentGenerator.Families.ESectionType.eCircular: s.Type = REXSectionType.eRound; break;
@@ -207,11 +205,6 @@ namespace REX.Common.Revit.Geometry
                     case ContentGenerator.Families.ESectionType.eTSection: s.Type = REXSectionType.eTee; break;
                     case ContentGenerator.Families.ESectionType.eLSection: s.Type = REXSectionType.eAngleL; break;
                     case ContentGenerator.Families.ESectionType.eDoubleC: s.Type = REXSectionType.eDoubleC; break;
-                    case ContentGenerator.Families.ESectionType.eUNKNOWN:
-                        s.Type = s.D > 0 && s.T <= 0 ? REXSectionType.eRound
-                            : s.H > 0 && s.B > 0 ? (s.Tw > 0 && s.Tf > 0 ? REXSectionType.eDoubleT : REXSectionType.eRectangle)
-                            : REXSectionType.eUnknown;
-                        break;
                     default: s.Type = REXSectionType.eUnknown; break;
                 }
                 return s;

@@ -212,14 +212,9 @@ namespace REX.ContentGenerator.Converters
                 }
                 else
                 {
-                    var dims = DimensionNames.Where(n => symbol.LookupParameter(n) != null).ToDictionary(n => n, n => symbol.LookupParameter(n).AsDouble() * Foot);
+                    family.Parameters.SectionType = SectionOf(symbol, out Dictionary<string, double> dims);
                     foreach (var d in dims)
-                        typeof(REXSectionParamDimensions).GetProperty(d.Key).SetValue(family.Parameters.Dimensions, d.Value);
-                    string shape = symbol.LookupParameter("Section Shape")?.AsString();
-                    family.Parameters.SectionType = !string.IsNullOrEmpty(shape) && Enum.TryParse(shape, out ESectionType s) ? s
-                        : dims.ContainsKey("d") ? (dims.ContainsKey("t") ? ESectionType.eCHS : ESectionType.eCircular)
-                        : dims.ContainsKey("h") && dims.ContainsKey("b") ? (dims.ContainsKey("tw") && dims.ContainsKey("tf") ? ESectionType.eIShape : ESectionType.eRectangular)
-                        : ESectionType.eUNKNOWN;
+                        typeof(REXSectionParamDimensions).GetProperty(d.Key).SetValue(family.Parameters.Dimensions, d.Value * Foot);
                 }
                 family.Parameters.CalculataMainAxisAndCharacteristics();
                 family.Description = new REXSectionParamDescription { Angle = Num(data, "Angle") };
@@ -298,6 +293,17 @@ namespace REX.ContentGenerator.Converters
                     symbol.LookupParameter(n)?.Set((double)typeof(REXSectionParamDimensions).GetProperty(n).GetValue(ps.Parameters.Dimensions) / Foot);
             }
             return symbol;
+        }
+
+        /// <summary>The dimensions (feet) the section type has, and its shape: the one "Section Shape" names, else the one its dimensions give.</summary>
+        internal static ESectionType SectionOf(FamilySymbol symbol, out Dictionary<string, double> dims)
+        {
+            dims = DimensionNames.Where(n => symbol.LookupParameter(n) != null).ToDictionary(n => n, n => symbol.LookupParameter(n).AsDouble());
+            string shape = symbol.LookupParameter("Section Shape")?.AsString();
+            return !string.IsNullOrEmpty(shape) && Enum.TryParse(shape, out ESectionType s) ? s
+                : dims.ContainsKey("d") ? (dims.ContainsKey("t") ? ESectionType.eCHS : ESectionType.eCircular)
+                : dims.ContainsKey("h") && dims.ContainsKey("b") ? (dims.ContainsKey("tw") && dims.ContainsKey("tf") ? ESectionType.eIShape : ESectionType.eRectangular)
+                : ESectionType.eUNKNOWN;
         }
 
         private Element MaterialElement(REXFamilyType_Material family)

@@ -4,6 +4,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
+using Autodesk.SMX.Core;
 
 namespace REX.Geometry
 {
@@ -34,11 +35,9 @@ namespace REX.Geometry
 
         public void InitVect(ref object v, double x, double y, double z) => InitPoint(ref v, x, y, z);
 
-        public double VectorLength(object v)
-        {
-            double[] a = Of(v);
-            return Math.Sqrt(a[0] * a[0] + a[1] * a[1] + a[2] * a[2]);
-        }
+        private static double[] New(double[] v) => New(v[0], v[1], v[2]);
+
+        public double VectorLength(object v) => REXGeometry.GetLength(Of(v));
 
         public double PointsDistance(object a, object b) => VectorLength(def_vector(a, b));
 
@@ -50,23 +49,11 @@ namespace REX.Geometry
         }
 
         /// <summary>The vector from a to b.</summary>
-        public double[] def_vector(object a, object b)
-        {
-            double[] p = Of(a), q = Of(b);
-            return New(q[0] - p[0], q[1] - p[1], q[2] - p[2]);
-        }
+        public double[] def_vector(object a, object b) => New(REXGeometry.Subtract(Of(b), Of(a)));
 
-        public double scalar_prod(object a, object b)
-        {
-            double[] p = Of(a), q = Of(b);
-            return p[0] * q[0] + p[1] * q[1] + p[2] * q[2];
-        }
+        public double scalar_prod(object a, object b) => REXGeometry.DotProduct(Of(a), Of(b));
 
-        public double[] Prod_vect_unnormalized(object a, object b)
-        {
-            double[] p = Of(a), q = Of(b);
-            return New(p[1] * q[2] - p[2] * q[1], p[2] * q[0] - p[0] * q[2], p[0] * q[1] - p[1] * q[0]);
-        }
+        public double[] Prod_vect_unnormalized(object a, object b) => New(REXGeometry.CrossProduct(Of(a), Of(b)));
 
         /// <summary>The cross product as a unit vector (the zero vector for parallel vectors).</summary>
         public double[] Prod_vect(object a, object b) => (double[])Unit_vector(Prod_vect_unnormalized(a, b));
@@ -85,13 +72,7 @@ namespace REX.Geometry
         }
 
         /// <summary>The angle between two vectors [rad, 0..pi]; 0 when one of them is zero.</summary>
-        public double GetAngleByVectors(object a, object b)
-        {
-            double la = VectorLength(a), lb = VectorLength(b);
-            if (la == 0 || lb == 0)
-                return 0;
-            return Math.Acos(Math.Max(-1.0, Math.Min(1.0, scalar_prod(a, b) / (la * lb))));
-        }
+        public double GetAngleByVectors(object a, object b) => REXGeometry.AngleBetween(Of(a), Of(b));
 
         /// <summary>The plane through p0 with normal n.</summary>
         public double[] def_plan_by_vector(object p0, object n)

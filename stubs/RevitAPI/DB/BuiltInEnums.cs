@@ -224,7 +224,6 @@ namespace Autodesk.Revit.DB
     public enum BuiltInParameterGroup
     {
         PG_DATA = -5000000,
-        PG_GENERAL = -5000001,
     }
 
     public enum DisplayUnit

@@ -46,11 +46,8 @@ namespace Autodesk.Revit.DB
 
         private static CurveArrArray ToArrArray(CurveLoop loop)
         {
-            var curves = new CurveArray();
-            foreach (Curve c in loop)
-                curves.Append(c.Clone());
             var result = new CurveArrArray();
-            result.Append(curves);
+            result.Append(loop.ToCurveArray());
             return result;
         }
     }

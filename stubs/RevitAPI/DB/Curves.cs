@@ -320,6 +320,15 @@ namespace Autodesk.Revit.DB
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
 
+        /// <summary>Copies of the loop's curves.</summary>
+        internal CurveArray ToCurveArray()
+        {
+            var curves = new CurveArray();
+            foreach (Curve c in _curves)
+                curves.Append(c.Clone());
+            return curves;
+        }
+
         internal XElement ToXml(string name) => new XElement(name, _curves.Select(c => c.ToXml()));
 
         internal static CurveLoop FromXml(XElement x) => new CurveLoop(x.Elements().Where(Curve.IsCurve).Select(Curve.FromXml).ToList());

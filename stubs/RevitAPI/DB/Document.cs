@@ -113,15 +113,12 @@ namespace Autodesk.Revit.DB
         /// Loads the family of a family file: a model file (format: ModelFile.cs) holding one Family and its FamilySymbols.
         /// False when a family of that name is in the document already.
         /// </summary>
-        public bool LoadFamily(string filename) => LoadFamily(filename, out Family _);
-
-        public bool LoadFamily(string filename, out Family family)
+        public bool LoadFamily(string filename)
         {
             XElement file = ReadFamilyFile(filename, out XElement familyX);
-            family = Elements.OfType<Family>().FirstOrDefault(f => f.Name == (string)familyX.Attribute("name"));
-            if (family != null)
+            if (Elements.OfType<Family>().Any(f => f.Name == (string)familyX.Attribute("name")))
                 return false;
-            family = CopyFamily(familyX);
+            Family family = CopyFamily(familyX);
             foreach (XElement s in SymbolsOf(file, familyX))
                 CopySymbol(s, family);
             return true;

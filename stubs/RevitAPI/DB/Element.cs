@@ -43,6 +43,24 @@ namespace Autodesk.Revit.DB
 
         internal void SetNameRaw(string name) => _name = name ?? "";
 
+        /// <summary>Renames the element; the name must be free among the document's elements of type T.</summary>
+        internal void SetUniqueName<T>(string name, string kind) where T : Element
+        {
+            if (Document.Elements.OfType<T>().Any(e => e != this && e.Name == name))
+                throw new Exceptions.ArgumentException("The " + kind + " name " + name + " is already in use.");
+            CheckModifiable();
+            _name = name ?? "";
+        }
+
+        /// <summary>The first name "prefix n" no element of type T bears, counting on from their number.</summary>
+        internal static string NextFreeName<T>(Document document, string prefix) where T : Element
+        {
+            int n = document.Elements.OfType<T>().Count();
+            while (document.Elements.OfType<T>().Any(e => e.Name == prefix + n))
+                n++;
+            return prefix + n;
+        }
+
         public bool Pinned
         {
             get => _pinned;
@@ -173,6 +191,31 @@ namespace Autodesk.Revit.DB
 
         /// <summary>Called after a parameter was set through the API; false undoes the change.</summary>
         internal virtual bool OnParameterChanged(Parameter parameter) => true;
+
+        /// <summary>Sets a preset parameter to the preset its component parameters match (presets.Length when none: user defined).</summary>
+        internal void MatchPreset(BuiltInParameter preset, BuiltInParameter[] components, int[][] presets)
+        {
+            int[] values = components.Select(GetInt).ToArray();
+            int match = Array.FindIndex(presets, p => p.SequenceEqual(values));
+            SetRaw(preset, match < 0 ? presets.Length : match);
+        }
+
+        /// <summary>After a change of a preset parameter or of one of its components, brings the other side in step; false for a preset out of range.</summary>
+        internal bool FollowPreset(BuiltInParameter changed, BuiltInParameter preset, BuiltInParameter[] components, int[][] presets)
+        {
+            if (changed == preset)
+            {
+                int value = GetInt(preset);
+                if (value < 0 || value > presets.Length)
+                    return false;
+                if (value < presets.Length)
+                    for (int i = 0; i < components.Length; i++)
+                        SetRaw(components[i], presets[value][i]);
+            }
+            else if (components.Contains(changed))
+                MatchPreset(preset, components, presets);
+            return true;
+        }
         #endregion
 
         #region document bookkeeping

@@ -157,24 +157,12 @@ namespace Autodesk.Revit.DB
         public double ProjectElevation => _elevation;
 
         /// <summary>Level names are unique in a document.</summary>
-        public override string Name
-        {
-            get => base.Name;
-            set
-            {
-                if (Document.Elements.OfType<Level>().Any(l => l != this && l.Name == value))
-                    throw new Exceptions.ArgumentException("The level name " + value + " is already in use.");
-                base.Name = value;
-            }
-        }
+        public override string Name { get => base.Name; set => SetUniqueName<Level>(value, "level"); }
 
         public static Level Create(Document document, double elevation)
         {
             var level = document.AddElement(new Level { _elevation = elevation });
-            int n = document.Elements.OfType<Level>().Count();
-            while (document.Elements.OfType<Level>().Any(l => l.Name == "Level " + n))
-                n++;
-            level.SetNameRaw("Level " + n);
+            level.SetNameRaw(NextFreeName<Level>(document, "Level "));
             return level;
         }
 
@@ -197,26 +185,12 @@ namespace Autodesk.Revit.DB
         public bool IsCurved => Curve is Arc;
 
         /// <summary>Grid names are unique in a document.</summary>
-        public override string Name
-        {
-            get => base.Name;
-            set
-            {
-                if (Document.Elements.OfType<Grid>().Any(g => g != this && g.Name == value))
-                    throw new Exceptions.ArgumentException("The grid name " + value + " is already in use.");
-                base.Name = value;
-            }
-        }
+        public override string Name { get => base.Name; set => SetUniqueName<Grid>(value, "grid"); }
 
-        public static Grid Create(Document document, Line line) => Create(document, (Curve)line);
-
-        private static Grid Create(Document document, Curve curve)
+        public static Grid Create(Document document, Line line)
         {
-            var grid = document.AddElement(new Grid { Curve = curve });
-            int n = document.Elements.OfType<Grid>().Count();
-            while (document.Elements.OfType<Grid>().Any(g => g.Name == n.ToString()))
-                n++;
-            grid.SetNameRaw(n.ToString());
+            var grid = document.AddElement(new Grid { Curve = line });
+            grid.SetNameRaw(NextFreeName<Grid>(document, ""));
             return grid;
         }
 
@@ -306,31 +280,13 @@ namespace Autodesk.Revit.DB
                 AddParameter((BuiltInParameter)(firstComponent - i), StorageType.Integer, 0);
         }
 
-        /// <summary>Components follow a release type other than user defined.</summary>
+        /// <summary>Components follow a release type other than user defined, and the type follows its components.</summary>
         internal override bool OnParameterChanged(Parameter parameter)
         {
             int[][] presets = { new[] { 0, 0, 0, 0, 0, 0 }, new[] { 0, 0, 0, 1, 1, 1 }, new[] { 0, 0, 0, 0, 1, 1 } };
             var types = new[] { (BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, -1001517), (BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, -1001523),
                 (BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, -1001544), (BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, -1001538) };
-            foreach (var (type, first) in types)
-            {
-                if (parameter.BuiltIn == type)
-                {
-                    int value = parameter.AsInteger();
-                    if (value < 0 || value > 3)
-                        return false;
-                    if (value < 3)
-                        for (int i = 0; i < 6; i++)
-                            SetRaw((BuiltInParameter)(first - i), presets[value][i]);
-                }
-                else if ((int)parameter.BuiltIn <= first && (int)parameter.BuiltIn > first - 6)
-                {
-                    int[] comps = Enumerable.Range(0, 6).Select(i => GetInt((BuiltInParameter)(first - i))).ToArray();
-                    int preset = Array.FindIndex(presets, p => p.SequenceEqual(comps));
-                    SetRaw(type, preset < 0 ? 3 : preset);
-                }
-            }
-            return true;
+            return types.All(t => FollowPreset(parameter.BuiltIn, t.Item1, Enumerable.Range(0, 6).Select(i => (BuiltInParameter)(t.Item2 - i)).ToArray(), presets));
         }
 
         internal override void ReadXmlFirst(XElement x) =>
@@ -550,16 +506,12 @@ namespace Autodesk.Revit.DB
         {
             if (!(document.GetElement(wallTypeId) is WallType))
                 throw new Exceptions.ArgumentException("The wall type does not exist.");
-            Curve bottom = profile.OrderBy(c => c.GetEndPoint(0).Z + c.GetEndPoint(1).Z).First();
-            var wall = document.AddElement(new Wall { TypeId = wallTypeId, _locationCurve = bottom, _profile = CurveLoop.Create(profile.Select(c => c.Clone()).ToList()) });
+            var wall = document.AddElement(new Wall { TypeId = wallTypeId });
+            wall.SetBoundary(CurveLoop.Create(profile));
             wall.SetRaw(BuiltInParameter.WALL_BASE_CONSTRAINT, levelId);
             return wall;
         }
 
-        /// <summary>
-        /// The outline of the wall in its plane: the profile it was made from, else its location line between its base
-        /// (base level and offset) and its top (top level and offset); none without a top above the base.
-        /// </summary>
         /// <summary>Replaces the wall's outline; its location line becomes the lowest edge, as for a wall made from a profile.</summary>
         public void SetBoundary(CurveLoop boundary)
         {
@@ -568,6 +520,10 @@ namespace Autodesk.Revit.DB
             _locationCurve = _profile.OrderBy(c => c.GetEndPoint(0).Z + c.GetEndPoint(1).Z).First().Clone();
         }
 
+        /// <summary>
+        /// The outline of the wall in its plane: the profile it was made from, else its location line between its base
+        /// (base level and offset) and its top (top level and offset); none without a top above the base.
+        /// </summary>
         public IList<CurveLoop> GetLoops()
         {
             if (_profile != null)
@@ -578,9 +534,7 @@ namespace Autodesk.Revit.DB
                 return new List<CurveLoop>();
             XYZ p0 = _locationCurve.GetEndPoint(0);
             Curve lower = GeometryUtil.Translated(_locationCurve, new XYZ(0, 0, bottom - p0.Z));
-            Curve upper = GeometryUtil.Translated(_locationCurve, new XYZ(0, 0, top.Elevation + GetDouble(BuiltInParameter.WALL_TOP_OFFSET) - p0.Z));
-            IList<XYZ> points = upper.Tessellate();
-            upper = upper is Arc ? Arc.Create(upper.GetEndPoint(1), upper.GetEndPoint(0), points[points.Count / 2]) : (Curve)Line.CreateBound(upper.GetEndPoint(1), upper.GetEndPoint(0));
+            Curve upper = GeometryUtil.Reversed(GeometryUtil.Translated(_locationCurve, new XYZ(0, 0, top.Elevation + GetDouble(BuiltInParameter.WALL_TOP_OFFSET) - p0.Z)));
             return new List<CurveLoop> { CurveLoop.Create(new List<Curve> { lower, Line.CreateBound(lower.GetEndPoint(1), upper.GetEndPoint(0)), upper,
                 Line.CreateBound(upper.GetEndPoint(1), lower.GetEndPoint(0)) }) };
         }

@@ -66,10 +66,7 @@ namespace Autodesk.Revit.DB
                 if (document.GetElement(id) == null)
                     throw new Exceptions.ArgumentException("The element " + id + " is not in the document.");
             var type = document.AddElement(new GroupType());
-            int n = document.Elements.OfType<GroupType>().Count();
-            while (document.Elements.OfType<GroupType>().Any(t => t.Name == "Group " + n))
-                n++;
-            type.SetNameRaw("Group " + n);
+            type.SetNameRaw(NextFreeName<GroupType>(document, "Group "));
             return document.AddElement(new Group { TypeId = type.Id, _members = elementIds.ToList() });
         }
 
@@ -127,16 +124,7 @@ namespace Autodesk.Revit.DB
 
         internal ElementId HostId { get; set; } = ElementId.InvalidElementId;
 
-        public CurveArray BoundaryCurves
-        {
-            get
-            {
-                var curves = new CurveArray();
-                foreach (Curve c in _outline)
-                    curves.Append(c.Clone());
-                return curves;
-            }
-        }
+        public CurveArray BoundaryCurves => _outline.ToCurveArray();
 
         internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(HostId.Value);
 

@@ -101,10 +101,8 @@ namespace Autodesk.Revit.DB
 
         public ForgeTypeId GetDataType() => _dataType;
 
-        /// <summary>The group the parameter shows under: built-in ones under "general", shared ones under the group they were bound with.</summary>
-        internal BuiltInParameterGroup ParameterGroup { get; set; } = BuiltInParameterGroup.PG_GENERAL;
-
-        public ForgeTypeId GetGroupTypeId() => new ForgeTypeId("group:" + ParameterGroup.ToString().Substring(3).ToLowerInvariant());
+        /// <summary>The group the parameter shows under: the stand-in shows every parameter under "general" (the group of a binding is kept in the BindingMap only).</summary>
+        public ForgeTypeId GetGroupTypeId() => new ForgeTypeId("group:general");
 
         /// <summary>How values of a data type are held.</summary>
         internal static StorageType StorageOf(ForgeTypeId dataType)

@@ -169,14 +169,12 @@ namespace Autodesk.Revit.DB
         internal CompoundStructure Copy() => new CompoundStructure(_layers);
 
         internal XElement ToXml() => new XElement("Layers", _layers.Select(l => new XElement("Layer",
-            new XAttribute("width", Num(l.Width)), new XAttribute("function", l.Function.ToString()), new XAttribute("material", l.MaterialId.Value))));
+            new XAttribute("width", Element.Num(l.Width)), new XAttribute("function", l.Function.ToString()), new XAttribute("material", l.MaterialId.Value))));
 
         internal static CompoundStructure FromXml(XElement x) => x == null ? null : new CompoundStructure(x.Elements("Layer").Select(l =>
             new CompoundStructureLayer(Element.DblAttr(l, "width"),
                 (MaterialFunctionAssignment)Enum.Parse(typeof(MaterialFunctionAssignment), (string)l.Attribute("function") ?? "Structure"),
                 Element.IdAttr(l, "material"))));
-
-        private static string Num(double v) => Element.Num(v);
     }
 
     public class HostObjAttributes : ElementType
@@ -481,16 +479,7 @@ namespace Autodesk.Revit.DB
         public override ElementId GetTypeId() => TypeId;
 
         /// <summary>View names are unique in a document.</summary>
-        public override string Name
-        {
-            get => base.Name;
-            set
-            {
-                if (Document.Elements.OfType<View>().Any(v => v != this && v.Name == value))
-                    throw new Exceptions.ArgumentException("The view name " + value + " is already in use.");
-                base.Name = value;
-            }
-        }
+        public override string Name { get => base.Name; set => SetUniqueName<View>(value, "view"); }
 
         public ViewType ViewType
         {

@@ -10,7 +10,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
     public enum ContainerType
     {
         Simple,
-        Array,
         Map
     }
 
@@ -88,7 +87,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
 
     public class SchemaBuilder
     {
-        private static readonly Type[] AllowedTypes = { typeof(string), typeof(int), typeof(short), typeof(bool), typeof(double), typeof(float), typeof(Guid), typeof(ElementId), typeof(XYZ), typeof(UV) };
+        private static readonly Type[] AllowedTypes = { typeof(string), typeof(int), typeof(short), typeof(bool), typeof(double), typeof(float), typeof(Guid), typeof(ElementId) };
         private readonly Guid _guid;
         private readonly List<Tuple<string, ContainerType, Type, Type>> _fields = new List<Tuple<string, ContainerType, Type, Type>>();
         private string _name;
@@ -173,8 +172,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             {
                 if (field.ContainerType == ContainerType.Map)
                     value = Activator.CreateInstance(typeof(Dictionary<,>).MakeGenericType(field.KeyType, field.ValueType));
-                else if (field.ContainerType == ContainerType.Array)
-                    value = Activator.CreateInstance(typeof(List<>).MakeGenericType(field.ValueType));
                 else
                     value = field.ValueType == typeof(string) ? "" : (field.ValueType.IsValueType ? Activator.CreateInstance(field.ValueType) : null);
             }
@@ -197,24 +194,15 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             return Schema.GetField(name) ?? throw new Exceptions.ArgumentException("No field " + name + " in the schema.");
         }
 
-        /// <summary>Containers are held and handed out as copies (as the host does).</summary>
+        /// <summary>Maps are held and handed out as copies (as the host does).</summary>
         private static object Copy(object value)
         {
-            if (value is System.Collections.IDictionary map)
-            {
-                var copy = (System.Collections.IDictionary)Activator.CreateInstance(typeof(Dictionary<,>).MakeGenericType(value.GetType().GetGenericArguments()));
-                foreach (System.Collections.DictionaryEntry e in map)
-                    copy.Add(e.Key, e.Value);
-                return copy;
-            }
-            if (value is System.Collections.IList list && !(value is Array))
-            {
-                var copy = (System.Collections.IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(value.GetType().GetGenericArguments()));
-                foreach (object o in list)
-                    copy.Add(o);
-                return copy;
-            }
-            return value;
+            if (!(value is System.Collections.IDictionary map))
+                return value;
+            var copy = (System.Collections.IDictionary)Activator.CreateInstance(typeof(Dictionary<,>).MakeGenericType(value.GetType().GetGenericArguments()));
+            foreach (System.Collections.DictionaryEntry e in map)
+                copy.Add(e.Key, e.Value);
+            return copy;
         }
 
         #region model file
@@ -233,9 +221,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
                     if (v is System.Collections.IDictionary map)
                         foreach (System.Collections.DictionaryEntry e in map)
                             fx.Add(new XElement("Item", new XAttribute("key", ToText(e.Key)), ToText(e.Value)));
-                    else if (v is System.Collections.IList list)
-                        foreach (object o in list)
-                            fx.Add(new XElement("Item", ToText(o)));
                     else
                         fx.Add(new XAttribute("value", ToText(v)));
                 }
@@ -273,30 +258,21 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
                         map[FromText((string)item.Attribute("key"), f.KeyType)] = FromText(item.Value, f.ValueType);
                     entity._values[f.FieldName] = map;
                 }
-                else if (f.ContainerType == ContainerType.Array)
-                {
-                    var list = (System.Collections.IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(f.ValueType));
-                    foreach (XElement item in fx.Elements("Item"))
-                        list.Add(FromText(item.Value, f.ValueType));
-                    entity._values[f.FieldName] = list;
-                }
                 else if (fx.Attribute("value") != null)
                     entity._values[f.FieldName] = FromText((string)fx.Attribute("value"), f.ValueType);
             }
             return entity;
         }
 
-        private static string TypeName(Type t) => t == typeof(ElementId) || t == typeof(XYZ) || t == typeof(UV) ? t.Name : t.FullName;
+        private static string TypeName(Type t) => t == typeof(ElementId) ? t.Name : t.FullName;
 
-        private static Type TypeOf(string name) =>
-            name == "ElementId" ? typeof(ElementId) : name == "XYZ" ? typeof(XYZ) : name == "UV" ? typeof(UV) : Type.GetType(name, true);
+        private static Type TypeOf(string name) => name == "ElementId" ? typeof(ElementId) : Type.GetType(name, true);
 
         private static string ToText(object v)
         {
             switch (v)
             {
                 case ElementId id: return id.ToString();
-                case XYZ p: return p.ToText();
                 case double d: return d.ToString("R", CultureInfo.InvariantCulture);
                 case IFormattable f: return f.ToString(null, CultureInfo.InvariantCulture);
                 default: return v?.ToString() ?? "";
@@ -307,7 +283,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         {
             if (t == typeof(string)) return s;
             if (t == typeof(ElementId)) return new ElementId(long.Parse(s, CultureInfo.InvariantCulture));
-            if (t == typeof(XYZ)) return XYZ.Parse(s);
             if (t == typeof(Guid)) return new Guid(s);
             return Convert.ChangeType(s, t, CultureInfo.InvariantCulture);
         }

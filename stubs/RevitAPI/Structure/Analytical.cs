@@ -168,21 +168,14 @@ namespace Autodesk.Revit.DB.Structure
                 _endReleases = releaseConditions.ToArray();
         }
 
+        /// <summary>Sets the release type of an end (the one type is Fixed: nothing released).</summary>
         public void SetReleaseType(bool start, ReleaseType releaseType)
         {
             CheckModifiable();
-            bool[] r;
-            switch (releaseType)
-            {
-                case ReleaseType.Fixed: r = new bool[6]; break;
-                case ReleaseType.Pinned: r = new[] { false, false, false, false, true, true }; break;
-                case ReleaseType.BendingMoment: r = new[] { false, false, false, false, true, true }; break;
-                default: return;
-            }
             if (start)
-                _startReleases = r;
+                _startReleases = new bool[6];
             else
-                _endReleases = r;
+                _endReleases = new bool[6];
         }
 
         public override Reference GetReference(AnalyticalModelSelector selector)

@@ -130,35 +130,15 @@ namespace Autodesk.Revit.DB.Structure
                 bc.SetRaw(Directions[i], (int)directions[i]);
                 bc.SetRaw(springParams[i], springs[i]);
             }
-            bc.UpdatePreset();
+            bc.MatchPreset(BuiltInParameter.BOUNDARY_PARAM_PRESET, Directions, Presets);
             return bc;
-        }
-
-        private void UpdatePreset()
-        {
-            int[] dirs = Directions.Select(GetInt).ToArray();
-            int preset = Array.FindIndex(Presets, p => p.SequenceEqual(dirs));
-            SetRaw(BuiltInParameter.BOUNDARY_PARAM_PRESET, preset < 0 ? 3 : preset);
         }
 
         internal override bool OnParameterChanged(Parameter parameter)
         {
-            if (parameter.BuiltIn == BuiltInParameter.BOUNDARY_PARAM_PRESET)
-            {
-                int preset = parameter.AsInteger();
-                if (preset < 0 || preset > 3)
-                    return false;
-                if (preset < 3)
-                    for (int i = 0; i < 6; i++)
-                        SetRaw(Directions[i], Presets[preset][i]);
-            }
-            else if (Directions.Contains(parameter.BuiltIn))
-            {
-                if (parameter.AsInteger() < 0 || parameter.AsInteger() > 2)
-                    return false;
-                UpdatePreset();
-            }
-            return true;
+            if (Directions.Contains(parameter.BuiltIn) && (parameter.AsInteger() < 0 || parameter.AsInteger() > 2))
+                return false;
+            return FollowPreset(parameter.BuiltIn, BuiltInParameter.BOUNDARY_PARAM_PRESET, Directions, Presets);
         }
 
         internal override bool DependsOn(ISet<long> deletedIds) => deletedIds.Contains(_hostId.Value);

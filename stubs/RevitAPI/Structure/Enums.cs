@@ -87,8 +87,6 @@ namespace Autodesk.Revit.DB.Structure
     public enum ReleaseType
     {
         Fixed,
-        Pinned,
-        BendingMoment,
     }
 
     /// <summary>The parts cast the BOUNDARY_CONDITIONS_TYPE value to this: Point=0, Line=1, Area=2.</summary>
