@@ -339,7 +339,7 @@ Public Class RobotTransfer: Implements IDisposable, IObserver
     Public Const ConnectorFolderVariable As String = "SMX_CONNECTOR_FOLDER"
 
     ''' <summary>
-    ''' The environment variable naming the CAD host's process, where it is not Revit.
+    ''' The environment variable naming the CAD host's process, where it has another name than the default one.
     ''' </summary>
     Public Const CadHostProcessVariable As String = "CAD_HOST_PROCESS"
 

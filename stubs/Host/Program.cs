@@ -110,7 +110,7 @@ namespace Host
                 robot.Project.Structure.Selections.Get(IRobotObjectType.I_OT_OBJECT).AddOne(number);
             robot.Visible = -1;
             REXResultType result = RunExtension(REXInterfaceType.REXRobot, robot);
-            robot.Project.Save();
+            robot.Project.SaveAs(projectFile);
             return result;
         }
 

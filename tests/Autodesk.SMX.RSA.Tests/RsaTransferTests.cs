@@ -199,7 +199,9 @@ namespace Autodesk.SMX.RSA.Tests
         [Fact]
         public void Export_of_an_imported_project_gives_the_same_elements()
         {
-            Model first = Export(SampleProject());
+            RobotApplication project = SampleProject();
+            Record(project.Project.Structure, 1, IRobotLoadRecordType.I_LRT_BAR_UNIFORM, 1, (ELinearLoad.I_LL_VALUE_S, -1000));
+            Model first = Export(project);
             var app = new RobotApplication();
             Import(first, app);
             Model second = Export(app);

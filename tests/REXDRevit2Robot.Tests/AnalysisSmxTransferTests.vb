@@ -184,12 +184,15 @@ Public Class AnalysisSmxTransferTests
     End Sub
 
     <Fact>
-    Public Sub UpdateFromFileGivesBarsWithoutSectionTheMappedOne()
+    Public Sub UpdateFromFileIntoAnEmptyProjectGivesBarsWithoutSectionTheMappedOne()
         Dim model As String = Copy("model.xml")
         IO.File.WriteAllText(model, IO.File.ReadAllText(model).Replace("name=""IPE 200""", "name=""Custom beam 1"""))
         Dim file As String = TempFile("cad.smxx")
         CadSmx(model).SaveAsEncrypted(file, "SMX_PASSWORD_PLACEHOLDER")
-        Dim project As String = Copy("project.xml")
+        Dim project As String = TempFile("project.xml")
+        Dim empty As New RobotOM.RobotApplication()
+        empty.Project.New(RobotOM.IRobotProjectType.I_PT_FRAME_3D)
+        empty.Project.SaveAs(project)
         Dim seen = Drive(Sub() Host.Program.Analysis(project),
                          Sub(form, count)
                              Select Case form.GetType().Name

@@ -1697,6 +1697,8 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
                     var barHostRef = smx.Data.Bars.Where(w => int.Parse(ExternalSmxParams.GetSmxRobotId(w)) == el.Number).First();
                     smxLineLoad.HostId = barHostRef.Id;
+                    smxLineLoad.Nodes.Add(barHostRef.StartNode);
+                    smxLineLoad.Nodes.Add(barHostRef.EndNode);
                     smxLineLoad.IsProjected = rec.GetValue((short)ELinearLoad.I_LL_PROJECTION) != 0;
                     smxLineLoad.LoadCaseId = LoadCaseSmxId;
 					ExternalSmxParams.SetSmxRobotId(smxLineLoad, GenerateRobotIdForLoad(el.Number, rec));
