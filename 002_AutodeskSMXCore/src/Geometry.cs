@@ -299,6 +299,8 @@ namespace Autodesk.SMX.Core
 
         public static double RoundDouble(double a, int digits)
         {
+            if (a == 0)
+                return 0;
             int numDigitsBeforePoint = (int)Math.Ceiling(Math.Log10(Math.Abs(a)));
             double eps = Math.Pow(10.0, numDigitsBeforePoint - digits);
             return RoundDouble(a, eps);
