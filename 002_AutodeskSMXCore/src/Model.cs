@@ -519,6 +519,7 @@ namespace Autodesk.SMX.Core
                 DeepCopyNodesForFace(srcModel, face);
             }
             PanelSection panelSection;
+            bool panelSectionCopied = false;
             if (srcModel.Data.PanelSectionsById.TryGetValue(panel.PanelSectionId, out panelSection))
             {
                 bool panelSectionFoundOnPlace = false;
@@ -536,11 +537,12 @@ namespace Autodesk.SMX.Core
                     panelSection.Id = 0; // reset id after serialization, new id will be generated
                     this.Data.PanelSections.Add(panelSection);
                     panel.PanelSectionId = panelSection.Id;
+                    panelSectionCopied = true;
                 }
             }
             PanelSection panelSection2;
             Material material;
-            if (this.Data.PanelSectionsById.TryGetValue(panel.PanelSectionId, out panelSection2)
+            if (panelSectionCopied && this.Data.PanelSectionsById.TryGetValue(panel.PanelSectionId, out panelSection2)
                 && srcModel.Data.MaterialsById.TryGetValue(panelSection2.MaterialId, out material))
             {
                 bool materialFoundOnPlace = false;
