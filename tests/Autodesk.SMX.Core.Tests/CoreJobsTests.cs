@@ -155,6 +155,9 @@ namespace Autodesk.SMX.Core.Tests
             Assert.Equal(6, inside.Count);
             Assert.All(inside, n => Assert.True(n.X >= 2 && n.X <= 3 && n.Y >= 2 && n.Y <= 4));
             Assert.Equal(100, model.Data.Nodes.Count);
+
+            model.Data.Nodes.Clear();
+            Assert.Empty(model.Data.GetElementsInBox<Node>(new Box3D(new Point3D(-1, -1, -1), new Point3D(10, 10, 1))));
         }
 
         [Fact]

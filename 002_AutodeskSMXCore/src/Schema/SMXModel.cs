@@ -512,6 +512,8 @@ namespace Autodesk.SMX.Core.Schema
                 sender, e,
                 LoadCombinationsById,
                 _idManagerLoadCasesAndCombinations);
+            if (e.Action == NotifyCollectionChangedAction.Reset)
+                _idManagerLoadCasesAndCombinations.RegisterIds(LoadCasesById.Keys);
         }
 
         private void LoadCases_CollectionChanged(
@@ -521,6 +523,8 @@ namespace Autodesk.SMX.Core.Schema
                 sender, e,
                 LoadCasesById,
                 _idManagerLoadCasesAndCombinations);
+            if (e.Action == NotifyCollectionChangedAction.Reset)
+                _idManagerLoadCasesAndCombinations.RegisterIds(LoadCombinationsById.Keys);
         }
 
         private void Materials_CollectionChanged(
@@ -620,6 +624,8 @@ namespace Autodesk.SMX.Core.Schema
                 sender, e, 
                 PanelsById,
                 _idManagerBarsPanels);
+            if (e.Action == NotifyCollectionChangedAction.Reset)
+                _idManagerBarsPanels.RegisterIds(BarsById.Keys);
             HandleGeomElemCollectionChange(
                 (ObservableCollection<Panel>)sender, e, 
                 panel => panel.GetBox3D(this));
@@ -644,6 +650,8 @@ namespace Autodesk.SMX.Core.Schema
                 sender, e, 
                 BarsById, 
                 _idManagerBarsPanels);
+            if (e.Action == NotifyCollectionChangedAction.Reset)
+                _idManagerBarsPanels.RegisterIds(PanelsById.Keys);
             HandleGeomElemCollectionChange(
                 (ObservableCollection<Bar>)sender, e,
                 bar => bar.GetBox3D(this));
@@ -722,6 +730,12 @@ namespace Autodesk.SMX.Core.Schema
                     break;
                 case NotifyCollectionChangedAction.Remove:
                     foreach (T oldItem in e.OldItems)
+                    {
+                        RemoveElementFromTree(oldItem);
+                    }
+                    break;
+                case NotifyCollectionChangedAction.Reset:
+                    foreach (T oldItem in _geomElems2OctNode.Keys.OfType<T>().ToList())
                     {
                         RemoveElementFromTree(oldItem);
                     }
