@@ -606,7 +606,7 @@ namespace Autodesk.SMX.RST.ElementUtils
             curTickValue = Environment.TickCount - PROGRESS_STEP_INTERVAL;
             skippedSteps = 0;
 
-            if (!this.RevitAccess.Observer.ShouldContinue())
+            if (this.RevitAccess.Observer != null && !this.RevitAccess.Observer.ShouldContinue())
                 throw new ExceptionProcessAbort();
 
             if (this.RevitAccess.Observer != null && declaredTransferElementsCount > 0) // there are some elements ...
@@ -736,9 +736,10 @@ namespace Autodesk.SMX.RST.ElementUtils
                     plan.getBaseEntity(action);
                     if (rvtElement != null)
                     {
-                        createIfSingleFailed = false;
+                        createIfSingleFailed = importedElements.Count() == 1; // several incoming elements stand for the one existing element
                         if (importedElements.Count() == 1 && VerifyExistingElement<Tsmx>(rvtElement))
                         {
+                            createIfSingleFailed = false;
                             info = rvtElement.Name;
                             var importedElement = importedElements.Single();
                             //Update Revit element from SMX-model
