@@ -142,7 +142,7 @@ namespace Autodesk.SMX.RST.ElementUtils
                         y2 = this.RevitAccess.Engine.GetBaseFromRevit(max.y - centerEnd.y, EUnitType.UT_Length);
                         endSectionBB = new Box3D(new Point3D(x1, y1, 0), new Point3D(x2, y2, 0));
                     }
-                    return true;
+                    return startSectionBB != null;
                 }
             }
             catch
@@ -212,7 +212,7 @@ namespace Autodesk.SMX.RST.ElementUtils
                 section.VMax = Math.Abs(startSectionBB.MaxPoint.Y);
 
                 SectionParamTapered sectionT = section as SectionParamTapered;
-                if (sectionT != null)
+                if (sectionT != null && endSectionBB != null)
                 {
                     sectionT.UMinEnd = Math.Abs(endSectionBB.MinPoint.X);
                     sectionT.VMinEnd = Math.Abs(endSectionBB.MinPoint.Y);
@@ -466,6 +466,12 @@ namespace Autodesk.SMX.RST.ElementUtils
                 this.RevitAccess.SessionData.AddMaterial(material.Id.IntegerValue, newMaterial);
                 RevitExternalSmxParams.SetSmxRevitId(newMaterial, material.Id);
                 return newMaterial.Id;
+            }
+            if (oldMaterial != null)
+            {
+                RevitExporter.CurrentModelSMX.Data.Materials.Add(oldMaterial);
+                this.RevitAccess.SessionData.AddMaterial(material.Id.IntegerValue, oldMaterial);
+                return oldMaterial.Id;
             }
             return -1;
         }
@@ -830,7 +836,7 @@ namespace Autodesk.SMX.RST.ElementUtils
                 {
                     string alias1 = _ConverterREX.GetNameForAlias(section.Name, ECategoryType.Category_DBSection);
                     string alias2 = _ConverterREX.GetNameForAlias(cFS.Name, ECategoryType.Category_DBSection);
-                    if (string.Compare(alias1, alias2, true) == 0 && section.MaterialType == GetMaterialSMX(cFS.Family.StructuralMaterialType))
+                    if (!string.IsNullOrEmpty(alias1) && string.Compare(alias1, alias2, true) == 0 && section.MaterialType == GetMaterialSMX(cFS.Family.StructuralMaterialType))
                     {
                         return cFS;
                     }
@@ -911,7 +917,7 @@ namespace Autodesk.SMX.RST.ElementUtils
             // Find Equivalent  panel section by name
 
             element = GetFamily(category, panelSection.Name);
-            thickness = this.RevitAccess.Engine.GetRevitFromBase(panelSection.Thickness, EUnitType.UT_HighLowVoltageLength);
+            thickness = this.RevitAccess.Engine.GetRevitFromBase(panelSection.Thickness, EUnitType.UT_Length);
             // If exists material check if the material has the same name.
             SMX.Core.Schema.Material smxMat;
             mat = null;
@@ -920,7 +926,7 @@ namespace Autodesk.SMX.RST.ElementUtils
                 smxMat = smxInput.Data.MaterialsById[panelSection.MaterialId];
                 mat = RevitAccess.Families.AddMaterial(smxMat);
             }
-            if (element != null && mat != null && mat.Name == RevitAccess.Families.GetMaterialOfElement(element).Name)
+            if (element != null && mat != null && mat.Name == RevitAccess.Families.GetMaterialOfElement(element)?.Name)
             {
                 AddElement2CurrentModel<PanelSection>(element, panelSection, category);
                 return element;
@@ -1189,6 +1195,7 @@ namespace Autodesk.SMX.RST.ElementUtils
     
             _InitialSectionsSMX = new HashSet<int>(RevitExporter.CurrentModelSMX.Data.Sections.Select(b => b.Id));
             _InitialMaterialsSMX = new HashSet<int>(RevitExporter.CurrentModelSMX.Data.Materials.Select(b => b.Id));
+            _InitialPanelSectionsSMX = new HashSet<int>(RevitExporter.CurrentModelSMX.Data.PanelSections.Select(b => b.Id));
         }
 
         /// <summary>
