@@ -213,6 +213,7 @@ namespace Autodesk.SMX.RST.ElementUtils
     void SetLoadCombinationComponents (LoadCombination loadCombination)
     {
       SMXLoadCombination smxLoadCombination = RevitAccess.SessionData.GetLoadCombinationOfRevitId (loadCombination.Id.IntegerValue, RevitExporter.CurrentModelSMX);
+      smxLoadCombination.Components.Clear ();
       int ii = 0;
       foreach (LoadComponent cp in loadCombination.GetComponents ())
       {
@@ -587,7 +588,7 @@ namespace Autodesk.SMX.RST.ElementUtils
 
     void CreateHostedAreaLoad (AreaLoad areaLoad, SMXPanel host, SMXLoadCase loadCase)
     {
-      var smxAreaLoad = CreateAreaLoadBase (areaLoad, loadCase, -1);
+      var smxAreaLoad = CreateAreaLoadBase (areaLoad, loadCase, 0);
 
       // get host contour
       smxAreaLoad.HostId = host.Id;
@@ -992,8 +993,8 @@ namespace Autodesk.SMX.RST.ElementUtils
         XYZ forceVector1 = new XYZ (smxLineLoad.Fx1, smxLineLoad.Fy1, smxLineLoad.Fz1);
         XYZ forceVector2 = new XYZ (smxLineLoad.Fx2, smxLineLoad.Fy2, smxLineLoad.Fz2);
 
-        XYZ momentVector1 = new XYZ (0, 0, 0);
-        XYZ momentVector2 = new XYZ (0, 0, 0);
+        XYZ momentVector1 = new XYZ (smxLineLoad.Mx1 / FEET2METERS, smxLineLoad.My1 / FEET2METERS, smxLineLoad.Mz1 / FEET2METERS);
+        XYZ momentVector2 = new XYZ (smxLineLoad.Mx2 / FEET2METERS, smxLineLoad.My2 / FEET2METERS, smxLineLoad.Mz2 / FEET2METERS);
 
         LineLoad lineLoad = LineLoad.Create (RevitAccess.RevitDocument, startPt, endPt, forceVector1, momentVector1, lineLoadType, skPlan);
         lineLoad.ForceVector2 = forceVector2;
