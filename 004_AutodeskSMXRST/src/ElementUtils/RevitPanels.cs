@@ -426,11 +426,14 @@ namespace Autodesk.SMX.RST.ElementUtils
 
         void UpdateRevitFloor(Floor floor, Panel panel, Model smxInput)
         {
-            var panelSection = smxInput.Data.PanelSectionsById[panel.PanelSectionId];
-            var panelTypeBase = RevitAccess.Families.AddPanelSection(panelSection, PanelStructuralType.Slab, floor.FloorType, smxInput);
-            FloorType panelType = panelTypeBase as FloorType;
-            if (panelType != null)
-                floor.FloorType = panelType;
+            if (smxInput.Data.PanelSectionsById.ContainsKey(panel.PanelSectionId))
+            {
+                var panelSection = smxInput.Data.PanelSectionsById[panel.PanelSectionId];
+                var panelTypeBase = RevitAccess.Families.AddPanelSection(panelSection, PanelStructuralType.Slab, floor.FloorType, smxInput);
+                FloorType panelType = panelTypeBase as FloorType;
+                if (panelType != null)
+                    floor.FloorType = panelType;
+            }
 
             AnalyticalModelSurface amSurface = floor.GetAnalyticalModel() as AnalyticalModelSurface;
             var loops = amSurface.GetLoops(AnalyticalLoopType.Filled);
