@@ -342,7 +342,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 {
                     Field storedDataEntriesField = labelsSchema.GetField(LabelsExtensibleStorageParamName);
                     IDictionary<ElementId, string> values = storedDataEntriesEntity.Get<IDictionary<ElementId, string>>(storedDataEntriesField);
-                    return values[revitId];
+                    string value;
+                    return values.TryGetValue(revitId, out value) ? value : null;
                 }
             }
 
