@@ -477,7 +477,13 @@ namespace Autodesk.SMX.RST.ElementUtils
                 IList<CurveLoop> loops;
                 if (SafeGetLoops4BoundaryCondition(areaBC, out loops))
                 {
-                    curveArray.Append(areaBC.GetCurve());
+                    foreach (CurveLoop loop in loops)
+                    {
+                        foreach (Curve loopCurve in loop)
+                        {
+                            curveArray.Append(loopCurve);
+                        }
+                    }
                 }
             }
             AddSupportArea(curveArray, areaBC, false);
@@ -694,7 +700,7 @@ namespace Autodesk.SMX.RST.ElementUtils
             if (typeof(T) == typeof(LineSupport))
             {
                 int? curveId = importedElement.GetSmxRevitCurveId();
-                int countourId = curveId == null ? -1 : curveId.Value;
+                int countourId = curveId == null ? 0 : curveId.Value;
                 return GetLineSupport(revitId, countourId, out mapElem);
             }
             else if (typeof(T) == typeof(PointSupport))
