@@ -93,6 +93,7 @@ namespace Autodesk.SMX.RST.Geometry
 
             BuildBoundingBoxFromElements(elements, detLevel, revitBoundBoxElements, boundBox, false);
 
+            if (boundBox.Max == null || boundBox.Min == null) return null;
             boundBox.DivideMe(minX, minY, minZ);
 
             AddElementsToBoundBox(epsilon, revitBoundBoxElements, boundBox);
