@@ -314,7 +314,7 @@ namespace Autodesk.SMX.RvtNewAM.Geometry
                 REXxyz vectorX = null;
                 if (instTrans != null)
                 {
-                    normal = REXGeometry.TransformSinglePt2Global(normal, instTrans);
+                    normal = REXGeometry.TransformSinglePt2Global(normal, instTrans).Subtract(instTrans.Origin).GetUnitVector();
                 }
 
                 foreach (EdgeArray eArray in face.EdgeLoops)
