@@ -92,6 +92,7 @@ namespace Autodesk.SMX.RST
 
             this.Observer = observer;
             this.RevitDocument = document;
+            AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(currentDomain_AssemblyResolve);
             InitTools();
         }
 
