@@ -189,7 +189,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             IRobotCollection barIds = Import.Structure.Bars.GetAll();
             for (int i = 1; i <= barIds.Count; i++)
             {
-                if (( ( RobotBar )barIds.Get(i) ).Number > freeNumber)
+                if (( ( RobotBar )barIds.Get(i) ).Number >= freeNumber)
                 {
                     freeNumber = ( ( RobotBar )barIds.Get(i) ).Number + 1;
                 }
@@ -594,7 +594,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
                 if (barsRsaIds.Length == 0)
                 {
-                    return;
+                    continue;
                 }
 
                 long barRsaId = 0;
@@ -622,69 +622,70 @@ namespace Autodesk.SMX.RSA.ElementUtils
             if (smxBarIncoming.IsDegenerated)
                 return;
 
-            long barRsaId = Import.SessionData.BarsIdMap.BySmxId[smxBarIncoming.Id].Single().NativeId;
-
-            MessageProcessElement(typeof(Bar), barRsaId);
-
-            int barRsaIdRsa = Convert.ToInt32(barRsaId);
-            RobotBar barRsa = Import.Structure.Bars.Get(barRsaIdRsa) as RobotBar;
-
-            if (releasesToSet.ContainsKey(barRsaId) && 2 == releasesToSet[barRsaId].Count)
+            foreach (long barRsaId in Import.SessionData.BarsIdMap.BySmxId[smxBarIncoming.Id].Select(m => m.NativeId))
             {
-                Import.Bars.SetRobotBarReleases(barRsaId, releasesToSet[barRsaId][0], releasesToSet[barRsaId][1]);
-            }
+                MessageProcessElement(typeof(Bar), barRsaId);
 
-            //Import structural type
-            barRsa.StructuralType = SmxStructuralType2Rsa(smxBarIncoming.StructuralType);
+                int barRsaIdRsa = Convert.ToInt32(barRsaId);
+                RobotBar barRsa = Import.Structure.Bars.Get(barRsaIdRsa) as RobotBar;
 
-            //Import section
-            Section sect;
-            if (Import.SmxInput.Data.SectionsById.TryGetValue(smxBarIncoming.SectionId, out sect)
-                && Import.AspectSelection.Sections)
-            {
-                string sectionLabel = Import.Sections.EnsureRsaSectionLabel(sect, smxBarIncoming.StructuralType);
-                barRsa.SetLabel(IRobotLabelType.I_LT_BAR_SECTION, sectionLabel);
-            }
+                if (releasesToSet.ContainsKey(barRsaId) && 2 == releasesToSet[barRsaId].Count)
+                {
+                    Import.Bars.SetRobotBarReleases(barRsaId, releasesToSet[barRsaId][0], releasesToSet[barRsaId][1]);
+                }
 
-            //Import material
-            Material mat;
-            if (Import.SmxInput.Data.MaterialsById.TryGetValue(smxBarIncoming.MaterialId, out mat))
-            {
-                string materialLabel = Import.Materials.EnsureRsaMaterialLabel(mat);
-                if ("" != materialLabel)
-                    barRsa.SetLabel(IRobotLabelType.I_LT_MATERIAL, materialLabel);
-            }
+                //Import structural type
+                barRsa.StructuralType = SmxStructuralType2Rsa(smxBarIncoming.StructuralType);
 
-            if (null != smxBarIncoming.Name)
-            {
-                if ("" != smxBarIncoming.Name)
-                    barRsa.NameTemplate = smxBarIncoming.Name;
+                //Import section
+                Section sect;
+                if (Import.SmxInput.Data.SectionsById.TryGetValue(smxBarIncoming.SectionId, out sect)
+                    && Import.AspectSelection.Sections)
+                {
+                    string sectionLabel = Import.Sections.EnsureRsaSectionLabel(sect, smxBarIncoming.StructuralType);
+                    barRsa.SetLabel(IRobotLabelType.I_LT_BAR_SECTION, sectionLabel);
+                }
+
+                //Import material
+                Material mat;
+                if (Import.SmxInput.Data.MaterialsById.TryGetValue(smxBarIncoming.MaterialId, out mat))
+                {
+                    string materialLabel = Import.Materials.EnsureRsaMaterialLabel(mat);
+                    if ("" != materialLabel)
+                        barRsa.SetLabel(IRobotLabelType.I_LT_MATERIAL, materialLabel);
+                }
+
+                if (null != smxBarIncoming.Name)
+                {
+                    if ("" != smxBarIncoming.Name)
+                        barRsa.NameTemplate = smxBarIncoming.Name;
+                    else
+                        barRsa.NameTemplate = "%t_%n";
+                }
                 else
                     barRsa.NameTemplate = "%t_%n";
-            }
-            else
-                barRsa.NameTemplate = "%t_%n";
 
-            barRsa.Gamma = smxBarIncoming.Gamma;
+                barRsa.Gamma = smxBarIncoming.Gamma;
 
-            if (Import.RobotAccess.SupportsRdim && null != sect)
-            {
-                switch (sect.MaterialType)
+                if (Import.RobotAccess.SupportsRdim && null != sect)
                 {
-                    case MaterialType.Concrete:
-                        barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, EnsureConcreteMemberTypeLabel(smxBarIncoming.StructuralType));
-                        barRsa.SetLabel(IRobotLabelType.I_LT_RC_FOR_REINF_BAR, Import.Structure.Labels.GetPredefinedName(IRobotPredefinedLabel.I_PLN_CONCRETE));
-                        break;
-                    case MaterialType.Wood:
-                        barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE,
-                            EnsureWoodMemberTypeLabel(smxBarIncoming.StructuralType));
+                    switch (sect.MaterialType)
+                    {
+                        case MaterialType.Concrete:
+                            barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE, EnsureConcreteMemberTypeLabel(smxBarIncoming.StructuralType));
+                            barRsa.SetLabel(IRobotLabelType.I_LT_RC_FOR_REINF_BAR, Import.Structure.Labels.GetPredefinedName(IRobotPredefinedLabel.I_PLN_CONCRETE));
+                            break;
+                        case MaterialType.Wood:
+                            barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE,
+                                EnsureWoodMemberTypeLabel(smxBarIncoming.StructuralType));
 
-                        break;
-                    case MaterialType.Steel:
-                    default:
-                        barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE,
-                            EnsureSteelMemberTypeLabel(smxBarIncoming.StructuralInstanceUsage, smxBarIncoming.StructuralType, smxBarIncoming.AnalyzeAs));
-                        break;
+                            break;
+                        case MaterialType.Steel:
+                        default:
+                            barRsa.SetLabel(IRobotLabelType.I_LT_BAR_MEMBER_TYPE,
+                                EnsureSteelMemberTypeLabel(smxBarIncoming.StructuralInstanceUsage, smxBarIncoming.StructuralType, smxBarIncoming.AnalyzeAs));
+                            break;
+                    }
                 }
             }
         }
