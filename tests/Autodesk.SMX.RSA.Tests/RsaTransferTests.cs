@@ -201,6 +201,11 @@ namespace Autodesk.SMX.RSA.Tests
         {
             RobotApplication project = SampleProject();
             Record(project.Project.Structure, 1, IRobotLoadRecordType.I_LRT_BAR_UNIFORM, 1, (ELinearLoad.I_LL_VALUE_S, -1000));
+            RobotLoadRecordMngr records = ((RobotSimpleCase)project.Project.Structure.Cases.Get(1)).Records;
+            var freeLineLoad = (RobotLoadRecordLinear3D)records.Get(records.New(IRobotLoadRecordType.I_LRT_LINEAR_3D));
+            freeLineLoad.SetPoint(1, 10, 0, 0);
+            freeLineLoad.SetPoint(2, 10, 5, 0);
+            freeLineLoad.SetValue((short)ELinearFieldLoad.I_LL_FORCE_Z_FIRST, -1000);
             Model first = Export(project);
             var app = new RobotApplication();
             Import(first, app);
