@@ -137,8 +137,20 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
             AnalyticalLinkType linkType = null;
             foreach (Element e in allLinkTypes)
             {
-                linkType = e as AnalyticalLinkType;
-                break;
+                AnalyticalLinkType candidate = e as AnalyticalLinkType;
+                if (candidate == null)
+                    continue;
+                if (linkType == null)
+                    linkType = candidate;
+                if (rigid_link != null && rigid_link.StartReleases != null && rigid_link.StartReleases.SequenceEqual(new List<long>
+                    {
+                        Convert.ToInt64(candidate.TranslationX), Convert.ToInt64(candidate.TranslationY), Convert.ToInt64(candidate.TranslationZ),
+                        Convert.ToInt64(candidate.RotationX), Convert.ToInt64(candidate.RotationY), Convert.ToInt64(candidate.RotationZ)
+                    }))
+                {
+                    linkType = candidate;
+                    break;
+                }
             }
 
             ElementId idStart = null;
