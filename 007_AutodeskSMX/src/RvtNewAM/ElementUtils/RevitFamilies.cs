@@ -90,7 +90,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                         var y1 = RevitAccess.Engine.GetBaseFromRevit((max.y - center1.y), EUnitType.GENERIC_LENGTH);
                         endSectionBB = new Box3D(new Point3D(x0, y0, 0), new Point3D(x1, y1, 0));
                     }
-                    return true;
+                    return startSectionBB != null;
                 }
             }
             catch { }
@@ -127,7 +127,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                         var y1 = RevitAccess.Engine.GetBaseFromRevit((max.y - center1.y), EUnitType.GENERIC_LENGTH);
                         endSectionBB = new Box3D(new Point3D(x0, y0, 0), new Point3D(x1, y1, 0));
                     }
-                    return true;
+                    return startSectionBB != null;
                 }
             }
             catch { }
@@ -217,7 +217,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 section.UMax = System.Math.Abs(startSectionBB.MaxPoint.X);
                 section.VMax = System.Math.Abs(startSectionBB.MaxPoint.Y);
                 SectionParamTapered sectionTapered = section as SectionParamTapered;
-                if (sectionTapered != null)
+                if (sectionTapered != null && endSectionBB != null)
                 {
                     sectionTapered.UMinEnd = System.Math.Abs(endSectionBB.MinPoint.X);
                     sectionTapered.VMinEnd = System.Math.Abs(endSectionBB.MinPoint.Y);
@@ -237,7 +237,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 section.UMax = System.Math.Abs(startSectionBB.MaxPoint.X);
                 section.VMax = System.Math.Abs(startSectionBB.MaxPoint.Y);
                 SectionParamTapered sectionTapered = section as SectionParamTapered;
-                if (sectionTapered != null)
+                if (sectionTapered != null && endSectionBB != null)
                 {
                     sectionTapered.UMinEnd = System.Math.Abs(endSectionBB.MinPoint.X);
                     sectionTapered.VMinEnd = System.Math.Abs(endSectionBB.MinPoint.Y);
@@ -580,6 +580,12 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 this.RevitAccess.SessionData.AddMaterial(material.Id.Value, newMat);
                 newMat.SetSmxRevitId(material.Id);
                 return newMat.Id;
+            }
+            if (smxOldMaterial != null)
+            {
+                RevitExporter.CurrentModelSMX.Data.Materials.Add(smxOldMaterial);
+                this.RevitAccess.SessionData.AddMaterial(material.Id.Value, smxOldMaterial);
+                return smxOldMaterial.Id;
             }
             return -1;
         }
@@ -946,7 +952,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 {
                     string secAlias = this._ConverterREX.GetNameForAlias(section.Name, ECategoryType.DATABASE_BASED);
                     string famAlias = this._ConverterREX.GetNameForAlias(fs.Name, ECategoryType.DATABASE_BASED);
-                    if (string.Compare(secAlias, famAlias, true) == 0 && section.MaterialType == GetMaterialSMX(fs.Family.StructuralMaterialType))
+                    if (!string.IsNullOrEmpty(secAlias) && string.Compare(secAlias, famAlias, true) == 0 && section.MaterialType == GetMaterialSMX(fs.Family.StructuralMaterialType))
                     {
                         return fs; //correct match for alias (Revit does not have material properties in shapes)
                     }
@@ -1013,7 +1019,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 Schema.Material sMat = smxInput.Data.MaterialsById[panelSection.MaterialId];
                 sMatRevit = RevitAccess.Families.AddMaterial(sMat);
             }
-            if (panelSectionRvt2 != null && sMatRevit != null && sMatRevit.Name == this.RevitAccess.Families.GetMaterialOfElement(panelSectionRvt2).Name)
+            if (panelSectionRvt2 != null && sMatRevit != null && sMatRevit.Name == this.RevitAccess.Families.GetMaterialOfElement(panelSectionRvt2)?.Name)
             {
                 this.AddElement2CurrentModel<Schema.PanelSection>(panelSectionRvt2, panelSection, category);
                 return panelSectionRvt2;
@@ -1243,6 +1249,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         {
             _InitialSectionsSMX = new HashSet<long>(RevitExporter.CurrentModelSMX.Data.Sections.Select(b => b.Id));
             _InitialMaterialsSMX = new HashSet<long>(RevitExporter.CurrentModelSMX.Data.Materials.Select(b => b.Id));
+            _InitialPanelSectionsSMX = new HashSet<long>(RevitExporter.CurrentModelSMX.Data.PanelSections.Select(b => b.Id));
         }
         public void RemoveNotUsedSMXFamilies()
         {
