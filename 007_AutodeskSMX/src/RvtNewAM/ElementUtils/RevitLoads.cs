@@ -196,6 +196,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
         private void SetLoadCombinationComponents(LoadCombination loadCombination)
         {
             SMX.Core.Schema.LoadCombination smxLC = RevitAccess.SessionData.GetLoadCombinationOfRevitId(loadCombination.Id.Value, RevitExporter.CurrentModelSMX);
+            smxLC.Components.Clear();
 
             int i = 0;
             foreach (LoadComponent component in loadCombination.GetComponents())
@@ -598,7 +599,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                  }
              }
 
-             SMX.Core.Schema.AreaLoad smxAL = CreateAreaLoadBase(areaLoad, loadCase, -1);
+             SMX.Core.Schema.AreaLoad smxAL = CreateAreaLoadBase(areaLoad, loadCase, 0);
 
              smxAL.HostId = host.Id;
              smxAL.IsProjected = areaLoad.IsProjected;
