@@ -606,6 +606,11 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
           }
         }
 
+        if (panelNew == null)
+        {
+          return null;
+        }
+
         if (section != null)
         {
           panelNew.Thickness = RevitAccess.Engine.GetRevitFromBase(section.Thickness, EUnitType.UT_Length);
