@@ -86,6 +86,8 @@ namespace Autodesk.SMX.RvtNewAM.Geometry
 
             REXBoundBoxExtended revitMappedBoundBox = new REXBoundBoxExtended();
             BuildBoundingBoxFromElements(elements, detLevel, revitBoundBoxElements, revitMappedBoundBox, false);
+            if (revitMappedBoundBox.Max == null || revitMappedBoundBox.Min == null)
+                return null;
 
             revitMappedBoundBox.DivideMe(minX, minY, minZ);
             AddElementsToBoundBox(epsilon, revitBoundBoxElements, revitMappedBoundBox);
