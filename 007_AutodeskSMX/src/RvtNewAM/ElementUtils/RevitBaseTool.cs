@@ -782,9 +782,10 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     plan.getBaseEntity(action);
                     if (rvtElement != null)
                     {
-                        create = false;
+                        create = incoming.Count() == 1; // several incoming elements stand for the one existing element
                         if (incoming.Count() == 1 && VerifyExistingElement<Tsmx>(rvtElement))
                         {
+                            create = false;
                             name = rvtElement.Name;
                             var elem = incoming.Single();
                             RevitExternalSmxParams.SetSmxRevitId(elem, rvtId);
