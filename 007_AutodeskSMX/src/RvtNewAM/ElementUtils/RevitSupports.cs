@@ -451,7 +451,13 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 IList<CurveLoop> loops;
                 if (SafeGetLoops4BoundaryCondition(areaBC, out loops))
                 {
-                    curveArray.Append(areaBC.GetCurve());
+                    foreach (CurveLoop loop in loops)
+                    {
+                        foreach (Autodesk.Revit.DB.Curve loopCurve in loop)
+                        {
+                            curveArray.Append(loopCurve);
+                        }
+                    }
                 }
             }
 
