@@ -40,7 +40,7 @@ namespace Autodesk.SMX.Tools.Validation
 
 			Dictionary<long, List<Element>> IncorrectSectionBars = new Dictionary<long, List<Element>>();
 			Dictionary<long, List<Element>> IncorrectBars = new Dictionary<long, List<Element>>();
-			Dictionary<long, List<Element>> IncorrectSectionBars2 = new Dictionary<long, List<Element>>();
+			Dictionary<long, List<Element>> IncompleteSectionBars = new Dictionary<long, List<Element>>();
 
 			foreach (var bar in _model.Data.Bars)
 			{
@@ -272,9 +272,9 @@ namespace Autodesk.SMX.Tools.Validation
 
 						if (NoSection)
 						{
-    						if (!IncorrectSectionBars2.ContainsKey(section.Id)) 
-								IncorrectSectionBars2.Add(section.Id, new List<Element>{section});
-    						IncorrectSectionBars2[section.Id].Add(bar);
+    						if (!IncompleteSectionBars.ContainsKey(section.Id)) 
+								IncompleteSectionBars.Add(section.Id, new List<Element>{section});
+    						IncompleteSectionBars[section.Id].Add(bar);
     					}
     					else if (!NotSupported)
 						{
@@ -309,8 +309,8 @@ namespace Autodesk.SMX.Tools.Validation
 			if (NoSectionBars.Count > 0)
 				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.NoSectionAssignedForBar, Message.MessageType.Error, NoSectionBars));
 			
-			for (int i = 0; i < IncorrectSectionBars2.Count; i++)
-				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.SectionWithIncompletedInformationIsAssignedForBar, Message.MessageType.Error, IncorrectSectionBars2.ElementAt(i).Value));
+			for (int i = 0; i < IncompleteSectionBars.Count; i++)
+				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.SectionWithIncompletedInformationIsAssignedForBar, Message.MessageType.Error, IncompleteSectionBars.ElementAt(i).Value));
 
 			for (int i = 0; i < IncorrectBars.Count; i++)
 				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.SectionWithNoPropertiesIsAssignedForBar, Message.MessageType.Error, IncorrectBars.ElementAt(i).Value));
@@ -322,7 +322,7 @@ namespace Autodesk.SMX.Tools.Validation
 			var IncorrectPanelAreaPanels = new List<Element>();
 
 			var IncorrectPanelSectionPanels = new Dictionary<long, List<Element>>();
-			var IncorrectPanelSectionPanels2 = new Dictionary<long, List<Element>>();
+			var ZeroThicknessPanelSectionPanels = new Dictionary<long, List<Element>>();
 
 			foreach (var panel in _model.Data.Panels)
 			{
@@ -384,9 +384,9 @@ namespace Autodesk.SMX.Tools.Validation
 
 						if (_model.Data.PanelSectionsById[panel.PanelSectionId].Thickness < eps)
 						{
-							if (!IncorrectPanelSectionPanels2.ContainsKey(panel.PanelSectionId))
-								IncorrectPanelSectionPanels2.Add(panel.PanelSectionId, new List<Element> { _model.Data.PanelSectionsById[panel.PanelSectionId] });
-							IncorrectPanelSectionPanels2[panel.PanelSectionId].Add(panel);
+							if (!ZeroThicknessPanelSectionPanels.ContainsKey(panel.PanelSectionId))
+								ZeroThicknessPanelSectionPanels.Add(panel.PanelSectionId, new List<Element> { _model.Data.PanelSectionsById[panel.PanelSectionId] });
+							ZeroThicknessPanelSectionPanels[panel.PanelSectionId].Add(panel);
 						}
 					}
 				}
@@ -401,8 +401,8 @@ namespace Autodesk.SMX.Tools.Validation
 			for (int i = 0; i < IncorrectPanelSectionPanels.Count; i++)
 				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.IncorrectPanelSectionAssignedForPanel, Message.MessageType.Error, IncorrectPanelSectionPanels.ElementAt(i).Value));
 			
-			for (int i = 0; i < IncorrectPanelSectionPanels2.Count; i++)
-				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.IncorrectThicknessInPanelSection, Message.MessageType.Error, IncorrectPanelSectionPanels2.ElementAt(i).Value));
+			for (int i = 0; i < ZeroThicknessPanelSectionPanels.Count; i++)
+				_observer.Message(new ValidatorMessage(ValidatorMessage.Messages.IncorrectThicknessInPanelSection, Message.MessageType.Error, ZeroThicknessPanelSectionPanels.ElementAt(i).Value));
 
 			foreach (var material in _model.Data.Materials)
 			{
@@ -552,7 +552,7 @@ namespace Autodesk.SMX.Tools.Validation
 		    if (model.Data.Nodes.Count <= 0) return;
 
             // Any supports?
-            bool UnsupportedStructure = false;
+            bool FullySupported = false;
             if (model.Data.PointSupports.Count > 0 ||
                 model.Data.LineSupports.Count > 0 ||
                 model.Data.AreaSupports.Count > 0)
@@ -842,38 +842,38 @@ namespace Autodesk.SMX.Tools.Validation
                         }
                     }
                     else
-                        UnsupportedStructure = true;    // Everything is supported - nothing to report
+                        FullySupported = true;    // Everything is supported - nothing to report
 
                 } while (WorkFound);
 
                 // Report unconnected structure - or valid structure...
-                if (!UnsupportedStructure)
+                if (!FullySupported)
                 {
                     // Take care of loose bars/panels
-                    var LooseBars = new List<long>();   // The original ID of the bars that are connected to a support
-                    var GoodBars = new List<long>();    // The original ID of the bars that are not connected to a support
+                    var SupportedBars = new List<long>();   // The original ID of the bars that are connected to a support
+                    var UnsupportedBars = new List<long>();    // The original ID of the bars that are not connected to a support
 
-                    var LooseFaces = new List<FaceInfo>();   // The original ID of the faces that are connected to a support
-                    var GoodFaces = new List<FaceInfo>();    // The original ID of the faces that are not connected to a support
+                    var SupportedFaces = new List<FaceInfo>();   // The original ID of the faces that are connected to a support
+                    var UnsupportedFaces = new List<FaceInfo>();    // The original ID of the faces that are not connected to a support
 
                     // Parse all assigned Bars and sort them by support
                     for (int i = 0; i < model.Data.Bars.Count; i++)
                     {
                         var LL = model.Data.Bars[i].GetAllNodesWithTessallation();
-                        bool bGood = false;
+                        bool bSupported = false;
                         for (int j = 0; j < LL.Count(); j++)
                         {
                             long ni = ri[LL.ElementAt(j)];
                             if (Colors[ni] < 0)
                             {
-                                bGood = true;
+                                bSupported = true;
                                 break;
                             }
                         }
-                        if (bGood)
-                            LooseBars.Add(model.Data.Bars[i].Id);
+                        if (bSupported)
+                            SupportedBars.Add(model.Data.Bars[i].Id);
                         else
-                            GoodBars.Add(model.Data.Bars[i].Id);
+                            UnsupportedBars.Add(model.Data.Bars[i].Id);
 
                     }
                     // Parse all assigned Panels and sort their faces by support
@@ -882,7 +882,7 @@ namespace Autodesk.SMX.Tools.Validation
                         for (int e = 0; e < model.Data.Panels[i].Faces.Count; e++)
                         {
                             long onode = -1;
-                            bool bGood = false;
+                            bool bSupported = false;
                             var LL = model.Data.Panels[i].Faces[e].GetNodesWithTessellation();
                             for (int j = 0; j < LL.Count(); j++)
                             {
@@ -890,32 +890,32 @@ namespace Autodesk.SMX.Tools.Validation
                                 long ni = ri[LL.ElementAt(j)];
                                 if (Colors[ni] < 0)
                                 {
-                                    bGood = true;
+                                    bSupported = true;
                                     break;
                                 }
                             }
-                            if (bGood)
-                                LooseFaces.Add(new FaceInfo(model.Data.Panels[i].Id, e, onode));
+                            if (bSupported)
+                                SupportedFaces.Add(new FaceInfo(model.Data.Panels[i].Id, e, onode));
                             else
-                                GoodFaces.Add(new FaceInfo(model.Data.Panels[i].Id, e, onode));
+                                UnsupportedFaces.Add(new FaceInfo(model.Data.Panels[i].Id, e, onode));
                         }
                     }
 
                     bool bWork = true;               
-                    while (bWork && ((GoodBars.Count() > 0) || (GoodFaces.Count() > 0)))
+                    while (bWork && ((UnsupportedBars.Count() > 0) || (UnsupportedFaces.Count() > 0)))
                     {
                         bWork = false;
                         // Parse all unsupported bars - move all of those that share at least one END NODE with a "support carrier bar"
-                        for (int i = 0; i < GoodBars.Count(); i++)
+                        for (int i = 0; i < UnsupportedBars.Count(); i++)
                         {
                             // Parse all other bars
-                            var CL1 = model.Data.BarsById[GoodBars[i]].GetAllNodesWithTessallation();
-                            var IntersectedBars = model.Data.GetElementsIntersectBox<Schema.Bar>(model.Data.BarsById[GoodBars[i]].GetBox3D(model.Data));
+                            var CL1 = model.Data.BarsById[UnsupportedBars[i]].GetAllNodesWithTessallation();
+                            var IntersectedBars = model.Data.GetElementsIntersectBox<Schema.Bar>(model.Data.BarsById[UnsupportedBars[i]].GetBox3D(model.Data));
                             // Parse all supported bars
 
                             foreach (var Bar in IntersectedBars)
                             {
-                                if (LooseBars.Contains(Bar.Id))
+                                if (SupportedBars.Contains(Bar.Id))
                                 {
                                     var CL2 = Bar.GetAllNodesWithTessallation();
                                     var found = Geometry.GetIntersectionsWithContour3D(CL1, CL2, false, false, model.Data);
@@ -923,9 +923,9 @@ namespace Autodesk.SMX.Tools.Validation
                                     if (found.Count > 0)
                                     {
                                         // This one should be moved into the supported list!
-                                        LooseBars.Add(GoodBars[i]);
+                                        SupportedBars.Add(UnsupportedBars[i]);
                                         // Remove from the unsupported list
-                                        GoodBars.RemoveAt(i);
+                                        UnsupportedBars.RemoveAt(i);
                                         i--;
 
                                         // Change operating mode
@@ -937,26 +937,26 @@ namespace Autodesk.SMX.Tools.Validation
                         }
 
                         // Parse all unsupported faces - move all of those that share at least one EDGE with a "support carrier face"
-                        for (int i = 0; i < GoodFaces.Count(); i++)
+                        for (int i = 0; i < UnsupportedFaces.Count(); i++)
                         {
-                            var CurrentPanelGeometry = GetPanelGeometry(model.Data.PanelsById[GoodFaces[i].panel], model.Data);
+                            var CurrentPanelGeometry = GetPanelGeometry(model.Data.PanelsById[UnsupportedFaces[i].panel], model.Data);
 
                             // Parse all other panels
-                            var IntersectedPanels = model.Data.GetElementsIntersectBox<Schema.Panel>(model.Data.PanelsById[GoodFaces[i].panel].GetBox3D(model.Data));
+                            var IntersectedPanels = model.Data.GetElementsIntersectBox<Schema.Panel>(model.Data.PanelsById[UnsupportedFaces[i].panel].GetBox3D(model.Data));
                             // Parse all supported panels
                             foreach (var Panel in IntersectedPanels)
                             {
                                 var FaceInfoToCheck = new FaceInfo(Panel.Id);
-                                if (LooseFaces.Any(f => f.panel == FaceInfoToCheck.panel))
+                                if (SupportedFaces.Any(f => f.panel == FaceInfoToCheck.panel))
                                 {
                                     var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[FaceInfoToCheck.panel], model.Data);
                                     var found = CurrentPanelGeometry.GetIntersectionWithPanel(CancidatePanelGeometry);
                                     if (found.Count > 0)
                                     {
                                         // This one should be moved into the supported list!
-                                        LooseFaces.Add(GoodFaces[i]);
+                                        SupportedFaces.Add(UnsupportedFaces[i]);
                                         // Remove from the unsupported list
-                                        GoodFaces.RemoveAt(i);
+                                        UnsupportedFaces.RemoveAt(i);
                                         i--;
 
                                         // Change operating mode
@@ -968,27 +968,27 @@ namespace Autodesk.SMX.Tools.Validation
                         }
 
                         // And the other way round - all unsupported bars sharing an edge with a supported panel
-                        for (int i = 0; i < GoodBars.Count(); i++)
+                        for (int i = 0; i < UnsupportedBars.Count(); i++)
                         {
-                            var ContourToCheckT = model.Data.BarsById[GoodBars[i]].GetAllNodesWithTessallation();
+                            var ContourToCheckT = model.Data.BarsById[UnsupportedBars[i]].GetAllNodesWithTessallation();
                             var ContourToCheck = Geometry.GetDoubleArray(ContourToCheckT.ToList(), model.Data);
 
                             // Parse all other panels
-                            var IntersectedPanels = model.Data.GetElementsIntersectBox<Schema.Panel>(model.Data.BarsById[GoodBars[i]].GetBox3D(model.Data));
+                            var IntersectedPanels = model.Data.GetElementsIntersectBox<Schema.Panel>(model.Data.BarsById[UnsupportedBars[i]].GetBox3D(model.Data));
                             // Parse all supported panels
                             foreach (var Panel in IntersectedPanels)
                             {
                                 var FaceInfoToCheck = new FaceInfo(Panel.Id);
-                                if (LooseFaces.Any(f => f.panel == FaceInfoToCheck.panel))
+                                if (SupportedFaces.Any(f => f.panel == FaceInfoToCheck.panel))
                                 {
                                     var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[FaceInfoToCheck.panel], model.Data);
                                     var found = CancidatePanelGeometry.GetIntersectionWithExternalEdge(ContourToCheck);
                                     if (found.Count > 0)
                                     {
                                         // This one should be moved into the supported list!
-                                        LooseBars.Add(GoodBars[i]);
+                                        SupportedBars.Add(UnsupportedBars[i]);
                                         // Remove from the unsupported list
-                                        GoodBars.RemoveAt(i);
+                                        UnsupportedBars.RemoveAt(i);
                                         i--;
 
                                         // Change operating mode
@@ -999,16 +999,16 @@ namespace Autodesk.SMX.Tools.Validation
                             }
                         }
 
-                        for (int i = 0; i < GoodFaces.Count(); i++)
+                        for (int i = 0; i < UnsupportedFaces.Count(); i++)
                         {
-                            var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[GoodFaces[i].panel], model.Data);
+                            var CancidatePanelGeometry = GetPanelGeometry(model.Data.PanelsById[UnsupportedFaces[i].panel], model.Data);
 
                             // Parse all other bars
-                            var IntersectedBars = model.Data.GetElementsIntersectBox<Schema.Bar>(model.Data.PanelsById[GoodFaces[i].panel].GetBox3D(model.Data));
+                            var IntersectedBars = model.Data.GetElementsIntersectBox<Schema.Bar>(model.Data.PanelsById[UnsupportedFaces[i].panel].GetBox3D(model.Data));
                             // Parse all supported bars
                             foreach (var Bar in IntersectedBars)
                             {
-                                if (LooseBars.Contains(Bar.Id))
+                                if (SupportedBars.Contains(Bar.Id))
                                 {
                                     var ContourToCheck_T = Bar.GetAllNodesWithTessallation();
                                     var ContourToCheck = Geometry.GetDoubleArray(ContourToCheck_T.ToList(), model.Data);
@@ -1018,9 +1018,9 @@ namespace Autodesk.SMX.Tools.Validation
                                     if (found.Count > 0)
                                     {
                                         // This one should be moved into the supported list!
-                                        LooseFaces.Add(GoodFaces[i]);
+                                        SupportedFaces.Add(UnsupportedFaces[i]);
                                         // Remove from the unsupported list
-                                        GoodFaces.RemoveAt(i);
+                                        UnsupportedFaces.RemoveAt(i);
                                         i--;
 
                                         // Change operating mode
@@ -1032,9 +1032,9 @@ namespace Autodesk.SMX.Tools.Validation
                         }
                     }
 
-                    if ((GoodBars.Count() == 0) && (GoodFaces.Count() == 0))
+                    if ((UnsupportedBars.Count() == 0) && (UnsupportedFaces.Count() == 0))
                     {
-                        UnsupportedStructure = true;
+                        FullySupported = true;
                         return;
                     }
                     else
@@ -1050,32 +1050,32 @@ namespace Autodesk.SMX.Tools.Validation
                                 List<Element> El = null;
 
                                 // Bars
-                                for (int j = 0; j < GoodBars.Count; j++)
+                                for (int j = 0; j < UnsupportedBars.Count; j++)
                                 {
-                                    if (model.Data.BarsById[GoodBars[j]].StartNode == OriginalNodeID)
+                                    if (model.Data.BarsById[UnsupportedBars[j]].StartNode == OriginalNodeID)
                                     {
                                         if (El == null)
                                         {
                                             if (!E.ContainsKey(Colors[i])) E.Add(Colors[i], new List<Element>());
                                             El = E[Colors[i]];  // Initialize the list
                                         }
-                                        El.Add(model.Data.BarsById[GoodBars[j]]);
-                                        GoodBars.RemoveAt(j);
+                                        El.Add(model.Data.BarsById[UnsupportedBars[j]]);
+                                        UnsupportedBars.RemoveAt(j);
                                         j--;
                                     }
                                 }
                                 // Faces
-                                for (int j = 0; j < GoodFaces.Count; j++)
+                                for (int j = 0; j < UnsupportedFaces.Count; j++)
                                 {
-                                    if (GoodFaces[j].node == OriginalNodeID)
+                                    if (UnsupportedFaces[j].node == OriginalNodeID)
                                     {
                                         if (El == null)
                                         {
                                             if (!E.ContainsKey(Colors[i])) E.Add(Colors[i], new List<Element>());
                                             El = E[Colors[i]];  // Initialize the list
                                         }
-                                        El.Add(model.Data.PanelsById[GoodFaces[j].panel]);
-                                        GoodFaces.RemoveAt(j);
+                                        El.Add(model.Data.PanelsById[UnsupportedFaces[j].panel]);
+                                        UnsupportedFaces.RemoveAt(j);
                                         j--;
                                     }
                                 }                                
