@@ -446,7 +446,7 @@ namespace Autodesk.SMX.Core
         {
             var dummyObserver = new DummyObserver();
 
-            var transfer = new TransferPlanner(this, smx, /* useId */ null , nativeIdName, dummyObserver);
+            var transfer = new TransferPlanner(this, smx, /* destRangeSelection */ null , nativeIdName, dummyObserver);
 
             var plan = transfer.CreatePlan();
             MergeForeignAttribsAndElemsFrom(smx, plan, nativeIdName, mergeUnknownElements);

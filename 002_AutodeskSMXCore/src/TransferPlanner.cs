@@ -61,9 +61,9 @@ namespace Autodesk.SMX.Core
 
         private void RemoveNon1to1Updates(TransferPlan transferActions)
         {
-            var allowmany = new HashSet<ETable>() { ETable.Bars, ETable.Panels};
+            var oneToOneTables = new HashSet<ETable>() { ETable.Bars, ETable.Panels};
 
-            transferActions.Actions.RemoveAll((a) => allowmany.Contains(a.AffectedTable) && a.Kind == TransferAction.ActionKind.update &&
+            transferActions.Actions.RemoveAll((a) => oneToOneTables.Contains(a.AffectedTable) && a.Kind == TransferAction.ActionKind.update &&
                                                      (a.BaseSmxIds.Count != 1|| a.IncomingSmxIds.Count != 1));
         }
 
@@ -105,14 +105,14 @@ namespace Autodesk.SMX.Core
                 var collThisByIds = otherNativeKeySplit.Where((collBNativeKey) => oldByNativeIdWithId.ContainsKey(collBNativeKey)).ToList();
                 if (collThisByIds.Count > 0)
                 {
-                    var oldIds = collectionFromOther.Value.Select(idSelector).ToList();
-                    var newSmxIds = new List<long>();
+                    var incomingIds = collectionFromOther.Value.Select(idSelector).ToList();
+                    var baseIds = new List<long>();
                     foreach (var otherId in collThisByIds)
                     {
-                        newSmxIds.AddRange(oldByNativeIdWithId[otherId].Select(idSelector));
+                        baseIds.AddRange(oldByNativeIdWithId[otherId].Select(idSelector));
                     }
 
-                    transferActions.Add(new TransferAction(TransferAction.ActionKind.update, table, TransferAction.GroupByContext.NativeId, newSmxIds, oldIds, otherNativeKey));
+                    transferActions.Add(new TransferAction(TransferAction.ActionKind.update, table, TransferAction.GroupByContext.NativeId, baseIds, incomingIds, otherNativeKey));
                 }
             }
 
@@ -125,9 +125,9 @@ namespace Autodesk.SMX.Core
                     var otherNativeFiltered = oldByForeignId[otherForeignKey].Where((e) => !transferActions.ContainsActionToBaseSmxId(table, e.Id));
                     if (otherNativeFiltered.Count() > 0)
                     {
-                        var otherOldIds = otherForeignIds.Select(idSelector).ToList();
-                        var otherNewIds = otherNativeFiltered.Select(idSelector).ToList();
-                        transferActions.Add(new TransferAction(TransferAction.ActionKind.update, table, TransferAction.GroupByContext.ForeignId, otherNewIds, otherOldIds, otherForeignKey));
+                        var otherIncomingIds = otherForeignIds.Select(idSelector).ToList();
+                        var otherBaseIds = otherNativeFiltered.Select(idSelector).ToList();
+                        transferActions.Add(new TransferAction(TransferAction.ActionKind.update, table, TransferAction.GroupByContext.ForeignId, otherBaseIds, otherIncomingIds, otherForeignKey));
                     }
                 }
             }
@@ -135,7 +135,7 @@ namespace Autodesk.SMX.Core
             // loop over remaining new elements with showing native id
             foreach (var thisKeyWithIds in newWithNativeIdByNativeId)
             {
-                var otherNativeWithIdsFiltered = thisKeyWithIds.Value.Where((e) => !transferActions.ContainsActionFromIncomingSmxId(table, e.Id) && ((nativeIdSelector(e) == null || nativeIdSelector(e) == "-1") || equalContexts || baseModelEmpty)).ToList();
+                var otherNativeWithIdsFiltered = thisKeyWithIds.Value.Where((e) => !transferActions.ContainsActionFromIncomingSmxId(table, e.Id) && ((nativeIdSelector(e) == null || nativeIdSelector(e) == Model.UNKNOWN_FOR_NATIVE_ID) || equalContexts || baseModelEmpty)).ToList();
                 if (otherNativeWithIdsFiltered.Count() > 0)
                 {
                     var otherKey = thisKeyWithIds.Key;
@@ -147,7 +147,7 @@ namespace Autodesk.SMX.Core
             // loop over remaining newElements with  showing foreign id
             foreach (var thisKeyWithIds in newWithForeignIdByForeignId)
             {
-                var otherNativeWithIdsFiltered = thisKeyWithIds.Value.Where((e) => !transferActions.ContainsActionFromIncomingSmxId(table, e.Id) && ((nativeIdSelector(e) == null || nativeIdSelector(e) == "-1") || equalContexts || baseModelEmpty)).ToList();
+                var otherNativeWithIdsFiltered = thisKeyWithIds.Value.Where((e) => !transferActions.ContainsActionFromIncomingSmxId(table, e.Id) && ((nativeIdSelector(e) == null || nativeIdSelector(e) == Model.UNKNOWN_FOR_NATIVE_ID) || equalContexts || baseModelEmpty)).ToList();
                 if (otherNativeWithIdsFiltered.Count() > 0)
                 {
                     var otherKey = thisKeyWithIds.Key;
@@ -160,7 +160,7 @@ namespace Autodesk.SMX.Core
             // loop over remaining new in  with showing no id
             foreach (var element in newTable.Where((e) => !transferActions.ContainsActionFromIncomingSmxId(table, e.Id)))
             {
-                if ((nativeIdSelector(element) == null || nativeIdSelector(element) == "-1") || equalContexts || baseModelEmpty)
+                if ((nativeIdSelector(element) == null || nativeIdSelector(element) == Model.UNKNOWN_FOR_NATIVE_ID) || equalContexts || baseModelEmpty)
                 {
                     var otherKey = foreignIdSelector(element);
                     var otherNewIds = new List<long>() { element.Id };
