@@ -176,9 +176,9 @@ namespace Autodesk.SMX.Core
 
             List<double> ret = new List<double>();
 
-            foreach (string indexOfArr in arr)
+            foreach (string item in arr)
             {
-                ret.Add(String2Double(indexOfArr));
+                ret.Add(String2Double(item));
             }
 
             return ret;
@@ -190,9 +190,9 @@ namespace Autodesk.SMX.Core
 
             List<int> ret = new List<int>();
 
-            foreach (string indexOfArr in arr)
+            foreach (string item in arr)
             {
-                ret.Add(Convert.ToInt32(indexOfArr));
+                ret.Add(Convert.ToInt32(item));
             }
 
             return ret;
@@ -259,7 +259,7 @@ namespace Autodesk.SMX.Core
 
         private static double String2Double(string val)
         {
-            return ((double)Convert.ToDouble(val, new CultureInfo("en-US", false).NumberFormat));
+            return Convert.ToDouble(val, new CultureInfo("en-US", false).NumberFormat);
         }
 
         private static string Double2String(double val)

@@ -662,11 +662,11 @@ namespace Autodesk.SMX.Core.Schema
             IEnumerable<T> collection,
             Func<T, Box3D> boxComputing)
         {
-            foreach (var coll in collection)
+            foreach (var element in collection)
             {
-                var box = boxComputing(coll);
+                var box = boxComputing(element);
                 if (!box.IsEmpty)
-                    AddElementToTree(new OctanElement(box, coll));
+                    AddElementToTree(new OctanElement(box, element));
             }
         }
 
@@ -1170,8 +1170,8 @@ namespace Autodesk.SMX.Core.Schema
         {
             foreach (long loadToDelete in loadsToDelete)
             {
-                Load loads = LoadsById[loadToDelete];
-                Loads.Remove(loads);
+                Load load = LoadsById[loadToDelete];
+                Loads.Remove(load);
             }
         }
 

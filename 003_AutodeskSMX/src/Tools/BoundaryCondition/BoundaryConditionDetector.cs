@@ -137,15 +137,15 @@ namespace Autodesk.SMX.Tools.BoundaryCondition
         private void AnalyzeBarSupportedByBar(Bar bar, Bar boundaryCandidate)
         {
             List<double[]> intersectionPts = Geometry.GetIntersectionsWithContour3D(bar.GetAllNodesWithTessallation(), boundaryCandidate.GetAllNodesWithTessallation(), false, false, _Model);
-            var sparchePts = new List<double[]>();
+            var addedPoints = new List<double[]>();
             if (intersectionPts.Count > 0)
             {
                 foreach (double[] pt in intersectionPts)
                 {
-                if (!GeometryModelSMX.IsPointOnList(pt, sparchePts))
+                if (!GeometryModelSMX.IsPointOnList(pt, addedPoints))
                 {
                     AddPointSupport(pt, boundaryCandidate);
-                    sparchePts.Add(pt);
+                    addedPoints.Add(pt);
                 }
             }
         }

@@ -26,15 +26,15 @@ namespace Autodesk.SMX.Tools.Compare
         {
             var m = model.Clone();
             RoundModelDoubles(m, 6);
-            string s1 = m.ExportToXmlString(true);
+            string xml = m.ExportToXmlString(true);
             System.Security.Cryptography.MD5CryptoServiceProvider csp = new System.Security.Cryptography.MD5CryptoServiceProvider();
-            var hash = csp.ComputeHash(System.Text.Encoding.UTF8.GetBytes(s1));
-            string s2 = "";
+            var hash = csp.ComputeHash(System.Text.Encoding.UTF8.GetBytes(xml));
+            string hexHash = "";
             foreach (var b in hash)
             {
-                s2 += b.ToString("x2").ToLower();
+                hexHash += b.ToString("x2").ToLower();
             }
-            return s2;
+            return hexHash;
         }
 
         //-------------------------------------------------------------------------------------------

@@ -41,12 +41,12 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
             try
             {
-                string programbDataPath = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles);
-                string ressultCandidadet = programbDataPath + @"\Autodesk Shared\Structural\SMX\" + REX_DedicatedVersionName + @"\" + args.Name.Split(',')[0] + ".dll";
+                string commonProgramFilesPath = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles);
+                string candidatePath = commonProgramFilesPath + @"\Autodesk Shared\Structural\SMX\" + REX_DedicatedVersionName + @"\" + args.Name.Split(',')[0] + ".dll";
 
-                if (File.Exists(ressultCandidadet))
+                if (File.Exists(candidatePath))
                 {
-                    return Assembly.LoadFrom(ressultCandidadet);
+                    return Assembly.LoadFrom(candidatePath);
                 }
 
             }
