@@ -103,9 +103,7 @@ namespace Autodesk.SMX.Core
 
         public static Point3D GetCooridinates(long node, SMXModel smx)
         {
-            Node n = smx.NodesById[node];
-
-            return GetCooridinates(n);
+            return GetCooridinates(smx.NodesById[node]);
         }
 
         public static Point3D GetCooridinates(Node node)
@@ -115,9 +113,7 @@ namespace Autodesk.SMX.Core
 
         public static double[] GetDoubleArray(long node, SMXModel smx)
         {
-            Point3D p = GetCooridinates(node, smx);
-
-            return GetDoubleArray(p);
+            return GetDoubleArray(GetCooridinates(node, smx));
         }
 
         public static double[] GetDoubleArray(List<long> nodes, SMXModel smx)
@@ -293,8 +289,7 @@ namespace Autodesk.SMX.Core
         {
             Vector3D v = (p1 - p0);
             dir.Normalize();
-            double d = Vector3D.DotProduct(v, dir);
-            return d;
+            return Vector3D.DotProduct(v, dir);
         }
 
         public static double RoundDouble(double a, int digits)

@@ -142,8 +142,7 @@ namespace Autodesk.SMX.Core
             }
             else
             {
-                SMXModel resultSmx = (SMXModel)SMXVersioning.SmxConvertToVersion(smxObject, SMXVersion.LatestVersion);
-                return resultSmx;
+                return (SMXModel)SMXVersioning.SmxConvertToVersion(smxObject, SMXVersion.LatestVersion);
             }
         }
 

@@ -178,9 +178,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
         {
                 SMXObserver smxObserver =  new SMXObserver ();
                 
-                bool transferResult = global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRVT(doc, strInSMX, strSettings, smxObserver);
-                                        
-                return transferResult;
+                return global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRVT(doc, strInSMX, strSettings, smxObserver);
         }
 
         /// <summary> Executes the revit 2 robot operation.</summary>
@@ -192,9 +190,7 @@ namespace Autodesk.Revit.UI.Revit2RobotConnector
             SMXObserver smxObserver = new SMXObserver ();
 
 
-            string  outSMX = global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRSA(doc, strSettings, smxObserver, isEpilog);
-
-            strOutSMX = outSMX;            
+            strOutSMX = global::REX.DRevit2Robot.RobotTransferRVT.RunTransferRSA(doc, strSettings, smxObserver, isEpilog);
 
         }
 
