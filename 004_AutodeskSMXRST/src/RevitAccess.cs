@@ -125,8 +125,8 @@ namespace Autodesk.SMX.RST
         private void InitDataFromParams(out Model smxModel)
         {
             // Revit SMX data
-            var jsonValue = ProjectInfo.GetRevitExtensibleStorageParameter();
-            if (jsonValue == null)
+            var smxModelXml = ProjectInfo.GetRevitExtensibleStorageParameter();
+            if (smxModelXml == null)
             {
                 LoadedSMXFromProjectInfo = false;
                 smxModel = new Model();
@@ -134,7 +134,7 @@ namespace Autodesk.SMX.RST
             else
             {
                 LoadedSMXFromProjectInfo = true;
-                smxModel = Model.ImportFromXmlString(jsonValue);
+                smxModel = Model.ImportFromXmlString(smxModelXml);
             }
         }
 

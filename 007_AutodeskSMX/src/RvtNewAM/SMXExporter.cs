@@ -210,11 +210,11 @@ namespace Autodesk.SMX.RvtNewAM
                     {
                         foreach (var e in CSTransform.OctanElements[elem.Id.Value].GetPotentialNeighbors())
                         {
-                            var ediRvt = e.GetElement(this.RevitDocument);
+                            var neighborElement = e.GetElement(this.RevitDocument);
 
-                            if (!elements.ContainsKey(ediRvt.Id.Value) && CheckDesignOption(ediRvt))
+                            if (!elements.ContainsKey(neighborElement.Id.Value) && CheckDesignOption(neighborElement))
                             {
-                                elements.Add(ediRvt.Id.Value, ediRvt);
+                                elements.Add(neighborElement.Id.Value, neighborElement);
                             }
                         }
                     }

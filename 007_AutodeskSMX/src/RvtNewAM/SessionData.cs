@@ -344,9 +344,9 @@ namespace Autodesk.SMX.RvtNewAM
         public List<long> GetRemovedElements()
         {
             List<long> removedIds = new List<long>();
-            foreach (long tmp in ElementIds)
+            foreach (long elementId in ElementIds)
             {
-                int id = (int)tmp;
+                int id = (int)elementId;
                 if (!BarsIdMap.ByNativeId.ContainsKey(id) &&
                     !PanelsIdMap.ByNativeId.ContainsKey(id) &&
                    !LevelsIdMap.ByNativeId.ContainsKey(id) &&

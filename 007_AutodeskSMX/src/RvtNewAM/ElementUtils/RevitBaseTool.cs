@@ -795,20 +795,20 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 }
                 if (create)
                 {
-                    foreach (var node in incoming)
+                    foreach (var importedElement in incoming)
                     {
                         bool needCreateInSmxIfRevitFail;
-                        var rvtElement = CreateNewRevitElement<Tsmx>(node, out needCreateInSmxIfRevitFail);
+                        var rvtElement = CreateNewRevitElement<Tsmx>(importedElement, out needCreateInSmxIfRevitFail);
                         if (rvtElement != null || needCreateInSmxIfRevitFail)
                         {
                             if (rvtElement != null)
                             {
-                                RevitExternalSmxParams.SetSmxRevitId(node, rvtElement.Id);
+                                RevitExternalSmxParams.SetSmxRevitId(importedElement, rvtElement.Id);
                                 name = rvtElement.Name;
                             }
                             else
                             {
-                                RevitExternalSmxParams.SetSmxRevitId(node, new ElementId(ElementId.InvalidElementId.Value));
+                                RevitExternalSmxParams.SetSmxRevitId(importedElement, new ElementId(ElementId.InvalidElementId.Value));
                                 name = "...";
                             }
                         }

@@ -1195,42 +1195,42 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
             {
                 if (item is FloorType)
                 {
-                    FloorType structSectPar = item as FloorType;
-                    if (!structSectPar.IsFoundationSlab)
+                    FloorType floorType = item as FloorType;
+                    if (!floorType.IsFoundationSlab)
                     {
-                        List<CompoundStructureLayer> layers = GetStructuralLayers(structSectPar);
+                        List<CompoundStructureLayer> layers = GetStructuralLayers(floorType);
                         if (layers.Count >= 1)
                         {
-                            last = structSectPar;
+                            last = floorType;
                             if (layers.Count == 1 && layers[0].Function != MaterialFunctionAssignment.StructuralDeck)
                             {
-                                best = structSectPar;
+                                best = floorType;
                                 break;
                             }
                             else if (layers.Where(f => f.Function == MaterialFunctionAssignment.Structure).Count() == 1)
                             { //Structure
-                                second = structSectPar;
+                                second = floorType;
                             }
                         }
                     }
                 }
                 else if (item is WallType)
                 {
-                    WallType structSectPar = item as WallType;
-                    if (structSectPar.Kind == WallKind.Basic)
+                    WallType wallType = item as WallType;
+                    if (wallType.Kind == WallKind.Basic)
                     {
-                        List<CompoundStructureLayer> layers = GetStructuralLayers(structSectPar);
+                        List<CompoundStructureLayer> layers = GetStructuralLayers(wallType);
                         if (layers.Count >= 1)
                         {
-                            last = structSectPar;
+                            last = wallType;
                             if (layers.Count == 1 && layers[0].Function != MaterialFunctionAssignment.StructuralDeck)
                             {
-                                best = structSectPar;
+                                best = wallType;
                                 break;
                             }
                             else if (layers.Where(f => f.Function == MaterialFunctionAssignment.Structure).Count() == 1)
                             { // Structure
-                                second = structSectPar;
+                                second = wallType;
                             }
                         }
                     }

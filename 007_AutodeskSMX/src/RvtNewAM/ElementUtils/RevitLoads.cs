@@ -604,10 +604,10 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
              smxAL.HostId = host.Id;
              smxAL.IsProjected = areaLoad.IsProjected;
 
-             SMX.Core.Schema.Contour roomContour = host.Faces[0].Clone() as SMX.Core.Schema.Contour;
-             if (roomContour.EqualNodes(smxContour))
+             SMX.Core.Schema.Contour hostContour = host.Faces[0].Clone() as SMX.Core.Schema.Contour;
+             if (hostContour.EqualNodes(smxContour))
              {
-                 smxAL.Contour = roomContour;
+                 smxAL.Contour = hostContour;
              }
              else
              {
@@ -682,9 +682,9 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
              SMX.Core.Schema.LoadCombination leftLoadCombination = sortPlan.getIncomingEntity(left) as SMX.Core.Schema.LoadCombination;
              SMX.Core.Schema.LoadCombination rightLoadCombination = sortPlan.getIncomingEntity(right) as SMX.Core.Schema.LoadCombination;
 
-             Int64 leftMin = (from n in leftLoadCombination.Components select n.LoadCaseId).Max();
-             Int64 rightMin = (from n in rightLoadCombination.Components select n.LoadCaseId).Max();
-             return leftMin.CompareTo(rightMin);
+             Int64 leftMaxLoadCaseId = (from n in leftLoadCombination.Components select n.LoadCaseId).Max();
+             Int64 rightMaxLoadCaseId = (from n in rightLoadCombination.Components select n.LoadCaseId).Max();
+             return leftMaxLoadCaseId.CompareTo(rightMaxLoadCaseId);
          }
 
         private void ImportLoadCombinationsFromSmx(TransferPlan plan)
@@ -833,13 +833,13 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                  loadNature = (LoadNature) elem;
              }                                 
 
-             LoadCase tmp = GetAllElementsOfType<LoadCase>().FirstOrDefault(lc => lc.Name == smxLoadCase.Name);
-             if (tmp == null) {
-                tmp = LoadCase.Create(RevitAccess.RevitDocument, smxLoadCase.Name, loadNature.Id, GetCategory4LoadCaseNature(smxLoadCase.Nature));
+             LoadCase loadCase = GetAllElementsOfType<LoadCase>().FirstOrDefault(lc => lc.Name == smxLoadCase.Name);
+             if (loadCase == null) {
+                loadCase = LoadCase.Create(RevitAccess.RevitDocument, smxLoadCase.Name, loadNature.Id, GetCategory4LoadCaseNature(smxLoadCase.Nature));
              }
 
-             smxLoadCase2rst.Add(smxLoadCase.Id, tmp);
-             return tmp;
+             smxLoadCase2rst.Add(smxLoadCase.Id, loadCase);
+             return loadCase;
          }
 
          private LoadOrientTo GetLoadOrientation(SMX.Core.Schema.LoadOrientation orientation)

@@ -77,23 +77,23 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     smxSharedParamsGroup = dGroups.Create("SmxParameters");
                 }
 
-                Definition myDefinition_Width = smxSharedParamsGroup.Definitions.get_Item(name);
-                if (myDefinition_Width == null)
+                Definition smxParamDefinition = smxSharedParamsGroup.Definitions.get_Item(name);
+                if (smxParamDefinition == null)
                 {
                     Autodesk.Revit.DB.ExternalDefinitionCreationOptions defOptions = new ExternalDefinitionCreationOptions(name, SpecTypeId.String.Text);
-                    myDefinition_Width = smxSharedParamsGroup.Definitions.Create(defOptions);
+                    smxParamDefinition = smxSharedParamsGroup.Definitions.Create(defOptions);
                 }
 
                 BindingMap bm = RevitAccess.RevitDocument.ParameterBindings;
 
-                var bind = bm[myDefinition_Width];
+                var bind = bm[smxParamDefinition];
                 if (bind == null)
                 {
                     CategorySet catSet = RevitAccess.RevitApp.Create.NewCategorySet();
                     Category myCategory = RevitAccess.RevitDocument.Settings.Categories[BuiltInCategory.OST_ProjectInformation];
                     catSet.Insert(myCategory);
                     InstanceBinding insbind = RevitAccess.RevitApp.Create.NewInstanceBinding(catSet);
-                    bm.Insert(myDefinition_Width, insbind, BuiltInParameterGroup.PG_DATA);
+                    bm.Insert(smxParamDefinition, insbind, BuiltInParameterGroup.PG_DATA);
                 }
                 foreach (Parameter p in RevitAccess.RevitDocument.ProjectInformation.Parameters)
                 {
@@ -303,14 +303,14 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                                 if (pType == StorageType.Integer) param_integer_sum += p.AsInteger();
                                 if (pType == StorageType.Double)
                                 {
-                                    var val2Khz = p.AsDouble();
-                                    if (val2Khz>1e6)
+                                    var doubleValue = p.AsDouble();
+                                    if (doubleValue>1e6)
                                     {
-                                        param_products += val2Khz;
+                                        param_products += doubleValue;
                                     }
                                     else
                                     {
-                                        param_sum += val2Khz;
+                                        param_sum += doubleValue;
                                     }
                                 }
                                 if (pType == StorageType.ElementId) param_elementId_sum += p.AsElementId().Value;

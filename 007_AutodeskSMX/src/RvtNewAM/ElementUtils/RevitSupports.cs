@@ -213,19 +213,19 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
             ps.Selected = RevitAccess.IsSelected(element, true);
         }
 
-        private void AddLineSupport(long pointSupportType, IEnumerable<long> nodes, Element element, BoundaryConditionOrigin origin)
+        private void AddLineSupport(long lineSupportTypeId, IEnumerable<long> nodes, Element element, BoundaryConditionOrigin origin)
         {
-            AddLineSupport(pointSupportType, nodes, element, origin, 0);
+            AddLineSupport(lineSupportTypeId, nodes, element, origin, 0);
         }
 
-        private void AddLineSupport(long pointSupportType, IEnumerable<long> nodes, Element element, BoundaryConditionOrigin origin, int curveIndex)
+        private void AddLineSupport(long lineSupportTypeId, IEnumerable<long> nodes, Element element, BoundaryConditionOrigin origin, int curveIndex)
         {
             var existingMaps = RevitExporter.SessionData.LineSupportsIdMap.ByNativeId[element.Id.Value];
 
             LineSupport ls = null;
             if (existingMaps == null)
             {
-                ls = RevitExporter.CurrentModelSMX.Data.AddLineSupport(pointSupportType, nodes, origin);
+                ls = RevitExporter.CurrentModelSMX.Data.AddLineSupport(lineSupportTypeId, nodes, origin);
                 RevitAccess.SessionData.AddLineSupport(element.Id.Value, ls);
             }
             else
@@ -234,12 +234,12 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 ls = GetLineSupport(element.Id.Value, curveIndex, out map);
                 if (ls == null)
                 {
-                    ls = RevitExporter.CurrentModelSMX.Data.AddLineSupport(pointSupportType, nodes, origin);
+                    ls = RevitExporter.CurrentModelSMX.Data.AddLineSupport(lineSupportTypeId, nodes, origin);
                     RevitAccess.SessionData.AddLineSupport(element.Id.Value, ls);
                 }
                 else
                 {
-                    ls.LineSupportTypeId = pointSupportType;
+                    ls.LineSupportTypeId = lineSupportTypeId;
                     ls.Nodes.Clear();
                     foreach (long nd in nodes)
                     {
@@ -481,8 +481,8 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 
             if (elemFound)
             {
-                var nei = elem.GetPotentialNeighbors();
-                foreach (var item in nei)
+                var neighbors = elem.GetPotentialNeighbors();
+                foreach (var item in neighbors)
                 {
                     Element rvtEl = item.GetElement(RevitAccess.RevitDocument);
                     if (rvtEl != null && rvtEl is AnalyticalMember)
@@ -490,17 +490,17 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                         Bar bar = RevitAccess.SessionData.GetBarOfRevitId(rvtEl.Id.Value, RevitExporter.CurrentModelSMX);
                         if (bar != null)
                         {
-                            Node icross;
+                            Node crossingNode;
                             if (bar.Tessellation != null)
                             {
                                 for (int i = 0; i < bar.Tessellation.Count - 1; i++)
                                 {
-                                    icross = IsSegmentCrossingGeometry(GetNode(bar.Tessellation[i]), GetNode(bar.Tessellation[i + 1]), elem);
-                                    if (icross != null)
+                                    crossingNode = IsSegmentCrossingGeometry(GetNode(bar.Tessellation[i]), GetNode(bar.Tessellation[i + 1]), elem);
+                                    if (crossingNode != null)
                                     {
-                                        if (RevitExporter.CurrentModelSMX.Data.GetPointSupportOfNode(icross) == null)
+                                        if (RevitExporter.CurrentModelSMX.Data.GetPointSupportOfNode(crossingNode) == null)
                                         {
-                                            AddPointSupport(-1, icross.Id, footing, rvtEl, BoundaryConditionOrigin.Calculated);
+                                            AddPointSupport(-1, crossingNode.Id, footing, rvtEl, BoundaryConditionOrigin.Calculated);
                                         }
                                         break;
                                     }
@@ -1048,12 +1048,12 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                 {
                     var startPoint = curve.GetEndPoint(0);
                     var endPoint = curve.GetEndPoint(1);
-                    double negligibleDist = Math.Min(point0.DistanceTo(startPoint) + point1.DistanceTo(endPoint),
+                    double endpointDistance = Math.Min(point0.DistanceTo(startPoint) + point1.DistanceTo(endPoint),
                                                      point0.DistanceTo(endPoint) + point1.DistanceTo(startPoint));
-                    if (negligibleDist < minDist)
+                    if (endpointDistance < minDist)
                     {
                         closestCurve = curve;
-                        minDist = negligibleDist;
+                        minDist = endpointDistance;
                     }
                 }
 
@@ -1079,15 +1079,15 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     var distsToSegment = new List<double>();
                     foreach (var pt in pts)
                     {
-                        double negligibleDist = Math.Min(pt.DistanceTo(startPoint), pt.DistanceTo(endPoint));
-                        distsToSegment.Add(negligibleDist);
+                        double endpointDistance = Math.Min(pt.DistanceTo(startPoint), pt.DistanceTo(endPoint));
+                        distsToSegment.Add(endpointDistance);
                     }
                     distsToSegment.Sort();
-                    double loc = distsToSegment[0] + distsToSegment[1];
-                    if (loc < minDist)
+                    double distanceSum = distsToSegment[0] + distsToSegment[1];
+                    if (distanceSum < minDist)
                     {
                         closestCurve = curve;
-                        minDist = loc;
+                        minDist = distanceSum;
                     }
                 }
 

@@ -595,10 +595,10 @@ namespace Autodesk.SMX.RvtNewAM.Geometry
             FamilySymbol element1 = element as FamilySymbol;
             if (element1 == null)
             {
-                FamilyInstance scndEle = element as FamilyInstance;
-                if (scndEle != null)
+                FamilyInstance familyInstance = element as FamilyInstance;
+                if (familyInstance != null)
                 {
-                    element1 = scndEle.Symbol;
+                    element1 = familyInstance.Symbol;
                 }
             }
             if (element1 != null)
