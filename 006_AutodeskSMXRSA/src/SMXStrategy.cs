@@ -80,15 +80,15 @@ namespace Autodesk.SMX.RSA
         /// </summary>
         public Core.Model GetEmbededSmxFromParams()
         {
-            string xmlMark = _robotAccess.GetRobotParameter(SchemaParamNameImportedSmx);
+            string smxXml = _robotAccess.GetRobotParameter(SchemaParamNameImportedSmx);
 
             Core.Model smx;
-            if (xmlMark != null && xmlMark.Length > 0)
+            if (smxXml != null && smxXml.Length > 0)
             {
                 // Import to SMX model
                 try
                 {
-                    smx = Autodesk.SMX.Core.Model.ImportFromXmlString(xmlMark);
+                    smx = Autodesk.SMX.Core.Model.ImportFromXmlString(smxXml);
                 }
                 catch
                 {
@@ -108,14 +108,14 @@ namespace Autodesk.SMX.RSA
         /// <returns></returns>
         internal SessionData GetSessionDataFromParams()
         {
-            string xmlMark = _robotAccess.GetRobotParameter(SchemaParamNameSessionData);
+            string sessionDataXml = _robotAccess.GetRobotParameter(SchemaParamNameSessionData);
             SessionData sessionData;
-            if (xmlMark != null && xmlMark.Length > 0)
+            if (sessionDataXml != null && sessionDataXml.Length > 0)
             {
                 // Import session data
                 try
                 {
-                    sessionData = SessionData.ImportFromXml(xmlMark);
+                    sessionData = SessionData.ImportFromXml(sessionDataXml);
                 }
                 catch
                 {

@@ -418,9 +418,9 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
                 if ((smxBarIncoming.IsStraight) && (smxBarBase.IsStraight))
                 {
-                    int? rsaStartNodeRsaId = RobotNodes.DecodeNodeNumberFormRobotId(
+                    int? rsaStartNodeRsaId = RobotNodes.DecodeNodeNumberFromRobotId(
                         ExternalSmxParams.GetSmxRobotId(plan.IncomingModel.Data.NodesById[smxBarIncoming.StartNode]));
-                    int? rsaEndNodeRsaId = RobotNodes.DecodeNodeNumberFormRobotId(
+                    int? rsaEndNodeRsaId = RobotNodes.DecodeNodeNumberFromRobotId(
                         ExternalSmxParams.GetSmxRobotId(plan.IncomingModel.Data.NodesById[smxBarIncoming.EndNode]));
 
                     RobotBar rsaBar = ( RobotBar )Import.Structure.Bars.Get(barRsaId);
@@ -702,7 +702,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             {
                 try
                 {
-                    UpdateBarSerringsFromSmxAction(plan, barAction);
+                    UpdateBarSettingsFromSmxAction(plan, barAction);
                 }
                 catch (Exception exc)
                 {
@@ -712,7 +712,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             MessageEndElementsProcess(typeof(Bar));
         }
 
-        private void UpdateBarSerringsFromSmxAction(TransferPlan plan, TransferAction barAction)
+        private void UpdateBarSettingsFromSmxAction(TransferPlan plan, TransferAction barAction)
         {
             if (1 < barAction.BaseSmxIds.Count || 1 < barAction.IncomingSmxIds.Count)
             {

@@ -1789,8 +1789,8 @@ namespace Autodesk.SMX.RSA.ElementUtils
 									ptCont.Y = yCoord;
 									ptCont.Z = zCoord;
 
-									var yyc = smx.Data.EnsureNode(ptCont).Id;
-									smxAreaLoad.Contour.Nodes.Add(yyc);
+									var contourNodeId = smx.Data.EnsureNode(ptCont).Id;
+									smxAreaLoad.Contour.Nodes.Add(contourNodeId);
 								}
 
 								smxAreaLoad.LoadCaseId = LoadCaseSmxId;
@@ -1852,13 +1852,13 @@ namespace Autodesk.SMX.RSA.ElementUtils
 									rec.GetValue((short)EArealLoad.I_LL_LOCAL_LOAD);
 								var localOrientationBool = localOrientationFlag == 0d ? false : true;
 
-								var valsArl5 = rec.GetValue((short)(-1));
+								var hostedFlag = rec.GetValue((short)(-1));
 								
 								smxAreaLoad.Orientation = localOrientationBool ? LoadOrientation.LO_LOCAL:
 									LoadOrientation.LO_GLOBAL;
 
 								string strObj = "0";
-								if (valsArl5 == 0)
+								if (hostedFlag == 0)
 								{
 									strObj = rec.Objects.ToText();
 									ExternalSmxParams.SetSmxRobotId(smxAreaLoad, GenerateRobotIdForLoad(strObj, rec));
@@ -1891,8 +1891,8 @@ namespace Autodesk.SMX.RSA.ElementUtils
 								ptCont.Y = yCoord;
 								ptCont.Z = zCoord;
 
-								var yyc = smx.Data.EnsureNode(ptCont).Id;
-								smxAreaLoad.Contour.Nodes.Add(yyc);
+								var contourNodeId = smx.Data.EnsureNode(ptCont).Id;
+								smxAreaLoad.Contour.Nodes.Add(contourNodeId);
 							}
 
 							smxAreaLoad.LoadCaseId = LoadCaseSmxId;
@@ -1953,13 +1953,13 @@ namespace Autodesk.SMX.RSA.ElementUtils
 								rec.GetValue((short)EArealLoad.I_LL_LOCAL_LOAD);
 							var localOrientationBool = localOrientationFlag == 0d ? false : true;
 
-							var valsArl5 = rec.GetValue((short)(-1));
+							var hostedFlag = rec.GetValue((short)(-1));
 
 							smxAreaLoad.Orientation = smxAreaLoad.Orientation = localOrientationBool ? LoadOrientation.LO_LOCAL :
 								LoadOrientation.LO_GLOBAL;
 
 							string strObj = "0";
-							if (valsArl5 == 0)
+							if (hostedFlag == 0)
 							{
 								// We need to import a free load, because is NOT hosted on a panel
 								strObj = rec.Objects.Count > 0 ? rec.Objects.ToText() : "0";

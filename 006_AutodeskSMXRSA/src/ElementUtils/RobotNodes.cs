@@ -32,12 +32,12 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 
 		internal void EnsureRobotNodesFromSmxActions(TransferPlan plan, RobotOM.RobotStructureCache cache, Dictionary<long, long> userNodesId) {
 			SMXModel model = Import.SmxInput.Data;
-			IEnumerable<TransferAction> scactions = plan.Actions.Where(a=>(a.Kind != TransferAction.ActionKind.Remove));
+			IEnumerable<TransferAction> nonRemoveActions = plan.Actions.Where(a=>(a.Kind != TransferAction.ActionKind.Remove));
 
-			List<TransferAction> psActions = scactions.Where(a=>(a.AffectedTable == ETable.PointSupports)).ToList();
-			List<TransferAction> lsActions = scactions.Where(a => (a.AffectedTable == ETable.LineSupports)).ToList();
-			List<TransferAction> asActions = scactions.Where(a => (a.AffectedTable == ETable.AreaSupports)).ToList();
-			List<TransferAction> rlActions = scactions.Where(a => (a.AffectedTable == ETable.RigidLinks)).ToList();
+			List<TransferAction> psActions = nonRemoveActions.Where(a=>(a.AffectedTable == ETable.PointSupports)).ToList();
+			List<TransferAction> lsActions = nonRemoveActions.Where(a => (a.AffectedTable == ETable.LineSupports)).ToList();
+			List<TransferAction> asActions = nonRemoveActions.Where(a => (a.AffectedTable == ETable.AreaSupports)).ToList();
+			List<TransferAction> rlActions = nonRemoveActions.Where(a => (a.AffectedTable == ETable.RigidLinks)).ToList();
 			List<TransferAction> barActions = plan.Actions.Where(a => (a.AffectedTable == ETable.Bars) && (a.Kind == TransferAction.ActionKind.Register)).ToList();
 
 			MessageStartElementsProcess(typeof(Autodesk.SMX.Core.Schema.Node), psActions.Count + lsActions.Count + asActions.Count+rlActions.Count+ barActions.Count);
@@ -123,7 +123,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 			return "n:" + rsaNodeNumber.ToString();
 		}
 
-		public static Int32? DecodeNodeNumberFormRobotId(string robotId) {
+		public static Int32? DecodeNodeNumberFromRobotId(string robotId) {
 			if (robotId == null) { return (null); }
 			string[] chunks = robotId.Split(':');
 			int nodeNum;

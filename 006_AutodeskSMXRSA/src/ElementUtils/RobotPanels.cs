@@ -1003,11 +1003,11 @@ namespace Autodesk.SMX.RSA.ElementUtils
             }
             pline.Initialize();
             Int32 rsaId = Import.Structure.Objects.FreeNumber;
-            RobotObjObject rscoDMshMembran1 = Import.Structure.Objects.Create(rsaId);
-            rscoDMshMembran1.Main.Geometry = pline;
-            rscoDMshMembran1.Main.Attribs.Meshed = 0;
-            rscoDMshMembran1.Initialize();
-            return rscoDMshMembran1.Number;
+            RobotObjObject rsaObject = Import.Structure.Objects.Create(rsaId);
+            rsaObject.Main.Geometry = pline;
+            rsaObject.Main.Attribs.Meshed = 0;
+            rsaObject.Initialize();
+            return rsaObject.Number;
         }
 
 
@@ -1246,7 +1246,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                 {
                     rebarPlate = new Panel();
                 }
-                ExportPanelGeomtetry(tp, holeObjectsRsa, rebarPlate);
+                ExportPanelGeometry(tp, holeObjectsRsa, rebarPlate);
                 ExportPanelAttribs(tp, rebarPlate);
                 rebarPlate.SetSmxRobotIds(tp.Select(o => Convert.ToInt64(o.Number)));
                 outputModel.Data.Panels.Add(rebarPlate);
@@ -1272,7 +1272,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
             return holesByPanel;
         }
 
-        private void ExportPanelGeomtetry(IEnumerable<RobotObjObject> rsaPanels,
+        private void ExportPanelGeometry(IEnumerable<RobotObjObject> rsaPanels,
             IEnumerable<RobotObjObject> rsaHoles, Panel panel)
         {
             panel.Faces = [.. rsaPanels

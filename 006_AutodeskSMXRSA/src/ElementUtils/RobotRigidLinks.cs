@@ -245,7 +245,7 @@ internal class RobotRigidLinks : RobotBaseUtil
                 {
                     if (incomingLinkComponent.Count == theOnlyBaseComponent.Count)
                     {
-                        preservedRobotNativeIds.UnionWith(referencedBaseLinkComponents.Single().Select(n => (long)RobotNodes.DecodeNodeNumberFormRobotId(ExternalSmxParams.GetSmxRobotId(plan.BaseModel.Data.NodesById[n])).Value));
+                        preservedRobotNativeIds.UnionWith(referencedBaseLinkComponents.Single().Select(n => (long)RobotNodes.DecodeNodeNumberFromRobotId(ExternalSmxParams.GetSmxRobotId(plan.BaseModel.Data.NodesById[n])).Value));
                     }
                     else
                     {

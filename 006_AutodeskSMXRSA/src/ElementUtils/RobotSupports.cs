@@ -846,7 +846,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 			return $@"ls:{rsaObjNumber}:{rsaEdgeIndex}";
 		}
 		
-		private static void DecodeRsaEdgeFormLineSupportRobotId(string rsaLineSupportRobotId, out int? rsaObjNumber, out int? rsaObjEdgeIndex)
+		private static void DecodeRsaEdgeFromLineSupportRobotId(string rsaLineSupportRobotId, out int? rsaObjNumber, out int? rsaObjEdgeIndex)
 		{
 			rsaObjNumber = null;
 			rsaObjEdgeIndex = null;
@@ -923,7 +923,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 			return $@"as:{rsaObjNumber}";
 		}
 
-		public static int? DecodeRsaObjFormAreaSupportRobotId(string robotId)
+		public static int? DecodeRsaObjFromAreaSupportRobotId(string robotId)
 		{
 			var ids = robotId.Split(':');
 			if (ids.Length == 2)
@@ -1384,7 +1384,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 		{
 			var smxPointSupport = (PointSupport) plan.getBaseEntity(pointSupportAction);
 
-			int? rsaNodeNumber = RobotNodes.DecodeNodeNumberFormRobotId(ExternalSmxParams.GetSmxRobotId(plan.BaseModel.Data.NodesById[smxPointSupport.Node]));
+			int? rsaNodeNumber = RobotNodes.DecodeNodeNumberFromRobotId(ExternalSmxParams.GetSmxRobotId(plan.BaseModel.Data.NodesById[smxPointSupport.Node]));
             if (rsaNodeNumber != null)
             {
                 RobotNode rsaNode = (RobotNode)Import.Structure.Nodes.Get(rsaNodeNumber.Value);
@@ -1440,7 +1440,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 
 		private Tuple<RobotObjObject, int> GetRsaObjWithEdgeIndexFromLineSupportRobotId(string rsaLineSupportRobotId)
 		{
-			DecodeRsaEdgeFormLineSupportRobotId(rsaLineSupportRobotId, out int? rsaObjNumber, out int? rsaObjEdgeIndex);
+			DecodeRsaEdgeFromLineSupportRobotId(rsaLineSupportRobotId, out int? rsaObjNumber, out int? rsaObjEdgeIndex);
 
 			if (rsaObjNumber != null && rsaObjEdgeIndex != null)
 			{
@@ -1489,7 +1489,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
 		{
 			RobotObjObject rsaObject= null;
 
-			int? rsaObjNumber = DecodeRsaObjFormAreaSupportRobotId(rsaAreaSupportRobotId);
+			int? rsaObjNumber = DecodeRsaObjFromAreaSupportRobotId(rsaAreaSupportRobotId);
 			if (rsaObjNumber != null)
 			{
 				rsaObject = (RobotObjObject)Import.Structure.Objects.Get(rsaObjNumber.Value);
