@@ -252,7 +252,7 @@ namespace Autodesk.SMX.RSA
                 {
                     baseNumbers[offs] -= outNumbers[offs];
                 }
-                OffsetVector = new Point3D(baseNumbers[0] * 0.3048, baseNumbers[1] * 0.3048, baseNumbers[2] * 0.3048);
+                OffsetVector = new Point3D(baseNumbers[0] * RobotBaseUtil.FEET2METERS, baseNumbers[1] * RobotBaseUtil.FEET2METERS, baseNumbers[2] * RobotBaseUtil.FEET2METERS);
             }
             else
             {

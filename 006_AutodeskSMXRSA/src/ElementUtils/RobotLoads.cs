@@ -1582,21 +1582,21 @@ namespace Autodesk.SMX.RSA.ElementUtils
                         smxLineLoad.Nodes.Add(smx.Data.EnsureNode(ptStart).Id);
                         smxLineLoad.Nodes.Add(smx.Data.EnsureNode(ptEnd).Id);
 
-                        smxLineLoad.Fx1 = rec3D.GetValue(0);
-                        smxLineLoad.Fy1 = rec3D.GetValue(1);
-                        smxLineLoad.Fz1 = rec3D.GetValue(2);
+                        smxLineLoad.Fx1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_X_FIRST);
+                        smxLineLoad.Fy1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Y_FIRST);
+                        smxLineLoad.Fz1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Z_FIRST);
 
-                        smxLineLoad.Fx2 = rec3D.GetValue(6);
-                        smxLineLoad.Fy2 = rec3D.GetValue(7);
-                        smxLineLoad.Fz2 = rec3D.GetValue(8);
+                        smxLineLoad.Fx2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_X_SECOND);
+                        smxLineLoad.Fy2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Y_SECOND);
+                        smxLineLoad.Fz2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Z_SECOND);
 
-                        smxLineLoad.Mx1 = rec3D.GetValue(3);
-                        smxLineLoad.My1 = rec3D.GetValue(4);
-                        smxLineLoad.Mz1 = rec3D.GetValue(5);
+                        smxLineLoad.Mx1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_X_FIRST);
+                        smxLineLoad.My1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Y_FIRST);
+                        smxLineLoad.Mz1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Z_FIRST);
 
-                        smxLineLoad.Mx2 = rec3D.GetValue(9);
-                        smxLineLoad.My2 = rec3D.GetValue(10);
-                        smxLineLoad.Mz2 = rec3D.GetValue(11);
+                        smxLineLoad.Mx2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_X_SECOND);
+                        smxLineLoad.My2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Y_SECOND);
+                        smxLineLoad.Mz2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Z_SECOND);
 
                         smxLineLoad.LoadCaseId = LoadCaseSmxId;
                         smxLineLoad.Orientation = LoadOrientation.LO_GLOBAL;
@@ -1617,21 +1617,21 @@ namespace Autodesk.SMX.RSA.ElementUtils
                     smxLineLoad.Nodes.Add(smx.Data.EnsureNode(ptStart).Id);
                     smxLineLoad.Nodes.Add(smx.Data.EnsureNode(ptEnd).Id);
 
-                    smxLineLoad.Fx1 = rec3D.GetValue(0);
-                    smxLineLoad.Fy1 = rec3D.GetValue(1);
-                    smxLineLoad.Fz1 = rec3D.GetValue(2);
+                    smxLineLoad.Fx1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_X_FIRST);
+                    smxLineLoad.Fy1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Y_FIRST);
+                    smxLineLoad.Fz1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Z_FIRST);
 
-                    smxLineLoad.Fx2 = rec3D.GetValue(6);
-                    smxLineLoad.Fy2 = rec3D.GetValue(7);
-                    smxLineLoad.Fz2 = rec3D.GetValue(8);
+                    smxLineLoad.Fx2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_X_SECOND);
+                    smxLineLoad.Fy2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Y_SECOND);
+                    smxLineLoad.Fz2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_FORCE_Z_SECOND);
 
-                    smxLineLoad.Mx1 = rec3D.GetValue(3);
-                    smxLineLoad.My1 = rec3D.GetValue(4);
-                    smxLineLoad.Mz1 = rec3D.GetValue(5);
+                    smxLineLoad.Mx1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_X_FIRST);
+                    smxLineLoad.My1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Y_FIRST);
+                    smxLineLoad.Mz1 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Z_FIRST);
 
-                    smxLineLoad.Mx2 = rec3D.GetValue(9);
-                    smxLineLoad.My2 = rec3D.GetValue(10);
-                    smxLineLoad.Mz2 = rec3D.GetValue(11);
+                    smxLineLoad.Mx2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_X_SECOND);
+                    smxLineLoad.My2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Y_SECOND);
+                    smxLineLoad.Mz2 = rec3D.GetValue((short)ELinearFieldLoad.I_LL_MOMENT_Z_SECOND);
 
                     smxLineLoad.LoadCaseId = LoadCaseSmxId;
 
@@ -1825,22 +1825,22 @@ namespace Autodesk.SMX.RSA.ElementUtils
 								if (numberOfLoadPoints > 1)
 								{
 									smxAreaLoad.Fx2 = smxAreaLoad.Fx3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_X_P);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_X_P);
 									smxAreaLoad.Fy2 = smxAreaLoad.Fy3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Y_P);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Y_P);
 									smxAreaLoad.Fz2 = smxAreaLoad.Fz3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Z_P);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Z_P);
 									smxAreaLoad.IsUniform = false;
 								}
 
 								if (numberOfLoadPoints > 2)
 								{
 									smxAreaLoad.Fx3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_X_S);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_X_S);
 									smxAreaLoad.Fy3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Y_S);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Y_S);
 									smxAreaLoad.Fz3 = 
-										rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Z_S);
+										rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Z_S);
 									smxAreaLoad.IsUniform = false;
 								}
 
@@ -1926,22 +1926,22 @@ namespace Autodesk.SMX.RSA.ElementUtils
 							if (numberOfLoadPoints > 1)
 							{
 								smxAreaLoad.Fx2 = smxAreaLoad.Fx3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_X_P);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_X_P);
 								smxAreaLoad.Fy2 = smxAreaLoad.Fy3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Y_P);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Y_P);
 								smxAreaLoad.Fz2 = smxAreaLoad.Fz3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Z_P);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Z_P);
 								smxAreaLoad.IsUniform = false;
 							}
 
 							if (numberOfLoadPoints > 2)
 							{
 								smxAreaLoad.Fx3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_X_S);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_X_S);
 								smxAreaLoad.Fy3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Y_S);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Y_S);
 								smxAreaLoad.Fz3 =
-									rec.GetValue((short)(int)EArealLoad.I_LL_GLOBAL_FORCE_Z_S);
+									rec.GetValue((short)EArealLoad.I_LL_GLOBAL_FORCE_Z_S);
 								smxAreaLoad.IsUniform = false;
 							}
 

@@ -76,7 +76,7 @@ internal class RobotRigidLinks : RobotBaseUtil
             // NOTE for unsupported structurally independent cells, set master to some node (for robot)
             // by definition this situation can only occur within a single model,
             // so there is no possibilty of nothing being there in case of error data, as there is when updating
-            long masterNodeId = -1;
+            long masterNodeId = NULL_NODE_ID;
 
             if (supportedNodesPresent.Count > 0)
             {
