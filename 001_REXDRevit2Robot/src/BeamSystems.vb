@@ -68,21 +68,21 @@ Module BeamSystems
         Next bsBS
     End Sub
     Private Sub TraverseGroupedObjects()
-        Dim vvv As Integer
+        Dim groupId As Integer
         Dim strGroup As String = ""
         Dim strObjTyp As String = ""
         Dim strObjNums As String = ""
-        vvv = TheRobotStructure.GroupObjects.FindFirst()
-        Do Until (vvv <= 0)
-            Dim ww As Integer
-            TheRobotStructure.GroupObjects.GetContents(vvv, strGroup, strObjTyp, strObjNums)
-            ww = TheRobotStructure.GroupObjects.FindNext(vvv)
+        groupId = TheRobotStructure.GroupObjects.FindFirst()
+        Do Until (groupId <= 0)
+            Dim nextGroupId As Integer
+            TheRobotStructure.GroupObjects.GetContents(groupId, strGroup, strObjTyp, strObjNums)
+            nextGroupId = TheRobotStructure.GroupObjects.FindNext(groupId)
             ' Stops when the next id does not increase, so repeated or wrapping ids cannot loop
             ' forever.
-            If ww <= vvv Then
+            If nextGroupId <= groupId Then
                 Exit Do
             End If
-            vvv = ww
+            groupId = nextGroupId
         Loop
     End Sub
     Private Sub RemoveBeamSystemRMGroups()

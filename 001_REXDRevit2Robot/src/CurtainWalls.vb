@@ -156,7 +156,7 @@ Partial Module CurtainWalls
 
                     If (IsRevitMaterialConcrete(MaterType)) Then
                         MaterName = MaterConcrete
-                    ElseIf (MaterType = 3) Then
+                    ElseIf (MaterType = RevitMaterialWood) Then
                         MaterName = MaterTimber
                     End If
 
@@ -273,14 +273,14 @@ Partial Module CurtainWalls
     ''' absent.
     ''' </summary>
     Public Function GetCurtainWall(ByVal Wall As DB.Wall) As clCurtainWall
-        Dim Scn As clCurtainWall
+        Dim curtainWallEntry As clCurtainWall
         If (m.Contains(Wall.Id.Value.ToString)) Then
-            Scn = CType(m(Wall.Id.Value.ToString), clCurtainWall)
+            curtainWallEntry = CType(m(Wall.Id.Value.ToString), clCurtainWall)
         Else
-            Scn = New clCurtainWall(Wall)
-            m.Add(Scn, Wall.Id.Value.ToString)
+            curtainWallEntry = New clCurtainWall(Wall)
+            m.Add(curtainWallEntry, Wall.Id.Value.ToString)
         End If
-        GetCurtainWall = Scn
+        GetCurtainWall = curtainWallEntry
     End Function
     Public Sub GetAllGridPoints(ByVal CurtainWall As DB.Wall, ByVal GridPnts As List(Of DB.XYZ))
         On Error Resume Next
@@ -565,15 +565,15 @@ Partial Module CurtainWalls
             nInStr = 1
         End If
 
-        Dim Scn As clCurtainWall
+        Dim curtainWallEntry As clCurtainWall
 
         ' Walls are read until Retrieve reports no more.
         Do
-            Scn = New clCurtainWall(Nothing)
-            If (Scn.Retrieve(archive, nInStr, ArchiveVersion)) Then
+            curtainWallEntry = New clCurtainWall(Nothing)
+            If (curtainWallEntry.Retrieve(archive, nInStr, ArchiveVersion)) Then
                 ' Entries are keyed by host wall id, the same key AddCurtainWallMullions and
                 ' GetCurtainWall use.
-                m.Add(Scn, Scn.RSTHostWall.Id.Value.ToString)
+                m.Add(curtainWallEntry, curtainWallEntry.RSTHostWall.Id.Value.ToString)
             Else
                 Exit Do
             End If

@@ -429,7 +429,7 @@ Module Grids
     ''' with neither coordinate constant never count as overlapping.
     ''' </summary>
     Private Function Grids_NewGridOverlap(p1X As Double, p1Y As Double, p1Z As Double, p2X As Double, p2Y As Double, p2Z As Double) As Boolean
-        Dim bDoi As Boolean = False
+        Dim bOverlaps As Boolean = False
         Dim EPS = 0.00000001
         Dim grid As Grid
         For Each grid In GridElementsSet
@@ -438,18 +438,18 @@ Module Grids
                 Dim p2 = grid.Curve.GetEndPoint(1)
                 If Math.Abs(p1X - p2X) < EPS Then
                     If (Math.Abs(p1X - p1.X) < EPS Or Math.Abs(p2X - p1.X) < EPS) And Math.Abs(p1Z - p1.Z) < EPS Then
-                        bDoi = True
+                        bOverlaps = True
                     End If
                 Else
                     If Math.Abs(p1Y - p2Y) < EPS Then
                         If (Math.Abs(p1Y - p1.Y) < EPS Or Math.Abs(p2Y - p1.Y) < EPS) And Math.Abs(p1Z - p1.Z) < EPS Then
-                            bDoi = True
+                            bOverlaps = True
                         End If
                     End If
                 End If
             End If
         Next
-        Return bDoi
+        Return bOverlaps
 
     End Function
 

@@ -185,8 +185,8 @@ Partial Module Revit2Robot
         Dim vElemIdToSend() As ElementId
         Dim vElemRMNumberToSend() As Integer
 
-        ' sections and material mapping table
-        Dim tmpMaterialMapping As New Dictionary(Of Integer, List(Of Integer))
+        ' the analysis-side numbers of each element sent as several analysis elements
+        Dim vElemOneToManyRobotUNums As New Dictionary(Of Integer, List(Of Integer))
 
         ' ReDim x(0) gives one slot at index 0, so these arrays are never empty before
         ' registration.
@@ -195,7 +195,7 @@ Partial Module Revit2Robot
         Dim lNumber(0) As Integer
 
         ' clear the lists
-        tmpMaterialMapping.Clear()
+        vElemOneToManyRobotUNums.Clear()
 
         ' number of elements to send
         Dim nElemToSend As Integer = 0
@@ -224,16 +224,16 @@ Partial Module Revit2Robot
         BoundaryConditionsInit()
 
         ' local variables
-        Dim lID(0) As Long
-        Dim lLoadsNumber As Integer
-        Dim NlaiRevitToRM(0) As ElementId
-        Dim sNames(0) As String
-        Dim xT11(), yT12(), zT13() As Double
-        Dim FctRho(0) As Double
-        ReDim xT11(0)
-        ReDim yT12(0)
-        ReDim zT13(0)
-        lLoadsNumber = 0
+        Dim vRobotNodeSupport2Process(0) As Long
+        Dim nRobotNodeSupport2Process As Integer
+        Dim vRevitSupportFootingId(0) As ElementId
+        Dim vRevitSupportName(0) As String
+        Dim vRevitSupportX(), vRevitSupportY(), vRevitSupportZ() As Double
+        Dim vRobotNodeSupportRadius(0) As Double
+        ReDim vRevitSupportX(0)
+        ReDim vRevitSupportY(0)
+        ReDim vRevitSupportZ(0)
+        nRobotNodeSupport2Process = 0
 
         ' special cases
         Dim SpecialCase(0) As ElementId
@@ -520,20 +520,20 @@ Partial Module Revit2Robot
 
                         ' The load and support arrays passed here are passed again to
                         ' RM_PrepareSupports and RM_StructureCorrection.
-                        RM_CreateElements(RevitNumber, nElemToSend, vElemIdToSend, vElemRMNumberToSend, tmpMaterialMapping,
-                                          lLoadsNumber, lID, xT11, yT12, zT13,
-                                          NlaiRevitToRM, sNames, FctRho,
+                        RM_CreateElements(RevitNumber, nElemToSend, vElemIdToSend, vElemRMNumberToSend, vElemOneToManyRobotUNums,
+                                          nRobotNodeSupport2Process, vRobotNodeSupport2Process, vRevitSupportX, vRevitSupportY, vRevitSupportZ,
+                                          vRevitSupportFootingId, vRevitSupportName, vRobotNodeSupportRadius,
                                           RobotSteelNameCode, RobotConcreteNameCode, RobotTimberNameCode)
 
                         ' attribution of the elements: set cross-section
                         SetProgressStage(My.Resources.R2R_ProgAttrElems, 0, True)
-                        ' The material mapping and lNumber filled at this step are used again by
+                        ' The table of analysis-side numbers and lNumber filled at this step are used again by
                         ' SetComplexSendParameters for partial sends.
-                        RM_AttributeElements(nElemToSend, vElemIdToSend, vElemRMNumberToSend, tmpMaterialMapping, lNumber)
+                        RM_AttributeElements(nElemToSend, vElemIdToSend, vElemRMNumberToSend, vElemOneToManyRobotUNums, lNumber)
 
                         ' repeat it!
                         If RobotCOMVersion.RM_IsCOMV20() = False Then
-                            RM_AttributeElements(nElemToSend, vElemIdToSend, vElemRMNumberToSend, tmpMaterialMapping, lNumber)
+                            RM_AttributeElements(nElemToSend, vElemIdToSend, vElemRMNumberToSend, vElemOneToManyRobotUNums, lNumber)
                         End If
 
                         ' refresh robot display
@@ -673,7 +673,7 @@ Partial Module Revit2Robot
             TheLogger.Trace("RM_PrepareSupports")
             ' UseExportScope is reset to False for current-selection sends, before it reaches the
             ' support preparation.
-            RM_PrepareSupports(lLoadsNumber, lID, FctRho, NlaiRevitToRM, sNames, xT11, yT12, zT13, UseExportScope)
+            RM_PrepareSupports(nRobotNodeSupport2Process, vRobotNodeSupport2Process, vRobotNodeSupportRadius, vRevitSupportFootingId, vRevitSupportName, vRevitSupportX, vRevitSupportY, vRevitSupportZ, UseExportScope)
 
 #End Region
 
@@ -694,7 +694,7 @@ Partial Module Revit2Robot
             ' structure correction
             If TheSendOptions.Correction Then
                 SetProgressStage(My.Resources.R2R_ProgCorrect, 0, True)
-                RM_StructureCorrection(lLoadsNumber, lID, FctRho)
+                RM_StructureCorrection(nRobotNodeSupport2Process, vRobotNodeSupport2Process, vRobotNodeSupportRadius)
             End If
 
 #Region " Perform calculation and import from Robot application "

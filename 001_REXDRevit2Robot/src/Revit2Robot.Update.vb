@@ -50,8 +50,8 @@ Partial Module Revit2Robot
         Dim nRevitObjects As Integer = 0
         ' Counter handed to ErrorReport at the end. The element deletions and the footing
         ' deletions both add to it.
-        Dim I18 As Integer = 0
-        Dim I55 As Integer = 0
+        Dim nUpdatedElements As Integer = 0
+        Dim nCreatedElements As Integer = 0
         Dim nDeleted As Integer = 0
         Dim I As Integer
 
@@ -158,7 +158,7 @@ Partial Module Revit2Robot
 
             If TheRobotApplication Is Nothing Then
                 ' Nothing has been read yet, so the report carries only the zero counter.
-                ErrorReport(I18, False)
+                ErrorReport(nUpdatedElements, False)
                 Exit Sub
             End If
         End If
@@ -494,7 +494,7 @@ Partial Module Revit2Robot
 
 
                     StoreysRMObjectsInfo() 'Robot objects info
-                    Revit_UpdateElements(I18, nPanels2Update, vPanels, TheUpdatedElements, m_UpdateFromPartialSend)
+                    Revit_UpdateElements(nUpdatedElements, nPanels2Update, vPanels, TheUpdatedElements, m_UpdateFromPartialSend)
 
                     'Synchronization of changes Revit<=> Robot
                     StoreysSynchronizeWithRevitLevels(TheRevitCreator)
@@ -543,7 +543,7 @@ Partial Module Revit2Robot
                         Progress.ProgressSteps = nElem2Delete
                         nDeleted = DeleteRevitElements(vElem2Delete, nElem2Delete)
                         Progress.ProgressSteps = 0
-                        I18 = I18 + nDeleted
+                        nUpdatedElements = nUpdatedElements + nDeleted
                         If nDeleted Then
                             Progress.SetProgressStage(My.Resources.R2R_ProgDelElems & ": " &
                                                          String.Format(My.Resources.R2R_ProgElemsDel, Format(nDeleted)), 0, True) 'Elements are deleted from Revit
@@ -584,7 +584,7 @@ Partial Module Revit2Robot
                                     If IsNewRobotObject AndAlso TheRevitSuperElements.Item4RobotObject(TheRobotObject.UniqueId) IsNot Nothing Then IsNewRobotObject = False
 
                                     If IsNewRobotObject Then
-                                        CreateNewObj(TheRevitCreator, m_UpdateFromPartialSend, TheRobotObject, I18, I55, I, nNodes, 0)
+                                        CreateNewObj(TheRevitCreator, m_UpdateFromPartialSend, TheRobotObject, nUpdatedElements, nCreatedElements, I, nNodes, 0)
                                     Else
                                         Progress.ProgressStep()
                                     End If
@@ -597,7 +597,7 @@ Partial Module Revit2Robot
                             'DEALING WITH SUPERBARS TheRevitSuperElements
                             For Each TheRobotObject In TheNodesToBar1 'New (nodes creating superbar)
                                 'When creating superBar
-                                CreateNewObj(TheRevitCreator, m_UpdateFromPartialSend, TheRobotObject, I18, I55, I, nNodes, -1)
+                                CreateNewObj(TheRevitCreator, m_UpdateFromPartialSend, TheRobotObject, nUpdatedElements, nCreatedElements, I, nNodes, -1)
                             Next TheRobotObject
 
                             TheNodesToBar1.Clear()
@@ -659,7 +659,7 @@ Partial Module Revit2Robot
 
                                                 If AreColumnBars = 3 Then
                                                     If TheBar.IsSuperBar Then
-                                                        CreateNewSuperBar(TheRevitCreator, TheBar, I18, I55, I, nBars)
+                                                        CreateNewSuperBar(TheRevitCreator, TheBar, nUpdatedElements, nCreatedElements, I, nBars)
                                                         Processed(I) = True
                                                     End If
                                                 Else
@@ -685,7 +685,7 @@ Partial Module Revit2Robot
                                                         End If
 
                                                         If IsNewRobotObject Then
-                                                            CreateNewBar(TheRevitCreator, m_UpdateFromPartialSend, TheBar, I18, I55, I, nBars, TheUpdatedElements, Nothing)
+                                                            CreateNewBar(TheRevitCreator, m_UpdateFromPartialSend, TheBar, nUpdatedElements, nCreatedElements, I, nBars, TheUpdatedElements, Nothing)
                                                             Processed(I) = True
 
                                                         End If
@@ -829,7 +829,7 @@ Partial Module Revit2Robot
                         End If
                         Dim nDeleted2 As Integer = DeleteRevitElements(vFootings2Delete, nFootings2Delete)
                         nDeleted = nDeleted + nDeleted2
-                        I18 = I18 + nDeleted2
+                        nUpdatedElements = nUpdatedElements + nDeleted2
 
                         ' Joins and regenerates after creation and deletion so load placement sees
                         ' final geometry.
@@ -909,7 +909,7 @@ Partial Module Revit2Robot
 
         ' Always reached, including when the command was aborted, so the counters and the sync
         ' flag are always reported.
-        ErrorReport(I18, NeedModelChangesSynchronization)
+        ErrorReport(nUpdatedElements, NeedModelChangesSynchronization)
 
 
         If Not TheRobotApplication Is Nothing Then
