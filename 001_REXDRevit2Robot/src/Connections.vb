@@ -47,7 +47,7 @@ Module Connections
         Dim elements = RevitUtl.GetAllElements(RevitUtl.TheRevitDocument, classTypes)
 
         For Each Element As RevitAPI.Element In elements
-            If RevitCategories.IsRevitCategory(Element.Category, -2009030L) Then
+            If RevitCategories.IsRevitCategory(Element.Category, CategoryIdStructuralConnections) Then
                 TheRevitConnections.Add(Element)
             End If
         Next

@@ -370,7 +370,7 @@ PlanB:
             setted = False
             ' The column category is tested only when columns are requested.
             If setColumns Then
-                If IsRevitCategory(addedFamilyInstance.Category, -2001330) Then
+                If IsRevitCategory(addedFamilyInstance.Category, CategoryIdStructuralColumns) Then
                     RobotBarGamma2FamilyInstance(RobotBar, addedFamilyInstance)
                     setted = True
                 Else
@@ -380,7 +380,7 @@ PlanB:
 
             ' An element already handled as a column is not processed again as framing.
             If Not setted And setFraming Then
-                If IsRevitCategory(addedFamilyInstance.Category, -2001320) Then
+                If IsRevitCategory(addedFamilyInstance.Category, CategoryIdStructuralFraming) Then
                     RobotBarGamma2FamilyInstance(RobotBar, addedFamilyInstance)
                 Else
                     Progress.ProgressStep()

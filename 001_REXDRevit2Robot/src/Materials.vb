@@ -166,12 +166,12 @@ Module Materials
     ''' 1 (steel). Example: an input of 7 returns 1.
     ''' </summary>
     Public Function RSA2RSTMaterialType(ByVal RSAMaterialType As Integer) As Integer
-        Dim retMaterialType = 1
+        Dim retMaterialType = RevitMaterialSteel
         Select Case RSAMaterialType
             Case 2
-                retMaterialType = 2
+                retMaterialType = RevitMaterialConcrete
             Case 4
-                retMaterialType = 3
+                retMaterialType = RevitMaterialWood
             Case Else
         End Select
         Return retMaterialType
@@ -182,9 +182,9 @@ Module Materials
     Public Function RST2RSAMaterialType(ByVal RSTMaterialType As Integer) As Integer
         Dim retMaterialType = 1
         Select Case RSTMaterialType
-            Case 2
+            Case RevitMaterialConcrete
                 retMaterialType = 2
-            Case 3
+            Case RevitMaterialWood
                 retMaterialType = 4
             Case Else
         End Select
@@ -966,21 +966,21 @@ Module Materials
         ' value of 9.0 becomes 9.0 / 0.3048 = 29.53, and the difference of 0.47 matches. At coeff
         ' 0.001 the tolerance is 0.03, which does not.
         tolerance = relativeToleranceCoeff * MaterialData.RE
-        If IsRevitMaterialConcrete(materType) AndAlso Math.Abs(concreteCompression / 0.3048 - MaterialData.RE) < tolerance Then ret = True
+        If IsRevitMaterialConcrete(materType) AndAlso Math.Abs(concreteCompression / FEET2METERS - MaterialData.RE) < tolerance Then ret = True
         ' Steel matches only when both yield (RE) and tensile (RT) strength are within tolerance.
         ' Wood below needs bending, axial compression and transverse compression to match. No
         ' other argument is compared.
-        If IsRevitMaterialSteel(materType) AndAlso Math.Abs(minimumYieldStress / 0.3048 - MaterialData.RE) < tolerance Then
+        If IsRevitMaterialSteel(materType) AndAlso Math.Abs(minimumYieldStress / FEET2METERS - MaterialData.RE) < tolerance Then
             tolerance = relativeToleranceCoeff * MaterialData.RT
-            If Math.Abs(minimumTensileStrength / 0.3048 - MaterialData.RT) < tolerance Then ret = True
+            If Math.Abs(minimumTensileStrength / FEET2METERS - MaterialData.RT) < tolerance Then ret = True
         End If
         If IsRevitMaterialWood(materType) Then
             tolerance = relativeToleranceCoeff * MaterialData.RE_Bending
-            If Math.Abs(bending / 0.3048 - MaterialData.RE_Bending) < tolerance Then
+            If Math.Abs(bending / FEET2METERS - MaterialData.RE_Bending) < tolerance Then
                 tolerance = relativeToleranceCoeff * MaterialData.RE_AxCompr
-                If Math.Abs(compressionParallel / 0.3048 - MaterialData.RE_AxCompr) < tolerance Then
+                If Math.Abs(compressionParallel / FEET2METERS - MaterialData.RE_AxCompr) < tolerance Then
                     tolerance = relativeToleranceCoeff * MaterialData.RE_TrCompr
-                    If Math.Abs(compressionPerpendicular / 0.3048 - MaterialData.RE_TrCompr) < tolerance Then ret = True
+                    If Math.Abs(compressionPerpendicular / FEET2METERS - MaterialData.RE_TrCompr) < tolerance Then ret = True
                 End If
             End If
         End If

@@ -140,34 +140,34 @@ Module ProjectInfo
 
         ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
         Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, Categories)
+        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, Categories)
 
         ' Create the set of categories to bind the parameters to: project information, walls and floors
         Preferences_Materials_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-        AuxCategoryIds(0) = -2003101        ' OST_ProjectInformation
-        AuxCategoryIds(1) = -2000011        ' OST_Walls
-        AuxCategoryIds(2) = -2000032        ' OST_Floors
+        AuxCategoryIds(0) = CategoryIdProjectInformation        ' OST_ProjectInformation
+        AuxCategoryIds(1) = CategoryIdWalls        ' OST_Walls
+        AuxCategoryIds(2) = CategoryIdFloors        ' OST_Floors
         Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 3, Preferences_Materials_Categories)
 
         ' Create the set of categories to bind the parameters to: walls and floors
         ModelGen_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
         ' ReDim without Preserve discards the previous ids.
         ReDim AuxCategoryIds(2)
-        AuxCategoryIds(0) = -2000011        ' OST_Walls
-        AuxCategoryIds(1) = -2000032        ' OST_Floors
+        AuxCategoryIds(0) = CategoryIdWalls        ' OST_Walls
+        AuxCategoryIds(1) = CategoryIdFloors        ' OST_Floors
         Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 2, ModelGen_Categories)
 
         ' Create the set of categories to bind the bar labels to
         Analytical_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
         ReDim AuxCategoryIds(2)
-        AuxCategoryIds(0) = -2001330
-        AuxCategoryIds(1) = -2001320
+        AuxCategoryIds(0) = CategoryIdStructuralColumns
+        AuxCategoryIds(1) = CategoryIdStructuralFraming
         Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 2, Analytical_Categories)
 
         ' Create the set of categories to bind the node labels to
         Structural_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
         ReDim AuxCategoryIds(2)
-        AuxCategoryIds(0) = -2001300
+        AuxCategoryIds(0) = CategoryIdStructuralFoundations
         AuxCategoryIds(1) = -2005301
         Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 1, Structural_Categories)
 
@@ -308,7 +308,7 @@ Module ProjectInfo
 
             ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
             Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, Categories)
+            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, Categories)
 
             ' Common options
             Revit2Robot.TheRevitParameters.SetInstanceBinding(Categories, "UOptReinforcement", Revit2Robot.ParTypeInteger)
@@ -332,7 +332,7 @@ Module ProjectInfo
 
             ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
             Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, Categories)
+            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, Categories)
 
             ' Send options
             Revit2Robot.TheRevitParameters.SetInstanceBinding(Categories, "SOptRevitBuild", Revit2Robot.ParTypeText)
@@ -360,7 +360,7 @@ Module ProjectInfo
 
             ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
             Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, Categories)
+            Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, Categories)
 
             ' Update options
             Revit2Robot.TheRevitParameters.SetInstanceBinding(Categories, "UOptSelection", Revit2Robot.ParTypeInteger)
@@ -381,40 +381,40 @@ Module ProjectInfo
     Public Sub SetRUIDsInProjectInfoInstanceBindings()
         ' The set holds only the project information category. The same RUID names are also bound
         ' in SetProjectInfoInstanceBindings.
-        Dim StructuralFraming_Categories As Autodesk.Revit.DB.CategorySet
+        Dim ProjectInfo_Categories As Autodesk.Revit.DB.CategorySet
 
         ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
-        StructuralFraming_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, StructuralFraming_Categories)
+        ProjectInfo_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
+        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, ProjectInfo_Categories)
 
         ' RUID parameters
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_Bars, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_Objects, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_LoadCases, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_LoadCombinations, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_Loads, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_Openings, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_CurtainWalls, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_Bars, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_Objects, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_LoadCases, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_LoadCombinations, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_Loads, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_Openings, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_CurtainWalls, Revit2Robot.ParTypeText)
         ' Update RUID parameters
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_UpdateLoadCases, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_UpdateLoadCombinations, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_UpdateLoads, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_UpdateOpenings, Revit2Robot.ParTypeText)
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RM_RUID_UpdateCurtainWalls, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_UpdateLoadCases, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_UpdateLoadCombinations, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_UpdateLoads, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_UpdateOpenings, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RM_RUID_UpdateCurtainWalls, Revit2Robot.ParTypeText)
     End Sub
 
     ''' <summary>
     ''' Sets Revit super elements as project information instance bindings.
     ''' </summary>
     Public Sub SetRevitSuperElementsInProjectInfoInstanceBindings()
-        Dim StructuralFraming_Categories As Autodesk.Revit.DB.CategorySet
+        Dim ProjectInfo_Categories As Autodesk.Revit.DB.CategorySet
 
         ' Create the set of categories to bind the parameters to (OST_ProjectInformation: -2003101)
-        StructuralFraming_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
-        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(-2003101, StructuralFraming_Categories)
+        ProjectInfo_Categories = RevitUtl.TheRevitApplication.Create.NewCategorySet
+        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(CategoryIdProjectInformation, ProjectInfo_Categories)
 
         ' Super elements parameter
-        Revit2Robot.TheRevitParameters.SetInstanceBinding(StructuralFraming_Categories, RS_SuperBars, Revit2Robot.ParTypeText)
+        Revit2Robot.TheRevitParameters.SetInstanceBinding(ProjectInfo_Categories, RS_SuperBars, Revit2Robot.ParTypeText)
     End Sub
 
     ''' <summary>

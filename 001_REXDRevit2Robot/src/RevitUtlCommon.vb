@@ -497,8 +497,8 @@ Public Function GetFamilySymbolByTxtFileSearch(ByRef FamilySymbol As Autodesk.Re
                 GoTo ENDLoad
             End If
         Next
-        Dim CategoryIdValue As Long = -2001330
-        If StructuralType <> Autodesk.Revit.DB.Structure.StructuralType.Column Then CategoryIdValue = -2001320
+        Dim CategoryIdValue As Long = CategoryIdStructuralColumns
+        If StructuralType <> Autodesk.Revit.DB.Structure.StructuralType.Column Then CategoryIdValue = CategoryIdStructuralFraming
         For I As Integer = 1 To FamilyFileNamesWithoutCategory.Count
             Dim FamilyFileName As String = FamilyFileNamesWithoutCategory(I)
             If GetFamilySymbolHelper(FamilyFileName, newName, newName1, FamilySymbol) Then

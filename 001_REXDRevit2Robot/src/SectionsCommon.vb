@@ -277,9 +277,9 @@ Public Module SectionsCommon
         ' A blank or whitespace-only category name is filled in only for the two category ids
         ' below. Any other id keeps the blank name.
         If Trim(RevitCategoryName) = "" Then
-            If RevitCategoryIdValue = -2001330 Then
+            If RevitCategoryIdValue = CategoryIdStructuralColumns Then
                 RevitCategoryName = "Structural Columns"
-            ElseIf RevitCategoryIdValue = -2001320 Then
+            ElseIf RevitCategoryIdValue = CategoryIdStructuralFraming Then
                 RevitCategoryName = "Structural Framing"
             End If
         End If
@@ -413,7 +413,7 @@ Public Module SectionsCommon
                 ( _
                     RevitCategories.IsRevitCategory(cat, BuiltInCategory.OST_StructuralFraming) Or
                     RevitCategories.IsRevitCategory(cat, BuiltInCategory.OST_StructuralTruss) Or
-                    RevitCategories.IsRevitCategory(cat, CType(-2009030, BuiltInCategory)) Or
+                    RevitCategories.IsRevitCategory(cat, CType(CategoryIdStructuralConnections, BuiltInCategory)) Or
                     RevitCategories.IsRevitCategory(cat, BuiltInCategory.OST_StructuralFramingSystem) Or
                     RevitCategories.IsRevitCategory(cat, CType(-2000995, BuiltInCategory)) Or
                     RevitCategories.IsRevitCategory(cat, CType(-2001321, BuiltInCategory))

@@ -877,11 +877,11 @@ Err_:
             ParRMUnumGUID = extDefRM.GUID
             Dim nCats As Integer = 5
             Dim Cats(nCats) As Long
-            Cats(0) = -2001330
-            Cats(1) = -2001320
-            Cats(2) = -2000011
-            Cats(3) = -2000032
-            Cats(4) = -2001300
+            Cats(0) = CategoryIdStructuralColumns
+            Cats(1) = CategoryIdStructuralFraming
+            Cats(2) = CategoryIdWalls
+            Cats(3) = CategoryIdFloors
+            Cats(4) = CategoryIdStructuralFoundations
             SetInstanceBinding4ExtDefinition(Cats, nCats, extDefRM)
         End If
 
@@ -890,11 +890,11 @@ Err_:
             ParRMUniqueIdGUID = extDefRM.GUID
             Dim nCats As Integer = 5
             Dim Cats(nCats) As Long
-            Cats(0) = -2001330
-            Cats(1) = -2001320
-            Cats(2) = -2000011
-            Cats(3) = -2000032
-            Cats(4) = -2001300
+            Cats(0) = CategoryIdStructuralColumns
+            Cats(1) = CategoryIdStructuralFraming
+            Cats(2) = CategoryIdWalls
+            Cats(3) = CategoryIdFloors
+            Cats(4) = CategoryIdStructuralFoundations
             SetInstanceBinding4ExtDefinition(Cats, nCats, extDefRM)
         End If
 
@@ -903,11 +903,11 @@ Err_:
             ParRMUniqueIdUpdateGUID = extDefRM.GUID
             Dim nCats As Integer = 5
             Dim Cats(nCats) As Long
-            Cats(0) = -2001330
-            Cats(1) = -2001320
-            Cats(2) = -2000011
-            Cats(3) = -2000032
-            Cats(4) = -2001300
+            Cats(0) = CategoryIdStructuralColumns
+            Cats(1) = CategoryIdStructuralFraming
+            Cats(2) = CategoryIdWalls
+            Cats(3) = CategoryIdFloors
+            Cats(4) = CategoryIdStructuralFoundations
             SetInstanceBinding4ExtDefinition(Cats, nCats, extDefRM)
         End If
 
@@ -916,11 +916,11 @@ Err_:
             ParRSUniqueIdGUID = extDefRS.GUID
             Dim nCats As Integer = 5
             Dim Cats(nCats) As Long
-            Cats(0) = -2001330
-            Cats(1) = -2001320
-            Cats(2) = -2000011
-            Cats(3) = -2000032
-            Cats(4) = -2001300
+            Cats(0) = CategoryIdStructuralColumns
+            Cats(1) = CategoryIdStructuralFraming
+            Cats(2) = CategoryIdWalls
+            Cats(3) = CategoryIdFloors
+            Cats(4) = CategoryIdStructuralFoundations
             SetInstanceBinding4ExtDefinition(Cats, nCats, extDefRS)
         End If
 
@@ -930,7 +930,7 @@ Err_:
             ' This parameter is bound to the first category only.
             Dim nCats As Integer = 1
             Dim Cats(nCats) As Long
-            Cats(0) = -2001330
+            Cats(0) = CategoryIdStructuralColumns
             SetInstanceBinding4ExtDefinition(Cats, nCats, extDefRM)
         End If
 
