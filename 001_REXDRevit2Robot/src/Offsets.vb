@@ -83,14 +83,14 @@ Module Offsets
 
             ' Any reader must follow this order: Int32 version 1, six doubles for start then
             ' end XYZ, then Int32 cardinal point. That is 56 bytes, or 76 Base64 characters.
-            w.Write(CInt(version))
-            w.Write(CDbl(v1RsaAbsolute.X))
-            w.Write(CDbl(v1RsaAbsolute.Y))
-            w.Write(CDbl(v1RsaAbsolute.Z))
-            w.Write(CDbl(v2RsaAbsolute.X))
-            w.Write(CDbl(v2RsaAbsolute.Y))
-            w.Write(CDbl(v2RsaAbsolute.Z))
-            w.Write(CInt(cardinalPointInt))
+            w.Write(version)
+            w.Write(v1RsaAbsolute.X)
+            w.Write(v1RsaAbsolute.Y)
+            w.Write(v1RsaAbsolute.Z)
+            w.Write(v2RsaAbsolute.X)
+            w.Write(v2RsaAbsolute.Y)
+            w.Write(v2RsaAbsolute.Z)
+            w.Write(cardinalPointInt)
 
             Dim s As String = Convert.ToBase64String(m.ToArray)
 

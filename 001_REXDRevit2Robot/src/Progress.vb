@@ -10,7 +10,7 @@ Module Progress
     Public Sub SetProgressStage(ByVal stage As String, Optional ByVal nItemId As Integer = 0, Optional ByVal addToLog As Boolean = True)
 
         If nItemId > 0 Then
-            TheLogger.Trace("ItemId " & Trim(Str(CType(nItemId, Integer))))
+            TheLogger.Trace("ItemId " & Trim(Str(nItemId)))
         End If
         TheLogger.Trace(stage)
         If addToLog Then

@@ -153,7 +153,7 @@ Friend Class clLog
                     ' A negative id takes the pre-info id, so entries without their own id attach
                     ' to the pre-info element.
                     If nItemId < 0 Then
-                        nItemId = CInt(mPreInfoId)
+                        nItemId = mPreInfoId
                     End If
                 End If
 

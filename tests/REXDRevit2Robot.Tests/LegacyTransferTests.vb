@@ -152,28 +152,28 @@ Public Class LegacyTransferTests
         Assert.Equal({"RSAIntegrationCmds", "SendOptions", "RSAIntegrationCmds", "MessageBoxForm"}, seen)
 
         ' The send leaves the analysis program running with the project.
-        Dim str As RobotStructure = New RobotApplication().Project.Structure
+        Dim projectStructure As RobotStructure = New RobotApplication().Project.Structure
         ' Columns, brace, beam and the curtain wall's mullion; the beam keeps its rotation and its pinned end.
-        Assert.Equal(5, str.Bars.GetAll().Count)
-        Dim beam As RobotBar = str.Bars.Get(4)
+        Assert.Equal(5, projectStructure.Bars.GetAll().Count)
+        Dim beam As RobotBar = projectStructure.Bars.Get(4)
         Assert.Equal("IPE 200", beam.GetLabelName(IRobotLabelType.I_LT_BAR_SECTION))
         Assert.Equal("Steel S235", beam.GetLabelName(IRobotLabelType.I_LT_MATERIAL))
         Assert.Equal("Revit Fixed-Pinned", beam.GetLabelName(IRobotLabelType.I_LT_BAR_RELEASE))
         Assert.Equal(-30.0, beam.Gamma, 6)
         ' Slab, wall and curtain wall panels with their thicknesses; the holes; the line support's polyline.
-        Dim objects = Enumerable.Range(1, str.Objects.GetAll().Count).Select(Function(i) CType(str.Objects.GetAll().Get(i), RobotObjObject)).ToList()
+        Dim objects = Enumerable.Range(1, projectStructure.Objects.GetAll().Count).Select(Function(i) CType(projectStructure.Objects.GetAll().Get(i), RobotObjObject)).ToList()
         Assert.Equal({"Slab 200", "Wall 200", "Curtain Wall 1"}, objects.Where(Function(o) o.Main.Attribs.Meshed <> 0).Select(Function(o) o.GetLabelName(IRobotLabelType.I_LT_PANEL_THICKNESS)))
         Assert.Equal(3, objects.Where(Function(o) o.Main.Attribs.Meshed = 0).Count())
         ' The point support and the footing's support, the rigid link.
-        Assert.Equal("Revit BC Fixed", CType(str.Nodes.Get(1), RobotNode).GetLabelName(IRobotLabelType.I_LT_SUPPORT))
-        Assert.Equal("F 1500", CType(str.Nodes.Get(3), RobotNode).GetLabelName(IRobotLabelType.I_LT_SUPPORT))
-        Assert.Equal(1, str.Nodes.RigidLinks.Count)
+        Assert.Equal("Revit BC Fixed", CType(projectStructure.Nodes.Get(1), RobotNode).GetLabelName(IRobotLabelType.I_LT_SUPPORT))
+        Assert.Equal("F 1500", CType(projectStructure.Nodes.Get(3), RobotNode).GetLabelName(IRobotLabelType.I_LT_SUPPORT))
+        Assert.Equal(1, projectStructure.Nodes.RigidLinks.Count)
         ' The loads land on their hosts: the point and line loads on the beam, the area load as a contour.
-        Dim dead = CType(str.Cases.Get(1), RobotSimpleCase)
+        Dim dead = CType(projectStructure.Cases.Get(1), RobotSimpleCase)
         Assert.Equal("I_LRT_DEAD I_LRT_BAR_FORCE_CONCENTRATED I_LRT_IN_CONTOUR",
                      String.Join(" ", Enumerable.Range(1, dead.Records.Count).Select(Function(i) dead.Records.Get(i).Type.ToString())))
-        Assert.Equal("4", CType(dead.Records.Get(2), IRobotLoadRecord).Objects.ToText())
-        Assert.Equal(IRobotLoadRecordType.I_LRT_BAR_TRAPEZOIDALE, CType(CType(str.Cases.Get(2), RobotSimpleCase).Records.Get(1), IRobotLoadRecord).Type)
+        Assert.Equal("4", dead.Records.Get(2).Objects.ToText())
+        Assert.Equal(IRobotLoadRecordType.I_LRT_BAR_TRAPEZOIDALE, CType(projectStructure.Cases.Get(2), RobotSimpleCase).Records.Get(1).Type)
         ' The unique ids are stored back in the document.
         Dim sent = Elements(model)
         Assert.Equal(CStr(beam.UniqueId), sent("44").Elements("P").Single(Function(p) CStr(p.Attribute("name")) = "RM Unique Id").Attribute("v").Value)
@@ -193,19 +193,19 @@ Public Class LegacyTransferTests
 
         ' In the analysis program: the top of the second column moves, and the slab's corner with it; the first column
         ' takes another section, the brace goes, and a new slab comes.
-        Dim str As RobotStructure = robot.Project.Structure
-        CType(str.Nodes.Get(4), RobotNode).X = 6.5
-        Dim contour = CType(CType(str.Objects.Get(6), RobotObjObject).Main.Geometry, RobotGeoContour)
+        Dim projectStructure As RobotStructure = robot.Project.Structure
+        CType(projectStructure.Nodes.Get(4), RobotNode).X = 6.5
+        Dim contour = CType(CType(projectStructure.Objects.Get(6), RobotObjObject).Main.Geometry, RobotGeoContour)
         Enumerable.Range(1, contour.Segments.Count).Select(Function(i) CType(contour.Segments.Get(i), RobotGeoSegment).P1).Single(Function(p) Math.Abs(p.X - 6.096) < 0.000001 AndAlso p.Y = 0).X = 6.5
-        str.Labels.Store(str.Labels.Create(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300"))
-        str.Bars.Get(1).SetLabel(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300")
-        str.Bars.Delete(3)
+        projectStructure.Labels.Store(projectStructure.Labels.Create(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300"))
+        projectStructure.Bars.Get(1).SetLabel(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300")
+        projectStructure.Bars.Delete(3)
         Dim points = CType(robot.CmpntFactory.Create(IRobotComponentType.I_CT_POINTS_ARRAY), RobotPointsArray)
         points.SetSize(4)
         points.Set(1, 10, 0, 3.048) : points.Set(2, 14, 0, 3.048) : points.Set(3, 14, 4, 3.048) : points.Set(4, 10, 4, 3.048)
-        Dim number As Integer = str.Objects.FreeNumber
-        str.Objects.CreateContour(number, points)
-        Dim slab = CType(str.Objects.Get(number), RobotObjObject)
+        Dim number As Integer = projectStructure.Objects.FreeNumber
+        projectStructure.Objects.CreateContour(number, points)
+        Dim slab = CType(projectStructure.Objects.Get(number), RobotObjObject)
         slab.Main.Attribs.Meshed = -1
         slab.GetPart(1).Attribs.SetLabel(IRobotLabelType.I_LT_PANEL_THICKNESS, "Slab 200")
 
