@@ -278,9 +278,9 @@ namespace Autodesk.Revit.DB
             var pts = new List<XYZ>();
             foreach (Curve c in _curves)
                 foreach (XYZ p in c.Tessellate())
-                    if (pts.Count == 0 || !pts[pts.Count - 1].IsAlmostEqualTo(p, 1e-9))
+                    if (pts.Count == 0 || !pts[pts.Count - 1].IsAlmostEqualTo(p))
                         pts.Add(p);
-            if (pts.Count > 1 && pts[0].IsAlmostEqualTo(pts[pts.Count - 1], 1e-9))
+            if (pts.Count > 1 && pts[0].IsAlmostEqualTo(pts[pts.Count - 1]))
                 pts.RemoveAt(pts.Count - 1);
             return pts;
         }

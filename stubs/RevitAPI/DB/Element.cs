@@ -359,10 +359,10 @@ namespace Autodesk.Revit.DB
                     // member release components: "Start Fx" ... "Bottom Mz"
                     int r = (int)bip;
                     string[] ends = { "Start", "End" }, columnEnds = { "Top", "Bottom" }, comps = { "Fx", "Fy", "Fz", "Mx", "My", "Mz" };
-                    if (r <= -1001517 && r >= -1001528)
-                        return ends[(-1001517 - r) / 6] + " " + comps[(-1001517 - r) % 6];
-                    if (r <= -1001538 && r >= -1001549)
-                        return columnEnds[(-1001538 - r) / 6] + " " + comps[(-1001538 - r) % 6];
+                    if (r <= (int)BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_FORCE_X && r >= (int)BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_MOMENT_Z)
+                        return ends[((int)BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_FORCE_X - r) / 6] + " " + comps[((int)BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_FORCE_X - r) % 6];
+                    if (r <= (int)BuiltInParameter.STRUCTURAL_TOP_RELEASE_FX && r >= (int)BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_MZ)
+                        return columnEnds[((int)BuiltInParameter.STRUCTURAL_TOP_RELEASE_FX - r) / 6] + " " + comps[((int)BuiltInParameter.STRUCTURAL_TOP_RELEASE_FX - r) % 6];
                     string name = bip.ToString().ToLowerInvariant().Replace('_', ' ');
                     return CultureInfo.InvariantCulture.TextInfo.ToTitleCase(name);
             }

@@ -258,15 +258,15 @@ namespace Autodesk.Revit.DB
             {
                 AddParameter(BuiltInParameter.COLUMN_ANALYTICAL_TOP_PROJECTION, StorageType.ElementId, new ElementId(-1L));
                 AddParameter(BuiltInParameter.COLUMN_ANALYTICAL_BOTTOM_PROJECTION, StorageType.ElementId, new ElementId(-1L));
-                AddReleaseParameters(BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, -1001544);
-                AddReleaseParameters(BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, -1001538);
+                AddReleaseParameters(BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, (int)BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_FX);
+                AddReleaseParameters(BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, (int)BuiltInParameter.STRUCTURAL_TOP_RELEASE_FX);
             }
             else if (_structuralType == StructuralType.Beam || _structuralType == StructuralType.Brace)
             {
                 AddParameter(BuiltInParameter.BEAM_START_LEVEL_OFFSET, StorageType.Double, 0.0);
                 AddParameter(BuiltInParameter.BEAM_END_LEVEL_OFFSET, StorageType.Double, 0.0);
-                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, -1001517);
-                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, -1001523);
+                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, (int)BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_FORCE_X);
+                AddReleaseParameters(BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, (int)BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_FORCE_X);
             }
         }
 
@@ -284,8 +284,8 @@ namespace Autodesk.Revit.DB
         internal override bool OnParameterChanged(Parameter parameter)
         {
             int[][] presets = { new[] { 0, 0, 0, 0, 0, 0 }, new[] { 0, 0, 0, 1, 1, 1 }, new[] { 0, 0, 0, 0, 1, 1 } };
-            var types = new[] { (BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, -1001517), (BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, -1001523),
-                (BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, -1001544), (BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, -1001538) };
+            var types = new[] { (BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_TYPE, (int)BuiltInParameter.ANALYTICAL_BEAM_START_RELEASE_FORCE_X), (BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_TYPE, (int)BuiltInParameter.ANALYTICAL_BEAM_END_RELEASE_FORCE_X),
+                (BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, (int)BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_FX), (BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, (int)BuiltInParameter.STRUCTURAL_TOP_RELEASE_FX) };
             return types.All(t => FollowPreset(parameter.BuiltIn, t.Item1, Enumerable.Range(0, 6).Select(i => (BuiltInParameter)(t.Item2 - i)).ToArray(), presets));
         }
 

@@ -149,11 +149,11 @@ namespace Autodesk.Revit.DB.Structure
         }
 
         /// <summary>The components whose case or combination is still in the document.</summary>
-        private IEnumerable<LoadComponent> Live() => _components.Where(c => Document.GetElement(c.LoadCaseOrCombinationId) != null);
+        private IEnumerable<LoadComponent> ExistingComponents() => _components.Where(c => Document.GetElement(c.LoadCaseOrCombinationId) != null);
 
-        public IList<LoadComponent> GetComponents() => Live().Select(c => new LoadComponent(c.LoadCaseOrCombinationId, c.Factor)).ToList();
+        public IList<LoadComponent> GetComponents() => ExistingComponents().Select(c => new LoadComponent(c.LoadCaseOrCombinationId, c.Factor)).ToList();
 
-        public IList<ElementId> GetCaseAndCombinationIds() => Live().Select(c => c.LoadCaseOrCombinationId).ToList();
+        public IList<ElementId> GetCaseAndCombinationIds() => ExistingComponents().Select(c => c.LoadCaseOrCombinationId).ToList();
 
         public void SetComponents(IList<LoadComponent> components)
         {
