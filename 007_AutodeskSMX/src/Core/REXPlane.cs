@@ -19,7 +19,7 @@ namespace Autodesk.SMX.Core
 
         public double XYtoZ(double x, double y)
         {
-            if (Math.Abs(C) >= 1e-9)
+            if (Math.Abs(C) >= REXGeometry.EpsilonDouble)
             {
                 return (-D - A * x - B * y) / C;
             }

@@ -1019,8 +1019,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 		{
 			XYZ beamStart = new XYZ(pointStart.X, pointStart.Y, 0);
 			XYZ beamEnd = new XYZ(pointEnd.X, pointEnd.Y, 0);
-			double slantedRatio = beamStart.DistanceTo(beamEnd) / pointStart.DistanceTo(pointEnd);
-			return slantedRatio;
+			return beamStart.DistanceTo(beamEnd) / pointStart.DistanceTo(pointEnd);
 		}
 
 		/// <summary>
@@ -1042,7 +1041,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 			Curve curve = analyticalMember.GetCurve();
 			XYZ startPnt = curve.GetEndPoint(0);
 			XYZ midDir = curve.GetEndPoint(1) - startPnt;
-			if (midDir.GetLength() < 1e-6)
+			if (midDir.GetLength() < REXGeometry.EpsilonLength)
 				return 0;
 			midDir = midDir.Normalize();
 

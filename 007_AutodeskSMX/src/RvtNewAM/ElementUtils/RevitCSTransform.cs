@@ -71,12 +71,10 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
 
         public Vector3D GetVectorInMeters(Autodesk.Revit.DB.XYZ vectorInFoot)
         {
-            var vectorXYZ = vectorInFoot;
-
             return new Vector3D(
-                RevitAccess.Engine.GetBaseFromRevit(vectorXYZ.X, EUnitType.DL_Length),
-                RevitAccess.Engine.GetBaseFromRevit(vectorXYZ.Y, EUnitType.DL_Length),
-                RevitAccess.Engine.GetBaseFromRevit(vectorXYZ.Z, EUnitType.DL_Length));
+                RevitAccess.Engine.GetBaseFromRevit(vectorInFoot.X, EUnitType.DL_Length),
+                RevitAccess.Engine.GetBaseFromRevit(vectorInFoot.Y, EUnitType.DL_Length),
+                RevitAccess.Engine.GetBaseFromRevit(vectorInFoot.Z, EUnitType.DL_Length));
         }
 
         public XYZ GetCoordsOfNodeInRevitCS(Node node)
@@ -201,7 +199,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                     Line line = grid.Curve as Line;
                     XYZ lineDiff = (line.GetEndPoint(1) - line.GetEndPoint(0)).Normalize();
 
-                    if (Math.Abs(Math.Abs(lineDiff.Y) - 1.0) < 1e-6)
+                    if (Math.Abs(Math.Abs(lineDiff.Y) - 1.0) < REXGeometryRvt.ABS_EPS)
                     {
                         double value = line.GetEndPoint(0).X;
                         gridMinX = Math.Min(gridMinX, value);
@@ -209,7 +207,7 @@ namespace Autodesk.SMX.RvtNewAM.ElementUtils
                             countPreciseX++;
                         countTotalX++;
                     }
-                    else if (Math.Abs(Math.Abs(lineDiff.X) - 1.0) < 1e-6)
+                    else if (Math.Abs(Math.Abs(lineDiff.X) - 1.0) < REXGeometryRvt.ABS_EPS)
                     {
                         double value = line.GetEndPoint(0).Y;
                         gridMinY = Math.Min(gridMinY, value);

@@ -510,8 +510,7 @@ namespace Autodesk.SMX.RvtNewAM.Geometry
                 Parameter par = ie.Current as Parameter;
                 if (par.Definition.GetDataType() == parType)
                 {
-                    ElementId id = mat.Id;
-                    return par.Set(id);
+                    return par.Set(mat.Id);
                 }
             }
             return false;

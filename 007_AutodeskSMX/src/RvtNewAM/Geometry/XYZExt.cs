@@ -12,8 +12,7 @@ namespace Autodesk.SMX.RvtNewAM.Geometry
 
     public static double[] getDblArray(this XYZ pt)
     {
-      double[] arRVT = new double[] { pt.X, pt.Y, pt.Z };
-      return arRVT;
+      return new double[] { pt.X, pt.Y, pt.Z };
     }
     public static double[] getDblArray(this System.Collections.Generic.IList<XYZ> array)
     {
