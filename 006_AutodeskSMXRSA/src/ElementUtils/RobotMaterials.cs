@@ -90,8 +90,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 		private Boolean GetMappedRsaMaterialFor(Autodesk.SMX.Core.Schema.Material smxMaterial, out string rsaMaterialLabelName) {
 			SessionData session = Import.SessionData;
 			rsaMaterialLabelName = "";
-			Boolean found = session.MaterialsMap.TryGetBySmx(smxMaterial.Id, out rsaMaterialLabelName);
-			return found;
+			return session.MaterialsMap.TryGetBySmx(smxMaterial.Id, out rsaMaterialLabelName);
 		}
 
 		private void SetMappedRsaMaterialFor(Autodesk.SMX.Core.Schema.Material smxMaterial, string rsaMaterialLabelName)
@@ -140,8 +139,7 @@ namespace Autodesk.SMX.RSA.ElementUtils {
 			int leaveLen = (MaxMaterialNameLengthForRsa - omissionStateString.Length) / 2;
 			string leadingStatment = materialName.Substring(0, leaveLen);
 			string endingStatement = materialName.Substring(materialNameLength - leaveLen, leaveLen);
-			string trimmedMaterialName = leadingStatment + omissionStateString + endingStatement;
-			return trimmedMaterialName;
+			return leadingStatment + omissionStateString + endingStatement;
 		}
 
 		internal Autodesk.SMX.Core.Schema.Material CreateSmxMaterial(RobotOM.IRobotLabel rsaMaterialLabel) {
