@@ -29,9 +29,9 @@ Public Class AddSectionDatabase
             Exit Sub
         End If
 
-        ' Grid rows are 0-based, but the active list and the RobotSectionsDB calls are 1-based,
-        ' hence selRow + 1. The selection is only redrawn when the call reports a change.
-        If RobotSectionsDB.SectionsDB_MoveTop(selRow + 1) Then
+        ' The row header holds the 1-based active-list index used by the RobotSectionsDB calls.
+        ' The selection is only redrawn when the call reports a change.
+        If RobotSectionsDB.SectionsDB_MoveTop(CInt(DataGridViewDBActive.Rows(selRow).HeaderCell.Value)) Then
             FillActiveDatabases(DataGridViewDBActive)
             SetSelectedGridRow(0)
         End If
@@ -47,7 +47,7 @@ Public Class AddSectionDatabase
             Exit Sub
         End If
 
-        If RobotSectionsDB.SectionsDB_MoveUp(selRow + 1) Then
+        If RobotSectionsDB.SectionsDB_MoveUp(CInt(DataGridViewDBActive.Rows(selRow).HeaderCell.Value)) Then
             FillActiveDatabases(DataGridViewDBActive)
             SetSelectedGridRow(selRow - 1)
         End If
@@ -63,7 +63,7 @@ Public Class AddSectionDatabase
             Exit Sub
         End If
 
-        If RobotSectionsDB.SectionsDB_MoveDown(selRow + 1) Then
+        If RobotSectionsDB.SectionsDB_MoveDown(CInt(DataGridViewDBActive.Rows(selRow).HeaderCell.Value)) Then
             FillActiveDatabases(DataGridViewDBActive)
             SetSelectedGridRow(selRow + 1)
         End If
@@ -79,7 +79,7 @@ Public Class AddSectionDatabase
             Exit Sub
         End If
 
-        If RobotSectionsDB.SectionsDB_MoveBottom(selRow + 1) Then
+        If RobotSectionsDB.SectionsDB_MoveBottom(CInt(DataGridViewDBActive.Rows(selRow).HeaderCell.Value)) Then
             FillActiveDatabases(DataGridViewDBActive)
             SetSelectedGridRow(DataGridViewDBActive.Rows.Count - 1)
         End If
@@ -96,9 +96,9 @@ Public Class AddSectionDatabase
         End If
 
         If TheRobotProjectPreferences.SectionsActive.Count > 0 Then
-            ' Row index + 1 matches the active-list index only while FillActiveDatabases skips no
-            ' entry.
-            TheRobotProjectPreferences.SectionsActive.Remove(selRow + 1)
+            ' The row header holds the 1-based active-list index, which stays valid even when
+            ' FillActiveDatabases skips an entry.
+            TheRobotProjectPreferences.SectionsActive.Remove(CInt(DataGridViewDBActive.Rows(selRow).HeaderCell.Value))
             FillActiveDatabases(DataGridViewDBActive)
             SetSelectedGridRow(DataGridViewDBActive.Rows.Count - 1)
             ' Keep the same row index so the next entry is selected. If the last row was removed,
@@ -194,7 +194,7 @@ Public Class AddSectionDatabase
         Next
 
         For ndx = 0 To DataGridViewDBActiveBackup.Rows.Count - 1
-            dbName = CStr(DataGridViewDBActiveBackup.Rows(ndx).Cells("ColumnDBName").Value)
+            dbName = CStr(DataGridViewDBActiveBackup.Rows(ndx).Cells("ColumnDBNameBackup").Value)
             TheRobotProjectPreferences.SectionsActive.Add(dbName)
         Next
 
@@ -286,7 +286,7 @@ Public Class AddSectionDatabase
 
             End If
         Next
-        If numDB > 0 Then
+        If grid.Rows.Count > 0 Then
             grid.Rows(0).Selected = True
         End If
         grid.ReadOnly = True
