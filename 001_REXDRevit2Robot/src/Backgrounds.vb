@@ -52,7 +52,9 @@ Module Backgrounds
                 iView += 1
                 SetProgressStage(My.Resources.R2R_ProgCreateView & ": " &
                                  Format$(iView) & "/" & Format$(nView) & " - " & view.Name, view.Id.Value, True)
-                ' A failure in one view is swallowed and the loop moves on to the next view.
+                ' A failure in one view is reported as a transfer warning, its temporary files are
+                ' removed, and the loop moves on to the next view.
+                viewName = ""
                 Try
                     If view.ViewType = ViewType.EngineeringPlan Or view.ViewType = ViewType.FloorPlan Then
                         If view.GenLevel Is Nothing Then
@@ -113,7 +115,18 @@ Module Backgrounds
                         End If
                     End If
                 Catch ex As Exception
-
+                    TransferEpilog.AddWarning(My.Resources.R2R_ProgCreateView & ": " & view.Name & " - " & ex.Message, view.Id.Value)
+                    Try
+                        If viewName <> "" Then
+                            If TheFileSystemObject().FileExists(tmpDir + viewName + ".dwg") Then
+                                TheFileSystemObject().DeleteFile(tmpDir + viewName + ".dwg", False)
+                            End If
+                            If TheFileSystemObject().FileExists(tmpDir + viewName + ".pcp") Then
+                                TheFileSystemObject().DeleteFile(tmpDir + viewName + ".pcp", False)
+                            End If
+                        End If
+                    Catch
+                    End Try
                 End Try
             Next
             Progress.ProgressSteps = 0
