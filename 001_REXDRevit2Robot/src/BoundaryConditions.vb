@@ -173,9 +173,9 @@ Module BoundaryConditions
                         ' Check for coincident FirstBoundaryConditions
                         For Vj = vi + 1 To nBoundaryConditionPnt - 1
                             Dim SecondBoundaryCondition As clBoundaryCondition = vBoundaryConditionPnt(Vj)
-                            ' Only later entries are compared, since earlier ones were already
-                            ' grouped or marked.
-                            If SecondBoundaryCondition.SameAs(FirstBoundaryCondition) Then
+                            ' Only later entries are compared; entries already grouped, or whose
+                            ' node kept its stored support label in the first pass, are skipped.
+                            If Not SupportProcessed(Vj) AndAlso SecondBoundaryCondition.SameAs(FirstBoundaryCondition) Then
                                 SupportProcessed(Vj) = True
                                 SupportSetString = SupportSetString & " " & Format(SecondBoundaryCondition.RobotUserNumber, "")
                             End If
