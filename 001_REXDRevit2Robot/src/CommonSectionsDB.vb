@@ -147,6 +147,9 @@ errReturn:
 		Next
 		dblist = rc.GetDBList(dbfamList, DBPath, REX.ContentGenerator.Families.ECategoryType.Category_Profiles)
 		rc.Close()
+		If dblist Is Nothing Then
+			Exit Sub
+		End If
 
 		RobotSectionsDB.nFilteredDB = 0
 		RobotSectionsDB.isFilteredDB = True
