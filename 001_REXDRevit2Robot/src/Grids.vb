@@ -627,8 +627,11 @@ Module Grids
                             Dim TotalViewsCount As Integer = TheRobotApplication.Project.ViewMngr.ViewCount
                             Dim iView As Integer
                             For iView = 1 To TotalViewsCount
-                                TheRobotApplication.Project.ViewMngr.GetView(iView).Window.Activate()
-                                TheRobotApplication.Project.ViewMngr.GetView(iView).Redraw(1)
+                                Try
+                                    TheRobotApplication.Project.ViewMngr.GetView(iView).Window.Activate()
+                                    TheRobotApplication.Project.ViewMngr.GetView(iView).Redraw(1)
+                                Catch ex As Exception
+                                End Try
                             Next
                             TheRobotApplication.Project.ViewMngr.NewViewAsTab = bNewAsTab
                             If bInteractive Then
@@ -719,7 +722,7 @@ Module Grids
             ' The loop runs for index 0 only, so all grids are placed at the elevation of the
             ' first storey.
             For i = 0 To 0
-                val = clTransform.Instance().OffsetElevationRSA2RSTmeters(StoreysGetLevel(i))
+                val = clTransform.Instance().OffsetElevationRST2RSAmeters(StoreysGetLevel(i))
                 RM2RSAxes4LevelAndDir(CreationDocument, AxisGridCart, val, 0, relOrigin, IsRotZ, rotAngle)
                 RM2RSAxes4LevelAndDir(CreationDocument, AxisGridCart, val, 1, relOrigin, IsRotZ, rotAngle)
             Next

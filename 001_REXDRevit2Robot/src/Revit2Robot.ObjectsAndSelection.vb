@@ -67,9 +67,10 @@ Partial Module Revit2Robot
                                 If UpdateWalls Then
                                     ' Both the bottom and the top of the wall become levels. For
                                     ' example, an elevation of 10 ft and a height of 12 ft give
-                                    ' 3.048 m and 6.7056 m before the offset is applied.
-                                    Storeys.StoreysAddToRevitLevels("", clTransform.Instance.OffsetElevationRSA2RSTmeters(ElevationWall * FEET2METERS), CreationDocument)
-                                    Storeys.StoreysAddToRevitLevels("", clTransform.Instance.OffsetElevationRSA2RSTmeters((ElevationWall + HeightWall) * FEET2METERS), CreationDocument)
+                                    ' 3.048 m and 6.7056 m. The contour is already in model
+                                    ' coordinates, so no offset is applied.
+                                    Storeys.StoreysAddToRevitLevels("", ElevationWall * FEET2METERS, CreationDocument)
+                                    Storeys.StoreysAddToRevitLevels("", (ElevationWall + HeightWall) * FEET2METERS, CreationDocument)
                                     ComponentControl = R2R_ProgCreateElem & ": " & Format(nCreatedElements + 1) & " (" & R2R_RMObjectNumber & " " & Trim(Format(RobotObj.Number)) & "). " & R2R_Item & " " & Trim(Format(iObj)) & "/" & Trim(Format(nObj)) & " - " & R2R_Wall & " - " & PanelThicknessName
                                     Progress.SetProgressStage(ComponentControl, 0, False)
                                     TheLog.AddPreInfo(ComponentControl, -1)
@@ -94,8 +95,6 @@ Partial Module Revit2Robot
                             ElseIf IsFloor(RobotObj, RObjPart, vVerticesRobotContour, vVerticesWall) Then
                                 bIsFloor = True
                                 If UpdateFloors Then
-                                    ' Unlike the wall levels, this Z is not passed through
-                                    ' OffsetElevationRSA2RSTmeters before it becomes a level.
                                     Storeys.StoreysAddToRevitLevels("", vVerticesWall(0).GetEndPoint(0).Z * FEET2METERS, CreationDocument)
                                     ComponentControl = R2R_ProgCreateElem & ": " & Format(nCreatedElements + 1) & " (" & R2R_RMObjectNumber & " " & Trim(Format(RobotObj.Number)) & "). " & R2R_Item & " " & Trim(Format(iObj)) & "/" & Trim(Format(nObj)) & " - " & R2R_Floor & " - " & PanelThicknessName
                                     Progress.SetProgressStage(ComponentControl, 0, False)
