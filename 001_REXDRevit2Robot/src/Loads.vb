@@ -265,9 +265,9 @@ Friend Module Loads
 
     Dim LoadCaseNatureTypeId As ElementId = Nothing
 
-    ' The type id is compared against category id values cached by GetRSTSettings. No match keeps
-    ' the default.
-    LoadCaseNatureTypeId = LoadCase.GetTypeId()
+    ' The subcategory id is compared against category id values cached by GetRSTSettings. No match
+    ' keeps the default.
+    LoadCaseNatureTypeId = LoadCase.SubcategoryId
     If LoadCaseNatureTypeId IsNot Nothing Then
       GetRSTSettings()
       If LoadCaseNatureTypeId.Value = OST_LoadCasesDeadIdValue Then
@@ -665,6 +665,11 @@ Friend Module Loads
           Next
 
         End If
+
+        Dim vLast As XYZ = v.Item(If(OnEdge, 0, v.Count - 1))
+        PprevX = vLast.X
+        PprevY = vLast.Y
+        PprevZ = vLast.Z
 
 
         Dim pend As XYZ = clTransform.Instance.PointRST2RSA(v.Item(v.Count - 1))
@@ -2014,11 +2019,11 @@ Err_Handler:
       '*****************************************************************************************
 
       If (combinationType = IRobotCombinationType.I_CBT_SLS Or combinationType = 4 Or combinationType = 5 Or combinationType = 6) Then
-        ' State 0 for serviceability and combination types 4, 5 and 6, and 1 for everything else,
-        ' cast to LoadCombinationState.
-        sState = 0
+        ' Serviceability for serviceability and combination types 4, 5 and 6, and Ultimate for
+        ' everything else, cast to LoadCombinationState.
+        sState = CInt(LoadCombinationState.Serviceability)
       Else
-        sState = 1
+        sState = CInt(LoadCombinationState.Ultimate)
       End If
       newLoadCombination = LoadCombination.Create(RevitUtl.TheRevitDocument, combinationName, CType(sType, LoadCombinationType), CType(sState, LoadCombinationState))
       newLoadCombination.SetComponents(loadComponents)
@@ -2297,7 +2302,7 @@ Err_Handler:
     Dim ResultCheck As Boolean
     ' This local tolerance of 1e-6 overrides the module's ABS_EPS of 0.001 inside this function.
     Dim ABS_EPS As Double = 0.000001
-    If ((xyz1.X - xyz2.X) > ABS_EPS) Or ((xyz1.Y - xyz2.Y) > ABS_EPS) Or ((xyz1.Z - xyz2.Z) > ABS_EPS) Then
+    If (Math.Abs(xyz1.X - xyz2.X) > ABS_EPS) Or (Math.Abs(xyz1.Y - xyz2.Y) > ABS_EPS) Or (Math.Abs(xyz1.Z - xyz2.Z) > ABS_EPS) Then
       ResultCheck = False
     Else
       ResultCheck = True

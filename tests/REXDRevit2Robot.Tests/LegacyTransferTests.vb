@@ -34,7 +34,7 @@ Public Class LegacyTransferTests
 <Element class='WallType' id='27' name='Curtain Wall 1' kind='Curtain'/>
 <Element class='LoadNature' id='30' name='Dead'/><Element class='LoadNature' id='31' name='Live'/>
 <Element class='LoadCase' id='32' name='DL1' category='Dead'><P n='LOAD_CASE_NATURE' v='30'/></Element>
-<Element class='LoadCase' id='33' name='LL1' category='Live'><P n='LOAD_CASE_NATURE' v='31'/></Element>
+<Element class='LoadCase' id='33' name='LL1' category='Live'><P n='LOAD_CASE_NATURE' v='31'/></Element><Element class='LoadCase' id='39' name='WL1' category='Wind'/>
 <Element class='LoadCombination' id='34' name='ULS' state='UltimateMax' type='Combination'><Component case='32' factor='1.35'/><Component case='33' factor='1.5'/></Element>
 <Element class='PointLoadType' id='35' name='P'/><Element class='LineLoadType' id='36' name='L'/><Element class='AreaLoadType' id='37' name='A'/>
 <Element class='AnalyticalLinkType' id='38' name='Rigid Link' releases='0 0 0 0 0 0'/>
@@ -174,6 +174,7 @@ Public Class LegacyTransferTests
                      String.Join(" ", Enumerable.Range(1, dead.Records.Count).Select(Function(i) dead.Records.Get(i).Type.ToString())))
         Assert.Equal("4", dead.Records.Get(2).Objects.ToText())
         Assert.Equal(IRobotLoadRecordType.I_LRT_BAR_TRAPEZOIDALE, CType(projectStructure.Cases.Get(2), RobotSimpleCase).Records.Get(1).Type)
+        Assert.Equal(IRobotCaseNature.I_CN_WIND, CType(projectStructure.Cases.Get(3), RobotSimpleCase).Nature)
         ' The unique ids are stored back in the document.
         Dim sent = Elements(model)
         Assert.Equal(CStr(beam.UniqueId), sent("44").Elements("P").Single(Function(p) CStr(p.Attribute("name")) = "RM Unique Id").Attribute("v").Value)
@@ -208,6 +209,8 @@ Public Class LegacyTransferTests
         Dim slab = CType(projectStructure.Objects.Get(number), RobotObjObject)
         slab.Main.Attribs.Meshed = -1
         slab.GetPart(1).Attribs.SetLabel(IRobotLabelType.I_LT_PANEL_THICKNESS, "Slab 200")
+        ' And a second ultimate combination.
+        projectStructure.Cases.CreateCombination(5, "ULS2", IRobotCombinationType.I_CBT_ULS, IRobotCaseNature.I_CN_PERMANENT, IRobotCaseAnalizeType.I_CAT_COMB).CaseFactors.New(1, 1.0)
 
         Dim before = Elements(model)
         Dim seen = RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {
@@ -220,7 +223,9 @@ Public Class LegacyTransferTests
         Assert.Contains("<Line p0=""0 0 10"" p1=""21.325459317585302 0 10"" />", after("50").Element("Loop").ToString())
         Assert.Equal("16", CStr(after("40").Attribute("symbol")))
         Assert.False(after.ContainsKey("42"))
-        Assert.Equal({"Floor"}, after.Keys.Except(before.Keys).Select(Function(id) CStr(after(id).Attribute("class"))))
+        Dim made = after.Keys.Except(before.Keys).Select(Function(id) after(id)).ToList()
+        Assert.Equal({"Floor", "LoadCombination"}, made.Select(Function(e) CStr(e.Attribute("class"))).OrderBy(Function(c) c))
+        Assert.Equal(Autodesk.Revit.DB.Structure.LoadCombinationState.Ultimate, CType([Enum].Parse(GetType(Autodesk.Revit.DB.Structure.LoadCombinationState), CStr(made.Single(Function(e) e.Attribute("state") IsNot Nothing).Attribute("state"))), Autodesk.Revit.DB.Structure.LoadCombinationState))
     End Sub
 
     <Fact>
