@@ -748,10 +748,11 @@ Module Materials
         retMaterial = Nothing
         If Not MaterialData Is Nothing Then
             ' The cache holds ids, not elements. If the cached id no longer resolves to an
-            ' element, the lookup falls through to the scan below.
+            ' element, the stale entry is removed and the lookup falls through to the scan below.
             If RecognizedMaterialsId.ContainsKey(Trim(UCase(MaterialData.Name))) Then
                 retMaterial = RevitUtl.SafeGetElementById(RecognizedMaterialsId(Trim(UCase(MaterialData.Name))))
                 If Not retMaterial Is Nothing Then Return retMaterial
+                RecognizedMaterialsId.Remove(Trim(UCase(MaterialData.Name)))
             End If
             Dim bFoundInProject As Boolean = False
             matName = MaterialData.Name
