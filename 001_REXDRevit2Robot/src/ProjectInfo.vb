@@ -169,7 +169,7 @@ Module ProjectInfo
         ReDim AuxCategoryIds(2)
         AuxCategoryIds(0) = CategoryIdStructuralFoundations
         AuxCategoryIds(1) = -2005301
-        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 1, Structural_Categories)
+        Revit2Robot.TheRevitParameters.CreateCategorySet4IdValues(AuxCategoryIds, 2, Structural_Categories)
 
         ' Robot preferences parameters
         Revit2Robot.TheRevitParameters.SetInstanceBinding(Preferences_Materials_Categories, Pref_MeshParams_Flag, Revit2Robot.ParTypeInteger)
@@ -1537,7 +1537,7 @@ Module ProjectInfo
             Else
                 Substring = Trim(Mid(StoredString, StartPosition, Position - StartPosition))
             End If
-            If Substring <> "" Then If Not Revit2Robot.TheRobotProjectPreferences.SectionsActive.Find(Substring) Then Revit2Robot.TheRobotProjectPreferences.SectionsActive.Add(Substring)
+            If Substring <> "" Then If Revit2Robot.TheRobotProjectPreferences.SectionsActive.Find(Substring) <= 0 Then Revit2Robot.TheRobotProjectPreferences.SectionsActive.Add(Substring)
             If Position <= 0 Then Exit Do
             StartPosition = Position + 1
             Counter = Counter + 1

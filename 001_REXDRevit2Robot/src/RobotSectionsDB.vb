@@ -76,7 +76,7 @@ Module RobotSectionsDB
     Public Function SectionsDB_AddDB(ByVal name As String) As Boolean
         SectionsDB_AddDB = False
         With Revit2Robot.TheRobotProjectPreferences.SectionsActive
-            If Not .Find(name) Then
+            If .Find(name) <= 0 Then
                 If .Add(name) > 0 Then
                     SectionsDB_AddDB = True
                 End If
