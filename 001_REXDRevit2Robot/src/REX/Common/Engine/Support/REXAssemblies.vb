@@ -27,7 +27,7 @@ Public Class REXAssemblies
             Dim assemblyPath As String = ""
             For Each asm As AssemblyName In refAss
                 If asm.FullName.Split(","c)(0) = args.Name.Split(","c)(0) Then
-                    Dim name As String = args.Name.Substring(0, args.Name.IndexOf(",")) + ".dll"
+                    Dim name As String = args.Name.Split(","c)(0) + ".dll"
                     assemblyPath = Path.Combine(rexEnv.GetModulePath(REXEnvironment.PathType.Config, "Shared"), name)
 
                     ' Search order is the Shared module folder, then Assemblies, then
