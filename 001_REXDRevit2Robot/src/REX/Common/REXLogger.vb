@@ -60,19 +60,19 @@ Public Class REXLogger
 
     Public Property LogLevel As Level
         Get
-            Return lev
+            Return GetInstance().lev
         End Get
         Set
-            lev = Value
+            GetInstance().lev = Value
         End Set
     End Property
 
     Public Property Format As String
         Get
-            Return fmt
+            Return GetInstance().fmt
         End Get
         Set
-            fmt = Value
+            GetInstance().fmt = Value
         End Set
     End Property
 
@@ -108,7 +108,7 @@ Public Class REXLogger
     Public Sub Setup(ByVal src As String, ByVal filename As String, ByVal format As String)
         GetInstance().Init()
         GetInstance().fileRef = filename
-        GetInstance().Format = format
+        GetInstance().fmt = format
         GetInstance().setSource(src)
     End Sub
 
@@ -117,8 +117,8 @@ Public Class REXLogger
         ' or srcName, so Setup(src) keeps a file name set earlier.
         GetInstance().Init()
         GetInstance().fileRef = filename
-        GetInstance().Format = format
-        GetInstance().LogLevel = level
+        GetInstance().fmt = format
+        GetInstance().lev = level
         GetInstance().setSource(src)
     End Sub
 
@@ -133,7 +133,7 @@ Public Class REXLogger
     Public Sub Init()
         lev = Level.lvERROR 'default level
 
-        ' Only these five levels have a tag. For lvOFF or lvCRITICAL, the lookup in logMe throws,
+        ' Only these six levels have a tag. For lvOFF, the lookup in logMe throws,
         ' and the empty Catch drops the file line.
         levMap = New Dictionary(Of Level, String)
         levMap.Item(Level.lvDEBUG) = "[D]"
@@ -141,7 +141,8 @@ Public Class REXLogger
         levMap.Item(Level.lvNOTICE) = "[N]"
         levMap.Item(Level.lvWARNING) = "[W]"
         levMap.Item(Level.lvERROR) = "[E]"
-        Format = "{date} {time} - {level} - {message}"
+        levMap.Item(Level.lvCRITICAL) = "[C]"
+        fmt = "{date} {time} - {level} - {message}"
     End Sub
 
     Private Sub logMe(ByVal msg As String)
@@ -149,20 +150,20 @@ Public Class REXLogger
     End Sub
 
     ''' <summary>
-    ''' If the event-log write throws, it ends this method early, so that entry is also missing from
-    ''' the file.
+    ''' Errors from creating the event source are caught in logToEventLog, so they do not cost the
+    ''' file line. Any other exception ends this method early and the entry is lost.
     ''' </summary>
     Private Sub logMe(ByVal l As Level, ByVal msg As String, ByVal cat As LogCategory)
         Try
             ' Check if we need to write something in the log
             If l <= 4 Then logToEventLog(l, msg, cat)
 
-            If l > LogLevel Then Exit Sub
+            If l > lev Then Exit Sub
 
             If (fileRef <> "") Then ' We don't save anything if we don't use log file
 
                 'create the log entry as per the format
-                Dim entry As String = Format
+                Dim entry As String = fmt
                 ' The short date and time formats follow the current culture.
                 Dim curDate As String = DateTime.Now.ToShortDateString()
                 Dim curTime As String = DateTime.Now.ToShortTimeString()
@@ -190,42 +191,47 @@ Public Class REXLogger
     End Sub
 
     Protected Sub logToEventLog(ByVal l As Level, ByVal message As String, ByVal cat As LogCategory)
-        Dim myLog As New EventLog
-        ' LOG and DEBUG never reach here from logMe. OFF falls through as Information.
-        Dim evType As EventLogEntryType = EventLogEntryType.Information
-        Dim evCat As LogCategory = cat
+        Using myLog As New EventLog
+            ' LOG and DEBUG never reach here from logMe. OFF falls through as Information.
+            Dim evType As EventLogEntryType = EventLogEntryType.Information
+            Dim evCat As LogCategory = cat
 
-        Select Case l
-            Case Level.lvWARNING
-                evType = EventLogEntryType.Warning
-            Case Level.lvNOTICE
-                evType = EventLogEntryType.Information
-            Case Level.lvERROR
-                evType = EventLogEntryType.Error
-            Case Level.lvCRITICAL
-                evType = EventLogEntryType.Error
-                evCat = LogCategory.CRITICAL
-        End Select
+            Select Case l
+                Case Level.lvWARNING
+                    evType = EventLogEntryType.Warning
+                Case Level.lvNOTICE
+                    evType = EventLogEntryType.Information
+                Case Level.lvERROR
+                    evType = EventLogEntryType.Error
+                Case Level.lvCRITICAL
+                    evType = EventLogEntryType.Error
+                    evCat = LogCategory.CRITICAL
+            End Select
 
-        If srcName = "" Then setSource("") ' Set as default application name
+            If srcName = "" Then setSource("") ' Set as default application name
 
-        ' Creating an event source is attempted only when neither the log nor the source exists.
-        ' Exceptions from these calls are outside the Try below and propagate to the caller.
-        If (Not EventLog.Exists(logName) And Not EventLog.Exists(srcName)) Then
-            EventLog.CreateEventSource(New EventSourceCreationData(srcName, logName))
-            myLog.ModifyOverflowPolicy(OverflowAction.OverwriteOlder, 1)
-        End If
-        ' Entries are written under the fixed source LOG_REX. srcName only appears as a prefix of
-        ' the message text, for example "AREX.Export - text".
-        myLog.Source = LOG_REX
-        myLog.Log = logName
+            ' Creating an event source is attempted only when neither the log nor the source exists.
+            ' Exceptions from these calls are caught and ignored here.
+            Try
+                If (Not EventLog.Exists(logName) And Not EventLog.Exists(srcName)) Then
+                    EventLog.CreateEventSource(New EventSourceCreationData(srcName, logName))
+                    myLog.Log = logName
+                    myLog.ModifyOverflowPolicy(OverflowAction.OverwriteOlder, 1)
+                End If
+            Catch
+            End Try
+            ' Entries are written under the fixed source LOG_REX. srcName only appears as a prefix of
+            ' the message text, for example "AREX.Export - text".
+            myLog.Source = LOG_REX
+            myLog.Log = logName
 
-        Try
-            ' The category becomes the event ID: 0 for NORMAL and 1 for CRITICAL.
-            Dim eventId As Short = evCat
-            myLog.WriteEntry(srcName + " - " + message, evType, 0, eventId)
-        Catch
-        End Try
+            Try
+                ' The category becomes the event ID: 0 for NORMAL and 1 for CRITICAL.
+                Dim eventId As Short = evCat
+                myLog.WriteEntry(srcName + " - " + message, evType, 0, eventId)
+            Catch
+            End Try
+        End Using
     End Sub
 
     '*** Utility to display exceptions
@@ -294,14 +300,15 @@ Public Class REXLogger
 
     Public Property TraceLimit()
         Get
-            Return m_TraceLimit
+            Return GetInstance().m_TraceLimit
         End Get
         Set(ByVal Value)
             ' Values of zero or less, and the current value, are ignored. Any real change clears
             ' the trace.
-            If (Value > 0 And Value <> m_TraceLimit) Then
-                m_TraceLimit = Value
-                TraceReinit()
+            Dim inst As REXLogger = GetInstance()
+            If (Value > 0 And Value <> inst.m_TraceLimit) Then
+                inst.m_TraceLimit = Value
+                inst.TraceReinit()
             End If
         End Set
     End Property
@@ -314,8 +321,8 @@ Public Class REXLogger
         TraceInit()
         m_vTrace(m_iTrace) = msg
         m_iTrace += 1
-        If (m_iTrace >= TraceLimit) Then m_iTrace = 0
-        If (m_nTrace < TraceLimit) Then m_nTrace += 1
+        If (m_iTrace >= m_TraceLimit) Then m_iTrace = 0
+        If (m_nTrace < m_TraceLimit) Then m_nTrace += 1
     End Sub
 
     Private Function FormatN(ByVal n As Integer, ByVal minChar As Integer) As String
@@ -346,7 +353,7 @@ Public Class REXLogger
             ' take one step back
             jj -= 1
             ' This wrap mirrors the one in AddTrace.
-            If (jj < 0) Then jj = TraceLimit - 1
+            If (jj < 0) Then jj = m_TraceLimit - 1
             ss = ss + FormatN(k + 1, 5) + ": " + m_vTrace(jj) + vbCr
         End While
         Return ss
