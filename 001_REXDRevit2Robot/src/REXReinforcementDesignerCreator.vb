@@ -9,8 +9,8 @@ Public Class REXReinforcementDesignerCreator
     Public Sub New()
     End Sub
     Public Sub CreateExtension()
-        ' Loads only while no reinforcement interface is held. FreeExtension does not clear
-        ' ExtensionCreator.iRnfDesign, so a later call after freeing loads nothing.
+        ' Loads only while no reinforcement interface is held. FreeExtension clears
+        ' ExtensionCreator.iRnfDesign too, so a later call after freeing loads again.
         If ExtensionCreator.iRnfDesign Is Nothing Then
             AppInst = ExtensionCreator.CreateExtension(RexModuleName)
         End If
@@ -19,6 +19,7 @@ Public Class REXReinforcementDesignerCreator
         ' Does nothing when AppInst is Nothing.
         ExtensionCreator.FreeExtension(AppInst)
         AppInst = Nothing
+        ExtensionCreator.iRnfDesign = Nothing
     End Sub
 
 End Class
