@@ -322,7 +322,7 @@ Dim paramNS34 As IRDimMembParamsNS34 = Nothing
         ' returns 0 when no type found
 
         StructuralType = Autodesk.Revit.DB.Structure.StructuralType.NonStructural
-        ' AnalyzeAs is not reset here. It is set only for hanger, lateral and gravity columns and
+        ' AnalyzeAs is not reset here. It is set only for hanger, lateral, centre-line and gravity columns and
         ' for beams whose name contains Lateral, so for every other label the caller's incoming
         ' value is left unchanged.
         StructuralUsage = Autodesk.Revit.DB.Structure.StructuralInstanceUsage.Undefined
@@ -351,6 +351,7 @@ Dim paramNS34 As IRDimMembParamsNS34 = Nothing
 
             StructuralType = Autodesk.Revit.DB.Structure.StructuralType.Column
             StructuralUsage = Autodesk.Revit.DB.Structure.StructuralInstanceUsage.Column
+            AnalyzeAs = Autodesk.Revit.DB.Structure.AnalyzeAs.CentreLine
         ElseIf RDimLabelName = RDIMRevitColGravity Then
 
             StructuralType = Autodesk.Revit.DB.Structure.StructuralType.Column
