@@ -491,6 +491,8 @@ Partial Module Revit2Robot
 
                     ' RM initialization for export process
                     If RM_Initialize4Export(RMView, FirstRobotToImportRM, UpdateRobotView, GlobalView_DrawPicFrame, GlobalView_ScalePictureFrame) = False Then
+                        If (nElemToSend > 0 Or SpecialCaseCounter > 0) Then TheRevitGroupsScope.Restore()
+                        If m_ToFile = False Then RobotEvents_StartTracing()
                         Return
                     End If
                     ' fire handler before the send
@@ -833,12 +835,12 @@ Partial Module Revit2Robot
             ' set focus to Revit
             RevitAppActivate()
 
-            ' Event tracing resumes only in interactive mode, matching the stop at the start.
-            If m_ToFile = False Then
-                ' resume event
-                RobotEvents_StartTracing()
-            End If
+        End If
 
+        ' Event tracing resumes only in interactive mode, matching the stop at the start.
+        If m_ToFile = False Then
+            ' resume event
+            RobotEvents_StartTracing()
         End If
 
         ' debug section: get content of the Event handler str 
