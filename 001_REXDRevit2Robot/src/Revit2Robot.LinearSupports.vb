@@ -532,6 +532,10 @@ EndMethod:
             Else
                 ' Unlike the simple path there are no gap flags here, so every matching host edge
                 ' gets the support.
+                m_PointsArray.SetSize(indx)
+                For i As Short = 0 To CShort(indx - 1)
+                    m_PointsArray.Set(i + 1, mySegments(i).P1.X, mySegments(i).P1.Y, mySegments(i).P1.Z)
+                Next
                 For iSeg = 1 To CShort(pEdgeCol.Count)
                     pObjEdge = pEdgeCol.Get(iSeg)
 
