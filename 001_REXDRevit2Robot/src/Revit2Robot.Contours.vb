@@ -29,7 +29,7 @@ Partial Module Revit2Robot 'Robot related
         If TheMapping.RSId2RMId.ContainsKey(Element) Then
             Dim RMId = TheMapping.RSId2RMId(Element)
             If RMId > 0 Then
-                Dim Idx = m_BarServ.FindWithId(RMId)
+                Dim Idx = m_ObjServ.FindWithId(RMId)
                 ' Only a positive index found for the mapped id replaces the default.
                 If Idx > 0 Then
                     MapObjRS2RM = Idx
