@@ -223,8 +223,8 @@ Partial Module Revit2Robot
             Dim PanelInfo As New clRMPanelInfo
             PanelInfo.Number = ElementNumber
             PanelInfo.Ruid = MainObjRuid
-            PanelInfo.Extents.Min = New Windows.Media.Media3D.Point3D(xminimum, yminimum, zminimum)
-            PanelInfo.Extents.Max = New Windows.Media.Media3D.Point3D(xmaximum, ymaximum, zmaximum)
+            PanelInfo.Extents.Min = New Windows.Media.Media3D.Point3D(If(OpeningFound, Openningxminimum, xminimum), If(OpeningFound, Openningyminimum, yminimum), If(OpeningFound, Openningzminimum, zminimum))
+            PanelInfo.Extents.Max = New Windows.Media.Media3D.Point3D(If(OpeningFound, Openningxmaximum, xmaximum), If(OpeningFound, Openningymaximum, ymaximum), If(OpeningFound, Openningzmaximum, zmaximum))
             RM_SetExternalContourData(PanelInfo, Element)
             ' The possibly updated RUID is passed back to the caller.
             MainObjRuid = PanelInfo.Ruid
