@@ -155,7 +155,8 @@ Partial Module Revit2Robot
                 ' Floors and walls are always mapped as concrete here, whatever the Revit
                 ' material is.
                 Dim MaterType As StructuralMaterialType = StructuralMaterialType.Concrete
-                RobotMaterSteel = EnsureRobotMaterial(TheMaterial, MaterType)
+                Dim MaterName As String = EnsureRobotMaterial(TheMaterial, MaterType)
+                If MaterName <> "" Then RobotMaterSteel = MaterName
             End If
         End If
 
