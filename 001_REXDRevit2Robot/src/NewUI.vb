@@ -91,7 +91,7 @@ Partial Public Class RawRevitToRobotCmds
 
     Private Sub InitialUpdateControls()
         ' Selects Send as the default on every load.
-        RadioButtonSend.PerformClick()
+        RadioButtonSend.Checked = True
     End Sub
 
     Private Sub UpdateControls()

@@ -39,11 +39,11 @@ Partial Public Class RSAIntegrationCmds
         TheCommonOptions.IsFileMode = False
 
         If TheCommonOptions.IsTransferDirSend Then
-            ' PerformClick raises the CheckedChanged handler, which clears the other direction
+            ' Setting Checked raises the CheckedChanged handler, which clears the other direction
             ' buttons and sets the options button caption.
-            RadioButtonSend.PerformClick()
+            RadioButtonSend.Checked = True
         Else
-            RadioButtonUpdate.PerformClick()
+            RadioButtonUpdate.Checked = True
         End If
 
         CheckBoxUseFile.Checked = TheCommonOptions.IsFileMode
