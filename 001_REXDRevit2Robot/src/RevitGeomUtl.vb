@@ -140,6 +140,7 @@ Sub GeomUtlPanelContourFromFaces(GeometryElement As Autodesk.Revit.DB.GeometryEl
     pln1 = geom.def_plan_3points(c1, c2, c3)
 
     '   Get the external contour
+    mRetVal = False
     mFunction = FUNC_CONTOUR_FROM_FACES
     TraverseGeometryElement(GeometryElement)
     mFunction = FUNC_NONE
