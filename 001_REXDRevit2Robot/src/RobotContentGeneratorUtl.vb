@@ -1250,11 +1250,11 @@ Module RobotContentGeneratorUtl
                     Else
                         LabelData.ShapeType = RobotOM.IRobotBarSectionShapeType.I_BSST_CONCR_BEAM_T
                         LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_BEAM_H, CG_ParamSection.Parameters.Dimensions.h)
-                        LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_BEAM_B, CG_ParamSection.Parameters.Dimensions.b)
-                        ' For the beam form the flange depth and width are derived. h 700 and h1
-                        ' 500 give T_HF 200, and b 800 with l1 and l2 of 250 give T_BF 300.
+                        LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_T_BF, CG_ParamSection.Parameters.Dimensions.b)
+                        ' For the beam form the flange depth and web width are derived. h 700 and h1
+                        ' 500 give T_HF 200, and b 800 with l1 and l2 of 250 give BEAM_B 300.
                         LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_T_HF, CG_ParamSection.Parameters.Dimensions.h - CG_ParamSection.Parameters.Dimensions.h1)
-                        LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_T_BF, CG_ParamSection.Parameters.Dimensions.b - CG_ParamSection.Parameters.Dimensions.l1 - CG_ParamSection.Parameters.Dimensions.l2)
+                        LabelData.Concrete.SetValue(RobotOM.IRobotBarSectionConcreteDataValue.I_BSCDV_BEAM_B, CG_ParamSection.Parameters.Dimensions.b - CG_ParamSection.Parameters.Dimensions.l1 - CG_ParamSection.Parameters.Dimensions.l2)
                     End If
                     function_return = True
                 End If
@@ -1304,11 +1304,12 @@ Module RobotContentGeneratorUtl
             ' A tapered steel section is kept as two nonstandard records, one for the start and
             ' one for the end. If Tapered was asked for but the label holds one record or none,
             ' the end shape is missing and the user is warned by symbol name. Concrete branches
-            ' call SetTapered or nothing and never create a nonstandard record, so a tapered
-            ' concrete section reaches this test with whatever count the label already had.
+            ' call SetTapered or nothing and never create a nonstandard record, so a concrete
+            ' label that GetTapered reports as tapered is not warned about.
             ' AndAlso skips reading LabelData.NonstdCount when Tapered is False. On the cable path
             ' LabelData must still be a valid object when the family is flagged tapered.
-            If (Tapered = True) AndAlso (LabelData.NonstdCount <= 1) Then
+            Dim DimsEnd As Double
+            If (Tapered = True) AndAlso Not ((CG_ParamSection.Material = EMaterial.Concrete) AndAlso LabelData.Concrete.GetTapered(DimsEnd)) AndAlso (LabelData.NonstdCount <= 1) Then
                 Revit2Robot.TheLog.AddWarning(String.Format(My.Resources.Resources.R2R_WarnTapered, SymbolName), -1)
             End If
         End If

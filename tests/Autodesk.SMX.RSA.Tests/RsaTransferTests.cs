@@ -197,6 +197,21 @@ namespace Autodesk.SMX.RSA.Tests
         }
 
         [Fact]
+        public void ImportFromSMX_gives_a_concrete_T_beam_its_flange_and_web_widths()
+        {
+            Model smx = Export(SampleProject());
+            var section = (SectionParam)smx.Data.SectionsById[smx.Data.Bars.Single(b => Id(b) == "2").SectionId];
+            section.SectionType = SectionType.TSection;
+            section.MaterialType = MaterialType.C;
+            section.Dimensions = new SectionParamDimensions { h = 0.7, b = 0.8, h1 = 0.5, l1 = 0.25, l2 = 0.25 };
+            var app = new RobotApplication();
+            Import(smx, app);
+
+            var tBeam = (RobotBarSectionData)Bar(app, 2).GetLabel(IRobotLabelType.I_LT_BAR_SECTION).Data;
+            Assert.Equal(new[] { 0.8, 0.3 }, new[] { IRobotBarSectionConcreteDataValue.I_BSCDV_BF, IRobotBarSectionConcreteDataValue.I_BSCDV_B }.Select(v => Math.Round(tBeam.Concrete.GetValue(v), 9)));
+        }
+
+        [Fact]
         public void Export_of_an_imported_project_gives_the_same_elements()
         {
             RobotApplication project = SampleProject();

@@ -920,9 +920,9 @@ namespace Autodesk.SMX.RSA.ElementUtils
                         {
                             barSectionData.ShapeType = IRobotBarSectionShapeType.I_BSST_CONCR_BEAM_T;
                             barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_H, paramSection.Dimensions.h);
-                            barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_B, paramSection.Dimensions.b);
+                            barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_BF, paramSection.Dimensions.b);
                             barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_HF, paramSection.Dimensions.h - paramSection.Dimensions.h1);
-                            barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_BF, paramSection.Dimensions.b - paramSection.Dimensions.l1 - paramSection.Dimensions.l2);
+                            barSectionData.Concrete.SetValue(IRobotBarSectionConcreteDataValue.I_BSCDV_B, paramSection.Dimensions.b - paramSection.Dimensions.l1 - paramSection.Dimensions.l2);
                         }
                         converted = true;
                     }
