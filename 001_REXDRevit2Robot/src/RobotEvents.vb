@@ -72,8 +72,7 @@ try_once:
 
         Exit Function
 Trace1:
-        trycounter = trycounter - 1
-        GoTo try_once
+        Resume try_once
     End Function
 
     ''' <summary>
