@@ -313,9 +313,9 @@ Friend Module RobotLabels
             ' A comma separates pairs only when no semicolon follows. For example, "A=x,B=y;C=z"
             ' yields type "A" and name "x,B=y".
             If nSemicolon = 0 Then nSemicolon = InStr(nEq + 1, sLabels, ",")
-            ' A separator right after "=" falls to the Else branch. For example, "A=;B=y" yields
-            ' name ";B=y" and ends parsing.
-            If nSemicolon > nEq + 1 Then
+            ' A separator right after "=" gives an empty name. For example, "A=;B=y" yields
+            ' name "" and leaves "B=y".
+            If nSemicolon > nEq Then
                 sLabelName = Trim(Mid(sLabels, nEq + 1, nSemicolon - nEq - 1))
                 sLabels = Mid(sLabels, nSemicolon + 1)
             Else
