@@ -82,10 +82,10 @@ Module RobotUtl
                         End If
                     End While
                 End If
-                ' Only a group object holding exactly the same bars as the group is exploded. 0
-                ' means none matched, and only the group is deleted.
+                ' A group object holding exactly the same bars as the group is exploded only when
+                ' ExplodeCorrespondingGroupObjects is True. 0 means none matched; the group is deleted anyway.
                 GroupObjNum = FindCorrespondingGroupObject(Sel, GroupSelDict)
-                If GroupObjNum > 0 Then
+                If GroupObjNum > 0 And ExplodeCorrespondingGroupObjects Then
                     Revit2RobotRSAOnly.TheRobotStructure.GroupObjects.Explode(GroupObjNum)
                 End If
                 Revit2RobotRSAOnly.TheRobotStructure.Groups.Delete(RobotOM.IRobotObjectType.I_OT_BAR, i)
