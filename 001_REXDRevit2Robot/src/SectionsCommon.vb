@@ -1,5 +1,6 @@
 Option Compare Text
 
+Imports System.Globalization
 Imports Autodesk.Revit.DB
 
 Public Module SectionsCommon
@@ -40,8 +41,9 @@ Public Module SectionsCommon
         ''' dictionary key.
         ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Dim hash1 As Integer = Me._familyName.GetHashCode
-            Dim hash2 As Integer = Me._familySymbolName.GetHashCode
+            Dim opts As CompareOptions = CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth
+            Dim hash1 As Integer = CultureInfo.CurrentCulture.CompareInfo.GetHashCode(Me._familyName, opts)
+            Dim hash2 As Integer = CultureInfo.CurrentCulture.CompareInfo.GetHashCode(Me._familySymbolName, opts)
             Return hash1 Xor hash2
         End Function
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
@@ -313,7 +315,6 @@ Public Module SectionsCommon
     ''' </summary>
     Public Function ApplyReplacementWithAliasNames() As Boolean
         Dim je1 As Int32, je2 As Int32
-        Dim print_msg As Boolean = True
         Dim IsFamilySymbol As Boolean
         Dim aFamSymbol As FamilySymbol, ReplFamilySymbol As FamilySymbol
 
@@ -368,14 +369,8 @@ Public Module SectionsCommon
                 End If
 
 
-            Else
-                print_msg = False
             End If
         Next
-
-        If print_msg Then
-            ApplyReplacementWithAliasNames = False
-        End If
 
     End Function
 
