@@ -10,7 +10,7 @@ Public Class clChangesCollector
     ''' </summary>
     Public dChanges As SortedDictionary(Of Integer, clChangeItem)
     Private dRSANodes As SortedDictionary(Of Integer, KeyValuePair(Of Boolean, XYZ))
-    Public RST_AMEpsilon As Double = RSA_ModelGenerationEpsilonDefault
+    Public RST_AMEpsilon As Double = RST_AMEpsilonDefault
 
     Public Const RST_AMEpsilonDefault As Double = 0.3
     Public Const RSA_ModelGenerationEpsilonDefault As Double = 0.001
@@ -323,8 +323,8 @@ Public Class clChangesCollector
 
     Private Sub RegisterChangeInElement(ByVal element As Element, ByVal changeItem As clChangeItem)
 
-        ' A warning is logged only for items whose range value is 0.
-        If changeItem.CMPRange = 0 Then
+        ' A warning is logged only for big changes (range value 0) whose element was found.
+        If changeItem.CMPRange = 0 AndAlso element IsNot Nothing Then
             Revit2Robot.TheLog.AddWarning(String.Format(My.Resources.R2R_WarnAnalyticalModelExceeded, String.Format("{0} ({1})", element.Name, element.Id.Value)), 0)
         End If
 

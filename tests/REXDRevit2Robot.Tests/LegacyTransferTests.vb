@@ -229,6 +229,25 @@ Public Class LegacyTransferTests
     End Sub
 
     <Fact>
+    Public Sub UpdateKeepsAnElementSetToNoneAndMovesTheOthers()
+        KeepRunningProject()
+        Dim model As String = NewModel()
+        RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {{"RSAIntegrationCmds", Main(True, False)}})
+        CType(New RobotApplication().Project.Structure.Nodes.Get(4), RobotNode).X = 6.5
+
+        RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {
+            {"RSAIntegrationCmds", Main(False, False)},
+            {"clChangesSynchronizerDialog", Sub(f)
+                                                Dim row = Find(Of DataGridView)(f, "DataGridView1").Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("ColumnRSTID").Value) = "44")
+                                                Dim combo = CType(row.Cells("ColumnCMPAction"), DataGridViewComboBoxCell)
+                                                combo.Value = combo.Items(2)
+                                            End Sub}})
+        Dim after = Elements(model)
+        Assert.Equal("<Line p0=""20 0 0"" p1=""21.325459317585302 0 10"" />", after("41").Element("Line").ToString())
+        Assert.Equal("<Line p0=""0 0 10"" p1=""20 0 10"" />", after("44").Element("Line").ToString())
+    End Sub
+
+    <Fact>
     Public Sub SendToAFileAndUpdateTheSelectionFromIt()
         Dim model As String = NewModel()
         Dim project As String = TempFile("project.rtd")
