@@ -217,7 +217,7 @@ Public Class clChangesSynchronizerDialog
                 ' The value is scaled by 1000 and rounded to one decimal, in the same mm units as
                 ' the tab captions. For example, 0.01234 becomes "12.3" and is then stored as the
                 ' number 12.3.
-                CSMenuHandlers.DataGridView.Rows(ClientRow).Cells("ColumnCMPRangeValue").Value = Val(Trim(Format(dataItem.CMPRangeValue * 1000, "0.0")))
+                CSMenuHandlers.DataGridView.Rows(ClientRow).Cells("ColumnCMPRangeValue").Value = CDbl(Trim(Format(dataItem.CMPRangeValue * 1000, "0.0")))
                 SetActionCombo(CSMenuHandlers.DataGridView.Rows(ClientRow).Cells("ColumnCMPAction"), dataItem)
                 Dim lightColor As Color = Color.FromArgb(224, 224, 224)
                 CSMenuHandlers.DataGridView.Rows(ClientRow).Cells("ColumnRSAID").Style.BackColor = lightColor
