@@ -96,7 +96,7 @@ Public Class clCommonOptions
       Me.TransferSubject = GetIntegerFromJournal(MyName, TransferSubjectParamName, 0)
       Me.IsFileMode = GetIntegerFromJournal(MyName, IsFileModeParamName, 0)
       Me.IsTransferDirSend = GetIntegerFromJournal(MyName, IsTransferDirSendParamName, -1)
-      Me.SilentMode = GetIntegerFromJournal(MyName, SilentModeParamName, -1)
+      Me.SilentMode = GetIntegerFromJournal(MyName, SilentModeParamName, 0)
       Me.SilentModeFileName = GetTextFromJournal(MyName, SilentModeFileNameParamName, "")
       Me.ToParams()
     End If
