@@ -53,9 +53,9 @@ Friend Class clFileNamesCache
     Public CacheFileLimitExceeded As Boolean = False
 
     Sub RegisterFileName(FilePath As String)
-        Dim path As String = TheFileSystemObject.GetAbsolutePathName(FilePath)
-        Dim filename As String = TheFileSystemObject.GetBaseName(FilePath)
-        RegisterFileName(filename, path)
+        Dim path As String = TheFileSystemObject.GetParentFolderName(TheFileSystemObject.GetAbsolutePathName(FilePath))
+        Dim filename As String = TheFileSystemObject.GetFileName(FilePath)
+        RegisterFileName(path, filename)
     End Sub
 
     Sub RegisterFileName(Path As String, FileName As String)
