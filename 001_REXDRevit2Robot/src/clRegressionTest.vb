@@ -289,12 +289,11 @@ Public Class clRegressionTest
             'calculate Difference on Memory and CPU usage
 
             'calculate CPU usage
-            Dim diffTimeOfDay = RT_DateAfterResultsPackageCreation.TimeOfDay
-            ' Only the time-of-day parts are subtracted: 10:00:05 to 10:00:17.5 gives 12.5
+            ' The full date and time values are subtracted: 10:00:05 to 10:00:17.5 gives 12.5
             ' seconds.
-            diffTimeOfDay = diffTimeOfDay.Subtract(RT_DateBeforeResultsPackageCreation.TimeOfDay)
+            Dim elapsed As TimeSpan = RT_DateAfterResultsPackageCreation.Subtract(RT_DateBeforeResultsPackageCreation)
 
-            RT_PackageCreationTime_Seconds = diffTimeOfDay.TotalSeconds
+            RT_PackageCreationTime_Seconds = elapsed.TotalSeconds
 
 
             'calculate Memory usage
