@@ -53,6 +53,7 @@ Public Class clRevitLoads
 				r = r1 + 1
 			Loop
 		End If
+		Retrieve = True
 
 	End Function
 

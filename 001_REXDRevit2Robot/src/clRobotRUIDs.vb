@@ -78,6 +78,7 @@ Public Class clRobotRUIDs
                 i = pos + 1
             End While
         End If
+        Retrieve = True
 
     End Function
 

@@ -67,6 +67,7 @@ Public Class clRobotSuperBars
             If TheSuperBar Is Nothing Then Exit Function
         Loop While (TheSuperBar.Retrieve(archive, pos, n))
         Call SuperBars.Remove(SuperBars.Count)
+        Retrieve = True
 
     End Function
     '---------------------------------------
