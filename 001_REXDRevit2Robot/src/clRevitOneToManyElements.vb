@@ -139,6 +139,7 @@ Public Class clRevitOneToManyElements
                 End If
             End If
         End While
+        Retrieve = True
 
     End Function
 
