@@ -785,12 +785,12 @@ Err_:
                 'checking to  make sure that the extended definition is not already binded.
                 If Not ExtDefinitionBindingExist(ExtDefinition) Then
                     ParameterBindings.Insert(ExtDefinition, instanceBinding)
-                    If Not Name2GUID.Contains(ExtDefinition.Name) Then
-                        ' Collection.Add takes the item first and then the key, so the GUID is
-                        ' stored under the definition name. This is what MapDefinitionName2GUID
-                        ' reads back.
-                        Name2GUID.Add(ExtDefinition.GUID, ExtDefinition.Name)
-                    End If
+                End If
+                If Not Name2GUID.Contains(ExtDefinition.Name) Then
+                    ' Collection.Add takes the item first and then the key, so the GUID is
+                    ' stored under the definition name. This is what MapDefinitionName2GUID
+                    ' reads back.
+                    Name2GUID.Add(ExtDefinition.GUID, ExtDefinition.Name)
                 End If
 
             End If
@@ -799,7 +799,7 @@ Err_:
 
     Public Function ExtDefinitionBindingExist(ByVal ExtDefinition As ExternalDefinition) As Boolean
         ExtDefinitionBindingExist = False
-        ParameterBindings.Contains(ExtDefinition)
+        ExtDefinitionBindingExist = ParameterBindings.Contains(ExtDefinition)
     End Function
 
     Public Sub TraverseParameterBindings()
@@ -1022,7 +1022,7 @@ Err_:
         FileOpen(fn, FilePath, OpenMode.Append)
         If Not RevitUtl.TheRevitDocument Is Nothing Then
 
-            RevitElementsEnum = New FilteredElementCollector(RevitUtl.TheRevitDocument)
+            RevitElementsEnum = New FilteredElementCollector(RevitUtl.TheRevitDocument).WherePasses(New LogicalOrFilter(New ElementIsElementTypeFilter(False), New ElementIsElementTypeFilter(True)))
             RevitElementsIter = RevitElementsEnum.GetEnumerator
             RevitElementsIter.Reset()
             Do While RevitElementsIter.MoveNext
@@ -1038,8 +1038,8 @@ Err_:
                 End If
             Loop
         End If
-        FileClose(fn)
 Err_:
+        FileClose(fn)
     End Sub
     Public Sub DumpRevitElementParameterToString(ByRef s As String, ByRef sParOut As String, ByRef parameter As Parameter)
         Dim Pdbl As Double

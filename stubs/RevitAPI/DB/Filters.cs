@@ -28,6 +28,19 @@ namespace Autodesk.Revit.DB
         public override bool PassesFilter(Element element) => element != null && _type.IsInstanceOfType(element) != _inverted;
     }
 
+    /// <summary>Element types, or with inverted all other elements.</summary>
+    public class ElementIsElementTypeFilter : ElementFilter
+    {
+        private readonly bool _inverted;
+
+        public ElementIsElementTypeFilter(bool inverted)
+        {
+            _inverted = inverted;
+        }
+
+        public override bool PassesFilter(Element element) => element != null && element is ElementType != _inverted;
+    }
+
     public class ElementCategoryFilter : ElementFilter
     {
         private readonly ElementId _categoryId;
@@ -67,6 +80,8 @@ namespace Autodesk.Revit.DB
     public class LogicalOrFilter : ElementLogicalFilter
     {
         public LogicalOrFilter(IList<ElementFilter> filters) : base(filters) { }
+
+        public LogicalOrFilter(ElementFilter filter1, ElementFilter filter2) : base(new[] { filter1, filter2 }) { }
 
         public override bool PassesFilter(Element element) => Filters.Any(f => f.PassesFilter(element));
     }
