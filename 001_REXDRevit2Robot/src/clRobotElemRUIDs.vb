@@ -93,6 +93,7 @@ Public Class clRobotElemRUIDs
             End While
         End If
 
+        Retrieve = True
     End Function
 
     '---------------------------------------
