@@ -94,8 +94,8 @@ Public Class clSectionProfileAnalyzer
           bf = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.tw
           h = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.h
           b = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.bf
-          If bf < CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.bf2 Then
-            bf = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.bf2
+          If b < CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.bf2 Then
+            b = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.bf2
           End If
           hf = CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.tf
           If hf < CType(elemREX.sectionBase, Common.Geometry.REXSectionParams).Dimens.tf2 Then
