@@ -66,7 +66,7 @@ Public Class clSuperBarItem
                             UniqueId = CInt(Val(UniqueIdStr))
                             Labels = LabelsStr
                             ni = 1
-                            Dim fin As Boolean = False
+                            Dim fin As Boolean = (Len(ElementIdsStr) = 0)
                             ' Replaces any ids from an earlier Retrieve instead of appending to
                             ' them.
                             ElementIds.Clear()
