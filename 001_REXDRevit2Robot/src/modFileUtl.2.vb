@@ -96,6 +96,7 @@ Module modFileUtl
 						If AllPaths Then ' Check to see if we are hit the limit no number of files in the cache
 						If Not LibraryFileNamesCache Is Nothing Then
 							If LibraryFileNamesCache.CacheFileLimitExceeded Then
+								If FileUtl_FindFilePath = "" Then FileUtl_FindFilePath = path
 								'Skip Searching for files
 								Exit Function
 							End If
