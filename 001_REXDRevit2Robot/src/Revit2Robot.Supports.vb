@@ -257,6 +257,7 @@ Partial Module Revit2Robot
                                             End If
                                         End If
                                     End If
+                                    If analyzeAsLabel >= 0 Then uniqueIDParam = TheRevitParameters.GetParameterByEnum(fi, Autodesk.Revit.DB.BuiltInParameter.STRUCTURAL_ANALYZES_AS, "Analyze As")
                                     If analyzeAsLabel >= 0 AndAlso uniqueIDParam IsNot Nothing AndAlso uniqueIDParam.AsInteger() <> analyzeAsLabel Then
                                         TheLog.Add(My.Resources.R2R_InfoAnalyzeAsChanged & " " & Trim(Str(m_ObjNumber)), elem.Id.Value, False, False, True)
                                         If Not uniqueIDParam.IsReadOnly Then
@@ -552,7 +553,7 @@ Partial Module Revit2Robot
                                 ' handled twice.
                                 processed(j) = True
                                 pnt(0) = vRevitSupportX(j) : pnt(1) = vRevitSupportY(j) : pnt(2) = vRevitSupportZ(j)
-                                BoundaryCondition = BoundaryConditions.GetBoundaryConditionWithinRange(pnt, vRobotNodeSupportRadius(i))
+                                BoundaryCondition = BoundaryConditions.GetBoundaryConditionWithinRange(pnt, vRobotNodeSupportRadius(j))
                                 If BoundaryCondition Is Nothing Then
                                     sSel = sSel & " " & Format(vRobotNodeSupport2Process(j), "")
                                     If Trim(processed2(j)) <> "" Then sSel = sSel & " " & Trim(processed2(j))

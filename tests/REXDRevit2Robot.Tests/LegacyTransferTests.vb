@@ -200,6 +200,9 @@ Public Class LegacyTransferTests
         Enumerable.Range(1, contour.Segments.Count).Select(Function(i) CType(contour.Segments.Get(i), RobotGeoSegment).P1).Single(Function(p) Math.Abs(p.X - 6.096) < 0.000001 AndAlso p.Y = 0).X = 6.5
         projectStructure.Labels.Store(projectStructure.Labels.Create(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300"))
         projectStructure.Bars.Get(1).SetLabel(IRobotLabelType.I_LT_BAR_SECTION, "HEB 300")
+        ' The first column is marked as analysed as its centre line.
+        projectStructure.Labels.Store(projectStructure.Labels.Create(IRobotLabelType.I_LT_MEMBER_TYPE, "RevitColumn"))
+        projectStructure.Bars.Get(1).SetLabel(IRobotLabelType.I_LT_MEMBER_TYPE, "RevitColumn")
         projectStructure.Bars.Delete(3)
         Dim points = CType(robot.CmpntFactory.Create(IRobotComponentType.I_CT_POINTS_ARRAY), RobotPointsArray)
         points.SetSize(4)
@@ -222,6 +225,8 @@ Public Class LegacyTransferTests
         Assert.Equal("<Line p0=""0 0 10"" p1=""21.325459317585302 0 10"" />", after("44").Element("Line").ToString())
         Assert.Contains("<Line p0=""0 0 10"" p1=""21.325459317585302 0 10"" />", after("50").Element("Loop").ToString())
         Assert.Equal("16", CStr(after("40").Attribute("symbol")))
+        ' Its analysis mode writes neither its usage nor its unique id.
+        Assert.Equal({"1", CStr(CType(projectStructure.Bars.Get(1), RobotBar).UniqueId)}, {"INSTANCE_STRUCT_USAGE_PARAM", "RM Unique Id"}.Select(Function(n) after("40").Elements("P").Single(Function(p) CStr(If(p.Attribute("n"), p.Attribute("name"))) = n).Attribute("v").Value))
         Assert.False(after.ContainsKey("42"))
         Dim made = after.Keys.Except(before.Keys).Select(Function(id) after(id)).ToList()
         Assert.Equal({"Floor", "LoadCombination"}, made.Select(Function(e) CStr(e.Attribute("class"))).OrderBy(Function(c) c))

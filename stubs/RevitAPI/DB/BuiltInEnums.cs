@@ -161,6 +161,7 @@ namespace Autodesk.Revit.DB
         STRUCTURAL_BEND_DIR_ANGLE = -1001382,
         WALL_KEY_REF_PARAM = -1001383,
         FLOOR_HEIGHTABOVELEVEL_PARAM = -1001384,
+        STRUCTURAL_ANALYZES_AS = -1001385,
         // analytical projections and offsets the VB part reads by number
         WALL_ANALYTICAL_VERTICAL_PROJECTION = -1001508,
         COLUMN_ANALYTICAL_TOP_PROJECTION = -1001534,
