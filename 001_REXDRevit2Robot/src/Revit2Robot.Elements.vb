@@ -112,39 +112,39 @@ Partial Module Revit2Robot
     ''' no material found, or materials set to None, the default passed in is returned.
     ''' </summary>
     Private Function GetRobotMaterFromCompoundStructure(hostObjAttributes As Autodesk.Revit.DB.HostObjAttributes, defaultMaterial As String) As String
-        Dim RobotMaterSteel = defaultMaterial
+        Dim RobotMaterial = defaultMaterial
         If TheSendOptions.Materials = clSendOptions.MaterialsEnum.MaterialsDefault Then
-            Return RobotMaterSteel
+            Return RobotMaterial
         End If
 
         '--- using material of the thickest core layer, consider function Structure ---
-        Dim LayerCoreBoundary As CompoundStructureLayer = Nothing
         Dim LayerStructure As CompoundStructureLayer = Nothing
+        Dim LayerStructuralDeck As CompoundStructureLayer = Nothing
         If hostObjAttributes.GetCompoundStructure IsNot Nothing AndAlso hostObjAttributes.GetCompoundStructure.GetLayers IsNot Nothing Then
             For Each Layer As CompoundStructureLayer In hostObjAttributes.GetCompoundStructure.GetLayers
                 If Layer.Function = MaterialFunctionAssignment.Structure Then
-                    If LayerCoreBoundary Is Nothing Then
-                        LayerCoreBoundary = Layer
-                    ElseIf LayerCoreBoundary.Width < Layer.Width Then
-                        LayerCoreBoundary = Layer
-                    End If
-                End If
-                If Layer.Function = MaterialFunctionAssignment.StructuralDeck Then
                     If LayerStructure Is Nothing Then
                         LayerStructure = Layer
                     ElseIf LayerStructure.Width < Layer.Width Then
                         LayerStructure = Layer
                     End If
                 End If
+                If Layer.Function = MaterialFunctionAssignment.StructuralDeck Then
+                    If LayerStructuralDeck Is Nothing Then
+                        LayerStructuralDeck = Layer
+                    ElseIf LayerStructuralDeck.Width < Layer.Width Then
+                        LayerStructuralDeck = Layer
+                    End If
+                End If
             Next
 
             Dim TheMaterial As Material = Nothing
-            If TheMaterial Is Nothing And LayerCoreBoundary IsNot Nothing Then
-                TheMaterial = RevitUtl.TheRevitDocument.GetElement(LayerCoreBoundary.MaterialId)
-            End If
-
             If TheMaterial Is Nothing And LayerStructure IsNot Nothing Then
                 TheMaterial = RevitUtl.TheRevitDocument.GetElement(LayerStructure.MaterialId)
+            End If
+
+            If TheMaterial Is Nothing And LayerStructuralDeck IsNot Nothing Then
+                TheMaterial = RevitUtl.TheRevitDocument.GetElement(LayerStructuralDeck.MaterialId)
             End If
 
             If TheMaterial Is Nothing Then
@@ -156,11 +156,11 @@ Partial Module Revit2Robot
                 ' material is.
                 Dim MaterType As StructuralMaterialType = StructuralMaterialType.Concrete
                 Dim MaterName As String = EnsureRobotMaterial(TheMaterial, MaterType)
-                If MaterName <> "" Then RobotMaterSteel = MaterName
+                If MaterName <> "" Then RobotMaterial = MaterName
             End If
         End If
 
-        Return RobotMaterSteel
+        Return RobotMaterial
     End Function
 #End Region
 
