@@ -29,16 +29,9 @@ namespace Autodesk.Revit.DB
     }
 
     /// <summary>Element types, or with inverted all other elements.</summary>
-    public class ElementIsElementTypeFilter : ElementFilter
+    public class ElementIsElementTypeFilter : ElementClassFilter
     {
-        private readonly bool _inverted;
-
-        public ElementIsElementTypeFilter(bool inverted)
-        {
-            _inverted = inverted;
-        }
-
-        public override bool PassesFilter(Element element) => element != null && element is ElementType != _inverted;
+        public ElementIsElementTypeFilter(bool inverted) : base(typeof(ElementType), inverted) { }
     }
 
     public class ElementCategoryFilter : ElementFilter
