@@ -124,6 +124,10 @@ namespace Autodesk.SMX.Core.Tests
             observer = new Collector();
             new Validator(new Model(), observer).RunValidation();
             Assert.Contains(observer.Messages.OfType<ValidatorMessage>(), m => m.Message == ValidatorMessage.Messages.NoAnalyticalModel);
+
+            observer = new Collector();
+            new Validator(SampleModel(), observer).RunValidation();
+            Assert.DoesNotContain(observer.Messages.OfType<ValidatorMessage>(), m => m.Message == ValidatorMessage.Messages.SectionWithNoPropertiesIsAssignedForBar);
         }
 
         [Fact]

@@ -276,7 +276,7 @@ namespace Autodesk.SMX.Tools.Validation
 								IncompleteSectionBars.Add(section.Id, new List<Element>{section});
     						IncompleteSectionBars[section.Id].Add(bar);
     					}
-    					else if (!NotSupported)
+    					else if (NotSupported)
 						{
     						if (!IncorrectBars.ContainsKey(section.Id)) 
 								IncorrectBars.Add(section.Id, new List<Element>{section});
