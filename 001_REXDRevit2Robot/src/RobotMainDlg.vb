@@ -146,7 +146,7 @@ Partial Public Class RobotMainDlg
 
     ''' <summary>
     ''' The direction buttons are set before the file buttons. The exchange-file option is
-    ''' preselected on every call, whatever the stored settings hold.
+    ''' preselected on every call, unless sending with results has disabled it: Direct is then checked.
     ''' </summary>
     Public Sub SetSettings(ByVal transferSettings As RobotTransferSettings)
         Me.sendSettings = transferSettings.SendSettings
@@ -154,8 +154,8 @@ Partial Public Class RobotMainDlg
         Me.RadioButtonSend.Checked = transferSettings.Direction = RobotTransferSettings.EDirection.Send
         Me.RadioButtonSendResults.Checked = transferSettings.Direction = RobotTransferSettings.EDirection.SendWithResults
         Me.RadioButtonUpdate.Checked = transferSettings.Direction = RobotTransferSettings.EDirection.Update
-        Me.RadioButtonUseSmxx.Checked = True
-        Me.RadioButtonDirect.Checked = False
+        Me.RadioButtonUseSmxx.Checked = Me.RadioButtonUseSmxx.Enabled
+        Me.RadioButtonDirect.Checked = Not Me.RadioButtonUseSmxx.Enabled
 
         Me.SmxxFileName = transferSettings.SmxxFileName
     End Sub

@@ -358,6 +358,12 @@ Public Class AnalysisSmxTransferTests
         Assert.True(field("TheCommonOptions").Reinforcement)
         Assert.False(field("TheCommonOptions").Connections)
         Assert.Equal(clSendOptions.SelectionEnum.CurrentSelection, field("TheSendOptions").Selection)
+
+        ' Results are only sent directly, so OK asks for no exchange file.
+        dialog = New RobotMainDlg()
+        dialog.SetSettings(New RobotTransferSettings() With {.Direction = RobotTransferSettings.EDirection.SendWithResults})
+        seen = Drive(Sub() dialog.ShowDialog(), Sub(form, count) If form Is dialog AndAlso count = 1 Then Click(form, "cmdOK") Else form.Close())
+        Assert.Equal({"RobotMainDlg"}, seen)
     End Sub
 
 End Class
