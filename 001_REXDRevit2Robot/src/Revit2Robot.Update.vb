@@ -26,7 +26,7 @@ Partial Module Revit2Robot
         m_RMTriedToOpen = False
         m_ToFile = False
         ' A non-empty path switches to file mode. That mode decides whether super bars are stored,
-        ' groups and other state are restored, and Robot is closed at the end.
+        ' other state is ended, and Robot is closed at the end.
         If Len(FilePath) Then m_ToFile = True
         Progress.SetProgressStage(My.Resources.R2R_DRevit2RobotReadableShort & " - " & My.Resources.R2R_Update1, 0, True) '  "DRevit2Robot - Update"
         TheRobotParameters = New REX.DRevit2Robot.clRobotParameters
@@ -263,7 +263,7 @@ Partial Module Revit2Robot
                         TheWall = CType(TheRevitElement, Wall)
                     ElseIf TypeOf TheRevitElement Is Autodesk.Revit.DB.Group Then
                         ' Group members are backed up before the groups are ungrouped ahead of the
-                        ' comparison. They are restored only in file mode.
+                        ' comparison. They are restored at the end.
                         TheRevitGroupsScope.Backup(CType(TheRevitElement, Autodesk.Revit.DB.Group)) 'Backup of group members required
                     ElseIf TypeOf TheRevitElement Is FamilyInstance Then
                         TheFamilyInstance = CType(TheRevitElement, FamilyInstance)
@@ -941,10 +941,10 @@ Partial Module Revit2Robot
 
         ReDim vElem2Delete(0)
 
-        ' Groups, storeys, grids, loads, beam systems, curtain walls and labels are restored only
-        ' in file mode.
+        ' Groups are restored here in both modes, inside the caller's transaction. Storeys, grids,
+        ' loads, beam systems, curtain walls and labels are ended here only in file mode.
+        TheRevitGroupsScope.Restore()
         If m_ToFile Then
-            TheRevitGroupsScope.Restore()
             StoreysEnd()
             GridsEnd()
             LoadsEnd()

@@ -253,6 +253,16 @@ Public Class LegacyTransferTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDirectlyKeepsTheGroups()
+        KeepRunningProject()
+        Dim model As String = NewModel()
+        File.WriteAllText(model, ModelXml.Replace("</CadModel>", "<Element class='GroupType' id='90' name='Columns'/><Element class='Group' id='91' type='90' members='40 41'/></CadModel>"))
+        RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {{"RSAIntegrationCmds", Main(True, False)}})
+        RunCad(model, {}, New Dictionary(Of String, Action(Of Form)) From {{"RSAIntegrationCmds", Main(False, False)}})
+        Assert.Contains(Elements(model).Values, Function(e) CStr(e.Attribute("class")) = "Group" AndAlso CStr(e.Attribute("members")) = "40 41")
+    End Sub
+
+    <Fact>
     Public Sub SendToAFileAndUpdateTheSelectionFromIt()
         Dim model As String = NewModel()
         Dim project As String = TempFile("project.rtd")
