@@ -425,15 +425,14 @@ Class ConnectionsElementMapper
             If source = REX.API.Steel.ESteelConnectionContext.REX_Revit_Source And dest = REX.API.Steel.ESteelConnectionContext.REX_Robot_Dest Then
                 'Map Bar RS2RM
                 MappedElement = CType(elements(ElIdx), RevitAPI.Element).Id.Value
-                ' The element's own id is passed as the fallback value for MapBarRS2RM.
-                MappedElement = MapBarRS2RM(MappedElement, MappedElement)
+                ' An element without a mapping becomes 0, so the call returns Nothing.
+                MappedElement = MapBarRS2RM(MappedElement, 0)
 
             ElseIf source = REX.API.Steel.ESteelConnectionContext.REX_Robot_Dest And dest = REX.API.Steel.ESteelConnectionContext.REX_Revit_Source Then
                 'Map Bar RM2RS
                 MappedElement = CType(elements(ElIdx), Integer)
-                ' Passing the input as default means a bar without a mapping keeps its own Robot
-                ' number instead of becoming 0.
-                MappedElement = MapElementRM2RS(MappedElement, MappedElement)
+                ' A bar without a mapping becomes 0, so the call returns Nothing.
+                MappedElement = MapElementRM2RS(MappedElement, 0)
 
             End If
 

@@ -110,6 +110,15 @@ Public Class OptionalAspectsTests
         Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, Cad(files(0), files(1), True, "CheckBoxConnections"))
         Dim created = Elements(files(0), "FamilyInstance").Single()
         Assert.Equal({"18", "0 0 10"}, {CStr(created.Attribute("symbol")), CStr(created.Attribute("point"))})
+
+        ' A bar number that no model element maps to gives no connection.
+        project.Descendants("i").Single(Function(i) CStr(i.Attribute("t")) = "RobotJointConnection").Element("_elements").Elements().Last().Value = "44"
+        project.Save(files(1))
+        model = XDocument.Load(files(0))
+        model.Root.Elements("Element").Single(Function(e) CStr(e.Attribute("id")) = CStr(created.Attribute("id"))).Remove()
+        model.Save(files(0))
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, Cad(files(0), files(1), True, "CheckBoxConnections"))
+        Assert.Empty(Elements(files(0), "FamilyInstance"))
     End Sub
 
 End Class
