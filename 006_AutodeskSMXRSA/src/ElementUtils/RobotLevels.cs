@@ -400,6 +400,7 @@ namespace Autodesk.SMX.RSA.ElementUtils
                             level.Name = ILS.Name;
                             level.Elevation = ILS.Level;
                             ELS.Recognized = Storey.Recognition.NOT_FOUND;
+                            ELS.isBuildingStory = ILS.isBuildingStory;
                             ExternalSmxParams.SetSmxRobotId(level, GenerateRobotId(ILS.Name, i));
                             baseSMX.Data.Levels.Add(level);
                             ELS.ID = level.Id;
@@ -418,6 +419,8 @@ namespace Autodesk.SMX.RSA.ElementUtils
                                 ExternalSmxParams.SetSmxRobotId(l, GenerateRobotId(copy.Name, i));
                                 baseSMX.Data.Levels.Add(l);
                                 copy.ID = l.Id;
+                                copy.isBuildingStory = orderedIncominglist[i].isBuildingStory;
+                                orderedIncominglist[i].Updated = true;
                                 if (copy.isBuildingStory)
                                 {
                                     newListOfStoreys.Add(copy);
