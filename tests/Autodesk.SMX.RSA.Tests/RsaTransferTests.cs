@@ -259,6 +259,7 @@ namespace Autodesk.SMX.RSA.Tests
             d.Sections.Add(section);
             d.Bars.Single(b => Id(b) == "2").SectionId = section.Id;
             d.Loads.Add(new PointLoad { Node = d.EnsureNode(new Point3D(10, 10, 0)).Id, Fz = -7000, LoadCaseId = d.LoadCases.First().Id });
+            d.Panels.Single().Holes.Clear();
             d.Levels.Single(l => l.Name == "Level 1").Elevation = 4;
             d.Levels.Add(new Level { Name = "B", Elevation = 3, BuildingStory = true });
             d.Levels.Add(new Level { Name = "C", Elevation = 8, BuildingStory = true });
@@ -276,6 +277,8 @@ namespace Autodesk.SMX.RSA.Tests
             Assert.Equal(2, records.Count);
             Assert.Equal(10, records.Get(2).GetValue((short)ENodalLoad.I_IL_COORD_X));
             Assert.Equal(new[] { "B", "Level 1", "C" }, Enumerable.Range(1, s.Storeys.Count).Select(i => s.Storeys.Get(i).Name));
+            IRobotCollection objects = s.Objects.GetAll();
+            Assert.Equal(0, Enumerable.Range(1, objects.Count).Select(i => (RobotObjObject)objects.Get(i)).Single(o => o.Main.Attribs.Meshed == 1).GetHostedObjects().Count);
         }
 
         [Fact]

@@ -476,6 +476,25 @@ namespace Autodesk.SMX.RSA.ElementUtils
                 }
             }
 
+            RobotSelection hostedHoles = ((RobotObjObject)_strategy.Structure.Objects.Get(rsaId)).GetHostedObjects();
+            for (int holeIdx = 1; holeIdx <= hostedHoles.Count; holeIdx++)
+            {
+                RobotObjObject rsaHole = (RobotObjObject)_strategy.Structure.Objects.Get(hostedHoles.Get(holeIdx));
+                List<Point3D> points = [];
+                if (rsaHole.Main.Geometry is RobotGeoContour rsaGeom)
+                {
+                    for (int segIdx = 1; segIdx <= rsaGeom.Segments.Count; segIdx++)
+                    {
+                        points.Add(RobotGeoPoint3D2Point3D(((IRobotGeoSegment)rsaGeom.Segments.Get(segIdx)).P1));
+                    }
+                }
+                Box3D bbox = new(points);
+                if (addHoles.Any(h => bboxModifiedHoles[h].Contains(bbox, 1e-6) && bbox.Contains(bboxModifiedHoles[h], 1e-6)))
+                {
+                    RemoveObject(rsaHole.Number);
+                }
+            }
+
             foreach (Contour holeContour in deleteHoles)
             {
                 Int64 rsaObjId = CreateRobotContour(holeContour, incomingPanel.Id, userBarsId, userObjsId, (nodeId, edgeIndex, objNumber) =>
