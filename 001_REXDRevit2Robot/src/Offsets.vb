@@ -409,7 +409,7 @@ Module Offsets
         If True Then
             Dim param As Parameter = wall.Parameter(BuiltInParameter.WALL_KEY_REF_PARAM)
             If param IsNot Nothing Then
-                Select Case param.AsElementId.Value
+                Select Case param.AsInteger()
                     Case ElementId.InvalidElementId.Value
                         zAM = +0.0#
                     Case WallLocationLine.CoreCenterline
